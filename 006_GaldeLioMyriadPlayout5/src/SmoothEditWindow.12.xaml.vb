@@ -1,0 +1,11 @@
+Imports System.ComponentModel
+Imports System.Windows.Controls
+Imports Xceed.Wpf.Toolkit
+
+Partial Public Class SmoothEditWindow
+    Inherits DevComponents.WpfRibbon.RibbonWindow
+    Implements INotifyPropertyChanged
+
+    Private _contentLoaded As Boolean
+
+End Class

@@ -67,7 +67,7 @@ Public Class TCPConnectionMessageSender
     Await Task.Delay(10)
     ' An empty or Nothing message counts as delivered once connected, and nothing is sent.
     If _Message > "" Then
-      If Not Await _TcpConnection.SendMessageAsync(_Message, _SilentMode) Then
+      If Not Await _TcpConnection.SendMessageAsync(_Message, _SilentMode, Nothing) Then
         _SendResult = False
         _SendMessageCompleted.Set()
       End If

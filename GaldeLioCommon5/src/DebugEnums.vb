@@ -1,0 +1,19 @@
+''' <summary>
+''' How ___BRDebug.Append moves the indent of the debug log.
+''' </summary>
+Public Enum DebugIndent
+    None = 0
+    Indent = 1
+    Outdent = 2
+    ResetIndent = 3
+End Enum
+
+''' <summary>
+''' AdHocDisable is numerically larger than Maximum, which matters for any ordered comparison.
+''' </summary>
+Public Enum DebugMode
+    Off = 0
+    Normal = 5
+    Maximum = 10
+    AdHocDisable = 1000
+End Enum

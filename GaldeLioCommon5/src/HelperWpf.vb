@@ -1,0 +1,20 @@
+Imports System.Windows
+
+''' <summary>
+''' Placement helpers for WPF windows.
+''' </summary>
+Public Module HelperWpf
+
+    ''' <summary>
+    ''' Places the window so that it is centred over the element on screen.
+    ''' </summary>
+    Public Sub CenterOverElement(window As Window, element As FrameworkElement)
+        If window Is Nothing OrElse element Is Nothing OrElse PresentationSource.FromVisual(element) Is Nothing Then Exit Sub
+
+        Dim topLeft As Point = element.PointToScreen(New Point(0, 0))
+        window.WindowStartupLocation = WindowStartupLocation.Manual
+        window.Left = topLeft.X + (element.ActualWidth - window.Width) / 2
+        window.Top = topLeft.Y + (element.ActualHeight - window.Height) / 2
+    End Sub
+
+End Module

@@ -199,7 +199,7 @@ Public Class MixcloudPublisher
 
             ' pass the OAuth code to Mixcloud and exchange it for an access token.
             Dim authRequest As Net.HttpWebRequest = Net.WebRequest.Create(
-                $"https://www.mixcloud.com/oauth/access_token?client_id={MIXCLOUD_BRAPP_OAUTH_KEY}&redirect_uri={AUTH_REDIRECT_URL}&client_secret={MIXCLOUD_BRAPP_OAUTH_SECRET}&code={code}")
+                $"{_Settings.WebUrl}/oauth/access_token?client_id={MIXCLOUD_BRAPP_OAUTH_KEY}&redirect_uri={AUTH_REDIRECT_URL}&client_secret={MIXCLOUD_BRAPP_OAUTH_SECRET}&code={code}")
 
             Using authResponse As Net.HttpWebResponse = Await authRequest.GetResponseAsync
                 Using respStream As IO.Stream = authResponse.GetResponseStream()
@@ -324,7 +324,7 @@ Public Class MixcloudPublisher
 
         Try
 
-            Dim u As New Uri($"https://api.mixcloud.com/upload/?access_token={_Settings.AccessToken}")
+            Dim u As New Uri($"{_Settings.ApiUrl}/upload/?access_token={_Settings.AccessToken}")
             Using request As New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Post, u) With {.Content = formData}
 
                 Using client As New Net.Http.HttpClient()
@@ -380,7 +380,7 @@ Public Class MixcloudPublisher
         Dim Result As Boolean
         Try
 
-            Dim u As New Uri("https://api.mixcloud.com/me?access_token=" & _Settings.AccessToken)
+            Dim u As New Uri(_Settings.ApiUrl & "/me?access_token=" & _Settings.AccessToken)
             Using request As New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Get, u)
 
                 Using client As New Net.Http.HttpClient()
@@ -432,7 +432,7 @@ Public Class MixcloudPublisher
             ' The handler is attached before Navigate so that it sees the redirect that carries
             ' the code.
             AddHandler Me.mAuthWindow.Navigating, AddressOf AuthWindowNavigating
-            Me.mAuthWindow.Navigate(New Uri($"https://www.mixcloud.com/oauth/authorize?client_id={MIXCLOUD_BRAPP_OAUTH_KEY}&redirect_uri={AUTH_REDIRECT_URL}"))
+            Me.mAuthWindow.Navigate(New Uri($"{_Settings.WebUrl}/oauth/authorize?client_id={MIXCLOUD_BRAPP_OAUTH_KEY}&redirect_uri={AUTH_REDIRECT_URL}"))
 
             If Not Me.mAuthWindow.ShowDialog() Then
                 Throw New InvalidOperationException("The authorisation failed or was cancelled by the user.")
@@ -466,7 +466,7 @@ Public Class MixcloudPublisher
 
         Try
 
-            Dim u As New Uri("https://api.mixcloud.com/me?access_token=" & _Settings.AccessToken)
+            Dim u As New Uri(_Settings.ApiUrl & "/me?access_token=" & _Settings.AccessToken)
             Using request As New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Get, u)
 
                 Using client As New Net.Http.HttpClient()

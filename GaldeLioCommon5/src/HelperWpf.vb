@@ -17,4 +17,15 @@ Public Module HelperWpf
         window.Top = topLeft.Y + (element.ActualHeight - window.Height) / 2
     End Sub
 
+    ''' <summary>
+    ''' Places the window so that it is centred over the rectangle (screen coordinates).
+    ''' </summary>
+    Public Sub CenterOverRect(window As Window, x As Double, y As Double, width As Double, height As Double)
+        If window Is Nothing Then Exit Sub
+
+        window.WindowStartupLocation = WindowStartupLocation.Manual
+        window.Left = x + (width - window.Width) / 2
+        window.Top = y + (height - window.Height) / 2
+    End Sub
+
 End Module

@@ -61,4 +61,18 @@ Public Module ___BRDebug
         End If
     End Sub
 
+    ''' <summary>
+    ''' Writes the exception, with its stack trace and inner exceptions, at the given mode.
+    ''' </summary>
+    Public Sub AppendException(mode As DebugMode, ex As Exception)
+        Append($"Exception: {ex}", mode)
+    End Sub
+
+    ''' <summary>
+    ''' Writes the exception at the module's own DebugMode, so it is written unless that is Off.
+    ''' </summary>
+    Public Sub AppendException2(ex As Exception)
+        AppendException(DebugMode, ex)
+    End Sub
+
 End Module

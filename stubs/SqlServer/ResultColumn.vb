@@ -72,7 +72,7 @@ Friend Class ResultColumn
         Return column
     End Function
 
-    ''' <summary>The column's type from its values, for an expression that has no declared type.</summary>
+    ''' <summary>The column's type from its values, for an expression that has no declared type (int when all are NULL).</summary>
     Public Shared Function FromValues(name As String, values As IEnumerable(Of Object)) As ResultColumn
         Dim column As New ResultColumn With {.Name = name, .Kind = SqlKind.Int, .Precision = 38}
         Dim first As Boolean = True
@@ -95,6 +95,9 @@ Friend Class ResultColumn
                     kind = SqlKind.UniqueIdentifier
                 Case TypeOf value Is Byte()
                     kind = SqlKind.VarBinary
+                Case TypeOf value Is String AndAlso Date.TryParseExact(CStr(value), TSqlTranslator.DateTimeFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, Nothing)
+                    ' Text as the stand-in stores dates: GETDATE(), MAX of a datetime column ...
+                    kind = SqlKind.DateTime
                 Case Else
                     kind = SqlKind.NVarChar
             End Select

@@ -246,7 +246,7 @@ Friend NotInheritable Class TSqlTranslator
                     Case "DB_NAME"
                         If isEmptyCall Then replacement = "'" & databaseName.Replace("'", "''") & "'"
                     Case "CURRENT_TIMESTAMP"
-                        result.Add(New Token(TokenKind.Word, LocalNow))
+                        result.Add(New Token(TokenKind.Word, "(" & LocalNow & ")"))
                         i += 1
                         Continue While
                     Case "@@IDENTITY"
@@ -269,7 +269,8 @@ Friend NotInheritable Class TSqlTranslator
                         End If
                 End Select
                 If replacement IsNot Nothing Then
-                    result.Add(New Token(TokenKind.Word, replacement))
+                    ' In parentheses, as SQLite takes a function call after DEFAULT only so.
+                    result.Add(New Token(TokenKind.Word, "(" & replacement & ")"))
                     i = nextIndex + MatchNames(tokens, nextIndex, "(", ")")
                     Continue While
                 End If

@@ -87,7 +87,8 @@ Public Class SqlServerStandInTests
                 End Using
             End Using
 
-            Assert.Equal(2, NonQuery(connection, "UPDATE [Item] SET [Flag] = 0"))
+            ' The rows a SELECT returns are no rows affected.
+            Assert.Equal(2, NonQuery(connection, "UPDATE [Item] SET [Flag] = 0; SELECT [Id] FROM [Item]"))
             Using command As New SqlCommand("SELECT COUNT(*) FROM [Item] WHERE [Key] = @Key AND [Stamp] = @Stamp", connection)
                 command.Parameters.AddWithValue("@Key", key)
                 command.Parameters.AddWithValue("@Stamp", stamp)
@@ -162,7 +163,7 @@ Public Class SqlServerStandInTests
     <Fact>
     Public Sub RunsTheProductsMediaQueries()
         Using connection As SqlConnection = CreateDatabase("Myriad")
-            NonQuery(connection, "CREATE TABLE [Media] ([MediaId] int NOT NULL PRIMARY KEY, [ItemTitle] nvarchar(255), [LastModifiedDateUtc] datetime NOT NULL DEFAULT (GETUTCDATE()))")
+            NonQuery(connection, "CREATE TABLE [Media] ([MediaId] int NOT NULL PRIMARY KEY, [ItemTitle] nvarchar(255), [LastModifiedDateUtc] datetime NOT NULL DEFAULT GETUTCDATE())")
             Using command As New SqlCommand("SELECT Top 1 ([MediaId]) FROM [Media] ORDER BY [MediaId]", connection)
                 Assert.Null(command.ExecuteScalar())
             End Using
@@ -195,6 +196,9 @@ Public Class SqlServerStandInTests
                 End Using
             End Using
             Assert.Equal({7, 9}, ids)
+
+            NonQuery(connection, "INSERT INTO [Media] ([MediaId]) VALUES (20)")
+            Assert.IsType(Of Date)(Scalar(connection, "SELECT MAX([LastModifiedDateUtc]) FROM [Media]"))
         End Using
     End Sub
 

@@ -53,12 +53,43 @@ Public Module ___BRDebug
     ''' Writes the error to the log whatever the debug level; unless silentMode is set it is
     ''' also written to the standard error stream for the user.
     ''' </summary>
-    Public Sub ReportError(action As String, ex As Exception, Optional silentMode As Boolean = False)
+    Public Function ReportError(action As String, ex As Exception, Optional silentMode As Boolean = False) As String
         Dim text As String = $"Error {action}: {ex?.Message}"
         WriteLine(text & If(ex Is Nothing, "", vbCrLf & ex.ToString()))
         If Not silentMode Then
             Console.Error.WriteLine(text)
         End If
+        Return text
+    End Function
+
+    Public Sub EnterMethod(Optional message As String = "", <CallerMemberName> Optional memberName As String = "")
+        EnterMethod2(DebugMode.Normal, message, memberName)
+    End Sub
+
+    Public Sub ExitMethod(message As String, <CallerMemberName> Optional memberName As String = "")
+        ExitMethod2(DebugMode.Normal, message, memberName)
+    End Sub
+
+    ''' <summary>
+    ''' Sets up the application's debug log. Without a mode, "/debug" among args (as
+    ''' Environment.GetCommandLineArgs gives them) turns it on at Normal, "/debug=Maximum" at that
+    ''' mode. When on, it is written to "&lt;program&gt;&lt;customFilePart&gt;.log" in the
+    ''' temporary folder.
+    ''' </summary>
+    Public Sub InitDebug(customFilePart As String, args As List(Of String), Optional mode As DebugMode = DebugMode.Off)
+        If mode = DebugMode.Off Then
+            Dim arg As String = args?.FirstOrDefault(Function(a) a.StartsWith("/debug", StringComparison.OrdinalIgnoreCase))
+            If arg IsNot Nothing AndAlso Not [Enum].TryParse(arg.Substring(6).TrimStart("="c), True, mode) Then mode = DebugMode.Normal
+        End If
+        DebugMode = mode
+        If mode = DebugMode.Off Then Exit Sub
+        Dim program As String = IO.Path.GetFileNameWithoutExtension(If(args?.FirstOrDefault(), "debug"))
+        Trace.Listeners.Add(New TextWriterTraceListener(IO.Path.Combine(IO.Path.GetTempPath(), $"{program}{customFilePart}.log")))
+        Trace.AutoFlush = True
+    End Sub
+
+    Public Sub InitDebug(args As List(Of String))
+        InitDebug("", args)
     End Sub
 
 End Module

@@ -1,0 +1,17 @@
+''' <summary>
+''' What a library asks of the application that calls it: a progress display docked in the
+''' application.
+''' </summary>
+Public Interface IAppCallback
+
+    Enum RequestProgressBarStyleEnum
+        [Default]
+    End Enum
+
+    ''' <summary>
+    ''' Returns the progress the library reports its work to.
+    ''' </summary>
+    Function RequestDockedProgressBar(sender As Object, style As RequestProgressBarStyleEnum) As ProgressClass
+    Sub ReleaseDockedProgressBar(sender As Object, progress As ProgressClass)
+
+End Interface

@@ -1,0 +1,35 @@
+Imports System.ComponentModel
+
+''' <summary>
+''' One action of a <see cref="ProgressClass"/>: its caption and how far it has got (0 to 100).
+''' </summary>
+Public Class ProgressItem
+    Implements INotifyPropertyChanged
+
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+
+    Public Sub New(caption As String)
+        _Caption = caption
+    End Sub
+
+    Private _Caption As String
+    Public ReadOnly Property Caption As String
+        Get
+            Return _Caption
+        End Get
+    End Property
+
+    Private _Progress As Double
+    Public Property Progress As Double
+        Get
+            Return _Progress
+        End Get
+        Set(value As Double)
+            If _Progress <> value Then
+                _Progress = value
+                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Progress"))
+            End If
+        End Set
+    End Property
+
+End Class

@@ -1,0 +1,34 @@
+''' <summary>
+''' The place of an item in a station's log: its hour (whole hours since 0001-01-01 UTC) times
+''' IndexesPerHour, plus its index within the hour. Sequences sort in log order.
+''' </summary>
+Public Structure LogItemSequence
+
+    Public Const IndexesPerHour As Long = 10000
+
+    Public ReadOnly Property Value As Long
+
+    Public Sub New(value As Long)
+        Me.Value = value
+    End Sub
+
+    ''' <summary>
+    ''' The hour is the one hourUtc falls in.
+    ''' </summary>
+    Public Sub New(hourUtc As Date, index As Integer)
+        Value = hourUtc.Ticks \ TimeSpan.TicksPerHour * IndexesPerHour + index
+    End Sub
+
+    Public ReadOnly Property HourStartDateTimeUtc As Date
+        Get
+            Return New Date(Value \ IndexesPerHour * TimeSpan.TicksPerHour, DateTimeKind.Utc)
+        End Get
+    End Property
+
+    Public ReadOnly Property Index As Integer
+        Get
+            Return CInt(Value Mod IndexesPerHour)
+        End Get
+    End Property
+
+End Structure

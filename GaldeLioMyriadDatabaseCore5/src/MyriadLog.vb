@@ -1,0 +1,310 @@
+''' <summary>
+''' A station's log: hours ([LogHours]) holding items ([LogItems]) in sequence order. Hours are
+''' filled by AutoSchedule and by importing the station's log files (<see cref="ScheduledLogFile"/>),
+''' and advert breaks by merging its advert log.
+''' </summary>
+Public Class MyriadLog
+    Implements ILog
+
+    Private ReadOnly _Database As MyriadDatabase
+
+    Friend Sub New(database As MyriadDatabase, stationInfo As StationInfo, stationSettings As StationSettings)
+        _Database = database
+        Me.StationInfo = stationInfo
+        Me.StationSettings = stationSettings
+    End Sub
+
+    Public ReadOnly Property StationInfo As StationInfo
+    Public ReadOnly Property StationSettings As StationSettings
+
+#Region "parameters and results"
+
+    ''' <summary>
+    ''' What an import reports beyond its result; None: nothing.
+    ''' </summary>
+    Public Enum ImportLogReportingEnum
+        None
+    End Enum
+
+    Public Class ImportLogParams
+        Public Property StartDateUtc As Date
+        Public Property EndDateUtc As Date
+        ''' <summary>
+        ''' Replace hours already in the log; otherwise they stay as they are.
+        ''' </summary>
+        Public Property OverwriteExisting As Boolean
+        Public Property Reporting As ImportLogReportingEnum
+        Public Property Progress As ProgressClass
+    End Class
+
+    Public Class MergeAdvertLogsParams
+        Public Sub New(startDateUtc As Date, endDateUtc As Date, silentMode As Boolean, reporting As ImportLogReportingEnum, progress As ProgressClass)
+            Me.StartDateUtc = startDateUtc
+            Me.EndDateUtc = endDateUtc
+            Me.SilentMode = silentMode
+            Me.Reporting = reporting
+            Me.Progress = progress
+        End Sub
+
+        Public Property StartDateUtc As Date
+        Public Property EndDateUtc As Date
+        Public Property SilentMode As Boolean
+        Public Property Reporting As ImportLogReportingEnum
+        Public Property Progress As ProgressClass
+        ''' <summary>
+        ''' Replace breaks that already hold adverts; otherwise only empty breaks are filled.
+        ''' </summary>
+        Public Property OverWriteExistingBreaks As Boolean
+    End Class
+
+    Public Class MergeAdvertLogResults
+        Public Property Success As Boolean
+        Public Property TotalBreaksFound As Integer
+        Public Property TotalAdvertsMerged As Integer
+    End Class
+
+    Public Class DeleteHoursParams
+        Public Property StartDateUtc As Date
+        Public Property EndDateUtc As Date
+        Public Property Progress As ProgressClass
+        Public Property Reporting As ImportLogReportingEnum
+    End Class
+
+#End Region
+
+#Region "sequences"
+
+    Public Shared Function GetSequenceWithHourStartIndex(hourUtc As Date) As LogItemSequence
+        Return New LogItemSequence(hourUtc, 0)
+    End Function
+
+    Public Shared Function GetSequenceWithLastIndex(hourUtc As Date) As LogItemSequence
+        Return New LogItemSequence(hourUtc, CInt(LogItemSequence.IndexesPerHour - 1))
+    End Function
+
+    ''' <summary>
+    ''' The start of each hour from the one startUtc falls in to the one endUtc falls in.
+    ''' </summary>
+    Friend Shared Function GetHours(startUtc As Date, endUtc As Date) As List(Of Date)
+        Dim result As New List(Of Date)
+        Dim hour As Date = GetSequenceWithHourStartIndex(startUtc).HourStartDateTimeUtc
+        Do While hour <= endUtc
+            result.Add(hour)
+            hour = hour.AddHours(1)
+        Loop
+        Return result
+    End Function
+
+#End Region
+
+#Region "reading and writing hours"
+
+    ''' <summary>
+    ''' The items from one sequence to another, in log order; filter, when given, is a T-SQL
+    ''' condition on the [LogItems] columns. Nothing when they can't be read.
+    ''' </summary>
+    Public Function ReadItems(fromSequence As LogItemSequence, toSequence As LogItemSequence, additionalInfo As LogItem.AdditionalInfoEnum, filter As String, silent As Boolean) As LogItems
+        EnterMethod2(DbCoreShared.DebugMode, $"{fromSequence.Value} to {toSequence.Value}")
+        Dim result As New LogItems
+        Try
+            Using connection As SqlConnection = _Database.GetNewDbConnection(),
+                  command As New SqlCommand("SELECT [ItemSequence], [ItemType], [ItemStatus], [MediaId], [ItemTitle], [ReferenceDateTimeUtc] FROM [LogItems] " &
+                                            "WHERE [StationId] = @StationId AND [ItemSequence] BETWEEN @FromSequence AND @ToSequence" &
+                                            If(String.IsNullOrWhiteSpace(filter), "", $" AND ({filter})") & " ORDER BY [ItemSequence]", connection)
+                command.Parameters.AddWithValue("@StationId", StationInfo.StationId)
+                command.Parameters.AddWithValue("@FromSequence", fromSequence.Value)
+                command.Parameters.AddWithValue("@ToSequence", toSequence.Value)
+                Using reader As SqlDataReader = command.ExecuteReader()
+                    While reader.Read()
+                        result.Add(New LogItem With {.ItemSequence = New LogItemSequence(reader.GetInt64(0)),
+                                                     .ItemType = CType(reader.GetInt32(1), MyriadItemTypes),
+                                                     .ItemStatus = CType(reader.GetInt32(2), LogItemStatusEnum),
+                                                     .MediaId = reader.GetInt32(3),
+                                                     .ItemTitle = reader.GetString(4),
+                                                     .ReferenceDateTimeUtc = Date.SpecifyKind(reader.GetDateTime(5), DateTimeKind.Utc)})
+                    End While
+                End Using
+            End Using
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+            ReportError("reading log items", ex, silent)
+            ExitMethod2(DbCoreShared.DebugMode, "failed")
+            Return Nothing
+        End Try
+        ExitMethod2(DbCoreShared.DebugMode, $"{result.Count} items")
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' The start times of the hours in the log from the hour of startUtc to that of endUtc.
+    ''' </summary>
+    Friend Function ReadHourStartTimes(startUtc As Date, endUtc As Date) As HashSet(Of Date)
+        Dim result As New HashSet(Of Date)
+        Using connection As SqlConnection = _Database.GetNewDbConnection(),
+              command As New SqlCommand("SELECT [HourStartDateTimeUtc] FROM [LogHours] WHERE [StationId] = @StationId AND [HourStartDateTimeUtc] BETWEEN @Start AND @End", connection)
+            command.Parameters.AddWithValue("@StationId", StationInfo.StationId)
+            command.Parameters.AddWithValue("@Start", GetSequenceWithHourStartIndex(startUtc).HourStartDateTimeUtc)
+            command.Parameters.AddWithValue("@End", endUtc)
+            Using reader As SqlDataReader = command.ExecuteReader()
+                While reader.Read()
+                    result.Add(Date.SpecifyKind(reader.GetDateTime(0), DateTimeKind.Utc))
+                End While
+            End Using
+        End Using
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Puts the hour in the log with these items, in this order, in place of what it held.
+    ''' </summary>
+    Friend Sub WriteHour(hourUtc As Date, items As IEnumerable(Of LogItem), advertsMerged As Boolean)
+        Using connection As SqlConnection = _Database.GetNewDbConnection(), transaction As SqlTransaction = connection.BeginTransaction()
+            DeleteHours(connection, transaction, hourUtc, hourUtc)
+            Using command As New SqlCommand("INSERT INTO [LogHours] ([StationId], [HourStartDateTimeUtc], [AdvertsMerged]) VALUES (@StationId, @HourStartDateTimeUtc, @AdvertsMerged)", connection, transaction)
+                command.Parameters.AddWithValue("@StationId", StationInfo.StationId)
+                command.Parameters.AddWithValue("@HourStartDateTimeUtc", hourUtc)
+                command.Parameters.AddWithValue("@AdvertsMerged", advertsMerged)
+                command.ExecuteNonQuery()
+            End Using
+            Dim index As Integer = 0
+            For Each item As LogItem In items
+                item.ItemSequence = New LogItemSequence(hourUtc, index)
+                index += 1
+                Using command As New SqlCommand("INSERT INTO [LogItems] ([StationId], [ItemSequence], [ItemType], [ItemStatus], [MediaId], [ItemTitle], [ReferenceDateTimeUtc]) " &
+                                                "VALUES (@StationId, @ItemSequence, @ItemType, @ItemStatus, @MediaId, @ItemTitle, @ReferenceDateTimeUtc)", connection, transaction)
+                    command.Parameters.AddWithValue("@StationId", StationInfo.StationId)
+                    command.Parameters.AddWithValue("@ItemSequence", item.ItemSequence.Value)
+                    command.Parameters.AddWithValue("@ItemType", CInt(item.ItemType))
+                    command.Parameters.AddWithValue("@ItemStatus", CInt(item.ItemStatus))
+                    command.Parameters.AddWithValue("@MediaId", item.MediaId)
+                    command.Parameters.AddWithValue("@ItemTitle", item.ItemTitle)
+                    command.Parameters.AddWithValue("@ReferenceDateTimeUtc", item.ReferenceDateTimeUtc)
+                    command.ExecuteNonQuery()
+                End Using
+            Next
+            transaction.Commit()
+        End Using
+    End Sub
+
+    Private Sub DeleteHours(connection As SqlConnection, transaction As SqlTransaction, startUtc As Date, endUtc As Date)
+        Using command As New SqlCommand("DELETE FROM [LogItems] WHERE [StationId] = @StationId AND [ItemSequence] BETWEEN @FromSequence AND @ToSequence", connection, transaction)
+            command.Parameters.AddWithValue("@StationId", StationInfo.StationId)
+            command.Parameters.AddWithValue("@FromSequence", GetSequenceWithHourStartIndex(startUtc).Value)
+            command.Parameters.AddWithValue("@ToSequence", GetSequenceWithLastIndex(endUtc).Value)
+            command.ExecuteNonQuery()
+        End Using
+        Using command As New SqlCommand("DELETE FROM [LogHours] WHERE [StationId] = @StationId AND [HourStartDateTimeUtc] BETWEEN @Start AND @End", connection, transaction)
+            command.Parameters.AddWithValue("@StationId", StationInfo.StationId)
+            command.Parameters.AddWithValue("@Start", GetSequenceWithHourStartIndex(startUtc).HourStartDateTimeUtc)
+            command.Parameters.AddWithValue("@End", endUtc)
+            command.ExecuteNonQuery()
+        End Using
+    End Sub
+
+#End Region
+
+#Region "actions"
+
+    ''' <summary>
+    ''' Imports the hours from the start hour to the end hour that the main log file holds.
+    ''' Returns False when the file or the log can't be read or written.
+    ''' </summary>
+    Public Async Function ImportLogAsync(p As ImportLogParams) As Task(Of Boolean)
+        Return Await Task.Run(
+            Function()
+                EnterMethod2(DbCoreShared.DebugMode, StationSettings.MainLogs.FilePath)
+                p.Progress?.AddAction($"Importing '{IO.Path.GetFileName(StationSettings.MainLogs.FilePath)}'")
+                Try
+                    Dim fileHours = ScheduledLogFile.ReadLogItemsFromFile(StationSettings.MainLogs.FilePath).ToLookup(Function(i) i.ItemSequence.HourStartDateTimeUtc)
+                    Dim existing As HashSet(Of Date) = ReadHourStartTimes(p.StartDateUtc, p.EndDateUtc)
+                    Dim hours As List(Of Date) = GetHours(p.StartDateUtc, p.EndDateUtc)
+                    For i As Integer = 0 To hours.Count - 1
+                        If fileHours.Contains(hours(i)) AndAlso (p.OverwriteExisting OrElse Not existing.Contains(hours(i))) Then
+                            WriteHour(hours(i), fileHours(hours(i)), False)
+                        End If
+                        If p.Progress IsNot Nothing Then p.Progress.CurrentActionProgress = (i + 1) * 100 / hours.Count
+                    Next
+                Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException OrElse
+                                           TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is FormatException
+                    ReportError("importing the main log", ex)
+                    ExitMethod2(DbCoreShared.DebugMode, "failed")
+                    Return False
+                End Try
+                ExitMethod2(DbCoreShared.DebugMode, "imported")
+                Return True
+            End Function)
+    End Function
+
+    ''' <summary>
+    ''' Puts the adverts of the advert log file into the breaks of the hours in the log: the
+    ''' adverts that share a reference time (a break) take the place of the log's advert items
+    ''' with that time (the break's slot). Breaks without a slot in the log are left out; breaks
+    ''' already holding adverts are replaced only with OverWriteExistingBreaks.
+    ''' </summary>
+    Public Async Function MergeAdvertLogAsync(p As MergeAdvertLogsParams) As Task(Of MergeAdvertLogResults)
+        Return Await Task.Run(
+            Function()
+                EnterMethod2(DbCoreShared.DebugMode, StationSettings.AdvertLogs.FilePath)
+                Dim result As New MergeAdvertLogResults
+                p.Progress?.AddAction($"Merging '{IO.Path.GetFileName(StationSettings.AdvertLogs.FilePath)}'")
+                Try
+                    Dim breaks = ScheduledLogFile.ReadLogItemsFromFile(StationSettings.AdvertLogs.FilePath).
+                        Where(Function(i) i.ItemType = MyriadItemTypes.Advert AndAlso i.ReferenceDateTimeUtc >= GetSequenceWithHourStartIndex(p.StartDateUtc).HourStartDateTimeUtc AndAlso i.ReferenceDateTimeUtc <= p.EndDateUtc).
+                        GroupBy(Function(i) i.ReferenceDateTimeUtc).ToList()
+                    result.TotalBreaksFound = breaks.Count
+                    Dim hours = breaks.GroupBy(Function(b) GetSequenceWithHourStartIndex(b.Key).HourStartDateTimeUtc).ToList()
+                    For h As Integer = 0 To hours.Count - 1
+                        Dim hourUtc As Date = hours(h).Key
+                        Dim items As LogItems = ReadItems(GetSequenceWithHourStartIndex(hourUtc), GetSequenceWithLastIndex(hourUtc), LogItem.AdditionalInfoEnum.AdditionalInfoMask, "", p.SilentMode)
+                        If items Is Nothing Then Throw New InvalidOperationException($"The log hour {hourUtc:o} could not be read")
+                        Dim merged As Integer = 0
+                        For Each break In hours(h)
+                            Dim slot = items.Where(Function(i) i.ItemType = MyriadItemTypes.Advert AndAlso i.ReferenceDateTimeUtc = break.Key).ToList()
+                            If slot.Count = 0 OrElse (slot.Any(Function(i) i.ItemStatus = LogItemStatusEnum.Ok) AndAlso Not p.OverWriteExistingBreaks) Then Continue For
+                            Dim index As Integer = items.IndexOf(slot.First())
+                            items.RemoveAll(Function(i) slot.Contains(i))
+                            items.InsertRange(index, break)
+                            merged += break.Count()
+                        Next
+                        If merged > 0 Then
+                            WriteHour(hourUtc, items, True)
+                            result.TotalAdvertsMerged += merged
+                        End If
+                        If p.Progress IsNot Nothing Then p.Progress.CurrentActionProgress = (h + 1) * 100 / hours.Count
+                    Next
+                    result.Success = True
+                Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException OrElse
+                                           TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is FormatException
+                    ReportError("merging the advert log", ex, p.SilentMode)
+                End Try
+                ExitMethod2(DbCoreShared.DebugMode, $"{result.TotalAdvertsMerged} adverts in {result.TotalBreaksFound} breaks")
+                Return result
+            End Function)
+    End Function
+
+    ''' <summary>
+    ''' Removes the hours from the start hour to the end hour, with their items.
+    ''' </summary>
+    Public Async Function DeleteHoursAsync(p As DeleteHoursParams) As Task(Of Boolean)
+        Return Await Task.Run(
+            Function()
+                EnterMethod2(DbCoreShared.DebugMode, $"{p.StartDateUtc:o} to {p.EndDateUtc:o}")
+                p.Progress?.AddAction($"Removing hours {p.StartDateUtc.ToLocalTime:g} to {p.EndDateUtc.ToLocalTime:g}")
+                Try
+                    Using connection As SqlConnection = _Database.GetNewDbConnection(), transaction As SqlTransaction = connection.BeginTransaction()
+                        DeleteHours(connection, transaction, p.StartDateUtc, p.EndDateUtc)
+                        transaction.Commit()
+                    End Using
+                Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+                    ReportError("removing log hours", ex)
+                    ExitMethod2(DbCoreShared.DebugMode, "failed")
+                    Return False
+                End Try
+                If p.Progress IsNot Nothing Then p.Progress.CurrentActionProgress = 100
+                ExitMethod2(DbCoreShared.DebugMode, "removed")
+                Return True
+            End Function)
+    End Function
+
+#End Region
+
+End Class

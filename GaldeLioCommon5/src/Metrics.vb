@@ -10,7 +10,7 @@ Public Class Metrics
     ''' Names the application in the records that follow. The key and id were those of the online
     ''' service, which is not used.
     ''' </summary>
-    Public Function InitialiseApplicationAsync(key As String, appId As String, applicationName As String, Optional enabled As Boolean = True) As Task
+    Public Function InitialiseApplicationAsync(key As String, appId As String, applicationName As String) As Task
         _ApplicationName = applicationName
         Return Task.CompletedTask
     End Function

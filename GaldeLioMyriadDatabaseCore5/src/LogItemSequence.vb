@@ -16,12 +16,12 @@ Public Structure LogItemSequence
     ''' The hour is the one hourUtc falls in.
     ''' </summary>
     Public Sub New(hourUtc As Date, index As Integer)
-        Value = hourUtc.Ticks \ TimeSpan.TicksPerHour * IndexesPerHour + index
+        Value = (hourUtc.Ticks \ TimeSpan.TicksPerHour) * IndexesPerHour + index
     End Sub
 
     Public ReadOnly Property HourStartDateTimeUtc As Date
         Get
-            Return New Date(Value \ IndexesPerHour * TimeSpan.TicksPerHour, DateTimeKind.Utc)
+            Return New Date((Value \ IndexesPerHour) * TimeSpan.TicksPerHour, DateTimeKind.Utc)
         End Get
     End Property
 

@@ -45,7 +45,7 @@ Public Class ScheduledLogFile
             If _Progress IsNot Nothing Then _Progress.CurrentActionProgress = lines.Count * 100 / (_Items.Count + 1)
         Next
         Try
-            IO.File.WriteAllLines(fileName, lines, Text.Encoding.UTF8)
+            IO.File.WriteAllLines(fileName, lines, New Text.UTF8Encoding(False))
         Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is NotSupportedException
             ReportError($"writing the log file '{fileName}'", ex)
             ExitMethod2(DbCoreShared.DebugMode, "failed")

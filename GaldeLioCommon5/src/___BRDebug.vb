@@ -62,12 +62,14 @@ Public Module ___BRDebug
         Return text
     End Function
 
-    Public Sub EnterMethod(Optional message As String = "", <CallerMemberName> Optional memberName As String = "")
-        EnterMethod2(DebugMode.Normal, message, memberName)
+    Public Sub EnterMethod(Optional message As String = "", <CallerMemberName> Optional memberName As String = "",
+                           <CallerFilePath> Optional filePath As String = "", <CallerLineNumber> Optional lineNumber As Integer = 0)
+        EnterMethod2(DebugMode.Normal, message, memberName, filePath, lineNumber)
     End Sub
 
-    Public Sub ExitMethod(message As String, <CallerMemberName> Optional memberName As String = "")
-        ExitMethod2(DebugMode.Normal, message, memberName)
+    Public Sub ExitMethod(message As String, <CallerMemberName> Optional memberName As String = "",
+                          <CallerFilePath> Optional filePath As String = "", <CallerLineNumber> Optional lineNumber As Integer = 0)
+        ExitMethod2(DebugMode.Normal, message, memberName, filePath, lineNumber)
     End Sub
 
     ''' <summary>

@@ -18,7 +18,6 @@ Public Class MyriadDatabase
     End Sub
 
     Public ReadOnly Property FileLocations As SharedSettings.FileLocationsClass
-    Public ReadOnly Property DatabaseName As String
     Public ReadOnly Property Media As MyriadMedia
     Public ReadOnly Property DatabaseSettings As DatabaseSettings
 
@@ -44,7 +43,6 @@ Public Class MyriadDatabase
             ExitMethod2(DbCoreShared.DebugMode, "failed")
             Return False
         End Try
-        _DatabaseName = databaseName
         If readStationInfos AndAlso Me.ReadStationInfos(, True, silent) Is Nothing Then
             CloseDatabase()
             ExitMethod2(DbCoreShared.DebugMode, "failed")
@@ -56,7 +54,6 @@ Public Class MyriadDatabase
 
     Public Sub CloseDatabase()
         _ConnectionString = Nothing
-        _DatabaseName = Nothing
         Stations.Clear()
         _Logs.Clear()
     End Sub

@@ -2,11 +2,11 @@
 ''' The choice of the database on the server, and its opening (008-1).
 ''' </summary>
 Public Class DatabaseTests
-    Implements IClassFixture(Of StandInServer)
+    Implements IClassFixture(Of MyriadServer)
 
-    Private ReadOnly _Server As StandInServer
+    Private ReadOnly _Server As MyriadServer
 
-    Public Sub New(server As StandInServer)
+    Public Sub New(server As MyriadServer)
         _Server = server
     End Sub
 

@@ -10,7 +10,7 @@ Public Class LogActionTests
     ''' The stand-in with the databases "Radio" (station 1 "North") and "Pair" (1 "East", 2 "West").
     ''' </summary>
     Public Class Stations
-        Inherits StandInServer
+        Inherits MyriadServer
 
         Public Sub New()
             CreateMyriadDatabase("Radio", "North")

@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-
 ''' <summary>
 ''' Runs the utility as a user does, mono GaldeLioMyriadUtilityCL5.exe /action=..., with the
 ''' machine's profiles in a ProgramData folder of the test's own.
@@ -50,37 +46,16 @@ Public Module Utility
 End Module
 
 ''' <summary>
-''' The SQL Server stand-in (stubs/SqlServer) on a free loopback port, with a data folder and a
-''' ProgramData folder holding the profile "Test" that points at it.
+''' The SQL Server stand-in (stubs/SqlServer) with a ProgramData folder of its own (removed with
+''' the data folder) holding the profile "Test" that points at it.
 ''' </summary>
-Public Class StandInServer
-    Implements IDisposable
+Public Class MyriadServer
+    Inherits StandInServer
 
-    Private ReadOnly _Server As Process
-
-    Public ReadOnly Property Folder As String = NewFolder()
-    Public ReadOnly Property ConnectionString As String
+    Public ReadOnly Property Folder As String = Path.Combine(DataFolder, "ProgramData")
 
     Public Sub New()
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port As Integer = DirectCast(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SqlServerStandIn.exe")
-        _Server = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {port} ""{Path.Combine(Folder, "data")}""") With {
-            .UseShellExecute = False, .RedirectStandardOutput = True})
-        ConnectionString = $"Data Source=127.0.0.1,{port};User ID=sa;Password=StandIn1;Pooling=False"
-        Dim deadline As Date = Date.Now.AddSeconds(30)
-        Do
-            Try
-                Using client As New TcpClient("127.0.0.1", port)
-                End Using
-                Exit Do
-            Catch ex As SocketException When Date.Now < deadline
-                Threading.Thread.Sleep(100)
-            End Try
-        Loop
-        WriteProfile(Folder, "Test", ConnectionString)
+        WriteProfile(Folder, "Test", ConnectionString())
     End Sub
 
     ''' <summary>
@@ -89,7 +64,7 @@ Public Class StandInServer
     ''' and "Tune" (media 2000) at minute 45.
     ''' </summary>
     Public Sub CreateMyriadDatabase(name As String, ParamArray stationNames As String())
-        Assert.True(Databases.CreateDatabase(ConnectionString, name, DatabaseDescription.DatabaseTypeEnum.Myriad, True))
+        Assert.True(Databases.CreateDatabase(ConnectionString(), name, DatabaseDescription.DatabaseTypeEnum.Myriad, True))
         For id As Integer = 1 To stationNames.Length
             Execute(name, "INSERT INTO [Stations] ([StationId], [StationName]) VALUES (@p0, @p1)", id, stationNames(id - 1))
             For hour As Integer = 0 To 23
@@ -100,7 +75,7 @@ Public Class StandInServer
     End Sub
 
     Public Sub Execute(database As String, sql As String, ParamArray values As Object())
-        Using connection As New SqlConnection(DatabaseFn.GetDatabaseConnectionString(ConnectionString, database)), command As New SqlCommand(sql, connection)
+        Using connection As New SqlConnection(ConnectionString(database)), command As New SqlCommand(sql, connection)
             connection.Open()
             For i As Integer = 0 To values.Length - 1
                 command.Parameters.AddWithValue($"@p{i}", values(i))
@@ -114,7 +89,7 @@ Public Class StandInServer
     ''' </summary>
     Public Function Query(database As String, sql As String, ParamArray values As Object()) As List(Of String)
         Dim rows As New List(Of String)
-        Using connection As New SqlConnection(DatabaseFn.GetDatabaseConnectionString(ConnectionString, database)), command As New SqlCommand(sql, connection)
+        Using connection As New SqlConnection(ConnectionString(database)), command As New SqlCommand(sql, connection)
             connection.Open()
             For i As Integer = 0 To values.Length - 1
                 command.Parameters.AddWithValue($"@p{i}", values(i))
@@ -127,12 +102,5 @@ Public Class StandInServer
         End Using
         Return rows
     End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        _Server.Kill()
-        _Server.WaitForExit()
-        _Server.Dispose()
-        Directory.Delete(Folder, True)
-    End Sub
 
 End Class

@@ -328,7 +328,7 @@ Module Program
             If String.IsNullOrWhiteSpace(sStartDateLocal) Or String.IsNullOrWhiteSpace(sEndDateLocal) Then
               Console.WriteLine()
               Console.ForegroundColor = ConsoleColor.Red
-              Console.WriteLine("Exit: You must specify a start and end date on the command line using /start=<startdate> /enddate=<enddate>")
+              Console.WriteLine("Exit: You must specify a start and end date on the command line using /start=<startdate> /end=<enddate>")
               Console.WriteLine()
               Console.WriteLine()
               Console.ForegroundColor = ConsoleColor.Yellow

@@ -138,7 +138,7 @@ Public Class LogActionTests
     Public Sub LogActionsRefuseWhatTheyCantDo()
         Dim run = RunOn("Radio", "/action=ScheduleLog", "/start=2030-01-06T09:00:00Z")
         Assert.Equal(255, run.ExitCode)
-        Assert.Contains("Exit: You must specify a start and end date", run.Output)
+        Assert.Contains("Exit: You must specify a start and end date on the command line using /start=<startdate> /end=<enddate>", run.Output)
 
         run = RunOn("Radio", "/action=RemoveLog", "/start=2030-01-06T10:00:00Z", "/end=2030-01-06T09:59:00Z")
         Assert.Equal(255, run.ExitCode)

@@ -1,40 +1,76 @@
 Imports System.ComponentModel
 
 ''' <summary>
-''' The progress of a long task, for display: the action under way and how far it is (0 to 100).
-''' Changes are announced through PropertyChanged, from whichever thread makes them.
+''' The progress of a job made of actions: the job adds an action (which becomes the current one)
+''' and sets how far it has got; a display follows the events.
 ''' </summary>
 Public Class ProgressClass
     Implements INotifyPropertyChanged
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+    Public Event CurrentActionCaptionChangedEvent(sender As ProgressClass, e As String)
+    Public Event CurrentProgressChangedEvent(sender As ProgressClass, e As ProgressChangedEventArgs)
 
-    Private _CurrentActionCaption As String = ""
-    Private _CurrentActionProgress As Double
+    Public Class ProgressChangedEventArgs
+        Inherits EventArgs
 
+        ''' <summary>
+        ''' From 0 to 100.
+        ''' </summary>
+        Public ReadOnly Property NewValue As Double
+
+        Public Sub New(newValue As Double)
+            Me.NewValue = newValue
+        End Sub
+    End Class
+
+    Private ReadOnly _Actions As New TrulyObservableCollection(Of ProgressItem)
+    Public ReadOnly Property Actions As TrulyObservableCollection(Of ProgressItem)
+        Get
+            Return _Actions
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The last action added.
+    ''' </summary>
+    Private _CurrentAction As ProgressItem
+
+    ''' <summary>
+    ''' Adds an action with this caption and makes it the current one.
+    ''' </summary>
+    Public Function AddAction(caption As String) As ProgressItem
+        _CurrentAction = New ProgressItem(caption)
+        _Actions.Add(_CurrentAction)
+        RaiseEvent CurrentActionCaptionChangedEvent(Me, caption)
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CurrentActionCaption"))
+        Return _CurrentAction
+    End Function
+
+    ''' <summary>
+    ''' The caption of the current action; setting another caption adds an action with it.
+    ''' </summary>
     Public Property CurrentActionCaption As String
         Get
-            Return _CurrentActionCaption
+            Return If(_CurrentAction Is Nothing, "", _CurrentAction.Caption)
         End Get
         Set(value As String)
-            If value = _CurrentActionCaption Then Exit Property
-            _CurrentActionCaption = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(CurrentActionCaption)))
+            If value <> CurrentActionCaption Then AddAction(value)
         End Set
     End Property
 
     ''' <summary>
-    ''' Percent done, kept within 0 to 100.
+    ''' How far the current action has got, kept within 0 to 100.
     ''' </summary>
     Public Property CurrentActionProgress As Double
         Get
-            Return _CurrentActionProgress
+            Return If(_CurrentAction Is Nothing, 0, _CurrentAction.Progress)
         End Get
         Set(value As Double)
-            value = Math.Min(Math.Max(value, 0), 100)
-            If value = _CurrentActionProgress Then Exit Property
-            _CurrentActionProgress = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(CurrentActionProgress)))
+            If _CurrentAction Is Nothing Then AddAction("")
+            _CurrentAction.Progress = ToRange(value, 0, 100)
+            RaiseEvent CurrentProgressChangedEvent(Me, New ProgressChangedEventArgs(_CurrentAction.Progress))
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CurrentActionProgress"))
         End Set
     End Property
 

@@ -1,7 +1,14 @@
 ''' <summary>
-''' General file helpers shared by the parts.
+''' General file and folder helpers shared by the parts.
 ''' </summary>
 Public Module ___BRGeneral
+
+    Public Enum CheckDirectoryResultsEnum
+        Valid = 0
+        ValidButMissing
+        IsEmpty
+        InvalidPath
+    End Enum
 
     ''' <summary>
     ''' True when a file name is given and the file exists; a blank name gives False.
@@ -16,6 +23,14 @@ Public Module ___BRGeneral
     Public Function GetFileLength(fileName As String) As Long
         If Not CheckFileExists(fileName) Then Return 0
         Return New IO.FileInfo(fileName).Length
+    End Function
+
+    ''' <summary>
+    ''' Only declared so far, in the form the utility's (008) media export calls it: that action
+    ''' is a later piece of work, and until then this throws NotImplementedException.
+    ''' </summary>
+    Public Function CheckDirectoryIsValid(path As String, flag As Boolean) As CheckDirectoryResultsEnum
+        Throw New NotImplementedException()
     End Function
 
 End Module

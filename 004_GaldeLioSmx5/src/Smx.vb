@@ -411,28 +411,28 @@ Public Class Smx
                     MaxLoops = tempInt32
                     Int32.TryParse(CStr(rk.GetValue(NameOf(MaxLoopRepeats), MaxLoopRepeats)), tempInt32)
                     MaxLoopRepeats = CUInt(tempInt32)
-                    TimeSpan.TryParse(CStr(rk.GetValue(NameOf(MaxQueueDuration), MaxQueueDuration)), MaxQueueDuration)
-                    TimeSpan.TryParse(CStr(rk.GetValue(NameOf(MinLoopDuration), MinLoopDuration)), MinLoopDuration)
-                    TimeSpan.TryParse(CStr(rk.GetValue(NameOf(MinLoopEndBeforeAudioEnd), MinLoopEndBeforeAudioEnd)), MinLoopEndBeforeAudioEnd)
-                    TimeSpan.TryParse(CStr(rk.GetValue(NameOf(MinLoopStart), MinLoopStart)), MinLoopStart)
-                    TimeSpan.TryParse(CStr(rk.GetValue(NameOf(MaxSeekBeforeAudioEnd), MaxSeekBeforeAudioEnd)), MaxSeekBeforeAudioEnd)
-                    TimeSpan.TryParse(CStr(rk.GetValue(NameOf(OpenTimeout), OpenTimeout)), OpenTimeout)
-                    TimeSpan.TryParse(CStr(rk.GetValue(NameOf(SilenceFlushDuration), SilenceFlushDuration)), SilenceFlushDuration)
-                    TimeSpan.TryParse(CStr(rk.GetValue(NameOf(PostRenderWait), PostRenderWait)), PostRenderWait)
-                    TimeSpan.TryParse(CStr(rk.GetValue(NameOf(AudioClientBufferSize), AudioClientBufferSize)), AudioClientBufferSize)
+                    TimeSpan.TryParse(rk.GetValue(NameOf(MaxQueueDuration), MaxQueueDuration).ToString, MaxQueueDuration)
+                    TimeSpan.TryParse(rk.GetValue(NameOf(MinLoopDuration), MinLoopDuration).ToString, MinLoopDuration)
+                    TimeSpan.TryParse(rk.GetValue(NameOf(MinLoopEndBeforeAudioEnd), MinLoopEndBeforeAudioEnd).ToString, MinLoopEndBeforeAudioEnd)
+                    TimeSpan.TryParse(rk.GetValue(NameOf(MinLoopStart), MinLoopStart).ToString, MinLoopStart)
+                    TimeSpan.TryParse(rk.GetValue(NameOf(MaxSeekBeforeAudioEnd), MaxSeekBeforeAudioEnd).ToString, MaxSeekBeforeAudioEnd)
+                    TimeSpan.TryParse(rk.GetValue(NameOf(OpenTimeout), OpenTimeout).ToString, OpenTimeout)
+                    TimeSpan.TryParse(rk.GetValue(NameOf(SilenceFlushDuration), SilenceFlushDuration).ToString, SilenceFlushDuration)
+                    TimeSpan.TryParse(rk.GetValue(NameOf(PostRenderWait), PostRenderWait).ToString, PostRenderWait)
+                    TimeSpan.TryParse(rk.GetValue(NameOf(AudioClientBufferSize), AudioClientBufferSize).ToString, AudioClientBufferSize)
                     Dim tempBoolean As Boolean
                     ' Booleans are read as text and parse only "True" or "False", in any letter
                     ' case.
                     Boolean.TryParse(CStr(rk.GetValue(NameOf(UseMMCSS), UseMMCSS)), tempBoolean)
                     UseMMCSS = tempBoolean
                     MMCSSClassName = CStr(rk.GetValue(NameOf(MMCSSClassName), MMCSSClassName))
-                    TimeSpan.TryParse(CStr(rk.GetValue(NameOf(StarvationThreshold), StarvationThreshold)), StarvationThreshold)
+                    TimeSpan.TryParse(rk.GetValue(NameOf(StarvationThreshold), StarvationThreshold).ToString, StarvationThreshold)
                     Boolean.TryParse(CStr(rk.GetValue(NameOf(EnableMfStreamMetadata), EnableMfStreamMetadata)), tempBoolean)
                     EnableMfStreamMetadata = tempBoolean
 
 
                     Int32.TryParse(CStr(rk.GetValue(NameOf(MFNETSOURCE_AUTORECONNECTLIMIT), MFNETSOURCE_AUTORECONNECTLIMIT)), MFNETSOURCE_AUTORECONNECTLIMIT)
-                    TimeSpan.TryParse(CStr(rk.GetValue(NameOf(MFNETSOURCE_BUFFERINGTIME), MFNETSOURCE_BUFFERINGTIME)), MFNETSOURCE_BUFFERINGTIME)
+                    TimeSpan.TryParse(rk.GetValue(NameOf(MFNETSOURCE_BUFFERINGTIME), MFNETSOURCE_BUFFERINGTIME).ToString, MFNETSOURCE_BUFFERINGTIME)
                     'Above frame relates to HTTPS buffering of over 6 minutes! e.g. NPR News stream.
                     Int32.TryParse(CStr(rk.GetValue(NameOf(MFNETSOURCE_MAXBUFFERTIMEMS), MFNETSOURCE_MAXBUFFERTIMEMS)), MFNETSOURCE_MAXBUFFERTIMEMS)
                     Boolean.TryParse(CStr(rk.GetValue(NameOf(MFNETSOURCE_ENABLE_PRIVATEMODE), MFNETSOURCE_ENABLE_PRIVATEMODE)), tempBoolean)

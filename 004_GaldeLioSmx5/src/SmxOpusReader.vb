@@ -49,7 +49,6 @@ Friend Class SmxOpusReader
         Try
             GetHeader(_OpusApi, _header)
 
-            ' Always returns 0 for .opus file.
             GetSampleCount(_OpusApi, _sampleCount) ' Total number of samples.
 
             ' Samples per channel at 48 kHz, so 480000 samples give 10 s. With a count of 0 the

@@ -232,7 +232,7 @@ Public NotInheritable Class SmxPlayer
                 Throw New ArgumentException("No Output Device was specified.")
             End If
 
-            If outputDevice.Type <> DataFlow.eRender Then
+            If outputDevice.Type <> Smx.DeviceTypeEnum.Render Then
                 Throw New ArgumentException($"The Output Device specified ({outputDevice.Name}) is not a render device.")
             End If
 
@@ -686,7 +686,7 @@ Public NotInheritable Class SmxPlayer
         Dim doAudioEndReached As Boolean
         Dim eventRaised As Boolean
         _lastBufferRenderTime = Now
-        Thread.CurrentThread.DisableComObjectEagerCleanup()
+        Try : Thread.CurrentThread.DisableComObjectEagerCleanup() : Catch : End Try
 
         If mmcssEnabled Then
             ' MMCSS registration belongs to the OS thread, so the managed thread stays bound
@@ -1683,7 +1683,7 @@ Public NotInheritable Class SmxPlayer
             Sub()
                 Dim pMetadata As IMFMetadata = Nothing
                 Dim pValue As PropVariant = Nothing
-                Dim pPtr As Integer
+                Dim pPtr As IntPtr
                 Dim key As String
                 Dim value As String
                 Dim pwszValue As PropVariant
@@ -1694,11 +1694,11 @@ Public NotInheritable Class SmxPlayer
 
                     pMetadata.GetAllPropertyNames(pValue)
 
-                    pPtr = pValue.blobVal.Data.ToInt32()
+                    pPtr = pValue.blobVal.Data
                     For i As Integer = 0 To pValue.blobVal.Length - 1
-                        key = Marshal.PtrToStringAuto(New IntPtr(Marshal.ReadInt32(New IntPtr(pPtr))))
+                        key = Marshal.PtrToStringUni(Marshal.ReadIntPtr(pPtr))
                         pMetadata.GetProperty(key, pwszValue)
-                        value = Marshal.PtrToStringAuto(pwszValue.pointerValue)
+                        value = Marshal.PtrToStringUni(pwszValue.pointerValue)
 
                         newMetadata.Add(New Tuple(Of String, String)(key, value))
 
@@ -1857,13 +1857,16 @@ Public NotInheritable Class SmxPlayer
             Case Smx.PlayerStateEnum.Opened
                 ___BRDebug.ExitMethod("Already stopped")
             Case Else
+                ' Taken before Reset sets the device clock back to zero.
+                _playedDuration = Position
                 If _AudioClient IsNot Nothing Then
                     _AudioClient.Stop()
                     _AudioClient.Reset()
                 End If
                 _setStartTime = True
+                ' The reader only stops, so that the next Cue can play from the beginning.
                 If Not _IsUsingOpusReader Then
-                    _SourceReaderWrapper?.Dispose()
+                    _SourceReaderWrapper?.Stop()
                 End If
                 _IsEOF = True
                 _state = Smx.PlayerStateEnum.Opened

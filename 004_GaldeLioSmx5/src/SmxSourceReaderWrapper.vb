@@ -89,7 +89,7 @@ Friend Class SmxSourceReaderWrapper
         Dim mediaType As IMFMediaType = Nothing
 
         ' Eager COM cleanup is off for this thread; references here are released explicitly.
-        Threading.Thread.CurrentThread.DisableComObjectEagerCleanup()
+        Try : Threading.Thread.CurrentThread.DisableComObjectEagerCleanup() : Catch : End Try
 
         Try
 
@@ -221,7 +221,7 @@ Friend Class SmxSourceReaderWrapper
         Dim readerEvent As New ManualResetEvent(False)
         Dim sample As IMFSample = Nothing
 
-        Thread.CurrentThread.DisableComObjectEagerCleanup()
+        Try : Thread.CurrentThread.DisableComObjectEagerCleanup() : Catch : End Try
 
         Try
             Dim streamIndex As UInteger
@@ -290,10 +290,11 @@ Friend Class SmxSourceReaderWrapper
 
         Finally
             readerEvent?.Dispose()
-            _awaitingSample = False
-            If Not _readSampleMutex.SafeWaitHandle.IsClosed Then
+            ' The mutex is released only if this thread still holds it from ReadSample.
+            If _awaitingSample AndAlso Not _readSampleMutex.SafeWaitHandle.IsClosed Then
                 _readSampleMutex?.ReleaseMutex()
             End If
+            _awaitingSample = False
         End Try
 
     End Sub
@@ -381,8 +382,12 @@ Friend Class SmxSourceReaderWrapper
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not disposedValue Then
             If disposing Then
+                ' Ends the read thread before the mutex, the queue and the reader go.
+                _isFinalising = True
+                _readThread?.Join()
                 _readSampleMutex?.Dispose()
                 _samples?.Dispose()
+                FinalReleaseComObject(_sourceReaderInterface, NameOf(_sourceReaderInterface))
 
             End If
             Finalize()

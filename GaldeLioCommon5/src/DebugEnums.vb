@@ -16,4 +16,12 @@ Public Enum DebugMode
     Normal = 5
     Maximum = 10
     AdHocDisable = 1000
+    ''' <summary>
+    ''' Written at every level but Off.
+    ''' </summary>
+    Errors = 1
+    ''' <summary>
+    ''' The most detailed level, above Maximum; AdHocDisable stays above it.
+    ''' </summary>
+    Verbose = 15
 End Enum

@@ -61,4 +61,52 @@ Public Module ___BRDebug
         End If
     End Sub
 
+    ''' <summary>
+    ''' Starts the log: sets the debug level and writes the application name and its command line.
+    ''' </summary>
+    Public Sub InitDebug(appName As String, args As List(Of String), mode As DebugMode)
+        DebugMode = mode
+        Append($"{appName} {String.Join(" ", args)}".Trim(), mode)
+    End Sub
+
+    Public Sub EnterMethod(Optional message As String = "", <CallerMemberName> Optional memberName As String = "",
+                           <CallerFilePath> Optional filePath As String = "", <CallerLineNumber> Optional lineNumber As Integer = 0)
+        EnterMethod2(DebugMode.Normal, message, memberName, filePath, lineNumber)
+    End Sub
+
+    Public Sub EnterMethod(mode As DebugMode, Optional message As String = "", <CallerMemberName> Optional memberName As String = "",
+                           <CallerFilePath> Optional filePath As String = "", <CallerLineNumber> Optional lineNumber As Integer = 0)
+        EnterMethod2(mode, message, memberName, filePath, lineNumber)
+    End Sub
+
+    Public Sub ExitMethod(Optional message As String = "", <CallerMemberName> Optional memberName As String = "",
+                          <CallerFilePath> Optional filePath As String = "", <CallerLineNumber> Optional lineNumber As Integer = 0)
+        ExitMethod2(DebugMode.Normal, message, memberName, filePath, lineNumber)
+    End Sub
+
+    ''' <summary>
+    ''' Takes no caller information, which would make ExitMethod(mode, message) ambiguous; the
+    ''' caller comes from the stack, and only when the entry is written.
+    ''' </summary>
+    Public Sub ExitMethod(mode As DebugMode)
+        If Not IsEnabled(mode) Then Exit Sub
+        Dim caller As New StackFrame(1, True)
+        ExitMethod2(mode, "", caller.GetMethod().Name, If(caller.GetFileName(), ""), caller.GetFileLineNumber())
+    End Sub
+
+    Public Sub Append2(mode As DebugMode, message As String)
+        Append(message, mode)
+    End Sub
+
+    Public Sub AppendException(mode As DebugMode, ex As Exception)
+        Append($"Exception: {ex}", mode)
+    End Sub
+
+    ''' <summary>
+    ''' Writes the exception at the Errors level, so at every level but Off.
+    ''' </summary>
+    Public Sub AppendException2(ex As Exception)
+        AppendException(DebugMode.Errors, ex)
+    End Sub
+
 End Module

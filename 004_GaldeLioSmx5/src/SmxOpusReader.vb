@@ -140,7 +140,7 @@ Friend Class SmxOpusReader
                     GoTo Done
                 End If
 
-                If read = 0 Then
+                If read = 0 AndAlso lPcm.Count = 0 Then
                     '
                     ' End of file.
                     '
@@ -148,6 +148,9 @@ Friend Class SmxOpusReader
                     trackFlags = SmxSample.TrackFlags.EndOfMediaSource
                     GoTo Done
                 End If
+
+                ' What was read before the end of the file goes out as a last, shorter sample.
+                If read = 0 Then Exit Do
 
                 ' Convert 'pcm Opus 48K SAMPLE_RATE to "MONO or Stereo" '200Samples(Left+Right)' 5ms
                 For i = 0 To (read * pcmBlockSize) - 1

@@ -32,6 +32,15 @@ Public Class SmxPlayerTests
         Return SmxDeviceEnumerator.RenderDevices.Single(Function(d) d.Name = name)
     End Function
 
+    Private Shared Sub Open(player As SmxPlayer, fileName As String, device As SmxDeviceInfo, Optional pair As SmxTypes.SmxChannelsEnum = SmxTypes.SmxChannelsEnum.Channels01x02)
+        player.OpenAsync(fileName, SmxTypes.AudioSourceTypeEnum.AudioFile, device, pair, OpenTimeout).Wait()
+    End Sub
+
+    Private Shared Sub CueAndPlay(player As SmxPlayer)
+        player.CueAsync().Wait()
+        player.PlayAsync().Wait()
+    End Sub
+
     Private Shared Function Played(device As SmxDeviceInfo, ByRef channels As Integer) As Short()()
         Return ReadWav(Enumerator.Endpoints.Single(Function(e) e.Id = device.ID).LastClient.OutputPath, channels)
     End Function
@@ -93,24 +102,25 @@ Public Class SmxPlayerTests
 
         Using player As New SmxPlayer(1, "test")
             Dim events As New PlayerRecorder(player)
-            player.OpenAsync(wav, SmxTypes.AudioSourceTypeEnum.AudioFile, stereo, SmxTypes.SmxChannelsEnum.Channels01x02, OpenTimeout).Wait()
+            Open(player, wav, stereo)
             Assert.Equal(TimeSpan.FromSeconds(0.5), events.OpenedDuration)
             Assert.Equal(44100UI, player.SourceFrequency)
             player.CloseAsync().Wait()
 
-            player.OpenAsync(opus, SmxTypes.AudioSourceTypeEnum.AudioFile, stereo, SmxTypes.SmxChannelsEnum.Channels01x02, OpenTimeout).Wait()
+            Open(player, opus, stereo)
             Assert.Equal(TimeSpan.FromSeconds(1), events.OpenedDuration)
             Assert.Equal(48000UI, player.SourceFrequency)
-            player.CueAsync().Wait()
-            player.PlayAsync().Wait()
+            CueAndPlay(player)
             ' The first end was the close of the WAV file.
             Assert.True(events.WaitFor("AudioEndReached", times:=2))
             Assert.Equal(SmxTypes.AudioEndReachedReasonEnum.EndOfSource, events.EndReason)
             player.CloseAsync().Wait()
         End Using
 
-        Dim loud = Played(stereo).Where(Function(f) Math.Abs(CInt(f(0))) > 1000).Count()
-        Assert.InRange(loud, 40000, 48000)
+        ' The whole second, up to its last sample.
+        Dim frames = Played(stereo)
+        Dim sounding = Enumerable.Range(0, frames.Length).Where(Function(i) frames(i)(0) <> 0).ToList()
+        Assert.InRange(sounding.Last() - sounding.First() + 1, 47900, 48000)
     End Sub
 
     <Fact>
@@ -120,7 +130,7 @@ Public Class SmxPlayerTests
 
         Using player As New SmxPlayer(1, "test")
             Dim events As New PlayerRecorder(player)
-            player.OpenAsync(wav, SmxTypes.AudioSourceTypeEnum.AudioFile, stereo, SmxTypes.SmxChannelsEnum.Channels01x02, OpenTimeout).Wait()
+            Open(player, wav, stereo)
             player.CueAsync().Wait()
             Assert.Equal(Smx.PlayerStateEnum.Cued, player.State)
             Assert.Equal(0, player.PlayAsync().Result)
@@ -141,8 +151,7 @@ Public Class SmxPlayerTests
             Assert.InRange(events.StoppedPlayed.TotalSeconds, 1.05, 1.5)
             Assert.Equal(Smx.PlayerStateEnum.Opened, player.State)
 
-            player.CueAsync().Wait()
-            player.PlayAsync().Wait()
+            CueAndPlay(player)
             Thread.Sleep(200)
             Assert.InRange(player.Position.TotalSeconds, 0.05, 0.5)
 
@@ -169,9 +178,8 @@ Public Class SmxPlayerTests
 
         Using player As New SmxPlayer(1, "test")
             Dim events As New PlayerRecorder(player)
-            player.OpenAsync(wav, SmxTypes.AudioSourceTypeEnum.AudioFile, eightChannel, SmxTypes.SmxChannelsEnum.Channels05x06, OpenTimeout).Wait()
-            player.CueAsync().Wait()
-            player.PlayAsync().Wait()
+            Open(player, wav, eightChannel, SmxTypes.SmxChannelsEnum.Channels05x06)
+            CueAndPlay(player)
             Assert.True(events.WaitFor("AudioEndReached"))
             Assert.Equal(SmxTypes.AudioEndReachedReasonEnum.EndOfSource, events.EndReason)
             Assert.InRange(player.Position.TotalSeconds, 0.49, 0.6)
@@ -192,9 +200,8 @@ Public Class SmxPlayerTests
 
         Using player As New SmxPlayer(1, "test")
             Dim events As New PlayerRecorder(player)
-            player.OpenAsync(wav, SmxTypes.AudioSourceTypeEnum.AudioFile, eightChannel, SmxTypes.SmxChannelsEnum.Channels01x02, OpenTimeout).Wait()
-            player.CueAsync().Wait()
-            player.PlayAsync().Wait()
+            Open(player, wav, eightChannel)
+            CueAndPlay(player)
             Thread.Sleep(200)
             Enumerator.RemoveDevice(eightChannel.ID)
             Assert.True(events.WaitFor("AudioEndReached", timeoutSeconds:=1))
@@ -215,12 +222,11 @@ Public Class SmxPlayerTests
         Try
             Using player As New SmxPlayer(1, "test")
                 Dim events As New PlayerRecorder(player)
-                player.OpenAsync(wav, SmxTypes.AudioSourceTypeEnum.AudioFile, stereo, SmxTypes.SmxChannelsEnum.Channels01x02, OpenTimeout).Wait()
+                Open(player, wav, stereo)
                 Dim reference As Integer
                 player.AddLoop(TimeSpan.FromSeconds(0.3), TimeSpan.FromSeconds(0.3), 3, reference)
                 Assert.Equal(1, reference)
-                player.CueAsync().Wait()
-                player.PlayAsync().Wait()
+                CueAndPlay(player)
                 Assert.True(events.WaitFor("AudioEndReached"))
                 player.CloseAsync().Wait()
 
@@ -246,11 +252,10 @@ Public Class SmxPlayerTests
 
         Using player As New SmxPlayer(1, "test")
             Dim events As New PlayerRecorder(player)
-            player.OpenAsync(wav, SmxTypes.AudioSourceTypeEnum.AudioFile, stereo, SmxTypes.SmxChannelsEnum.Channels01x02, OpenTimeout).Wait()
+            Open(player, wav, stereo)
             player.Volume = 0.25
             player.VolumeScale = 2
-            player.CueAsync().Wait()
-            player.PlayAsync().Wait()
+            CueAndPlay(player)
             Thread.Sleep(300)
             player.GetSourceLevels(left, right)
             Assert.True(events.WaitFor("AudioEndReached"))

@@ -9,9 +9,7 @@ Namespace MediaFoundation
     <Flags>
     Public Enum MF_SOURCE_READER_FLAG
         None = 0
-        MF_SOURCE_READERF_ERROR = &H1
         MF_SOURCE_READERF_ENDOFSTREAM = &H2
-        MF_SOURCE_READERF_STREAMTICK = &H100
     End Enum
 
     <Flags>

@@ -8,7 +8,6 @@ Friend NotInheritable Class SmxSample
     ''' </summary>
     <Flags>
     Public Enum TrackFlags
-        None = 0
         ''' <summary>
         ''' The read failed (MF_SOURCE_READERF_ERROR).
         ''' </summary>

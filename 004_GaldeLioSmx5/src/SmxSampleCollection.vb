@@ -90,8 +90,11 @@ Friend Class SmxSampleCollection
     Friend Sub Add(sample As SmxSampleInfo)
         ' Nothing is ignored so that TotalDuration stays equal to the sum of the listed durations.
         If sample Is Nothing Then Return
-        _samples.Add(sample)
-        _TotalDuration += sample.Duration
+        ' The read thread adds while the player takes, so the list is locked.
+        SyncLock _samples
+            _samples.Add(sample)
+            _TotalDuration += sample.Duration
+        End SyncLock
     End Sub
 
 
@@ -100,8 +103,10 @@ Friend Class SmxSampleCollection
     ''' then.
     ''' </summary>
     Friend Sub Clear()
-        _samples.Clear()
-        _TotalDuration = TimeSpan.Zero
+        SyncLock _samples
+            _samples.Clear()
+            _TotalDuration = TimeSpan.Zero
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -110,13 +115,15 @@ Friend Class SmxSampleCollection
     ''' </summary>
     Friend Function GetNext() As SmxSampleInfo
         Dim returnValue As SmxSampleInfo = Nothing
-        If _samples.Any Then
-            returnValue = _samples(0)
-            _samples.RemoveAt(0)
-            If returnValue IsNot Nothing Then
-                _TotalDuration -= returnValue.Duration
+        SyncLock _samples
+            If _samples.Any Then
+                returnValue = _samples(0)
+                _samples.RemoveAt(0)
+                If returnValue IsNot Nothing Then
+                    _TotalDuration -= returnValue.Duration
+                End If
             End If
-        End If
+        End SyncLock
         Return returnValue
     End Function
 

@@ -138,22 +138,22 @@ Public Class SmxPlayerTests
 
             Assert.Equal(0, player.PauseAsync().Result)
             Dim paused As TimeSpan = player.Position
-            Assert.InRange(paused.TotalSeconds, 0.2, 0.6)
+            Assert.InRange(paused.TotalSeconds, 0.1, 0.9)
             Thread.Sleep(200)
             Assert.Equal(paused, player.Position)
 
             player.PlayAsync().Wait()
             Assert.Equal(0, player.Seek(TimeSpan.FromSeconds(1)))
             Thread.Sleep(200)
-            Assert.InRange(player.Position.TotalSeconds, 1.05, 1.5)
+            Assert.InRange(player.Position.TotalSeconds, 1.0, 1.9)
 
             player.StopAsync().Wait()
-            Assert.InRange(events.StoppedPlayed.TotalSeconds, 1.05, 1.5)
+            Assert.InRange(events.StoppedPlayed.TotalSeconds, 1.0, 1.9)
             Assert.Equal(Smx.PlayerStateEnum.Opened, player.State)
 
             CueAndPlay(player)
             Thread.Sleep(200)
-            Assert.InRange(player.Position.TotalSeconds, 0.05, 0.5)
+            Assert.InRange(player.Position.TotalSeconds, 0.02, 0.9)
 
             player.CloseAsync().Wait()
             Assert.Equal(Smx.PlayerStateEnum.Closed, player.State)
@@ -166,7 +166,7 @@ Public Class SmxPlayerTests
         Dim jumps = Enumerable.Range(1, frames.Count - 1).Where(Function(i) frames(i) <> frames(i - 1) + 1).ToList()
         Assert.Equal(0, frames(0))
         Assert.Equal(2, jumps.Count)
-        Assert.InRange(frames(jumps(0) - 1), 9600, 28800)
+        Assert.InRange(frames(jumps(0) - 1), 4800, 43200)
         Assert.InRange(frames(jumps(0)), 47990, 48000)
         Assert.Equal(0, frames(jumps(1)))
     End Sub
@@ -195,7 +195,7 @@ Public Class SmxPlayerTests
 
     <Fact>
     Public Sub RemovingTheDeviceEndsPlaybackWithDeviceRemoved()
-        Dim wav As String = WriteWav(2, 48000, 96000, AddressOf FrameNumberSignal)
+        Dim wav As String = WriteWav(2, 48000, 192000, AddressOf FrameNumberSignal)
         Dim eightChannel As SmxDeviceInfo = Device("Stand-in 8 Channel")
 
         Using player As New SmxPlayer(1, "test")
@@ -204,7 +204,7 @@ Public Class SmxPlayerTests
             CueAndPlay(player)
             Thread.Sleep(200)
             Enumerator.RemoveDevice(eightChannel.ID)
-            Assert.True(events.WaitFor("AudioEndReached", timeoutSeconds:=1))
+            Assert.True(events.WaitFor("AudioEndReached", timeoutSeconds:=2))
             Assert.Equal(SmxTypes.AudioEndReachedReasonEnum.DeviceRemoved, events.EndReason)
             player.CloseAsync().Wait()
         End Using

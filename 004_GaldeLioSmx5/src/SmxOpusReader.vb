@@ -49,7 +49,6 @@ Friend Class SmxOpusReader
         Try
             GetHeader(_OpusApi, _header)
 
-            ' Always returns 0 for .opus file.
             GetSampleCount(_OpusApi, _sampleCount) ' Total number of samples.
 
             ' Samples per channel at 48 kHz, so 480000 samples give 10 s. With a count of 0 the
@@ -141,7 +140,7 @@ Friend Class SmxOpusReader
                     GoTo Done
                 End If
 
-                If read = 0 Then
+                If read = 0 AndAlso lPcm.Count = 0 Then
                     '
                     ' End of file.
                     '
@@ -149,6 +148,9 @@ Friend Class SmxOpusReader
                     trackFlags = SmxSample.TrackFlags.EndOfMediaSource
                     GoTo Done
                 End If
+
+                ' What was read before the end of the file goes out as a last, shorter sample.
+                If read = 0 Then Exit Do
 
                 ' Convert 'pcm Opus 48K SAMPLE_RATE to "MONO or Stereo" '200Samples(Left+Right)' 5ms
                 For i = 0 To (read * pcmBlockSize) - 1

@@ -153,7 +153,7 @@ Public Class DaqNaviDevices
 			REM Scan for existing devices and set the maximum count
 			Dim i As Integer
 			For i = 0 To 999
-				If i >= hardwareDevs.Count - 1 Then
+				If i >= hardwareDevs.Count Then
 					Exit For
 				End If
 				Dim theDev As DeviceBase = hardwareDevs(i)

@@ -216,7 +216,7 @@ Partial Public NotInheritable Class HardwareServer
 
             If fr = HardwareReturnCodeEnum.OK Then
                 '' Add to log
-                Dim d = mConfig.Devices.Where(Function(dev) dev.DeviceReference.ServiceDeviceNumber = ServiceDeviceNumber).FirstOrDefault()
+                Dim d = mConfig.Devices.Where(Function(dev) dev.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
                 If d IsNot Nothing Then
                     Dim l = d.Lines.Where(Function(li) li.LineIndex = LineNumber).FirstOrDefault()
                     If l IsNot Nothing Then
@@ -250,7 +250,7 @@ Partial Public NotInheritable Class HardwareServer
         ___BRDebug.EnterMethod()
 
         'get the device
-        Dim mTheDevice As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference.ServiceDeviceNumber() = ServiceDeviceNumber).FirstOrDefault()
+        Dim mTheDevice As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
 
         If mTheDevice Is Nothing Then
 
@@ -399,7 +399,7 @@ Partial Public NotInheritable Class HardwareServer
 
         Try
             '' Get the device we are subscribing to
-            Dim d As DeviceBase = mConfig.Devices.Where(Function(dev) dev.DeviceReference.ServiceDeviceNumber = ServiceDeviceNumber).FirstOrDefault()
+            Dim d As DeviceBase = mConfig.Devices.Where(Function(dev) dev.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
 
             If d Is Nothing Then
                 Dim computedHandle As HardwareReturnCodeEnum = HardwareReturnCodeEnum.DeviceNotAvailable
@@ -464,7 +464,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
 
             '' Add to log
-            Dim mDevice = mConfig.Devices.Where(Function(dev) dev.DeviceReference.ServiceDeviceNumber = ServiceDeviceNumber).FirstOrDefault()
+            Dim mDevice = mConfig.Devices.Where(Function(dev) dev.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
             If mDevice IsNot Nothing Then
                 Dim mLine = mDevice.Lines.Where(Function(l) l.LineIndex = LineNumber).FirstOrDefault()
                 If mLine IsNot Nothing Then
@@ -550,7 +550,7 @@ Partial Public NotInheritable Class HardwareServer
 
 
             '' Get the device
-            Dim mDevice As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference.ServiceDeviceNumber = ServiceDeviceNumber).FirstOrDefault()
+            Dim mDevice As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
 
             If mDevice Is Nothing Then
 

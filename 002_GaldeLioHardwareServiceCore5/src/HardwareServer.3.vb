@@ -224,7 +224,7 @@ Partial Public NotInheritable Class HardwareServer
 
         Dim iphe As IPHostEntry = Dns.GetHostEntry(My.Computer.Name)
 
-        mServerInfo = New ServerInfo(-1, iphe.HostName, My.Computer.Name, 12542)
+        mServerInfo = New ServerInfo(-1, iphe.HostName, My.Computer.Name, mTCPPort)
 
         Try
 

@@ -142,11 +142,11 @@ Partial Public NotInheritable Class HardwareServer
                 For Each evn As HardwareEvent In newEvents
                     If link.Direction = PatchBayLink.DirectionEnum.OneWay Then
                         If link.Device1Reference = evn.ServiceDeviceIndex AndAlso link.Line1Reference = evn.DeviceLineIndex Then
-                            Dim outDev As DeviceBase = mConfig.Devices.Where(Function(d) d.Index = link.Device2Reference).FirstOrDefault
-                            Dim inDev As DeviceBase = mConfig.Devices.Where(Function(d) d.Index = link.Device1Reference).FirstOrDefault
+                            Dim outDev As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device2Reference).FirstOrDefault
+                            Dim inDev As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device1Reference).FirstOrDefault
                             If outDev IsNot Nothing AndAlso inDev IsNot Nothing Then
-                                Dim lineOutput As Line = outDev.Lines.Where(Function(l) l.Index = link.Line2Reference).FirstOrDefault
-                                Dim lineInput As Line = inDev.Lines.Where(Function(l) l.Index = link.Line1Reference).FirstOrDefault
+                                Dim lineOutput As Line = outDev.Lines.Where(Function(l) l.LineIndex = link.Line2Reference).FirstOrDefault
+                                Dim lineInput As Line = inDev.Lines.Where(Function(l) l.LineIndex = link.Line1Reference).FirstOrDefault
                                 If lineOutput IsNot Nothing AndAlso lineInput IsNot Nothing Then
                                     lineOutput.PulseEnd = lineInput.PulseEnd
                                     If outDev.ChangeLineState(lineOutput, evn.IsOn, evn.NewState) Then
@@ -160,11 +160,11 @@ Partial Public NotInheritable Class HardwareServer
                         End If
                     ElseIf link.Direction = PatchBayLink.DirectionEnum.TwoWay Then
                         If link.Device1Reference = evn.ServiceDeviceIndex AndAlso link.Line1Reference = evn.DeviceLineIndex Then
-                            Dim dev1 As DeviceBase = mConfig.Devices.Where(Function(d) d.Index = link.Device2Reference).FirstOrDefault
-                            Dim dev2 As DeviceBase = mConfig.Devices.Where(Function(d) d.Index = link.Device1Reference).FirstOrDefault
+                            Dim dev1 As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device2Reference).FirstOrDefault
+                            Dim dev2 As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device1Reference).FirstOrDefault
                             If dev1 IsNot Nothing AndAlso dev2 IsNot Nothing Then
-                                Dim line1 As Line = dev1.Lines.Where(Function(l) l.Index = link.Line2Reference).FirstOrDefault
-                                Dim line2 As Line = dev2.Lines.Where(Function(l) l.Index = link.Line1Reference).FirstOrDefault
+                                Dim line1 As Line = dev1.Lines.Where(Function(l) l.LineIndex = link.Line2Reference).FirstOrDefault
+                                Dim line2 As Line = dev2.Lines.Where(Function(l) l.LineIndex = link.Line1Reference).FirstOrDefault
                                 If line1 IsNot Nothing AndAlso line2 IsNot Nothing Then
                                     line1.PulseEnd = line2.PulseEnd
                                     If dev1.ChangeLineState(line1, evn.IsOn, evn.NewState) Then
@@ -176,11 +176,11 @@ Partial Public NotInheritable Class HardwareServer
                                 End If
                             End If
                         ElseIf link.Device2Reference = evn.ServiceDeviceIndex AndAlso link.Line2Reference = evn.DeviceLineIndex Then
-                            Dim dev1 As DeviceBase = mConfig.Devices.Where(Function(d) d.Index = link.Device1Reference).FirstOrDefault
-                            Dim dev2 As DeviceBase = mConfig.Devices.Where(Function(d) d.Index = link.Device2Reference).FirstOrDefault
+                            Dim dev1 As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device1Reference).FirstOrDefault
+                            Dim dev2 As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device2Reference).FirstOrDefault
                             If dev1 IsNot Nothing AndAlso dev2 IsNot Nothing Then
-                                Dim line1 As Line = dev1.Lines.Where(Function(l) l.Index = link.Line1Reference).FirstOrDefault
-                                Dim line2 As Line = dev2.Lines.Where(Function(l) l.Index = link.Line2Reference).FirstOrDefault
+                                Dim line1 As Line = dev1.Lines.Where(Function(l) l.LineIndex = link.Line1Reference).FirstOrDefault
+                                Dim line2 As Line = dev2.Lines.Where(Function(l) l.LineIndex = link.Line2Reference).FirstOrDefault
                                 If line1 IsNot Nothing AndAlso line2 IsNot Nothing Then
                                     line1.PulseEnd = line2.PulseEnd
                                     If dev1.ChangeLineState(line1, evn.IsOn, evn.NewState) Then
@@ -285,13 +285,13 @@ Partial Public NotInheritable Class HardwareServer
         If (DaqTester.IsDaqAvailable) Then
             Dim msg As String = "Advantech DAQNavi is available"
             ___BRDebug.Append(msg)
-            Debug.Print(msg)
+            System.Diagnostics.Debug.Print(msg)
 
             DaqNaviDevices.InitialiseDevices(mConfig.Devices.ToArray)
         Else
             Dim msg As String = "Advantech DAQNavi is not available"
             ___BRDebug.Append(msg)
-            Debug.Print(msg)
+            System.Diagnostics.Debug.Print(msg)
         End If
         ___BRDebug.ExitMethod()
     End Sub
@@ -317,7 +317,11 @@ Partial Public NotInheritable Class HardwareServer
             logEntry = "Closing Devices"
             ___BRDebug.Append(logEntry)
             For Each dev As DeviceBase In mConfig.Devices.Where(Function(d) d IsNot Nothing)
-                dev.Close()
+                Try
+                    dev.Close()
+                Catch ex As Exception
+                    ___BRDebug.Append("Error closing device " & dev.Description & " : " & ex.Message)
+                End Try
             Next
 
             mMutex.Dispose()

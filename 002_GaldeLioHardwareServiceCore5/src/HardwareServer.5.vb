@@ -458,7 +458,7 @@ Partial Public NotInheritable Class HardwareServer
       End If
 
       ' Devices are looked up by DeviceIndex, not by DeviceReference.
-      Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceIndex = DeviceIndex).FirstOrDefault
+      Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = DeviceIndex).FirstOrDefault
 
       If device Is Nothing Then
         Debug.ExitMethod("Device " & DeviceIndex & " is not available")
@@ -522,7 +522,7 @@ Partial Public NotInheritable Class HardwareServer
 
       ' Device checks come before the client check, so an unknown client on a missing or
       ' disabled device gets DeviceNotAvailable instead of NotRegistered.
-      Dim tDevice As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceIndex = DeviceIndex).FirstOrDefault
+      Dim tDevice As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = DeviceIndex).FirstOrDefault
 
       If tDevice Is Nothing Then
         Debug.ExitMethod("Device " & DeviceIndex & " is not available")
@@ -599,11 +599,11 @@ Partial Public NotInheritable Class HardwareServer
     Try
 
 
-      ' The line is cleared here only when no client with this handle is found in mClients.
-      Dim rClient As ClientConnectionInfo = mClients.Where(Function(client) client.ClientHandle = ClientHandle).FirstOrDefault
+      ' The line is cleared unless another client still has it as its heartbeat line.
+      Dim rClient As ClientConnectionInfo = mClients.Where(Function(client) client.ClientHandle <> ClientHandle AndAlso client.HeartbeatLine IsNot Nothing AndAlso client.HeartbeatLine.ServerDeviceIndex = ServiceDeviceIndex AndAlso client.HeartbeatLine.DeviceLineIndex = LineIndex).FirstOrDefault
       If rClient Is Nothing Then
 
-        Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceIndex = ServiceDeviceIndex).FirstOrDefault
+        Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
         If device IsNot Nothing Then
 
           Dim tLine As Line = (From l In device.Lines Where l.LineIndex = LineIndex).FirstOrDefault
@@ -653,7 +653,7 @@ Partial Public NotInheritable Class HardwareServer
 
       ' Availability is not checked here, so lines on disabled devices still report their stored
       ' state.
-      Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceIndex = ServiceDeviceIndex).FirstOrDefault
+      Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
       If device Is Nothing Then
         Debug.ExitMethod("Device " & ServiceDeviceIndex & " is not available")
         Return HardwareLineStateEnum.Clear

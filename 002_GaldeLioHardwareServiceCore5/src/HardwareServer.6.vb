@@ -24,14 +24,14 @@ Partial Public NotInheritable Class HardwareServer
             Dim ErrorList As New List(Of HardwareEvent)
 
             'Get the device
-            Dim DeviceFound As DeviceBase = Me.mConfig.Devices.Where(Function(d) d.ServiceIndex = ServiceDeviceIndex).FirstOrDefault
+            Dim DeviceFound As DeviceBase = Me.mConfig.Devices.Where(Function(d) d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
             If DeviceFound Is Nothing Then
                 ___BRDebug.ExitMethod("Device " & ServiceDeviceIndex & " is not available")
                 Return False
             End If
 
             'Get the line
-            Dim targetLine As Line = DeviceFound.Lines.Where(Function(l) l.Index = LineIndex).FirstOrDefault
+            Dim targetLine As Line = DeviceFound.Lines.Where(Function(l) l.LineIndex = LineIndex).FirstOrDefault
             If targetLine Is Nothing Then
                 ___BRDebug.ExitMethod("Line " & LineIndex & " is not available")
                 Return False
@@ -250,7 +250,7 @@ Partial Public NotInheritable Class HardwareServer
                 Continue For
             End If
 
-            returnList.AddRange(lines.Select(Function(l) New CurrentLineState With {.ServiceDeviceIndex = dev.ServiceIndex, .LineIndex = l.Index, .LineState = l.State}))
+            returnList.AddRange(lines.Select(Function(l) New CurrentLineState With {.ServiceDeviceIndex = dev.DeviceReference, .LineIndex = l.LineIndex, .LineState = l.State}))
         Next
 
         Return returnList

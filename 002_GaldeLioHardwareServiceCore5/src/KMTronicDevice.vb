@@ -418,7 +418,7 @@ Public Class KMTronicDevice
 
 
     Private mLastState As Byte
-    Private mHaveReadOutputStates As Boolean
+    Private HaveReadOutputStates As Boolean
 
     Public Overrides Sub WriteOutputs()
         Dim SetOutputBits As Boolean

@@ -48,4 +48,23 @@ Public Module ModGeneral
         Return If(value1 >= value2, value1, value2)
     End Function
 
+    ''' <summary>
+    ''' True when both endpoints have the same address and port.
+    ''' </summary>
+    Public Function CompareTo(endPoint1 As Net.IPEndPoint, endPoint2 As Net.IPEndPoint) As Boolean
+        Return endPoint1 IsNot Nothing AndAlso endPoint1.Equals(endPoint2)
+    End Function
+
+    ''' <summary>
+    ''' The date as text in one of the fixed layouts, whatever the culture.
+    ''' </summary>
+    Public Function ToFixedFormat(value As Date, format As DateFormatEnum) As String
+        Select Case format
+            Case DateFormatEnum.dfYYYYMMDDHHMMSSFFF
+                Return value.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
+            Case Else
+                Throw New ArgumentOutOfRangeException(NameOf(format))
+        End Select
+    End Function
+
 End Module

@@ -61,4 +61,59 @@ Public Module ___BRDebug
         End If
     End Sub
 
+    Public Sub EnterMethod(Optional message As String = "", <CallerMemberName> Optional memberName As String = "",
+                           <CallerFilePath> Optional filePath As String = "", <CallerLineNumber> Optional lineNumber As Integer = 0)
+        EnterMethod2(DebugMode.Normal, message, memberName, filePath, lineNumber)
+    End Sub
+
+    Public Sub EnterMethod(mode As DebugMode, <CallerMemberName> Optional memberName As String = "",
+                           <CallerFilePath> Optional filePath As String = "", <CallerLineNumber> Optional lineNumber As Integer = 0)
+        EnterMethod2(mode, "", memberName, filePath, lineNumber)
+    End Sub
+
+    Public Sub ExitMethod(Optional message As String = "", <CallerMemberName> Optional memberName As String = "",
+                          <CallerFilePath> Optional filePath As String = "", <CallerLineNumber> Optional lineNumber As Integer = 0)
+        ExitMethod2(DebugMode.Normal, message, memberName, filePath, lineNumber)
+    End Sub
+
+    ''' <summary>
+    ''' Takes no caller name: an optional one here would take the message of a call to
+    ''' ExitMethod(mode, message). The caller's name is read from the stack instead.
+    ''' </summary>
+    Public Sub ExitMethod(mode As DebugMode)
+        ExitMethod2(mode, "", New StackFrame(1).GetMethod()?.Name)
+    End Sub
+
+    ''' <summary>
+    ''' Writes the exception, with its stack trace and inner exceptions, at the given mode.
+    ''' </summary>
+    Public Sub AppendException(mode As DebugMode, ex As Exception)
+        Append($"Exception: {ex}", mode)
+    End Sub
+
+    ''' <summary>
+    ''' Writes the exception at the module's own DebugMode, so it is written unless that is Off.
+    ''' </summary>
+    Public Sub AppendException2(ex As Exception)
+        AppendException(DebugMode, ex)
+    End Sub
+
+    ''' <summary>
+    ''' Sets up the application's debug log. Without a mode, "/debug" among args (as
+    ''' Environment.GetCommandLineArgs gives them) turns it on at Normal, "/debug=Maximum" at that
+    ''' mode. When on, it is written to "&lt;program&gt;&lt;customFilePart&gt;.log" in the
+    ''' temporary folder.
+    ''' </summary>
+    Public Sub InitDebug(customFilePart As String, args As List(Of String), Optional mode As DebugMode = DebugMode.Off)
+        If mode = DebugMode.Off Then
+            Dim arg As String = args?.FirstOrDefault(Function(a) a.StartsWith("/debug", StringComparison.OrdinalIgnoreCase))
+            If arg IsNot Nothing AndAlso Not [Enum].TryParse(arg.Substring(6).TrimStart("="c), True, mode) Then mode = DebugMode.Normal
+        End If
+        DebugMode = mode
+        If mode = DebugMode.Off Then Exit Sub
+        Dim program As String = IO.Path.GetFileNameWithoutExtension(If(args?.FirstOrDefault(), "debug"))
+        Trace.Listeners.Add(New TextWriterTraceListener(IO.Path.Combine(IO.Path.GetTempPath(), $"{program}{customFilePart}.log")))
+        Trace.AutoFlush = True
+    End Sub
+
 End Module

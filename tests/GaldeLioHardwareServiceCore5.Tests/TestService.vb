@@ -145,10 +145,10 @@ Friend NotInheritable Class TestClient
     Public IdKey As String = Guid.NewGuid().ToString()
     Private ReadOnly _Factory As DuplexChannelFactory(Of IHardwareServer)
 
-    Public Sub New(port As Integer)
+    Public Sub New(port As Integer, Optional address As IPAddress = Nothing)
         Dim binding As New NetTcpBinding(SecurityMode.None) With {.MaxReceivedMessageSize = Integer.MaxValue, .SendTimeout = TimeSpan.FromSeconds(10)}
         _Factory = New DuplexChannelFactory(Of IHardwareServer)(New InstanceContext(Me), binding,
-            New EndpointAddress($"net.tcp://127.0.0.1:{port}{Hardware.ServerAddressSuffix}"))
+            New EndpointAddress($"net.tcp://{If(address, IPAddress.Loopback)}:{port}{Hardware.ServerAddressSuffix}"))
         Channel = _Factory.CreateChannel()
     End Sub
 

@@ -1,0 +1,60 @@
+''' <summary>
+''' 002-13: the devices that run here on stand-ins (the DAQNavi card, the bmcm USB-PIO module, the
+''' BR switcher, the joystick) found and driven, and the RS232 control lines.
+''' </summary>
+Public Class StandInDeviceTests
+
+    ''' <summary>
+    ''' The stand-in card and module wire each output to the input of the same number, so an
+    ''' output that is set reads back on the (active-low) input.
+    ''' </summary>
+    <Theory>
+    <InlineData(HardwareDeviceTypeEnum.AdvantechDAQNavi, 0)>
+    <InlineData(HardwareDeviceTypeEnum.BmcmUsbPio, 600)>
+    Public Sub DigitalOutputsAreWrittenAndInputsRead(type As HardwareDeviceTypeEnum, reference As Integer)
+        Using service = New TestService().WithConfig({}).Start()
+            ' Enable the hardware found, as the configuration tools do.
+            Dim config As HardwareConfiguration = service.Server.GetAllHardware()
+            config.Devices.ForEach(Sub(d) d.Availability = If(d.DeviceReference = reference, AvailabilityEnum.Enabled, AvailabilityEnum.Disabled))
+            Assert.Equal(HardwareReturnCodeEnum.OK, service.Server.SetHardwareConfig(config))
+            Dim client = service.Connect()
+            Assert.True(TestService.WaitUntil(Function() client.Channel.GetLineState(client.Handle, reference, 2) = HardwareLineStateEnum.Clear))
+
+            Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, reference, 10, HardwareLineStateEnum.Set, TimeSpan.Zero))
+            Assert.NotNull(client.NextEvent(reference, 2, isOn:=True))
+            Assert.Equal(HardwareLineStateEnum.Clear, client.Channel.GetLineState(client.Handle, reference, 1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheSwitcherIsWrittenAndTheJoystickRead()
+        Using service = New TestService().WithConfig({}).Start()
+            Dim config As HardwareConfiguration = service.Server.GetAllHardware()
+            config.Devices.ForEach(Sub(d) d.Availability = If(d.DeviceReference >= 100, AvailabilityEnum.Enabled, AvailabilityEnum.Disabled))
+            Assert.Equal(HardwareReturnCodeEnum.OK, service.Server.SetHardwareConfig(config))
+            Dim client = service.Connect()
+
+            Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, 700, 3, HardwareLineStateEnum.Set, TimeSpan.Zero))
+            Assert.True(TestService.WaitUntil(Function() BRSwitcher.SwitcherApi.Device.Outputs = 4))
+
+            ' The stand-in joystick is at rest: every button, hat and axis line reads Clear.
+            Assert.True(TestService.WaitUntil(Function() Enumerable.Range(1, 22).All(Function(i) client.Channel.GetLineState(client.Handle, 100, i) = HardwareLineStateEnum.Clear)))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A serial port that cannot be opened leaves the device's lines as they are.
+    ''' </summary>
+    <Fact>
+    Public Sub AnRS232DeviceWithoutItsPortStaysQuiet()
+        Dim rs232 = TestService.Device(HardwareDeviceTypeEnum.RS232, 401, parameters:=New XElement("additionalParameters", New XElement("portName", "/dev/no-such-port")))
+        Using service = New TestService().WithConfig({rs232}).Start()
+            Dim client = service.Connect()
+            Dim device = DirectCast(client.Channel.QueryHardware().Devices.Single(Function(d) d.DeviceReference = 401), RS232Device)
+            Assert.Equal("/dev/no-such-port", device.PortName)
+            Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, 401, 4, HardwareLineStateEnum.Set, TimeSpan.Zero))
+            Assert.Equal(HardwareLineStateEnum.Invalid, client.Channel.GetLineState(client.Handle, 401, 1))
+        End Using
+    End Sub
+
+End Class

@@ -16,8 +16,7 @@ Public Class BRSwitcherDevice
     Public Sub New()
         MyBase.New()
         Me.Description = "BR Switcher"
-        Me.OutputLineCount = 8
-        AddLines(OutputLineCount, HardwareLineTypeEnum.Output, False, "Output Line")
+        AddLines(8, HardwareLineTypeEnum.Output, False, "Output Line")
     End Sub
 
     Public Sub SetType(type As SwitcherType)

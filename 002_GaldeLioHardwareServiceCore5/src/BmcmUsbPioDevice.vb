@@ -19,10 +19,8 @@ Public Class BmcmUsbPioDevice
     Public Sub New()
         MyBase.New()
         Me.Description = "bmcm USB-PIO Device"
-        Me.InputLineCount = 8
-        Me.OutputLineCount = 8
-        AddLines(InputLineCount, HardwareLineTypeEnum.Input, True, "Input Line")
-        AddLines(OutputLineCount, HardwareLineTypeEnum.Output, False, "Output Line")
+        AddLines(8, HardwareLineTypeEnum.Input, True, "Input Line")
+        AddLines(8, HardwareLineTypeEnum.Output, False, "Output Line")
     End Sub
 
     Public Overrides ReadOnly Property Type As HardwareDeviceTypeEnum

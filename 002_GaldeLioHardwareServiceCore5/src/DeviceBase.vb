@@ -143,9 +143,10 @@ Public MustInherit Class DeviceBase
     End Sub
 
     ''' <summary>
-    ''' Adds count lines of one type, numbered on from the last line.
+    ''' Adds count input or output lines, numbered on from the last line, and counts them.
     ''' </summary>
     Protected Sub AddLines(count As Integer, lineType As HardwareLineTypeEnum, activeLow As Boolean, description As String)
+        If lineType = HardwareLineTypeEnum.Input Then InputLineCount += count Else OutputLineCount += count
         For i As Integer = 1 To count
             Dim index As Integer = Lines.Count + 1
             Lines.Add(New Line With {.LineIndex = index, .LineType = lineType, .ActiveLow = activeLow, .Available = True,

@@ -16,10 +16,8 @@ Public Class RS232Device
     Public Sub New()
         MyBase.New()
         Me.Description = "RS232 Device"
-        Me.InputLineCount = 3
-        Me.OutputLineCount = 2
-        AddLines(InputLineCount, HardwareLineTypeEnum.Input, False, "Input Line")
-        AddLines(OutputLineCount, HardwareLineTypeEnum.Output, False, "Output Line")
+        AddLines(3, HardwareLineTypeEnum.Input, False, "Input Line")
+        AddLines(2, HardwareLineTypeEnum.Output, False, "Output Line")
     End Sub
 
     Public Overrides ReadOnly Property Type As HardwareDeviceTypeEnum

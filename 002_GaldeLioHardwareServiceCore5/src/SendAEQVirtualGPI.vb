@@ -19,8 +19,7 @@ Public Class SendAEQVirtualGPI
     Public Sub New()
         MyBase.New()
         Me.Description = "Send To AEQ Virtual GPI"
-        Me.OutputLineCount = 255
-        AddLines(OutputLineCount, HardwareLineTypeEnum.Output, False, "Output Line")
+        AddLines(255, HardwareLineTypeEnum.Output, False, "Output Line")
     End Sub
 
     Public Overrides ReadOnly Property Type As HardwareDeviceTypeEnum

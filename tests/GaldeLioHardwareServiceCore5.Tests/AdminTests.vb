@@ -9,7 +9,7 @@ Public Class AdminTests
     Public Sub TheStatusNeedsThePassword()
         Using service = New TestService().WithConfig({TestService.Vnd(1)}).Start()
             Dim client = service.Connect(reference:="Studio <A>")
-            client.Channel.SetHardwareLine(client.Handle, 1, 2, HardwareLineStateEnum.Set, TimeSpan.Zero)
+            client.SetLine(1, 2, HardwareLineStateEnum.Set)
 
             Assert.Equal("", service.Server.AdminQueryState("wrong"))
             Dim page As String = service.Server.AdminQueryState(AdminPassword.ToLower())

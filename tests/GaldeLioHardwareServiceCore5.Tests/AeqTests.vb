@@ -15,12 +15,12 @@ Public Class AeqTests
             TextPeer.SendUdp(2001, Datagram(9, 1).Concat({CByte(0)}).ToArray())
             TextPeer.SendUdp(2001, Datagram(200, 5))
             Assert.NotNull(client.NextEvent(2, 200, isOn:=True))
-            Assert.Equal(HardwareLineStateEnum.On, client.Channel.GetLineState(client.Handle, 2, 200))
-            Assert.Equal(HardwareLineStateEnum.Invalid, client.Channel.GetLineState(client.Handle, 2, 9))
+            Assert.Equal(HardwareLineStateEnum.On, client.LineState(2, 200))
+            Assert.Equal(HardwareLineStateEnum.Invalid, client.LineState(2, 9))
 
             TextPeer.SendUdp(2001, Datagram(200, 0))
             Assert.NotNull(client.NextEvent(2, 200, isOn:=False))
-            Assert.Equal(HardwareLineStateEnum.Off, client.Channel.GetLineState(client.Handle, 2, 200))
+            Assert.Equal(HardwareLineStateEnum.Off, client.LineState(2, 200))
         End Using
     End Sub
 
@@ -31,9 +31,9 @@ Public Class AeqTests
             New XElement("address", "127.0.0.1"), New XElement("port", aeqPort)))
         Using aeq = TextPeer.ListenUdp(aeqPort), service = New TestService().WithConfig({sender}).Start()
             Dim client = service.Connect()
-            Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, 3, 17, HardwareLineStateEnum.Set, TimeSpan.Zero))
+            Assert.Equal(HardwareReturnCodeEnum.OK, client.SetLine(3, 17, HardwareLineStateEnum.Set))
             Assert.True(aeq.WaitFor(Encoding.ASCII.GetString(Datagram(17, 1))))
-            Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, 3, 17, HardwareLineStateEnum.Clear, TimeSpan.Zero))
+            Assert.Equal(HardwareReturnCodeEnum.OK, client.SetLine(3, 17, HardwareLineStateEnum.Clear))
             Assert.True(aeq.WaitFor(Encoding.ASCII.GetString(Datagram(17, 0))))
         End Using
     End Sub

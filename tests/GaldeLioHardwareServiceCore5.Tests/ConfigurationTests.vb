@@ -66,7 +66,7 @@ Public Class ConfigurationTests
             Assert.Equal(CStr(vndPort), written.Element("additionalParameters").Element("tcpListenPort").Value)
             Using peer = TextPeer.ConnectTo(vndPort)
                 Dim client = service.Connect()
-                client.Channel.SetHardwareLine(client.Handle, 1, 2, HardwareLineStateEnum.Set, TimeSpan.Zero)
+                client.SetLine(1, 2, HardwareLineStateEnum.Set)
                 Assert.True(peer.WaitFor("HWLINE {2} ON"))
             End Using
         End Using

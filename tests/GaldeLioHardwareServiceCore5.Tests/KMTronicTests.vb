@@ -36,12 +36,12 @@ Public Class KMTronicTests
                 Dim text As String = Nothing
                 Assert.True(received.TryTake(text, TestService.Wait))
                 Assert.Equal("FF0000", text)
-                Assert.True(TestService.WaitUntil(Function() client.Channel.GetLineState(client.Handle, 501, 3) = HardwareLineStateEnum.Set))
+                Assert.True(TestService.WaitUntil(Function() client.LineState(501, 3) = HardwareLineStateEnum.Set))
 
-                Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, 501, 1, HardwareLineStateEnum.Set, TimeSpan.Zero))
+                Assert.Equal(HardwareReturnCodeEnum.OK, client.SetLine(501, 1, HardwareLineStateEnum.Set))
                 Assert.True(received.TryTake(text, TestService.Wait))
                 Assert.Equal("FFE005", text)
-                Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, 501, 3, HardwareLineStateEnum.Clear, TimeSpan.Zero))
+                Assert.Equal(HardwareReturnCodeEnum.OK, client.SetLine(501, 3, HardwareLineStateEnum.Clear))
                 Assert.True(received.TryTake(text, TestService.Wait))
                 Assert.Equal("FFE001", text)
             End Using

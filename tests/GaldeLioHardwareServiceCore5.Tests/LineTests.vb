@@ -20,19 +20,19 @@ Public Class LineTests
         Using service As New TestService, peer = StartWithPeer(service)
             Dim client = service.Connect()
 
-            Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, 1, 7, HardwareLineStateEnum.Set, TimeSpan.Zero))
+            Assert.Equal(HardwareReturnCodeEnum.OK, client.SetLine(1, 7, HardwareLineStateEnum.Set))
             Assert.True(peer.WaitFor("HWLINE {7} ON" & vbCr & vbCr))
-            Assert.Equal(HardwareLineStateEnum.Set, client.Channel.GetLineState(client.Handle, 1, 7))
+            Assert.Equal(HardwareLineStateEnum.Set, client.LineState(1, 7))
 
-            Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, 1, 7, HardwareLineStateEnum.Clear, TimeSpan.Zero))
+            Assert.Equal(HardwareReturnCodeEnum.OK, client.SetLine(1, 7, HardwareLineStateEnum.Clear))
             Assert.True(peer.WaitFor("HWLINE {7} OFF"))
 
             Dim pulse As Stopwatch = Stopwatch.StartNew()
-            Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, 1, 8, HardwareLineStateEnum.Pulse, TimeSpan.FromMilliseconds(400)))
+            Assert.Equal(HardwareReturnCodeEnum.OK, client.SetLine(1, 8, HardwareLineStateEnum.Pulse, 400))
             Assert.True(peer.WaitFor("HWLINE {8} ON"))
             Assert.True(peer.WaitFor("HWLINE {8} OFF"))
             Assert.InRange(pulse.ElapsedMilliseconds, 400, 3000)
-            Assert.Equal(HardwareLineStateEnum.Clear, client.Channel.GetLineState(client.Handle, 1, 8))
+            Assert.Equal(HardwareLineStateEnum.Clear, client.LineState(1, 8))
         End Using
     End Sub
 
@@ -40,9 +40,9 @@ Public Class LineTests
     Public Sub SettingALineThatIsNotThereIsRefused()
         Using service As New TestService, peer = StartWithPeer(service)
             Dim client = service.Connect()
-            Assert.Equal(HardwareReturnCodeEnum.DeviceNotAvailable, client.Channel.SetHardwareLine(client.Handle, 9, 1, HardwareLineStateEnum.Set, TimeSpan.Zero))
-            Assert.Equal(HardwareReturnCodeEnum.DeviceNotAvailable, client.Channel.SetHardwareLine(client.Handle, 2, 1, HardwareLineStateEnum.Set, TimeSpan.Zero))
-            Assert.Equal(HardwareReturnCodeEnum.LineNotAvailable, client.Channel.SetHardwareLine(client.Handle, 1, 101, HardwareLineStateEnum.Set, TimeSpan.Zero))
+            Assert.Equal(HardwareReturnCodeEnum.DeviceNotAvailable, client.SetLine(9, 1, HardwareLineStateEnum.Set))
+            Assert.Equal(HardwareReturnCodeEnum.DeviceNotAvailable, client.SetLine(2, 1, HardwareLineStateEnum.Set))
+            Assert.Equal(HardwareReturnCodeEnum.LineNotAvailable, client.SetLine(1, 101, HardwareLineStateEnum.Set))
             Assert.Equal(HardwareReturnCodeEnum.NotRegistered, client.Channel.SetHardwareLine(client.Handle + 1UI, 1, 1, HardwareLineStateEnum.Set, TimeSpan.Zero))
         End Using
     End Sub
@@ -51,16 +51,16 @@ Public Class LineTests
     Public Sub LineStatesAreRead()
         Using service As New TestService, peer = StartWithPeer(service)
             Dim client = service.Connect()
-            client.Channel.SetHardwareLine(client.Handle, 1, 3, HardwareLineStateEnum.Set, TimeSpan.Zero)
-            client.Channel.SetHardwareLine(client.Handle, 1, 4, HardwareLineStateEnum.Set, TimeSpan.Zero)
-            client.Channel.SetHardwareLine(client.Handle, 1, 4, HardwareLineStateEnum.Clear, TimeSpan.Zero)
+            client.SetLine(1, 3, HardwareLineStateEnum.Set)
+            client.SetLine(1, 4, HardwareLineStateEnum.Set)
+            client.SetLine(1, 4, HardwareLineStateEnum.Clear)
 
-            Assert.Equal(HardwareLineStateEnum.Set, client.Channel.GetLineState(client.Handle, 1, 3))
+            Assert.Equal(HardwareLineStateEnum.Set, client.LineState(1, 3))
             Assert.True(service.Server.GetLineIsOn(client.Handle, 1, 3))
             Assert.Equal({"1/3/Set", "1/4/Clear"}, client.Channel.GetAllLineStates("").Select(Function(s) $"{s.ServiceDeviceIndex}/{s.LineIndex}/{s.LineState}"))
             ' An unknown client, device or line reads as Clear.
             Assert.Equal(HardwareLineStateEnum.Clear, client.Channel.GetLineState(client.Handle + 1UI, 1, 3))
-            Assert.Equal(HardwareLineStateEnum.Clear, client.Channel.GetLineState(client.Handle, 9, 3))
+            Assert.Equal(HardwareLineStateEnum.Clear, client.LineState(9, 3))
         End Using
     End Sub
 
@@ -78,14 +78,14 @@ Public Class LineTests
             Assert.Equal(HardwareReturnCodeEnum.NotAnOutputLine, client.Channel.RegisterHeartbeatLine(client.Handle, 1, 5))
 
             Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.RegisterHeartbeatLine(client.Handle, 500, 2))
-            Assert.Equal(HardwareLineStateEnum.Flash, client.Channel.GetLineState(client.Handle, 500, 2))
+            Assert.Equal(HardwareLineStateEnum.Flash, client.LineState(500, 2))
             Assert.True(board.WaitFor("FFE002"))
             Assert.True(board.WaitFor("FFE000"))
             Assert.True(board.WaitFor("FFE002"))
 
             Assert.Equal(HardwareReturnCodeEnum.HeartbeatLineNotRegistered, client.Channel.UnregisterHeartbeatLine(client.Handle, 500, 3))
             Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.UnregisterHeartbeatLine(client.Handle, 500, 2))
-            Assert.Equal(HardwareLineStateEnum.Clear, client.Channel.GetLineState(client.Handle, 500, 2))
+            Assert.Equal(HardwareLineStateEnum.Clear, client.LineState(500, 2))
             Assert.True(board.WaitFor("FFE000"))
         End Using
     End Sub
@@ -98,7 +98,7 @@ Public Class LineTests
             Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.RegisterHeartbeatLine(client.Handle, 700, 1))
 
             Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.UnRegister(client.Handle))
-            Assert.Equal(HardwareLineStateEnum.Clear, other.Channel.GetLineState(other.Handle, 700, 1))
+            Assert.Equal(HardwareLineStateEnum.Clear, other.LineState(700, 1))
         End Using
     End Sub
 

@@ -36,10 +36,10 @@ Public Class PatchBayTests
               peer2 = TextPeer.ConnectTo(port2)
             Dim client = service.Connect()
             Dim pulse As Stopwatch = Stopwatch.StartNew()
-            client.Channel.SetHardwareLine(client.Handle, 1, 8, HardwareLineStateEnum.Pulse, TimeSpan.FromMilliseconds(600))
+            client.SetLine(1, 8, HardwareLineStateEnum.Pulse, 600)
             Assert.True(peer2.WaitFor("HWLINE {9} ON"))
             Thread.Sleep(200)
-            client.Channel.SetHardwareLine(client.Handle, 1, 8, HardwareLineStateEnum.Pulse, TimeSpan.FromMilliseconds(1200))
+            client.SetLine(1, 8, HardwareLineStateEnum.Pulse, 1200)
 
             Assert.True(peer2.WaitFor("HWLINE {9} OFF"))
             Assert.InRange(pulse.ElapsedMilliseconds, 1300, 4000)

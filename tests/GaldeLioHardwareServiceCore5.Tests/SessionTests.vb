@@ -18,7 +18,7 @@ Public Class SessionTests
             Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.UnRegister(client.Handle))
 
             Assert.Equal(HardwareReturnCodeEnum.NotRegistered, client.Channel.UnRegister(client.Handle))
-            Assert.Equal(HardwareReturnCodeEnum.NotRegistered, client.Channel.SetHardwareLine(client.Handle, 1, 1, HardwareLineStateEnum.Set, TimeSpan.Zero))
+            Assert.Equal(HardwareReturnCodeEnum.NotRegistered, client.SetLine(1, 1, HardwareLineStateEnum.Set))
         End Using
     End Sub
 

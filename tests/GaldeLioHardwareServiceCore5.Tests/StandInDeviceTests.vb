@@ -18,11 +18,11 @@ Public Class StandInDeviceTests
             config.Devices.ForEach(Sub(d) d.Availability = If(d.DeviceReference = reference, AvailabilityEnum.Enabled, AvailabilityEnum.Disabled))
             Assert.Equal(HardwareReturnCodeEnum.OK, service.Server.SetHardwareConfig(config))
             Dim client = service.Connect()
-            Assert.True(TestService.WaitUntil(Function() client.Channel.GetLineState(client.Handle, reference, 2) = HardwareLineStateEnum.Clear))
+            Assert.True(TestService.WaitUntil(Function() client.LineState(reference, 2) = HardwareLineStateEnum.Clear))
 
-            Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, reference, 10, HardwareLineStateEnum.Set, TimeSpan.Zero))
+            Assert.Equal(HardwareReturnCodeEnum.OK, client.SetLine(reference, 10, HardwareLineStateEnum.Set))
             Assert.NotNull(client.NextEvent(reference, 2, isOn:=True))
-            Assert.Equal(HardwareLineStateEnum.Clear, client.Channel.GetLineState(client.Handle, reference, 1))
+            Assert.Equal(HardwareLineStateEnum.Clear, client.LineState(reference, 1))
         End Using
     End Sub
 
@@ -34,11 +34,11 @@ Public Class StandInDeviceTests
             Assert.Equal(HardwareReturnCodeEnum.OK, service.Server.SetHardwareConfig(config))
             Dim client = service.Connect()
 
-            Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, 700, 3, HardwareLineStateEnum.Set, TimeSpan.Zero))
+            Assert.Equal(HardwareReturnCodeEnum.OK, client.SetLine(700, 3, HardwareLineStateEnum.Set))
             Assert.True(TestService.WaitUntil(Function() BRSwitcher.SwitcherApi.Device.Outputs = 4))
 
             ' The stand-in joystick is at rest: every button, hat and axis line reads Clear.
-            Assert.True(TestService.WaitUntil(Function() Enumerable.Range(1, 22).All(Function(i) client.Channel.GetLineState(client.Handle, 100, i) = HardwareLineStateEnum.Clear)))
+            Assert.True(TestService.WaitUntil(Function() Enumerable.Range(1, 22).All(Function(i) client.LineState(100, i) = HardwareLineStateEnum.Clear)))
         End Using
     End Sub
 
@@ -52,8 +52,8 @@ Public Class StandInDeviceTests
             Dim client = service.Connect()
             Dim device = DirectCast(client.Channel.QueryHardware().Devices.Single(Function(d) d.DeviceReference = 401), RS232Device)
             Assert.Equal("/dev/no-such-port", device.PortName)
-            Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, 401, 4, HardwareLineStateEnum.Set, TimeSpan.Zero))
-            Assert.Equal(HardwareLineStateEnum.Invalid, client.Channel.GetLineState(client.Handle, 401, 1))
+            Assert.Equal(HardwareReturnCodeEnum.OK, client.SetLine(401, 4, HardwareLineStateEnum.Set))
+            Assert.Equal(HardwareLineStateEnum.Invalid, client.LineState(401, 1))
         End Using
     End Sub
 

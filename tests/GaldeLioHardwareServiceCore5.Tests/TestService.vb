@@ -156,6 +156,14 @@ Friend NotInheritable Class TestClient
         Return Channel.Register(key, reference, Handle, IdKey)
     End Function
 
+    Public Function SetLine(device As Integer, line As Integer, state As HardwareLineStateEnum, Optional pulseMs As Integer = 0) As HardwareReturnCodeEnum
+        Return Channel.SetHardwareLine(Handle, device, line, state, TimeSpan.FromMilliseconds(pulseMs))
+    End Function
+
+    Public Function LineState(device As Integer, line As Integer) As HardwareLineStateEnum
+        Return Channel.GetLineState(Handle, device, line)
+    End Function
+
     ''' <summary>
     ''' The next event for the line, skipping others; Nothing when none comes in time.
     ''' </summary>

@@ -9,15 +9,15 @@ Public Class VirtualNetworkDeviceTests
         Using service = New TestService().WithConfig({TestService.Vnd(1, tcpListenPort:=vndPort)}).Start(), peer = TextPeer.ConnectTo(vndPort)
             Dim client = service.Connect()
             peer.Send("HWLINE {12} ON" & vbLf & "HWLINE {13} ON" & vbCrLf)
-            Assert.True(TestService.WaitUntil(Function() client.Channel.GetLineState(client.Handle, 1, 13) = HardwareLineStateEnum.Set))
-            Assert.Equal(HardwareLineStateEnum.Set, client.Channel.GetLineState(client.Handle, 1, 12))
+            Assert.True(TestService.WaitUntil(Function() client.LineState(1, 13) = HardwareLineStateEnum.Set))
+            Assert.Equal(HardwareLineStateEnum.Set, client.LineState(1, 12))
 
             peer.Send("hw?" & vbCr)
             Assert.True(peer.WaitFor("HWLINE {11} OFF" & vbCr & "HWLINE {12} ON" & vbCr & "HWLINE {13} ON" & vbCr))
             Assert.True(peer.WaitFor("HWLINE {100} OFF" & vbCr & vbCr))
 
             peer.Send("HWLINE {13} OFF" & vbCr)
-            Assert.True(TestService.WaitUntil(Function() client.Channel.GetLineState(client.Handle, 1, 13) = HardwareLineStateEnum.Clear))
+            Assert.True(TestService.WaitUntil(Function() client.LineState(1, 13) = HardwareLineStateEnum.Clear))
         End Using
     End Sub
 
@@ -28,7 +28,7 @@ Public Class VirtualNetworkDeviceTests
             Dim client = service.Connect()
             Assert.True(TestService.WaitUntil(Function()
                                                   TextPeer.SendUdp(vndPort, Encoding.ASCII.GetBytes("HWLINE {21} ON"))
-                                                  Return client.Channel.GetLineState(client.Handle, 1, 21) = HardwareLineStateEnum.Set
+                                                  Return client.LineState(1, 21) = HardwareLineStateEnum.Set
                                               End Function))
         End Using
     End Sub
@@ -41,11 +41,11 @@ Public Class VirtualNetworkDeviceTests
             Dim peerPort As Integer = DirectCast(listener.LocalEndpoint, IPEndPoint).Port
             Using service = New TestService().WithConfig({TestService.Vnd(1, tcpConnectPort:=peerPort)}).Start(), peer = TextPeer.Accept(listener)
                 Dim client = service.Connect()
-                Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, 1, 31, HardwareLineStateEnum.Set, TimeSpan.Zero))
+                Assert.Equal(HardwareReturnCodeEnum.OK, client.SetLine(1, 31, HardwareLineStateEnum.Set))
                 Assert.True(peer.WaitFor("HWLINE {31} ON" & vbCr))
 
                 peer.Send("HWLINE {32} ON" & vbCr)
-                Assert.True(TestService.WaitUntil(Function() client.Channel.GetLineState(client.Handle, 1, 32) = HardwareLineStateEnum.Set))
+                Assert.True(TestService.WaitUntil(Function() client.LineState(1, 32) = HardwareLineStateEnum.Set))
             End Using
         Finally
             listener.Stop()
@@ -57,7 +57,7 @@ Public Class VirtualNetworkDeviceTests
         Dim peerPort As Integer = TestService.FreePort(SocketType.Dgram)
         Using peer = TextPeer.ListenUdp(peerPort), service = New TestService().WithConfig({TestService.Vnd(1, udpSendPort:=peerPort)}).Start()
             Dim client = service.Connect()
-            Assert.Equal(HardwareReturnCodeEnum.OK, client.Channel.SetHardwareLine(client.Handle, 1, 41, HardwareLineStateEnum.Set, TimeSpan.Zero))
+            Assert.Equal(HardwareReturnCodeEnum.OK, client.SetLine(1, 41, HardwareLineStateEnum.Set))
             Assert.True(peer.WaitFor("HWLINE {41} ON" & vbCr))
         End Using
     End Sub

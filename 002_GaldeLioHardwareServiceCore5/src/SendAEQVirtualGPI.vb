@@ -74,7 +74,9 @@ Public Class SendAEQVirtualGPI
     Public Overrides Function SetAdditionalParametersXml(node As XElement) As Boolean
         If node Is Nothing Then Return False
         Address = If(node.Element("address")?.Value, "")
-        Return Integer.TryParse(node.Element("port")?.Value, Port)
+        Dim portNumber As Integer
+        If Integer.TryParse(node.Element("port")?.Value, portNumber) Then Port = portNumber
+        Return True
     End Function
 
 End Class

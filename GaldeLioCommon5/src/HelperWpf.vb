@@ -17,4 +17,12 @@ Public Module HelperWpf
         window.Top = topLeft.Y + (element.ActualHeight - window.Height) / 2
     End Sub
 
+    ''' <summary>
+    ''' The application's open window of type T whose Tag is key (any of them for an empty key),
+    ''' or Nothing.
+    ''' </summary>
+    Public Function GetExistingWindow(Of T As Window)(key As String) As T
+        Return Application.Current.Windows.OfType(Of T)().FirstOrDefault(Function(w) key = "" OrElse key.Equals(w.Tag))
+    End Function
+
 End Module

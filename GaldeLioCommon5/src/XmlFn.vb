@@ -48,4 +48,29 @@ Public Module XmlFn
         End Select
     End Function
 
+    ''' <summary>
+    ''' The text of the element the XPath finds from the document's root, as T (an enum by its
+    ''' name); defaultValue when there is none or it does not convert.
+    ''' </summary>
+    Public Function ReadSettingFromXml(Of T)(doc As XDocument, xpath As String, defaultValue As T) As T
+        If doc?.Root Is Nothing Then Return defaultValue
+        Dim element As XElement = System.Xml.XPath.Extensions.XPathSelectElement(doc.Root, xpath)
+        If element Is Nothing Then Return defaultValue
+        Try
+            If GetType(T).IsEnum Then Return CType([Enum].Parse(GetType(T), element.Value, True), T)
+            Return CType(FromXmlText(element.Value, GetType(T)), T)
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is ArgumentException
+            Return defaultValue
+        End Try
+    End Function
+
+    Public Function GetOrCreateElement(parent As XElement, name As XName) As XElement
+        Dim element As XElement = parent.Element(name)
+        If element Is Nothing Then
+            element = New XElement(name)
+            parent.Add(element)
+        End If
+        Return element
+    End Function
+
 End Module

@@ -53,12 +53,41 @@ Public Module ___BRDebug
     ''' Writes the error to the log whatever the debug level; unless silentMode is set it is
     ''' also written to the standard error stream for the user.
     ''' </summary>
-    Public Sub ReportError(action As String, ex As Exception, Optional silentMode As Boolean = False)
+    Public Function ReportError(action As String, ex As Exception, Optional silentMode As Boolean = False) As String
         Dim text As String = $"Error {action}: {ex?.Message}"
         WriteLine(text & If(ex Is Nothing, "", vbCrLf & ex.ToString()))
         If Not silentMode Then
             Console.Error.WriteLine(text)
         End If
+        Return text
+    End Function
+
+    ''' <summary>
+    ''' Sets DebugMode from the command line: /Debug gives Normal, /Debug=Maximum (or another
+    ''' DebugMode name) that mode; without the switch the log stays as it is.
+    ''' </summary>
+    Public Sub InitDebug(dialogueName As String, args As List(Of String))
+        Dim mode As DebugMode
+        For Each arg In args
+            If arg.Equals("/Debug", StringComparison.OrdinalIgnoreCase) Then
+                DebugMode = DebugMode.Normal
+            ElseIf arg.StartsWith("/Debug=", StringComparison.OrdinalIgnoreCase) AndAlso [Enum].TryParse(arg.Substring(7), True, mode) Then
+                DebugMode = mode
+            End If
+        Next
+        Append($"{dialogueName} debug log started ({DebugMode})", DebugMode.Normal)
+    End Sub
+
+    Public Sub EnterMethod(Optional mode As DebugMode = DebugMode.Normal, <CallerMemberName> Optional memberName As String = "")
+        Append($"> {memberName}", mode, DebugIndent.Indent)
+    End Sub
+
+    Public Sub ExitMethod(Optional message As String = "", <CallerMemberName> Optional memberName As String = "")
+        Append($"< {memberName} {message}", DebugMode.Normal, DebugIndent.Outdent)
+    End Sub
+
+    Public Sub ExitMethod(mode As DebugMode)
+        Append("<", mode, DebugIndent.Outdent)
     End Sub
 
 End Module

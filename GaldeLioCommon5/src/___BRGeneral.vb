@@ -1,0 +1,49 @@
+Imports System.Threading
+Imports System.Windows
+
+''' <summary>
+''' General application helpers: the application's title, the runtime check and the
+''' single-instance check.
+''' </summary>
+Public Module ___BRGeneral
+
+    Private _InstanceMutex As Mutex
+
+    ''' <summary>
+    ''' The title of the running program (its AssemblyTitle, else its name).
+    ''' </summary>
+    Public Function GetApplicationTitle() As String
+        Dim assembly = If(Reflection.Assembly.GetEntryAssembly(), Reflection.Assembly.GetExecutingAssembly())
+        Dim info As New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(assembly)
+        Return If(String.IsNullOrEmpty(info.Title), info.AssemblyName, info.Title)
+    End Function
+
+    ''' <summary>
+    ''' True when the Visual C++ 2015 runtime that the named native library needs is installed;
+    ''' otherwise the user is told to install it (unless there is no Windows registry to ask, as
+    ''' on other systems, where the check passes) and False is returned.
+    ''' </summary>
+    Public Function CheckAndPromptForVS2015Runtimes(dllName As String) As Boolean
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Return True
+        Dim key = $"HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\VisualStudio\14.0\VC\Runtimes\{If(Environment.Is64BitProcess, "x64", "x86")}"
+        If CInt(If(Microsoft.Win32.Registry.GetValue(key, "Installed", 0), 0)) = 1 Then Return True
+        MessageBox.Show($"{dllName} needs the Microsoft Visual C++ 2015 runtime, which is not installed. Please install it and start {GetApplicationTitle()} again.",
+                        GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Error)
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' True when another copy of this program is running on this computer (it then says so,
+    ''' unless silent). The first copy holds a named mutex until it ends.
+    ''' </summary>
+    Public Function IsApplicationAlreadyRunning(silent As Boolean) As Boolean
+        Dim createdNew As Boolean
+        _InstanceMutex = New Mutex(True, "Global\" & GetApplicationTitle().Replace("\", "_"), createdNew)
+        If createdNew Then Return False
+        If Not silent Then
+            MessageBox.Show($"{GetApplicationTitle()} is already running.", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Information)
+        End If
+        Return True
+    End Function
+
+End Module

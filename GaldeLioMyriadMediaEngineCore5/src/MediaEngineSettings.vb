@@ -1,0 +1,71 @@
+Imports System.IO
+Imports System.Xml.Linq
+
+''' <summary>
+''' A profile's media engine settings, kept in MediaEngineSettings{suffix}.xml in the profile's
+''' local files folder: how many players, and each player's output device and SMX channel pair.
+''' </summary>
+<DataContract>
+Public Class MediaEngineSettings
+
+    Public Enum LoadProfileAppTypeEnum
+        EngineHost = 0
+    End Enum
+
+    ''' <summary>
+    ''' One player's output: the render device's name (empty for the default device) and the
+    ''' channel pair (0 for channels 1-2).
+    ''' </summary>
+    <DataContract>
+    Public Class PlayerOutput
+        <DataMember> Public Property DeviceName As String = ""
+        <DataMember> Public Property ChannelPair As Integer
+    End Class
+
+    Public Const DefaultNumberPlayers As Integer = 4
+
+    <DataMember> Public Property ProfileName As String = ""
+
+    <DataMember> Public Property NumberPlayers As Integer = DefaultNumberPlayers
+
+    ''' <summary>
+    ''' Where players in preview mode play (empty for the default device).
+    ''' </summary>
+    <DataMember> Public Property PreviewDeviceName As String = ""
+
+    <DataMember> Public Property Players As New List(Of PlayerOutput)
+
+    Private _SettingsFilename As String = ""
+
+    ''' <summary>
+    ''' Reads the profile's file; a missing file gives the defaults (4 players on the default
+    ''' device's channels 1-2). Players is made as long as NumberPlayers.
+    ''' </summary>
+    Public Sub LoadProfile(profileName As String, settingsSuffix As String)
+        Me.ProfileName = profileName
+        _SettingsFilename = Path.Combine(MediaEngCoreShared.GetMyriadLocalFilesDirectory(profileName), $"MediaEngineSettings{settingsSuffix}.xml")
+        Players.Clear()
+        If File.Exists(_SettingsFilename) Then
+            Dim root = XDocument.Load(_SettingsFilename).Root
+            NumberPlayers = XmlFn.ReadXmlValue(root, "numberPlayers", DefaultNumberPlayers)
+            PreviewDeviceName = XmlFn.ReadXmlValue(root, "previewDevice", "")
+            For Each element In root.Elements("player")
+                Players.Add(New PlayerOutput With {.DeviceName = XmlFn.ReadXmlValue(element, "device", ""), .ChannelPair = XmlFn.ReadXmlValue(element, "channelPair", 0)})
+            Next
+        End If
+        Do While Players.Count < NumberPlayers
+            Players.Add(New PlayerOutput)
+        Loop
+    End Sub
+
+    Public Sub SaveProfile()
+        Dim root As New XElement("mediaEngineSettings",
+                                 XmlFn.ToXElement(NumberPlayers, "numberPlayers"),
+                                 XmlFn.ToXElement(PreviewDeviceName, "previewDevice"))
+        For Each player In Players.Take(NumberPlayers)
+            root.Add(New XElement("player", XmlFn.ToXElement(player.DeviceName, "device"), XmlFn.ToXElement(player.ChannelPair, "channelPair")))
+        Next
+        root.Save(_SettingsFilename)
+    End Sub
+
+End Class

@@ -35,7 +35,7 @@ Public Class MediaEngineServerHost
     Public Event LogHistoryItemEvent(item As AppLogItemStruct)
 
     Private Sub TriggerHistoryItemEvent(ByVal details As String, ByVal requiredLoggingLevel As LoggingLevelEnum)
-        If HostAppSettings.LoggingLevel >= requiredLoggingLevel Then
+        If My.Application.EngineHostSettings.LoggingLevel >= requiredLoggingLevel Then
             RaiseEvent LogHistoryItemEvent(New AppLogItemStruct(AppLogItemStruct.SourceTypeEnum.ApplicationLog, details))
         End If
     End Sub

@@ -144,7 +144,7 @@ Public Class MediaPlayerRemoteHost
 
         Catch comex As CommunicationException
             TriggerHistoryItemEvent($"Failed to listen due to a communication problem '{comex.Message}'", MediaEngCoreShared.LoggingLevelEnum.SeriousError)
-            ___BRDebug.ReportError("opening the Service Host for the Media Engine Player Host (communications problem)", comex.Message, silentMode)
+            ___BRDebug.ReportError("opening the Service Host for the Media Engine Player Host (communications problem)", comex, silentMode)
             ___BRDebug.ExitMethod2(DebugMode.Normal, "failed to open the Service Host (Comms exception)")
             Return False
         Catch ex As Exception
@@ -300,7 +300,7 @@ Public Class MediaPlayerRemoteHost
 
             Dim client As PlayerSubscriber = playerSubscriber
 
-            If playerEventArgs.Action = MediaPlayerState.ActionEnum.PositionChange Then
+            If playerEventArgs.Action = MediaPlayerState.PlayerEventArgs.ActionEnum.PositionChange Then
                 client.NextPositionUpdateDueUtc = Nothing
             End If
 

@@ -20,6 +20,14 @@ Partial Public Class MediaEngCoreShared
     Public Shared ReadOnly Property AppLog As New AppLog
 
     ''' <summary>
+    ''' Sets the media engine library's debug log level; prefix names the caller in the log.
+    ''' </summary>
+    Public Shared Sub SetDebugMode(prefix As String, mode As DebugMode)
+        ___BRDebug.DebugMode = mode
+        ___BRDebug.Append($"{prefix}MediaEngineCore5 debug mode {mode}", DebugMode.Normal)
+    End Sub
+
+    ''' <summary>
     ''' The folder of the profile's local files (ProgramData\GaldeLio\Profiles\{profile}), made
     ''' when missing.
     ''' </summary>

@@ -81,7 +81,7 @@ Public Class ServiceSubscriberBase
     Private Sub CallbackChannelClosed(sender As Object, e As EventArgs)
         RemoveHandler _CallbackIComm.Closed, AddressOf CallbackChannelClosed
         RemoveHandler _CallbackIComm.Faulted, AddressOf CallbackChannelClosed
-        RaiseEvent CallbackClosedEvent(sender, e)
+        RaiseEvent CallbackClosedEvent(_SubscriberCallback, e)
     End Sub
 
 End Class

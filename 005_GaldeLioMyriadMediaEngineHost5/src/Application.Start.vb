@@ -10,8 +10,7 @@ Partial Public Class Application
     Private Function StartEngineHostApplication() As Boolean
         ___BRDebug.EnterMethod2(DebugMode.Normal, "")
 
-        Dim optionIndex = Environment.CommandLine.IndexOf("/Profile=", StringComparison.InvariantCultureIgnoreCase)
-        Dim profileName = If(optionIndex < 0, "", Environment.CommandLine.ParseLine(optionIndex + "/Profile=".Length, " ", 0))
+        Dim profileName = ModGeneral.GetStringSection2(Environment.CommandLine, "/Profile")
         If profileName = "" Then profileName = "Profile1"
 
         Splash.SetCurrentAction($"Loading profile {profileName}")

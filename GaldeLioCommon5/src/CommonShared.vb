@@ -1,14 +1,20 @@
 ''' <summary>
-''' Settings the Common5 library shares with the applications that use it.
+''' Settings shared by the whole GaldeLio.Common5 library.
 ''' </summary>
-Public Class CommonShared
+Public NotInheritable Class CommonShared
 
     ''' <summary>
-    ''' Sets the library's debug log level; prefix names the caller in the log.
+    ''' The debug mode at which this library writes to the application's debug log; Off keeps it
+    ''' out of the log.
     ''' </summary>
-    Public Shared Sub SetDebugMode(prefix As String, mode As DebugMode)
-        ___BRDebug.DebugMode = mode
-        ___BRDebug.Append($"{prefix}Common5 debug mode {mode}", DebugMode.Normal)
+    Public Shared Property DebugMode As DebugMode = DebugMode.Off
+
+    ''' <summary>
+    ''' The library writes to the application's debug log (___BRDebug.InitDebug), so it has no
+    ''' file of its own for customFilePart to name.
+    ''' </summary>
+    Public Shared Sub SetDebugMode(customFilePart As String, mode As DebugMode)
+        DebugMode = mode
     End Sub
 
 End Class

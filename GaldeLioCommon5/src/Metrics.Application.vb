@@ -11,7 +11,9 @@ Partial Public Class Metrics
     End Enum
 
     Private ReadOnly _Started As Date = Now
-    Private _ApplicationName As String = ""
+
+    Public Sub New()
+    End Sub
 
     ''' <summary>
     ''' Watches the application; with trackUnhandledExceptions its unhandled exceptions are
@@ -22,12 +24,6 @@ Partial Public Class Metrics
             AddHandler application.DispatcherUnhandledException, Sub(s, e) RecordEvent("UnhandledException", e.Exception.Message)
         End If
     End Sub
-
-    Public Function InitialiseApplicationAsync(appKey As String, appId As String, applicationName As String, Optional enableCrashReports As Boolean = False) As Task
-        _ApplicationName = applicationName
-        RecordEvent("ApplicationStarted", applicationName)
-        Return Task.CompletedTask
-    End Function
 
     ''' <summary>
     ''' Crash reports stay on this computer: there is nothing to send.

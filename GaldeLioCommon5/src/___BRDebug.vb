@@ -62,28 +62,38 @@ Public Module ___BRDebug
         Return text
     End Function
 
-    ''' <summary>
-    ''' Sets DebugMode from the command line: /Debug gives Normal, /Debug=Maximum (or another
-    ''' DebugMode name) that mode; without the switch the log stays as it is.
-    ''' </summary>
-    Public Sub InitDebug(dialogueName As String, args As List(Of String))
-        Dim mode As DebugMode
-        For Each arg In args
-            If arg.Equals("/Debug", StringComparison.OrdinalIgnoreCase) Then
-                DebugMode = DebugMode.Normal
-            ElseIf arg.StartsWith("/Debug=", StringComparison.OrdinalIgnoreCase) AndAlso [Enum].TryParse(arg.Substring(7), True, mode) Then
-                DebugMode = mode
-            End If
-        Next
-        Append($"{dialogueName} debug log started ({DebugMode})", DebugMode.Normal)
-    End Sub
-
-    Public Sub EnterMethod(Optional mode As DebugMode = DebugMode.Normal, <CallerMemberName> Optional memberName As String = "")
-        Append($"> {memberName}", mode, DebugIndent.Indent)
+    Public Sub EnterMethod(Optional message As String = "", <CallerMemberName> Optional memberName As String = "")
+        EnterMethod2(DebugMode.Normal, message, memberName)
     End Sub
 
     Public Sub ExitMethod(Optional message As String = "", <CallerMemberName> Optional memberName As String = "")
-        Append($"< {memberName} {message}", DebugMode.Normal, DebugIndent.Outdent)
+        ExitMethod2(DebugMode.Normal, message, memberName)
+    End Sub
+
+    ''' <summary>
+    ''' Sets up the application's debug log. Without a mode, "/debug" among args (as
+    ''' Environment.GetCommandLineArgs gives them) turns it on at Normal, "/debug=Maximum" at that
+    ''' mode. When on, it is written to "&lt;program&gt;&lt;customFilePart&gt;.log" in the
+    ''' temporary folder.
+    ''' </summary>
+    Public Sub InitDebug(customFilePart As String, args As List(Of String), Optional mode As DebugMode = DebugMode.Off)
+        If mode = DebugMode.Off Then
+            Dim arg As String = args?.FirstOrDefault(Function(a) a.StartsWith("/debug", StringComparison.OrdinalIgnoreCase))
+            If arg IsNot Nothing AndAlso Not [Enum].TryParse(arg.Substring(6).TrimStart("="c), True, mode) Then mode = DebugMode.Normal
+        End If
+        DebugMode = mode
+        If mode = DebugMode.Off Then Exit Sub
+        Dim program As String = IO.Path.GetFileNameWithoutExtension(If(args?.FirstOrDefault(), "debug"))
+        Trace.Listeners.Add(New TextWriterTraceListener(IO.Path.Combine(IO.Path.GetTempPath(), $"{program}{customFilePart}.log")))
+        Trace.AutoFlush = True
+    End Sub
+
+    Public Sub InitDebug(args As List(Of String))
+        InitDebug("", args)
+    End Sub
+
+    Public Sub EnterMethod(mode As DebugMode, Optional message As String = "", <CallerMemberName> Optional memberName As String = "")
+        EnterMethod2(mode, message, memberName)
     End Sub
 
     Public Sub ExitMethod(mode As DebugMode)

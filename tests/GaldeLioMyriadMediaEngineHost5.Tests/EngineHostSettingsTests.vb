@@ -3,7 +3,7 @@ Imports System.IO
 Public Class EngineHostSettingsTests
     Implements IDisposable
 
-    Private ReadOnly _ProfileName As String = "EngineHostTest-" & Guid.NewGuid().ToString("N")
+    Private ReadOnly _ProfileName As String = NewProfile(Nothing)
     Private ReadOnly _SettingsFile As String = Path.Combine(MediaEngCoreShared.GetMyriadLocalFilesDirectory(_ProfileName), "MediaEngineHostSettings.xml")
 
     Public Sub Dispose() Implements IDisposable.Dispose

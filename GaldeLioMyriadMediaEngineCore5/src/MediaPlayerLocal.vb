@@ -488,8 +488,8 @@ Public Class MediaPlayerLocal
 
     Public Sub Dispose() Implements IDisposable.Dispose
         SyncLock _Lock
-            _PositionTimer.Dispose()
             If State.Status <> MediaPlayerState.StatusEnum.Idle Then CloseEntries(PlayerEventArgs.ActionSourceEnum.ApplicationCode)
+            _PositionTimer.Dispose()
             _Smx.Dispose()
         End SyncLock
     End Sub

@@ -62,14 +62,6 @@ Public Module ___BRDebug
         Return text
     End Function
 
-    Public Sub EnterMethod(Optional message As String = "", <CallerMemberName> Optional memberName As String = "")
-        EnterMethod2(DebugMode.Normal, message, memberName)
-    End Sub
-
-    Public Sub ExitMethod(Optional message As String = "", <CallerMemberName> Optional memberName As String = "")
-        ExitMethod2(DebugMode.Normal, message, memberName)
-    End Sub
-
     ''' <summary>
     ''' Sets up the application's debug log. Without a mode, "/debug" among args (as
     ''' Environment.GetCommandLineArgs gives them) turns it on at Normal, "/debug=Maximum" at that
@@ -90,22 +82,6 @@ Public Module ___BRDebug
 
     Public Sub InitDebug(args As List(Of String))
         InitDebug("", args)
-    End Sub
-
-    Public Sub EnterMethod(mode As DebugMode, Optional message As String = "", <CallerMemberName> Optional memberName As String = "")
-        EnterMethod2(mode, message, memberName)
-    End Sub
-
-    Public Sub ExitMethod(mode As DebugMode)
-        Append("<", mode, DebugIndent.Outdent)
-    End Sub
-
-    ''' <summary>
-    ''' Starts the log: sets the debug level and writes the application name and its command line.
-    ''' </summary>
-    Public Sub InitDebug(appName As String, args As List(Of String), mode As DebugMode)
-        DebugMode = mode
-        Append($"{appName} {String.Join(" ", args)}".Trim(), mode)
     End Sub
 
     Public Sub EnterMethod(Optional message As String = "", <CallerMemberName> Optional memberName As String = "",

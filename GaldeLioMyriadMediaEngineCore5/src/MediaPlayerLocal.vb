@@ -118,15 +118,15 @@ Public Class MediaPlayerLocal
     End Function
 
     Public Function PlayItem(newMediaItem As MediaItem, params As ItemParams) As Boolean
-        Return CueItem(newMediaItem, params) AndAlso Play(params?.ActionSource)
+        Return CueItem(newMediaItem, params) AndAlso Play(SourceOf(params))
     End Function
 
     Public Function PlayItemSegment(newMediaItem As MediaItem, segment As MediaTiming, segmentType As MediaPlayerState.SegmentTypeEnum, params As ItemParams) As Boolean
-        Return CueItemSegment(newMediaItem, segment, segmentType, params) AndAlso Play(params?.ActionSource)
+        Return CueItemSegment(newMediaItem, segment, segmentType, params) AndAlso Play(SourceOf(params))
     End Function
 
     Public Function SeekItem(newMediaItem As MediaItem, newPosition As TimeSpan, params As ItemParams) As Boolean
-        Return CueItem(newMediaItem, params) AndAlso SeekActualPosition(newPosition, params?.ActionSource)
+        Return CueItem(newMediaItem, params) AndAlso SeekActualPosition(newPosition, SourceOf(params))
     End Function
 
     ''' <summary>
@@ -150,7 +150,7 @@ Public Class MediaPlayerLocal
 
     Private Function CueEntries(list As MediaList, mediaItem As MediaItem, segment As MediaTiming, segmentType As MediaPlayerState.SegmentTypeEnum, params As ItemParams) As Boolean
         SyncLock _Lock
-            If State.Status <> MediaPlayerState.StatusEnum.Idle Then CloseEntries(If(params?.ActionSource, PlayerEventArgs.ActionSourceEnum.Unknown))
+            If State.Status <> MediaPlayerState.StatusEnum.Idle Then CloseEntries(SourceOf(params))
             _List = list
             _Segment = segment
             State.MediaItem = mediaItem
@@ -163,9 +163,13 @@ Public Class MediaPlayerLocal
             CurrentVolume = DefaultVolume
             RaiseMediaItemChanged(mediaItem)
             RaiseEvent ItemCuedEvent(Me, New ItemCuedEventClass With {.PlayerReference = Reference, .MediaItem = mediaItem, .Duration = _Smx.Duration})
-            RaiseAction(NewEventArgs(PlayerEventArgs.ActionEnum.Cued, If(params?.ActionSource, PlayerEventArgs.ActionSourceEnum.Unknown)))
+            RaiseAction(NewEventArgs(PlayerEventArgs.ActionEnum.Cued, SourceOf(params)))
             Return True
         End SyncLock
+    End Function
+
+    Private Shared Function SourceOf(params As ItemParams) As PlayerEventArgs.ActionSourceEnum
+        Return If(params Is Nothing, PlayerEventArgs.ActionSourceEnum.Unknown, params.ActionSource)
     End Function
 
     Private Shared Function SingleItemList(item As MediaItem) As MediaList
@@ -277,8 +281,8 @@ Public Class MediaPlayerLocal
 
     Private Sub LogPlayedEntry()
         If _PlayStartedUtc Is Nothing Then Return
-        Dim log As New PlayLogItem With {.MediaId = _List.Items(_ListIndex).MediaId, .PlayerReference = Reference,
-                                         .StartedUtc = _PlayStartedUtc.Value, .PlayedDuration = DateTime.UtcNow - _PlayStartedUtc.Value}
+        Dim log As New PlayLogItem With {.MediaId = _List.Items(_ListIndex).MediaId, .PlayerReference = Reference, .StartedUtc = _PlayStartedUtc.Value,
+                                         .PlayedDuration = _Smx.Position - If(_Segment Is Nothing, TimeSpan.Zero, _Segment.Start)}
         _PlayStartedUtc = Nothing
         RaiseEvent ItemPlayedEvent(Me, log)
     End Sub
@@ -319,7 +323,9 @@ Public Class MediaPlayerLocal
         If State.Status = MediaPlayerState.StatusEnum.Idle Then Return False
         If Not PreviewAction(PlayerEventArgs.ActionEnum.PositionChange, actionSource) Then Return False
         SyncLock _Lock
-            If _Smx.Seek(newPosition) <> 0 Then Return False
+            ' 1 (S_FALSE) is a seek on a stream that was already reset.
+            Dim hr = _Smx.Seek(newPosition)
+            If hr <> 0 AndAlso hr <> 1 Then Return False
             UpdatePosition()
             RaiseAction(NewEventArgs(PlayerEventArgs.ActionEnum.PositionChange, actionSource))
             Return True

@@ -7,7 +7,8 @@ Imports PlayerEventArgs = GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.Playe
 ''' <summary>
 ''' A player host's subscribers over WCF on loopback: the player's events reach them, and the
 ''' silent ones are dropped. The subscribers are added the way SubscribeToPlayerEvents adds them,
-''' through a probe service (that method and the host's listener need WPF's dispatcher).
+''' through a probe service, and the player is driven directly: the host's listener, that method
+''' and the operations that log go through the WPF application.
 ''' </summary>
 Public Class PlayerSubscribersTests
     Implements IDisposable
@@ -100,7 +101,7 @@ Public Class PlayerSubscribersTests
         Dim second = Subscribe("second")
         Dim item As New MediaItem With {.MediaId = 5, .MediaLocation = NewWaveFile(TimeSpan.FromSeconds(0.5))}
 
-        Assert.True(_Host.CueItem(item))
+        Assert.True(_Host.MediaPlayer.CueItem(item, Nothing))
         Assert.True(_Host.SetCurrentVolume(0.25))
         For Each client In {first, second}
             Assert.Equal("MediaItemChanged 5", client.NextCall())

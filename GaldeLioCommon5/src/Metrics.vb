@@ -5,13 +5,15 @@
 Public Class Metrics
 
     Private _ApplicationName As String = ""
+    Private _Enabled As Boolean = True
 
     ''' <summary>
     ''' Names the application in the records that follow. The key and id were those of the online
     ''' service, which is not used.
     ''' </summary>
-    Public Function InitialiseApplicationAsync(key As String, appId As String, applicationName As String) As Task
+    Public Function InitialiseApplicationAsync(key As String, appId As String, applicationName As String, Optional enabled As Boolean = True) As Task
         _ApplicationName = applicationName
+        _Enabled = enabled
         Return Task.CompletedTask
     End Function
 
@@ -24,6 +26,7 @@ Public Class Metrics
     End Sub
 
     Private Sub Record(text As String, properties As Dictionary(Of String, String), values As Dictionary(Of String, String))
+        If Not _Enabled Then Exit Sub
         Dim pairs = If(properties, New Dictionary(Of String, String)).Concat(If(values, New Dictionary(Of String, String))).Select(Function(p) $"{p.Key}={p.Value}")
         ___BRDebug.Append($"Metrics {_ApplicationName}: {text} {String.Join(", ", pairs)}", DebugMode.Normal)
     End Sub

@@ -52,3 +52,17 @@ CREATE TABLE [LogItems] (
     [ReferenceDateTimeUtc] DATETIME NOT NULL,
     PRIMARY KEY ([StationId], [ItemSequence])
 )
+GO
+-- The media items. An item's audio is a WAV file in the profile's media folder
+-- (FileLocations.Media), named after its id (MyriadMedia.GetItemFilename).
+CREATE TABLE [Media] (
+    [MediaId] INT NOT NULL PRIMARY KEY,
+    [ItemTitle] NVARCHAR(200) NOT NULL,
+    [LastModifiedDateUtc] DATETIME NOT NULL
+)
+GO
+-- The database's settings by name (DatabaseSettings.Setting).
+CREATE TABLE [Settings] (
+    [Name] NVARCHAR(200) NOT NULL PRIMARY KEY,
+    [Value] NVARCHAR(MAX) NOT NULL
+)

@@ -7,6 +7,7 @@
 '''     &lt;SqlConnectionSettings&gt;
 '''       &lt;ConnectionString&gt;Data Source=127.0.0.1,1433;User ID=sa;Password=...&lt;/ConnectionString&gt;
 '''     &lt;/SqlConnectionSettings&gt;
+'''     &lt;Media&gt;D:\Myriad\Media&lt;/Media&gt;
 '''   &lt;/FileLocations&gt;
 ''' &lt;/SharedSettings&gt;
 ''' </code>
@@ -33,6 +34,10 @@ Public Class SharedSettings
 
     Public Class FileLocationsClass
         Public Property SqlConnectionSettings As New SqlConnectionSettings("")
+        ''' <summary>
+        ''' The folder holding the media items' audio.
+        ''' </summary>
+        Public Property Media As String = ""
     End Class
 
     Public Property ProfileName As String = ""
@@ -54,6 +59,7 @@ Public Class SharedSettings
             Dim settings As XElement = XElement.Load(file)
             Dim sql As XElement = settings.Element("FileLocations")?.Element("SqlConnectionSettings")
             FileLocations.SqlConnectionSettings = New SqlConnectionSettings(ReadXmlValue(sql, "ConnectionString", ""))
+            FileLocations.Media = ReadXmlValue(settings.Element("FileLocations"), "Media", "")
             Me.ProfileName = profileName
         Catch ex As Xml.XmlException
             ReportError($"loading profile '{profileName}'", ex, reporting = LoadProfileReportingLevelFlags.None)

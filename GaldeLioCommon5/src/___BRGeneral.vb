@@ -26,11 +26,20 @@ Public Module ___BRGeneral
     End Function
 
     ''' <summary>
-    ''' Only declared so far, in the form the utility's (008) media export calls it: that action
-    ''' is a later piece of work, and until then this throws NotImplementedException.
+    ''' Whether the path can name a folder: IsEmpty when blank; InvalidPath unless it is a full
+    ''' path from the file system's root (on Windows a network path such as "\\MyServer\MyShare"
+    ''' or one with a drive letter such as "d:\Myriad", where the separator is "/" one starting
+    ''' with it), and when it holds a character no path may hold or names a file; otherwise Valid
+    ''' when the folder exists and ValidButMissing when it does not. The callers all pass True for
+    ''' flag, which changes nothing here.
     ''' </summary>
     Public Function CheckDirectoryIsValid(path As String, flag As Boolean) As CheckDirectoryResultsEnum
-        Throw New NotImplementedException()
+        If String.IsNullOrWhiteSpace(path) Then Return CheckDirectoryResultsEnum.IsEmpty
+        Dim fromRoot As Boolean = If(IO.Path.DirectorySeparatorChar = "\"c,
+                                     path.StartsWith("\\") OrElse Text.RegularExpressions.Regex.IsMatch(path, "^[A-Za-z]:\\"),
+                                     path.StartsWith(IO.Path.DirectorySeparatorChar))
+        If Not fromRoot OrElse path.IndexOfAny(IO.Path.GetInvalidPathChars()) >= 0 OrElse IO.File.Exists(path) Then Return CheckDirectoryResultsEnum.InvalidPath
+        Return If(IO.Directory.Exists(path), CheckDirectoryResultsEnum.Valid, CheckDirectoryResultsEnum.ValidButMissing)
     End Function
 
 End Module

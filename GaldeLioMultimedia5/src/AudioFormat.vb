@@ -1,21 +1,37 @@
 ''' <summary>
-''' The format of an audio file. Only declared so far, in the forms the utility's (008) media
-''' export calls it: that action is a later piece of work, and until then reading the format
-''' from a file name throws NotImplementedException.
+''' The format of an audio file.
 ''' </summary>
 Public Class AudioFormat
 
+    ''' <summary>
+    ''' TWOLAME is MPEG audio layer II (".mp2") as the TwoLAME encoder writes it. Unknown is no
+    ''' audio format: that of a file whose extension names none.
+    ''' </summary>
     Public Enum FormatTypeEnum
         WAV
         MP3
         TWOLAME
+        Ogg
+        WMA
+        Unknown = -1
     End Enum
 
+    Private Shared ReadOnly _FileExtensions As New Dictionary(Of String, FormatTypeEnum)(StringComparer.OrdinalIgnoreCase) From {
+        {".wav", FormatTypeEnum.WAV}, {".mp3", FormatTypeEnum.MP3}, {".mp2", FormatTypeEnum.TWOLAME}, {".ogg", FormatTypeEnum.Ogg}, {".wma", FormatTypeEnum.WMA}}
+
     Public Property FormatType As FormatTypeEnum
+    ''' <summary>
+    ''' In kbit/s, for the compressed formats; 0 leaves it to the encoder. A WAV file's rate
+    ''' follows from its samples, so WAV takes none.
+    ''' </summary>
     Public Property BitRate As Integer
 
+    ''' <summary>
+    ''' The format that the file name's extension names, Unknown for any other.
+    ''' </summary>
     Public Shared Function GetAudioFormatTypeFromFileExtension(fileName As String) As FormatTypeEnum
-        Throw New NotImplementedException()
+        Dim result As FormatTypeEnum = FormatTypeEnum.Unknown
+        Return If(_FileExtensions.TryGetValue(IO.Path.GetExtension(If(fileName, "")), result), result, FormatTypeEnum.Unknown)
     End Function
 
 End Class

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Runs the utility as a user does, mono GaldeLioMyriadUtilityCL5.exe /action=..., with the
-''' machine's profiles in a ProgramData folder of the test's own.
+''' machine's profiles, and the user's settings, in a ProgramData folder of the test's own.
 ''' </summary>
 Public Module Utility
 
@@ -19,6 +19,8 @@ Public Module Utility
         Dim info As New ProcessStartInfo("mono", String.Join(" ", {exe}.Concat(args).Select(AddressOf Quote))) With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
         info.EnvironmentVariables("ProgramData") = programData
+        ' My.Settings (user.config) too, so that runs at the same time don't write the same file.
+        info.EnvironmentVariables("XDG_DATA_HOME") = programData
         Using program As Process = Process.Start(info)
             program.StandardInput.Close()
             Dim output = program.StandardOutput.ReadToEndAsync()
@@ -29,13 +31,13 @@ Public Module Utility
     End Function
 
     ''' <summary>
-    ''' The profile's SharedSettings.xml, pointing at the server.
+    ''' The profile's SharedSettings.xml, pointing at the server and, when given, the media folder.
     ''' </summary>
-    Public Sub WriteProfile(programData As String, profileName As String, connectionString As String)
+    Public Sub WriteProfile(programData As String, profileName As String, connectionString As String, Optional mediaFolder As String = Nothing)
         Dim folder As String = Path.Combine(programData, "GaldeLio", "Profiles", profileName)
         Directory.CreateDirectory(folder)
         Call New XElement("SharedSettings", New XElement("FileLocations", New XElement("SqlConnectionSettings",
-            New XElement("ConnectionString", connectionString)))).Save(Path.Combine(folder, "SharedSettings.xml"))
+            New XElement("ConnectionString", connectionString)), If(mediaFolder Is Nothing, Nothing, New XElement("Media", mediaFolder)))).Save(Path.Combine(folder, "SharedSettings.xml"))
     End Sub
 
     Public Sub EnableMultiProfiles(programData As String)
@@ -47,15 +49,16 @@ End Module
 
 ''' <summary>
 ''' The SQL Server stand-in (stubs/SqlServer) with a ProgramData folder of its own (removed with
-''' the data folder) holding the profile "Test" that points at it.
+''' the data folder) holding the profile "Test" that points at it and at a media folder there.
 ''' </summary>
 Public Class MyriadServer
     Inherits StandInServer
 
     Public ReadOnly Property Folder As String = Path.Combine(DataFolder, "ProgramData")
+    Public ReadOnly Property MediaFolder As String = Path.Combine(DataFolder, "Media")
 
     Public Sub New()
-        WriteProfile(Folder, "Test", ConnectionString())
+        WriteProfile(Folder, "Test", ConnectionString(), MediaFolder)
     End Sub
 
     ''' <summary>

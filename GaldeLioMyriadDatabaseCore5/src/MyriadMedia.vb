@@ -234,7 +234,8 @@ Public Class MyriadMedia
             End Using
             result.Success = True
         Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException OrElse
-                                   TypeOf ex Is IO.InvalidDataException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is NotSupportedException
+                                   TypeOf ex Is IO.InvalidDataException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is NotSupportedException OrElse
+                                   TypeOf ex Is Xml.XmlException
             result.FailureReason = ReportError($"importing '{fileName}' into media item {mediaId}", ex, silent)
             If audio IsNot Nothing AndAlso IO.File.Exists(audio) Then IO.File.Delete(audio)
         End Try
@@ -253,26 +254,17 @@ Public Class MyriadMedia
     ''' written.
     ''' </summary>
     Public Function ExportMediaFile(mediaId As Integer, fileName As String, p As ExportFileParams, silent As Boolean) As Boolean
-        EnterMethod2(DbCoreShared.DebugMode, $"{mediaId} to '{fileName}' as {p.AudioFormat?.FormatType}")
-        Try
-            Dim audio As String = ReadItemAudioFilename(mediaId)
-            Dim format As AudioFormat = If(p.AudioFormat, New AudioFormat)
-            If format.FormatType = AudioFormat.FormatTypeEnum.WAV Then
-                IO.File.Copy(audio, fileName, True)
-            ElseIf _Encoders.ContainsKey(format.FormatType) Then
-                ConvertAudio(audio, fileName, _Encoders(format.FormatType) & If(format.BitRate > 0, $" -b:a {format.BitRate}k", ""))
-            Else
-                Throw New NotSupportedException($"Audio files of format {format.FormatType} can't be written")
-            End If
-        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException OrElse
-                                   TypeOf ex Is IO.InvalidDataException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is NotSupportedException
-            ReportError($"exporting media item {mediaId} to '{fileName}'", ex, silent)
-            ExitMethod2(DbCoreShared.DebugMode, "failed")
-            Return False
-        End Try
-        If p.Progress IsNot Nothing Then p.Progress.CurrentActionProgress = 100
-        ExitMethod2(DbCoreShared.DebugMode, "exported")
-        Return True
+        Return ExportItem(mediaId, fileName, p.Progress, silent,
+                          Sub(audio)
+                              Dim format As AudioFormat = If(p.AudioFormat, New AudioFormat)
+                              If format.FormatType = AudioFormat.FormatTypeEnum.WAV Then
+                                  IO.File.Copy(audio, fileName, True)
+                              ElseIf _Encoders.ContainsKey(format.FormatType) Then
+                                  ConvertAudio(audio, fileName, _Encoders(format.FormatType) & If(format.BitRate > 0, $" -b:a {format.BitRate}k", ""))
+                              Else
+                                  Throw New NotSupportedException($"Audio files of format {format.FormatType} can't be written")
+                              End If
+                          End Sub)
     End Function
 
     ''' <summary>
@@ -280,34 +272,36 @@ Public Class MyriadMedia
     ''' or the file can't be written.
     ''' </summary>
     Public Function ExportTransportFile(mediaId As Integer, fileName As String, p As ExportTransportFileParams, silent As Boolean) As Boolean
+        Return ExportItem(mediaId, fileName, p.Progress, silent,
+                          Sub(audio)
+                              Using zip As New ZipArchive(IO.File.Create(fileName), ZipArchiveMode.Create)
+                                  Using stream As IO.Stream = zip.CreateEntry(TransportItemEntry).Open()
+                                      Call New XElement("MediaItem", ToXElement(mediaId, "MediaId"), ToXElement(ReadItemTitle(mediaId), "ItemTitle")).Save(stream)
+                                  End Using
+                                  zip.CreateEntryFromFile(audio, TransportAudioEntry)
+                              End Using
+                          End Sub)
+    End Function
+
+    ''' <summary>
+    ''' writeFile writes the file from the item's audio file, which it is given.
+    ''' </summary>
+    Private Function ExportItem(mediaId As Integer, fileName As String, progress As ProgressClass, silent As Boolean, writeFile As Action(Of String)) As Boolean
         EnterMethod2(DbCoreShared.DebugMode, $"{mediaId} to '{fileName}'")
         Try
-            Dim audio As String = ReadItemAudioFilename(mediaId)
-            Using zip As New ZipArchive(IO.File.Create(fileName), ZipArchiveMode.Create)
-                Using stream As IO.Stream = zip.CreateEntry(TransportItemEntry).Open()
-                    Call New XElement("MediaItem", ToXElement(mediaId, "MediaId"), ToXElement(ReadItemTitle(mediaId), "ItemTitle")).Save(stream)
-                End Using
-                zip.CreateEntryFromFile(audio, TransportAudioEntry)
-            End Using
+            If ReadItemTitle(mediaId) Is Nothing Then Throw New InvalidOperationException($"There is no media item {mediaId}")
+            Dim audio As String = GetItemFilename(mediaId)
+            If Not IO.File.Exists(audio) Then Throw New IO.FileNotFoundException($"The audio of media item {mediaId} is missing", audio)
+            writeFile(audio)
         Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException OrElse
                                    TypeOf ex Is IO.InvalidDataException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is NotSupportedException
             ReportError($"exporting media item {mediaId} to '{fileName}'", ex, silent)
             ExitMethod2(DbCoreShared.DebugMode, "failed")
             Return False
         End Try
-        If p.Progress IsNot Nothing Then p.Progress.CurrentActionProgress = 100
+        If progress IsNot Nothing Then progress.CurrentActionProgress = 100
         ExitMethod2(DbCoreShared.DebugMode, "exported")
         Return True
-    End Function
-
-    ''' <summary>
-    ''' The audio file of the item at the id; throws when there is no item or no audio.
-    ''' </summary>
-    Private Function ReadItemAudioFilename(mediaId As Integer) As String
-        If ReadItemTitle(mediaId) Is Nothing Then Throw New InvalidOperationException($"There is no media item {mediaId}")
-        Dim audio As String = GetItemFilename(mediaId)
-        If Not IO.File.Exists(audio) Then Throw New IO.FileNotFoundException($"The audio of media item {mediaId} is missing", audio)
-        Return audio
     End Function
 
 #End Region

@@ -97,11 +97,11 @@ Public Class MixcloudUpload
                 progress.CurrentActionProgress = 0
             End If
 
-            If Path.GetExtension(Me.AudioFile).ToLowerInvariant = ".mp3" Then
-                Dim source As String = Me.AudioFile
+            Dim source As String = Me.AudioFile
+            If Path.GetExtension(source).ToLowerInvariant = ".mp3" Then
                 Await Task.Run(Sub() File.Copy(source, target))
             Else
-                Await ConvertToMp3Async(Me.AudioFile, target)
+                Await Task.Run(Sub() ConvertAudioFile(source, target, "-codec:a libmp3lame -q:a 2"))
             End If
 
             _AudioFileToUpload = target
@@ -111,26 +111,6 @@ Public Class MixcloudUpload
             Common5.___BRDebug.ExitMethod2(DebugScope)
         End Try
 
-    End Function
-
-    Private Shared Async Function ConvertToMp3Async(source As String, target As String) As Task
-        Dim info As New ProcessStartInfo("ffmpeg", $"-nostdin -loglevel error -i ""{source}"" -vn -codec:a libmp3lame -q:a 2 ""{target}""") With {
-            .UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardError = True}
-
-        Dim converter As Process
-        Try
-            converter = Process.Start(info)
-        Catch ex As ComponentModel.Win32Exception
-            Throw New InvalidOperationException("Converting the audio file to MP3 needs ffmpeg on the PATH.", ex)
-        End Try
-
-        Using converter
-            Dim errors As String = Await converter.StandardError.ReadToEndAsync()
-            Await Task.Run(Sub() converter.WaitForExit())
-            If converter.ExitCode <> 0 Then
-                Throw New InvalidOperationException($"The audio file '{source}' could not be converted to MP3: {errors.Trim}")
-            End If
-        End Using
     End Function
 
     ''' <summary>

@@ -185,7 +185,7 @@ Public Class MyriadMedia
                                           Case AudioFormat.FormatTypeEnum.Unknown
                                               Throw New IO.InvalidDataException($"'{fileName}' is not an audio file")
                                           Case Else
-                                              ConvertAudio(fileName, audio, "-codec:a pcm_s16le -f wav")
+                                              ConvertAudioFile(fileName, audio, "-codec:a pcm_s16le -f wav")
                                       End Select
                                       Return IO.Path.GetFileNameWithoutExtension(fileName)
                                   End Function))
@@ -260,7 +260,7 @@ Public Class MyriadMedia
                               If format.FormatType = AudioFormat.FormatTypeEnum.WAV Then
                                   IO.File.Copy(audio, fileName, True)
                               ElseIf _Encoders.ContainsKey(format.FormatType) Then
-                                  ConvertAudio(audio, fileName, _Encoders(format.FormatType) & If(format.BitRate > 0, $" -b:a {format.BitRate}k", ""))
+                                  ConvertAudioFile(audio, fileName, _Encoders(format.FormatType) & If(format.BitRate > 0, $" -b:a {format.BitRate}k", ""))
                               Else
                                   Throw New NotSupportedException($"Audio files of format {format.FormatType} can't be written")
                               End If
@@ -328,30 +328,6 @@ Public Class MyriadMedia
             Return False
         End Using
     End Function
-
-    ''' <summary>
-    ''' Converts the audio file with ffmpeg, writing the target with these output options and
-    ''' without tags. Throws InvalidOperationException without ffmpeg on the PATH, and
-    ''' InvalidDataException when the conversion fails.
-    ''' </summary>
-    Private Shared Sub ConvertAudio(source As String, target As String, outputOptions As String)
-        Dim info As New ProcessStartInfo("ffmpeg", $"-nostdin -loglevel error -y -i ""{source}"" -vn -map_metadata -1 {outputOptions} -bitexact ""{target}""") With {
-            .UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardError = True}
-        Dim converter As Process
-        Try
-            converter = Process.Start(info)
-        Catch ex As ComponentModel.Win32Exception
-            Throw New InvalidOperationException("Converting audio needs ffmpeg on the PATH", ex)
-        End Try
-        Using converter
-            Dim errors As String = converter.StandardError.ReadToEnd()
-            converter.WaitForExit()
-            If converter.ExitCode <> 0 Then
-                If IO.File.Exists(target) Then IO.File.Delete(target)
-                Throw New IO.InvalidDataException($"'{source}' could not be converted: {errors.Trim()}")
-            End If
-        End Using
-    End Sub
 
 #End Region
 

@@ -11,7 +11,7 @@ Public Class ServiceTests
         Using service As New TestService
             service.WithConfig({TestService.Vnd(1)})
             Dim host As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GaldeLioHardwareService5.exe")
-            Dim start As New ProcessStartInfo("script", $"-qfec ""mono '{host}' {service.Profile}"" /dev/null") With {
+            Dim start As New ProcessStartInfo("script", $"-qfec ""exec mono '{host}' {service.Profile}"" /dev/null") With {
                 .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
             start.EnvironmentVariables("TERM") = "xterm"
             Dim output As New StringBuilder

@@ -181,6 +181,8 @@ Public Class VirtualNetworkDevice
                                                   mTcpConnectClient.BeginConnect(IPAddress.Parse(Me.TcpConnectAddress), Me.TcpConnectPort,
                                                                                  Sub(ar)
                                                                                      connected = True
+                                                                                     ' The reader starts when the connect completes, however late.
+                                                                                     If mTcpConnectClient.Connected Then Task.Run(AddressOf ReadConnectClientThread)
                                                                                  End Sub, Nothing)
                                               Catch ex As Exception
                                                   ___BRDebug.AppendException(DebugMode.Normal, ex)
@@ -192,9 +194,6 @@ Public Class VirtualNetworkDevice
                 While myTimer.ElapsedMilliseconds < 50
                     If connected Then Exit While
                 End While
-                If connected Then
-                    Task.Run(AddressOf ReadConnectClientThread)
-                End If
 
             Catch ex As Exception
 

@@ -724,7 +724,8 @@ Public Class TCPConnection
                 msg = "Failed to connect (generalException) " & ex.ToString
                 BRDebug.Append(msg)
                 CloseNetConnection()
-                RaiseEvent ConnectionException(Me, ex)
+                ' Handlers get Nothing for an error that is not a SocketException.
+                RaiseEvent ConnectionException(Me, TryCast(ex, SocketException))
                 BRDebug.ReportError($"(general exception) connecting to '{_RemoteComputerAddress}:{_RemoteComputerPort}'", ex, silentMode)
                 BRDebug.ExitMethod2(DebugMode, "Failed with General Exception")
                 Return False

@@ -40,6 +40,7 @@ Public Class MediaPlayerLocal
     Private _ListIndex As Integer
     Private _Segment As MediaTiming
     Private _PlayStartedUtc As DateTime?
+    Private ReadOnly _PlayedTime As New Stopwatch
     Private ReadOnly _VolumeChanges As New List(Of SmoothStream5.VolumeChange)
     Private ReadOnly _VolumeChangeStart As New Dictionary(Of Integer, Single)
     Private ReadOnly _PositionNotifications As New List(Of SmoothStream5.AudioPlayer.PositionNotification)
@@ -225,6 +226,7 @@ Public Class MediaPlayerLocal
         SyncLock _Lock
             If _Smx.PlayAsync().Result <> 0 Then Return False
             If _PlayStartedUtc Is Nothing Then _PlayStartedUtc = DateTime.UtcNow
+            _PlayedTime.Start()
             State.Status = MediaPlayerState.StatusEnum.Playing
             _PositionTimer.Start()
             RaiseAction(NewEventArgs(PlayerEventArgs.ActionEnum.Started, actionSource))
@@ -238,6 +240,7 @@ Public Class MediaPlayerLocal
         SyncLock _Lock
             If _Smx.PauseAsync().Result <> 0 Then Return False
             _PositionTimer.Stop()
+            _PlayedTime.Stop()
             State.Status = MediaPlayerState.StatusEnum.Paused
             UpdatePosition()
             RaiseAction(NewEventArgs(PlayerEventArgs.ActionEnum.Paused, actionSource))
@@ -282,8 +285,9 @@ Public Class MediaPlayerLocal
     Private Sub LogPlayedEntry()
         If _PlayStartedUtc Is Nothing Then Return
         Dim log As New PlayLogItem With {.MediaId = _List.Items(_ListIndex).MediaId, .PlayerReference = Reference, .StartedUtc = _PlayStartedUtc.Value,
-                                         .PlayedDuration = _Smx.Position - If(_Segment Is Nothing, TimeSpan.Zero, _Segment.Start)}
+                                         .PlayedDuration = _PlayedTime.Elapsed}
         _PlayStartedUtc = Nothing
+        _PlayedTime.Reset()
         RaiseEvent ItemPlayedEvent(Me, log)
     End Sub
 

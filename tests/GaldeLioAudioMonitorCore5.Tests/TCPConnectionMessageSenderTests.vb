@@ -34,4 +34,11 @@ Public Class TCPConnectionMessageSenderTests
         Assert.InRange(watch.Elapsed, TimeSpan.FromSeconds(0.9), TimeSpan.FromSeconds(10))
     End Sub
 
+    <Fact>
+    Public Sub SendMessageToAnOutOfRangePortFailsAtOnce()
+        Dim watch = Stopwatch.StartNew()
+        Assert.False(New TCPConnectionMessageSender(DebugMode.Off).SendMessage("127.0.0.1", 70000, "PING", TimeSpan.FromSeconds(10), True))
+        Assert.InRange(watch.Elapsed, TimeSpan.Zero, TimeSpan.FromSeconds(5))
+    End Sub
+
 End Class

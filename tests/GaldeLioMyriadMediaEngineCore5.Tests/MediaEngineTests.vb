@@ -72,6 +72,17 @@ Public Class MediaEngineTests
     End Sub
 
     <Fact>
+    Public Sub ThePlayLogHoldsTheTimePlayedNotThePositionReached()
+        Assert.True(CreateEngine(Nothing))
+        Dim p = Player(1)
+        Assert.True(p.PlayItem(Item(5, TimeSpan.FromSeconds(3)), Nothing))
+        Thread.Sleep(500)
+        Assert.True(p.SeekActualPosition(TimeSpan.FromSeconds(2), PlayerEventArgs.ActionSourceEnum.User))
+        NextAction(PlayerEventArgs.ActionEnum.Closed)
+        Assert.InRange(_Engine.GetPlayLogs(True).Single().PlayedDuration.TotalSeconds, 1.2, 2.4)
+    End Sub
+
+    <Fact>
     Public Sub AListPlaysEntryAfterEntryAndStopsCuedAfterAPause()
         Assert.True(CreateEngine(Nothing))
         Assert.Equal(MediaEngineSettings.DefaultNumberPlayers, _Engine.MediaPlayers.NumberPlayers)

@@ -23,7 +23,7 @@ Public Class EngineHostStatusWindow
         ' is created.
         Dim w = GetExistingWindow(Of EngineHostStatusWindow)("")
         If w Is Nothing Then
-            w = New EngineHostStatusWindow() With {.Owner = owner}
+            w = New EngineHostStatusWindow() With {.Owner = owner, .DataContext = owner}
 
         End If
         w.Show()

@@ -267,6 +267,7 @@ Public NotInheritable Class SmxPlayer
                     _sourceType = sourceType
                     _smxChannels = channels
                     _endReachedReason = SmxTypes.AudioEndReachedReasonEnum.None
+                    _endReachedDescription = ""
                     _IsEOF = False
                     _audioEndReached = False
                     _startPosition.hVal = 0
@@ -724,6 +725,8 @@ Public NotInheritable Class SmxPlayer
                     Case Smx.PlayerStateEnum.Playing
 
                         eventRaised = False
+                        ' A seek clears _audioEndReached, so the end is reported again.
+                        doAudioEndReached = _audioEndReached
                         ' Position is read once, so the loop checks and MaxDuration use the
                         ' same instant.
                         currentPosition = Position
@@ -819,8 +822,8 @@ Public NotInheritable Class SmxPlayer
                         shouldContinue = False
                 End Select
             End If
-            ' AudioEndReached is raised at most once per run of this thread. Later end
-            ' conditions are ignored.
+            ' AudioEndReached is raised at most once until a seek clears _audioEndReached. Later
+            ' end conditions are ignored.
             If eventRaised AndAlso Not doAudioEndReached Then
                 _audioEndReached = True
                 eventRaised = False
@@ -1566,9 +1569,8 @@ Public NotInheritable Class SmxPlayer
                         SeekInternal(loopEnd, fromLoopEvent:=False, flushReader:=True)
 
                     ElseIf exitType = Smx.ExitLoopEnum.ExitAtNextEnd Then
-                        ' Nothing is done when the last pass is already playing or has already
-                        ' been read.
-                        If .CurrentIteration = .RepeatCount OrElse .RepeatsRead = .RepeatCount Then
+                        ' Nothing is done when the last pass is already playing.
+                        If .CurrentIteration = .RepeatCount Then
                             Exit For
                         End If
 
@@ -1615,7 +1617,6 @@ Public NotInheritable Class SmxPlayer
         Dim lastBuffer As AudioBuffer = Nothing
         Dim newPosition As TimeSpan
         buffers_GetBack(lastBuffer)
-        _ActiveLoop = -1
         If lastBuffer IsNot Nothing Then
             newPosition = lastBuffer.Timestamp + lastBuffer.Duration
         Else
@@ -1899,7 +1900,7 @@ Public NotInheritable Class SmxPlayer
                 changed = Join(value.Select(Function(sp) sp.Item1 & ":" & sp.Item2).ToArray, Environment.NewLine)
             End If
             _metadata = value
-            If Not Equals(existing, changed) Then
+            If Smx.EnableMfStreamMetadata AndAlso Not Equals(existing, changed) Then
                 RaiseEvent MetadataChanged(Me, EventArgs.Empty)
             End If
         End Set

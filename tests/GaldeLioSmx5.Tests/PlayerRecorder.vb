@@ -8,6 +8,7 @@ Friend NotInheritable Class PlayerRecorder
     Private ReadOnly _Events As New List(Of String)
 
     Public Property EndReason As SmxTypes.AudioEndReachedReasonEnum
+    Public Property EndDescription As String
     Public Property StoppedPlayed As TimeSpan
     Public Property OpenedDuration As TimeSpan
     Public ReadOnly Property LoopEndedTypes As New List(Of Smx.LoopExitedType)
@@ -27,6 +28,7 @@ Friend NotInheritable Class PlayerRecorder
         AddHandler player.Closed, Sub(s, e) Add("Closed")
         AddHandler player.AudioEndReached, Sub(s, e)
                                                EndReason = e.Reason
+                                               EndDescription = e.ReasonDescription
                                                Add("AudioEndReached")
                                            End Sub
         AddHandler player.LoopStarted, Sub(s, e) Add("LoopStarted")

@@ -194,6 +194,29 @@ Public Class SmxPlayerTests
     End Sub
 
     <Fact>
+    Public Sub TheEndIsReportedAgainAfterASeekBackAndWithoutTheDescriptionOfTheItemBefore()
+        Dim wav As String = WriteWav(2, 48000, 24000, AddressOf FrameNumberSignal)
+        Dim stereo As SmxDeviceInfo = Device("Stand-in Stereo")
+
+        Using player As New SmxPlayer(1, "test")
+            Dim events As New PlayerRecorder(player)
+            Open(player, wav, stereo)
+            player.CloseAsync().Wait()
+            Assert.Equal("Player is being closed", events.EndDescription)
+
+            Open(player, wav, stereo)
+            CueAndPlay(player)
+            Assert.True(events.WaitFor("AudioEndReached", times:=2))
+            Assert.Equal("", events.EndDescription)
+            Assert.Equal(0, player.Seek(TimeSpan.Zero))
+            Assert.True(events.WaitFor("AudioEndReached", times:=3))
+            Assert.Equal(SmxTypes.AudioEndReachedReasonEnum.EndOfSource, events.EndReason)
+            Assert.InRange(player.Position.TotalSeconds, 0.49, 0.6)
+            player.CloseAsync().Wait()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RemovingTheDeviceEndsPlaybackWithDeviceRemoved()
         Dim wav As String = WriteWav(2, 48000, 192000, AddressOf FrameNumberSignal)
         Dim eightChannel As SmxDeviceInfo = Device("Stand-in 8 Channel")
@@ -245,6 +268,34 @@ Public Class SmxPlayerTests
     End Sub
 
     <Fact>
+    Public Sub ExitLoopAtNextEndStopsAfterThePassPlayingAndRaisesLoopEnded()
+        Dim wav As String = WriteWav(2, 48000, 96000, AddressOf FrameNumberSignal)
+        Dim stereo As SmxDeviceInfo = Device("Stand-in Stereo")
+        Dim minLoopEndBeforeAudioEnd As TimeSpan = Smx.MinLoopEndBeforeAudioEnd
+        Smx.MinLoopEndBeforeAudioEnd = TimeSpan.FromSeconds(0.2)
+        Try
+            Using player As New SmxPlayer(1, "test")
+                Dim events As New PlayerRecorder(player)
+                Open(player, wav, stereo)
+                player.AddLoop(TimeSpan.FromSeconds(0.4), TimeSpan.FromSeconds(1.2), 3, Nothing)
+                CueAndPlay(player)
+                ' By the loop start, the read-ahead holds all three passes and the rest of the file.
+                Assert.True(events.WaitFor("LoopStarted"))
+                Assert.Equal(0, player.ExitLoop(Smx.ExitLoopEnum.ExitAtNextEnd))
+                Assert.True(events.WaitFor("AudioEndReached"))
+                player.CloseAsync().Wait()
+
+                Assert.Equal(Smx.LoopExitedType.ExitedEarly, events.LoopEndedTypes.Single())
+            End Using
+        Finally
+            Smx.MinLoopEndBeforeAudioEnd = minLoopEndBeforeAudioEnd
+        End Try
+
+        ' One pass of the loop, then on to the end: 2 s.
+        Assert.Equal(Enumerable.Range(0, 96000), PlayedFrameNumbers(Played(stereo)))
+    End Sub
+
+    <Fact>
     Public Sub LevelsShowTheSourceAndVolumeAndGainScaleTheOutput()
         Dim wav As String = WriteWav(2, 48000, 48000, Function(f, c) CShort(If((f \ 24) Mod 2 = 0, 1, -1) * If(c = 0, 8000, 16000)))
         Dim stereo As SmxDeviceInfo = Device("Stand-in Stereo")
@@ -269,18 +320,24 @@ Public Class SmxPlayerTests
         Assert.All(frames, Sub(f) Assert.Equal({4000, 8000}, {Math.Abs(CInt(f(0))), Math.Abs(CInt(f(1)))}))
     End Sub
 
-    <Fact>
-    Public Sub StreamMetadataIsPublishedWithMetadataChanged()
+    <Theory, InlineData(True), InlineData(False)>
+    Public Sub StreamMetadataIsPublishedWithMetadataChangedUnlessSwitchedOff(enabled As Boolean)
         Dim tags As New Dictionary(Of String, String) From {{"INAM", "Morning Show"}, {"IART", "GaldeLio"}}
         Dim wav As String = WriteWav(2, 48000, 4800, AddressOf FrameNumberSignal, tags)
-
-        Using player As New SmxPlayer(1, "test")
-            Dim events As New PlayerRecorder(player)
-            player.OpenAsync(New Uri(wav).AbsoluteUri, SmxTypes.AudioSourceTypeEnum.AudioStream, Device("Stand-in Stereo"), SmxTypes.SmxChannelsEnum.Channels01x02, OpenTimeout).Wait()
-            Assert.True(events.WaitFor("MetadataChanged"))
-            Assert.Equal({"INAM:Morning Show", "IART:GaldeLio"}, player.Metadata.Select(Function(m) $"{m.Item1}:{m.Item2}"))
-            player.CloseAsync().Wait()
-        End Using
+        Dim enableMfStreamMetadata As Boolean = Smx.EnableMfStreamMetadata
+        Smx.EnableMfStreamMetadata = enabled
+        Try
+            Using player As New SmxPlayer(1, "test")
+                Dim events As New PlayerRecorder(player)
+                player.OpenAsync(New Uri(wav).AbsoluteUri, SmxTypes.AudioSourceTypeEnum.AudioStream, Device("Stand-in Stereo"), SmxTypes.SmxChannelsEnum.Channels01x02, OpenTimeout).Wait()
+                Assert.True(SpinWait.SpinUntil(Function() player.Metadata IsNot Nothing, 10000))
+                Assert.Equal({"INAM:Morning Show", "IART:GaldeLio"}, player.Metadata.Select(Function(m) $"{m.Item1}:{m.Item2}"))
+                player.CloseAsync().Wait()
+                Assert.Equal(If(enabled, 1, 0), events.Count("MetadataChanged"))
+            End Using
+        Finally
+            Smx.EnableMfStreamMetadata = enableMfStreamMetadata
+        End Try
     End Sub
 
 End Class

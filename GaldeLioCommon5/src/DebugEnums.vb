@@ -24,4 +24,8 @@ Public Enum DebugMode
     ''' The most detailed level, above Maximum; AdHocDisable stays above it.
     ''' </summary>
     Verbose = 15
+    ''' <summary>
+    ''' Debugging detail, between Normal and Maximum: written at Maximum and above.
+    ''' </summary>
+    Debug = 8
 End Enum

@@ -4,8 +4,14 @@
 ''' </summary>
 Public Interface IAppCallback
 
+    ''' <summary>
+    ''' Default: one bar for the current action. Percentage: the bar with its percentage.
+    ''' MultiLine: a line for each action.
+    ''' </summary>
     Enum RequestProgressBarStyleEnum
         [Default]
+        Percentage
+        MultiLine
     End Enum
 
     ''' <summary>

@@ -8,6 +8,7 @@ Partial Public Class Metrics
 
     Public Enum CheckingReasonEnum
         ManualCheck = 0
+        Manual = ManualCheck
     End Enum
 
     Private ReadOnly _Started As Date = Now
@@ -61,10 +62,26 @@ Partial Public Class Metrics
             AddHandler window.Closed, Sub() RecordEvent("WindowClosed", _WindowName)
         End Sub
 
-        Public Sub TrackEvent(eventName As String, properties As Dictionary(Of String, String), metrics As Dictionary(Of String, Double))
+        Public Sub TrackEvent(eventName As String, Optional properties As Dictionary(Of String, String) = Nothing, Optional metrics As Dictionary(Of String, Double) = Nothing)
             Dim values = If(properties, New Dictionary(Of String, String)).Select(Function(p) $"{p.Key}={p.Value}").
                 Concat(If(metrics, New Dictionary(Of String, Double)).Select(Function(m) $"{m.Key}={m.Value.ToInvariantString()}"))
             RecordEvent(eventName, $"{_WindowName} {String.Join(", ", values)}")
+        End Sub
+
+        ''' <summary>
+        ''' Records the exception as the event "name exception", with its message.
+        ''' </summary>
+        Public Sub TrackException(ex As Exception, eventName As String, Optional properties As Dictionary(Of String, String) = Nothing, Optional metrics As Dictionary(Of String, Double) = Nothing)
+            Dim withMessage As New Dictionary(Of String, String)(If(properties, New Dictionary(Of String, String))) From {{"exception", ex?.Message}}
+            TrackEvent($"{eventName} exception", withMessage, metrics)
+        End Sub
+
+        Public Sub UserClickedOk()
+            TrackEvent("UserClickedOk")
+        End Sub
+
+        Public Sub UserClickedCancel()
+            TrackEvent("UserClickedCancel")
         End Sub
 
     End Class

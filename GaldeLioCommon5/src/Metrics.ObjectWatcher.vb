@@ -46,6 +46,27 @@ Partial Public Class Metrics
             ___BRDebug.Append($"Metrics: {_OwnerName}.{name} {String.Join(" ", values)}", DebugMode.Normal)
         End Sub
 
+        ''' <summary>
+        ''' Records the exception as the event "name exception", with its message.
+        ''' </summary>
+        Public Sub TrackException(ex As Exception, name As String, Optional properties As Dictionary(Of String, String) = Nothing,
+                                  Optional metrics As Dictionary(Of String, Double) = Nothing)
+            Dim withMessage As New Dictionary(Of String, String)(If(properties, New Dictionary(Of String, String))) From {{"exception", ex?.Message}}
+            TrackEvent($"{name} exception", withMessage, metrics)
+        End Sub
+
+    End Class
+
+    ''' <summary>
+    ''' The usage events of a view (a tile or an editor window), recorded as an ObjectWatcher's.
+    ''' </summary>
+    Public Class ViewWatcher
+        Inherits ObjectWatcher
+
+        Public Sub New(view As Object)
+            MyBase.New(view)
+        End Sub
+
     End Class
 
 End Class

@@ -120,4 +120,136 @@ Public Module ModGeneral
         End Select
     End Function
 
+    ''' <summary>
+    ''' True when value lies from min to max, both included.
+    ''' </summary>
+    <Extension>
+    Public Function IsInRange(Of T As IComparable(Of T))(value As T, min As T, max As T) As Boolean
+        Return value.CompareTo(min) >= 0 AndAlso value.CompareTo(max) <= 0
+    End Function
+
+    ''' <summary>
+    ''' The same for values of mixed or unknown types (text is read as a number).
+    ''' </summary>
+    Public Function IsInRange(value As Double, min As Double, max As Double) As Boolean
+        Return value >= min AndAlso value <= max
+    End Function
+
+    Public Function IsNumberNear(value1 As Double, value2 As Double, tolerance As Double) As Boolean
+        Return Math.Abs(value1 - value2) <= tolerance
+    End Function
+
+    ''' <summary>
+    ''' True when the two times are no more than toleranceSeconds apart.
+    ''' </summary>
+    Public Function IsTimeNear(value1 As TimeSpan, value2 As TimeSpan, toleranceSeconds As Double) As Boolean
+        Return Math.Abs((value1 - value2).TotalSeconds) <= toleranceSeconds
+    End Function
+
+    ''' <summary>
+    ''' True when both dates fall in the same hour of the same day.
+    ''' </summary>
+    Public Function IsSameHour(value1 As Date, value2 As Date) As Boolean
+        Return value1.Date = value2.Date AndAlso value1.Hour = value2.Hour
+    End Function
+
+    Public Function Min(value1 As TimeSpan, value2 As TimeSpan) As TimeSpan
+        Return If(value1 <= value2, value1, value2)
+    End Function
+
+    Public Function ToRange(value As TimeSpan, min As TimeSpan, max As TimeSpan) As TimeSpan
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Public Function RoundUpToSecond(value As TimeSpan) As TimeSpan
+        Return TimeSpan.FromSeconds(Math.Ceiling(value.TotalSeconds))
+    End Function
+
+    ''' <summary>
+    ''' The quarter of the year (1 to 4) as text.
+    ''' </summary>
+    Public Function ToQuarter(value As Date) As String
+        Return ((value.Month - 1) \ 3 + 1).ToInvariantString()
+    End Function
+
+    ''' <summary>
+    ''' The parts TrimmedTime shows. The "L" forms leave out leading parts that are zero and the
+    ''' leading zero of the first part shown.
+    ''' </summary>
+    Public Enum TrimTimeParts
+        ''' <summary>
+        ''' 00:03:25
+        ''' </summary>
+        HoursMinsSecs
+        ''' <summary>
+        ''' 3:25
+        ''' </summary>
+        LMinsSecs
+        ''' <summary>
+        ''' 3:25.120, or 1:03:25.120 from an hour up
+        ''' </summary>
+        LHoursMinsSecsMilliseconds
+    End Enum
+
+    ''' <summary>
+    ''' The time as text with the parts given (hours include whole days).
+    ''' </summary>
+    Public Function TrimmedTime(value As TimeSpan, parts As TrimTimeParts) As String
+        Dim hours As Integer = CInt(Math.Floor(value.TotalHours))
+        Select Case parts
+            Case TrimTimeParts.HoursMinsSecs
+                Return $"{hours:00}:{value:mm\:ss}"
+            Case TrimTimeParts.LMinsSecs
+                Return $"{CInt(Math.Floor(value.TotalMinutes))}:{value:ss}"
+            Case Else
+                Return If(hours > 0, $"{hours}:{value:mm\:ss\.fff}", $"{value.Minutes}:{value:ss\.fff}")
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' The text with its escaped characters restored ("\t" a tab, "\n" a new line, "\\" a
+    ''' backslash), so that a separator kept in a settings file as "\t" is a tab.
+    ''' </summary>
+    Public Function RestoreTypographics2(text As String) As String
+        Return System.Text.RegularExpressions.Regex.Unescape(If(text, ""))
+    End Function
+
+    ''' <summary>
+    ''' The text with every character that a file name may not hold replaced.
+    ''' </summary>
+    Public Function SanitiseFilename(text As String, replacement As String) As String
+        Return String.Join(replacement, If(text, "").Split(IO.Path.GetInvalidFileNameChars()))
+    End Function
+
+    ''' <summary>
+    ''' A new file name, not yet used, in the temporary folder with the extension given ("wav"
+    ''' or ".wav"). The file is not created.
+    ''' </summary>
+    Public Function GetTempFilename(extension As String) As String
+        Return GetTempFilename(IO.Path.GetTempPath(), extension)
+    End Function
+
+    Public Function GetTempFilename(directory As String, extension As String) As String
+        Return IO.Path.Combine(directory, $"{Guid.NewGuid():N}.{extension.TrimStart("."c)}")
+    End Function
+
+    <Extension>
+    Public Function HasItems(Of T)(items As IEnumerable(Of T)) As Boolean
+        Return items IsNot Nothing AndAlso items.Any()
+    End Function
+
+    Public Enum MediaTypeEnum
+        Unknown
+        Audio
+    End Enum
+
+    ''' <summary>
+    ''' Audio for the extensions of the audio files the programs read (.wav, .mp3, .mp2, .ogg,
+    ''' .opus, .wma, .flac, .m4a, .aac); Unknown for any other.
+    ''' </summary>
+    Public Function GetMediaTypeFromFileExtension(fileName As String) As MediaTypeEnum
+        Dim audioExtensions As String() = {".wav", ".mp3", ".mp2", ".ogg", ".opus", ".wma", ".flac", ".m4a", ".aac"}
+        Return If(audioExtensions.Contains(IO.Path.GetExtension(If(fileName, "")).ToLowerInvariant()), MediaTypeEnum.Audio, MediaTypeEnum.Unknown)
+    End Function
+
 End Module

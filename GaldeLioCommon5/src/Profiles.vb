@@ -34,7 +34,8 @@ Public NotInheritable Class Profiles
     End Property
 
     ''' <summary>
-    ''' The profiles found in the locations given: each folder holding a SharedSettings.xml.
+    ''' The profiles found in the locations given: each folder holding a SharedSettings.xml, and
+    ''' first the profile the command line names when it is not among them.
     ''' </summary>
     Public Shared Function ReadAllProfiles(locations As ProfileDescription.LocationTypeFlags) As List(Of ProfileDescription)
         Dim result As New List(Of ProfileDescription)
@@ -44,6 +45,11 @@ Public NotInheritable Class Profiles
                     result.Add(New ProfileDescription With {.ProfileName = IO.Path.GetFileName(folder), .LocationType = ProfileDescription.LocationTypeFlags.WorldAppData})
                 End If
             Next
+        End If
+        Dim commandLineProfile As String = GetStringSection2(Environment.CommandLine, "/Profile")
+        If locations.HasFlag(ProfileDescription.LocationTypeFlags.CommandLine) AndAlso commandLineProfile > "" AndAlso
+           Not result.Any(Function(p) p.ProfileName.Equals(commandLineProfile, StringComparison.OrdinalIgnoreCase)) Then
+            result.Insert(0, New ProfileDescription With {.ProfileName = commandLineProfile, .LocationType = ProfileDescription.LocationTypeFlags.CommandLine})
         End If
         Return result
     End Function

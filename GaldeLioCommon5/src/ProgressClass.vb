@@ -36,16 +36,87 @@ Public Class ProgressClass
     ''' </summary>
     Private _CurrentAction As ProgressItem
 
+    Public Sub New()
+    End Sub
+
+    ''' <summary>
+    ''' Starts with an action of this caption.
+    ''' </summary>
+    Public Sub New(caption As String)
+        AddAction(caption)
+    End Sub
+
     ''' <summary>
     ''' Adds an action with this caption and makes it the current one.
     ''' </summary>
     Public Function AddAction(caption As String) As ProgressItem
-        _CurrentAction = New ProgressItem(caption)
+        Return AddAction(New ProgressItem(caption))
+    End Function
+
+    ''' <summary>
+    ''' Adds the action and makes it the current one.
+    ''' </summary>
+    Public Function AddAction(action As ProgressItem) As ProgressItem
+        _CurrentAction = action
         _Actions.Add(_CurrentAction)
-        RaiseEvent CurrentActionCaptionChangedEvent(Me, caption)
+        RaiseEvent CurrentActionCaptionChangedEvent(Me, action.Caption)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CurrentActionCaption"))
         Return _CurrentAction
     End Function
+
+    ''' <summary>
+    ''' The current action starts from 0.
+    ''' </summary>
+    Public Sub SetStarted()
+        CurrentActionProgress = 0
+    End Sub
+
+    ''' <summary>
+    ''' The current action is complete (100).
+    ''' </summary>
+    Public Sub SetFinished()
+        CurrentActionProgress = 100
+    End Sub
+
+    Private _MultiLine As Boolean
+    ''' <summary>
+    ''' The display shows a line for each action, under MultiLineCaption, rather than the
+    ''' current action alone.
+    ''' </summary>
+    Public Property MultiLine As Boolean
+        Get
+            Return _MultiLine
+        End Get
+        Set(value As Boolean)
+            _MultiLine = value
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("MultiLine"))
+        End Set
+    End Property
+
+    Private _MultiLineCaption As String = ""
+    Public Property MultiLineCaption As String
+        Get
+            Return _MultiLineCaption
+        End Get
+        Set(value As String)
+            _MultiLineCaption = value
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("MultiLineCaption"))
+        End Set
+    End Property
+
+    Private _ShowSuccess As Boolean
+    ''' <summary>
+    ''' The display shows how each action ended (ProgressItem.Success).
+    ''' </summary>
+    Public Property ShowSuccess As Boolean
+        Get
+            Return _ShowSuccess
+        End Get
+        Set(value As Boolean)
+            _ShowSuccess = value
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ShowSuccess"))
+        End Set
+    End Property
 
     ''' <summary>
     ''' The caption of the current action; setting another caption adds an action with it.

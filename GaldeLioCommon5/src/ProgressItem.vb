@@ -8,6 +8,15 @@ Public Class ProgressItem
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
+    ''' <summary>
+    ''' How the action ended, shown by a display whose progress has ShowSuccess set.
+    ''' </summary>
+    Public Enum SuccessEnum
+        None
+        Success
+        Failure
+    End Enum
+
     Public Sub New(caption As String)
         _Caption = caption
     End Sub
@@ -28,6 +37,19 @@ Public Class ProgressItem
             If _Progress <> value Then
                 _Progress = value
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Progress"))
+            End If
+        End Set
+    End Property
+
+    Private _Success As SuccessEnum
+    Public Property Success As SuccessEnum
+        Get
+            Return _Success
+        End Get
+        Set(value As SuccessEnum)
+            If _Success <> value Then
+                _Success = value
+                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Success"))
             End If
         End Set
     End Property

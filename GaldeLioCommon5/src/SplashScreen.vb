@@ -88,6 +88,17 @@ Public Class SplashScreen
         End Set
     End Property
 
+    ''' <summary>
+    ''' Hides the splash (while a dialog of its own is shown) until MakeVisible.
+    ''' </summary>
+    Public Sub MakeInvisible()
+        If _Dialog IsNot Nothing Then _Dialog.Visibility = Visibility.Hidden
+    End Sub
+
+    Public Sub MakeVisible()
+        If _Dialog IsNot Nothing Then _Dialog.Visibility = Visibility.Visible
+    End Sub
+
     Public Sub SetCurrentAction(action As String)
         If _Dialog IsNot Nothing Then _Dialog.ActionText.Text = action
     End Sub

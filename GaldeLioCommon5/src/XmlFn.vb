@@ -22,7 +22,7 @@ Public Module XmlFn
         If element Is Nothing Then Return defaultValue
         Try
             Return CType(FromXmlText(element.Value, GetType(T)), T)
-        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException OrElse TypeOf ex Is InvalidCastException
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is NotSupportedException
             Return defaultValue
         End Try
     End Function
@@ -44,7 +44,10 @@ Public Module XmlFn
             Case GetType(TimeSpan) : Return XmlConvert.ToTimeSpan(text)
             Case GetType(Boolean) : Return XmlConvert.ToBoolean(text)
             Case GetType(Double) : Return XmlConvert.ToDouble(text)
-            Case Else : Return Convert.ChangeType(text, type, Globalization.CultureInfo.InvariantCulture)
+            Case Else
+                ' Types that are not IConvertible (a WPF Color, say) are read by their TypeConverter.
+                If Not GetType(IConvertible).IsAssignableFrom(type) Then Return ComponentModel.TypeDescriptor.GetConverter(type).ConvertFromInvariantString(text)
+                Return Convert.ChangeType(text, type, Globalization.CultureInfo.InvariantCulture)
         End Select
     End Function
 
@@ -53,13 +56,20 @@ Public Module XmlFn
     ''' name); defaultValue when there is none or it does not convert.
     ''' </summary>
     Public Function ReadSettingFromXml(Of T)(doc As XDocument, xpath As String, defaultValue As T) As T
-        If doc?.Root Is Nothing Then Return defaultValue
-        Dim element As XElement = System.Xml.XPath.Extensions.XPathSelectElement(doc.Root, xpath)
+        Return ReadSettingFromXml(doc?.Root, xpath, defaultValue)
+    End Function
+
+    ''' <summary>
+    ''' The same from an element: "fillWith" is its child of that name.
+    ''' </summary>
+    Public Function ReadSettingFromXml(Of T)(parent As XElement, xpath As String, defaultValue As T) As T
+        If parent Is Nothing Then Return defaultValue
+        Dim element As XElement = System.Xml.XPath.Extensions.XPathSelectElement(parent, xpath)
         If element Is Nothing Then Return defaultValue
         Try
             If GetType(T).IsEnum Then Return CType([Enum].Parse(GetType(T), element.Value, True), T)
             Return CType(FromXmlText(element.Value, GetType(T)), T)
-        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is ArgumentException
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is NotSupportedException
             Return defaultValue
         End Try
     End Function

@@ -9,6 +9,7 @@ Public Module ___BRDebug
 
     Private ReadOnly _Lock As New Object
     Private _IndentLevel As Integer
+    Private _LogFile As String
 
     ''' <summary>
     ''' The application's debug level. Off writes nothing but errors.
@@ -35,7 +36,7 @@ Public Module ___BRDebug
         End SyncLock
     End Sub
 
-    Public Sub EnterMethod2(mode As DebugMode, Optional message As String = "", <CallerMemberName> Optional memberName As String = "",
+    Public Sub EnterMethod2(Optional mode As DebugMode = DebugMode.Normal, Optional message As String = "", <CallerMemberName> Optional memberName As String = "",
                             <CallerFilePath> Optional filePath As String = "", <CallerLineNumber> Optional lineNumber As Integer = 0)
         Append($"> {memberName} {message} ({IO.Path.GetFileName(filePath)}:{lineNumber})", mode, DebugIndent.Indent)
     End Sub
@@ -51,15 +52,31 @@ Public Module ___BRDebug
 
     ''' <summary>
     ''' Writes the error to the log whatever the debug level; unless silentMode is set it is
-    ''' also written to the standard error stream for the user.
+    ''' also written to the standard error stream for the user. ex is the exception, or the text
+    ''' of the error when there is none.
     ''' </summary>
-    Public Function ReportError(action As String, ex As Exception, Optional silentMode As Boolean = False) As String
-        Dim text As String = $"Error {action}: {ex?.Message}"
-        WriteLine(text & If(ex Is Nothing, "", vbCrLf & ex.ToString()))
+    Public Function ReportError(action As String, Optional ex As Object = Nothing, Optional silentMode As Boolean = False) As String
+        Dim exception As Exception = TryCast(ex, Exception)
+        Dim text As String = $"Error {action}: {If(exception?.Message, ex)}"
+        WriteLine(text & If(exception Is Nothing, "", vbCrLf & exception.ToString()))
         If Not silentMode Then
             Console.Error.WriteLine(text)
         End If
         Return text
+    End Function
+
+    ''' <summary>
+    ''' As ReportError(action, ex, silentMode), with the type of the object that reports it first.
+    ''' </summary>
+    Public Function ReportError(Optional context As Object = Nothing, Optional action As String = "", Optional ex As Exception = Nothing, Optional silentMode As Boolean = False) As String
+        Return ReportError(If(context Is Nothing, "", $"{context.GetType().Name}: ") & action, ex, silentMode)
+    End Function
+
+    ''' <summary>
+    ''' Reports the error to the user even over windows that stay on top.
+    ''' </summary>
+    Public Function ReportErrorTopMost(action As String, ex As Exception) As String
+        Return ReportError(action, ex, False)
     End Function
 
     ''' <summary>
@@ -76,7 +93,8 @@ Public Module ___BRDebug
         DebugMode = mode
         If mode = DebugMode.Off Then Exit Sub
         Dim program As String = IO.Path.GetFileNameWithoutExtension(If(args?.FirstOrDefault(), "debug"))
-        Trace.Listeners.Add(New TextWriterTraceListener(IO.Path.Combine(IO.Path.GetTempPath(), $"{program}{customFilePart}.log")))
+        _LogFile = IO.Path.Combine(IO.Path.GetTempPath(), $"{program}{customFilePart}.log")
+        Trace.Listeners.Add(New TextWriterTraceListener(_LogFile))
         Trace.AutoFlush = True
     End Sub
 
@@ -123,5 +141,42 @@ Public Module ___BRDebug
     Public Sub AppendException2(ex As Exception)
         AppendException(DebugMode.Errors, ex)
     End Sub
+
+    ''' <summary>
+    ''' One line for the named method at the Normal level: "method: text".
+    ''' </summary>
+    Public Sub quickDebug(methodName As String, text As String)
+        Append($"{methodName}: {text}", DebugMode.Normal)
+    End Sub
+
+    ''' <summary>
+    ''' One line of detail from the calling method, at the Maximum level.
+    ''' </summary>
+    Public Sub DebugInfo(Optional message As String = "", <CallerMemberName> Optional memberName As String = "")
+        Append($"{memberName}: {message}", DebugMode.Maximum)
+    End Sub
+
+    ''' <summary>
+    ''' True when the debug log is on.
+    ''' </summary>
+    Public ReadOnly Property DebugEnabled As Boolean
+        Get
+            Return DebugMode <> DebugMode.Off
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Deletes the logs beside the current one that share its program name (those of other
+    ''' custom parts) and were last written more than a week ago. Nothing when the log is off.
+    ''' </summary>
+    Public Function CleanupAsync() As Task
+        If _LogFile Is Nothing Then Return Task.CompletedTask
+        Dim program As String = IO.Path.GetFileNameWithoutExtension(If(Environment.GetCommandLineArgs().FirstOrDefault(), "debug"))
+        Return Task.Run(Sub()
+                            For Each file As String In IO.Directory.GetFiles(IO.Path.GetDirectoryName(_LogFile), $"{program}*.log")
+                                If file <> _LogFile AndAlso IO.File.GetLastWriteTime(file) < Date.Now.AddDays(-7) Then IO.File.Delete(file)
+                            Next
+                        End Sub)
+    End Function
 
 End Module

@@ -34,9 +34,9 @@ Public Module ___BRGeneral
     ''' or one with a drive letter such as "d:\Myriad", where the separator is "/" one starting
     ''' with it), and when it holds a character no path may hold or names a file; otherwise Valid
     ''' when the folder exists and ValidButMissing when it does not. The callers all pass True for
-    ''' flag, which changes nothing here.
+    ''' flag and flag2, which change nothing here.
     ''' </summary>
-    Public Function CheckDirectoryIsValid(path As String, flag As Boolean) As CheckDirectoryResultsEnum
+    Public Function CheckDirectoryIsValid(path As String, flag As Boolean, Optional flag2 As Boolean = True) As CheckDirectoryResultsEnum
         If String.IsNullOrWhiteSpace(path) Then Return CheckDirectoryResultsEnum.IsEmpty
         Dim fromRoot As Boolean = If(IO.Path.DirectorySeparatorChar = "\"c,
                                      path.StartsWith("\\") OrElse Text.RegularExpressions.Regex.IsMatch(path, "^[A-Za-z]:\\"),
@@ -52,6 +52,24 @@ Public Module ___BRGeneral
     Public Function GetLocalFilesDirectory(profileName As String) As String
         Return IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "GaldeLio", "Local Files", profileName)
     End Function
+
+    ''' <summary>
+    ''' True when the drive of the temporary folder (the system drive on Windows) has at least
+    ''' requiredBytes free; otherwise the shortfall is reported (to the log only when silent).
+    ''' </summary>
+    Public Function CheckAvailableSystemDiskSpace(requiredBytes As Long, silent As Boolean) As Boolean
+        Dim drive As New IO.DriveInfo(IO.Path.GetPathRoot(IO.Path.GetTempPath()))
+        If drive.AvailableFreeSpace >= requiredBytes Then Return True
+        ReportError($"checking the free space on '{drive.Name}'", $"{drive.AvailableFreeSpace} bytes free, {requiredBytes} needed", silent)
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Marks the file as temporary, so the system may keep it in memory rather than write it.
+    ''' </summary>
+    Public Sub SetTemporaryFileAttribute(fileName As String)
+        IO.File.SetAttributes(fileName, IO.File.GetAttributes(fileName) Or IO.FileAttributes.Temporary)
+    End Sub
 
     Private _InstanceMutex As Mutex
 

@@ -40,7 +40,9 @@ Public Class MediaPlayerLocal
     Private _ListIndex As Integer
     Private _Segment As MediaTiming
     Private _PlayStartedUtc As DateTime?
-    Private ReadOnly _PlayedTime As New Stopwatch
+    ' The audio played of the entry: _Played up to the last pause, seek or loop, then on from _PlayedFrom.
+    Private _Played As TimeSpan
+    Private _PlayedFrom As TimeSpan
     Private ReadOnly _VolumeChanges As New List(Of SmoothStream5.VolumeChange)
     Private ReadOnly _VolumeChangeStart As New Dictionary(Of Integer, Single)
     Private ReadOnly _PositionNotifications As New List(Of SmoothStream5.AudioPlayer.PositionNotification)
@@ -194,6 +196,8 @@ Public Class MediaPlayerLocal
         Try
             If _Smx.State <> Smx.PlayerStateEnum.Closed Then _Smx.CloseAsync().Wait()
             _Loops.Clear()
+            _Played = TimeSpan.Zero
+            _PlayedFrom = If(_Segment Is Nothing, TimeSpan.Zero, _Segment.Start)
             _Smx.OpenAsync(entry.MediaLocation, SmxTypes.AudioSourceTypeEnum.AudioFile, If(PreviewMode, _PreviewDevice, _Device), _Channels, Smx.OpenTimeout).Wait()
             _Smx.CueAsync().Wait()
             If _Segment IsNot Nothing Then
@@ -226,7 +230,6 @@ Public Class MediaPlayerLocal
         SyncLock _Lock
             If _Smx.PlayAsync().Result <> 0 Then Return False
             If _PlayStartedUtc Is Nothing Then _PlayStartedUtc = DateTime.UtcNow
-            _PlayedTime.Start()
             State.Status = MediaPlayerState.StatusEnum.Playing
             _PositionTimer.Start()
             RaiseAction(NewEventArgs(PlayerEventArgs.ActionEnum.Started, actionSource))
@@ -240,7 +243,7 @@ Public Class MediaPlayerLocal
         SyncLock _Lock
             If _Smx.PauseAsync().Result <> 0 Then Return False
             _PositionTimer.Stop()
-            _PlayedTime.Stop()
+            CountPlayed(_Smx.Position)
             State.Status = MediaPlayerState.StatusEnum.Paused
             UpdatePosition()
             RaiseAction(NewEventArgs(PlayerEventArgs.ActionEnum.Paused, actionSource))
@@ -285,9 +288,8 @@ Public Class MediaPlayerLocal
     Private Sub LogPlayedEntry()
         If _PlayStartedUtc Is Nothing Then Return
         Dim log As New PlayLogItem With {.MediaId = _List.Items(_ListIndex).MediaId, .PlayerReference = Reference, .StartedUtc = _PlayStartedUtc.Value,
-                                         .PlayedDuration = _PlayedTime.Elapsed}
+                                         .PlayedDuration = _Played + If(State.Status = MediaPlayerState.StatusEnum.Playing, _Smx.Position - _PlayedFrom, TimeSpan.Zero)}
         _PlayStartedUtc = Nothing
-        _PlayedTime.Reset()
         RaiseEvent ItemPlayedEvent(Me, log)
     End Sub
 
@@ -327,9 +329,11 @@ Public Class MediaPlayerLocal
         If State.Status = MediaPlayerState.StatusEnum.Idle Then Return False
         If Not PreviewAction(PlayerEventArgs.ActionEnum.PositionChange, actionSource) Then Return False
         SyncLock _Lock
+            If State.Status = MediaPlayerState.StatusEnum.Playing Then CountPlayed(_Smx.Position)
             ' 1 (S_FALSE) is a seek on a stream that was already reset.
             Dim hr = _Smx.Seek(newPosition)
             If hr <> 0 AndAlso hr <> 1 Then Return False
+            _PlayedFrom = newPosition
             UpdatePosition()
             RaiseAction(NewEventArgs(PlayerEventArgs.ActionEnum.PositionChange, actionSource))
             Return True
@@ -467,6 +471,16 @@ Public Class MediaPlayerLocal
 
     Private Sub _Smx_LoopEnded(sender As Object, e As SmxLoopEndedEventArgs) Handles _Smx.LoopEnded
         State.ActiveLoop = Nothing
+        ' A repeat moves the position back to the loop's start: what it jumped back was played.
+        _Played += e.ClockPosition - _Smx.Position
+    End Sub
+
+    ''' <summary>
+    ''' Adds what was played from _PlayedFrom to the position given, and goes on from there.
+    ''' </summary>
+    Private Sub CountPlayed(position As TimeSpan)
+        _Played += position - _PlayedFrom
+        _PlayedFrom = position
     End Sub
 
 #End Region

@@ -4,8 +4,8 @@
 Public Class AudioFormat
 
     ''' <summary>
-    ''' TWOLAME is MPEG audio layer II (".mp2") as the TwoLAME encoder writes it. Unknown is no
-    ''' audio format: that of a file whose extension names none.
+    ''' TWOLAME is MPEG audio layer II (".mp2") as the TwoLAME encoder writes it (MP2 names it
+    ''' too). Unknown is no audio format: that of a file whose extension names none.
     ''' </summary>
     Public Enum FormatTypeEnum
         WAV
@@ -13,7 +13,15 @@ Public Class AudioFormat
         TWOLAME
         Ogg
         WMA
+        MP2 = TWOLAME
         Unknown = -1
+    End Enum
+
+    ''' <summary>
+    ''' The sample coding of a WAV file.
+    ''' </summary>
+    Public Enum WavFormatTagsEnum
+        PCM = 1
     End Enum
 
     Private Shared ReadOnly _FileExtensions As New Dictionary(Of String, FormatTypeEnum)(StringComparer.OrdinalIgnoreCase) From {
@@ -27,11 +35,41 @@ Public Class AudioFormat
     Public Property BitRate As Integer
 
     ''' <summary>
+    ''' Samples a second of each channel.
+    ''' </summary>
+    Public Property SampleRate As Integer = 48000
+
+    Public Property Channels As Integer = 2
+
+    Public Property WavFormatTag As WavFormatTagsEnum = WavFormatTagsEnum.PCM
+
+    ''' <summary>
     ''' The format that the file name's extension names, Unknown for any other.
     ''' </summary>
     Public Shared Function GetAudioFormatTypeFromFileExtension(fileName As String) As FormatTypeEnum
         Dim result As FormatTypeEnum = FormatTypeEnum.Unknown
         Return If(_FileExtensions.TryGetValue(IO.Path.GetExtension(If(fileName, "")), result), result, FormatTypeEnum.Unknown)
+    End Function
+
+    ''' <summary>
+    ''' The file extension (with its dot) of a format; "" for Unknown.
+    ''' </summary>
+    Public Shared Function GetAudioFileExtension(formatType As FormatTypeEnum) As String
+        Return If(_FileExtensions.FirstOrDefault(Function(e) e.Value = formatType).Key, "")
+    End Function
+
+    Public Sub CopyFrom(source As AudioFormat)
+        FormatType = source.FormatType
+        BitRate = source.BitRate
+        SampleRate = source.SampleRate
+        Channels = source.Channels
+        WavFormatTag = source.WavFormatTag
+    End Sub
+
+    Public Function GetCopy() As AudioFormat
+        Dim result As New AudioFormat
+        result.CopyFrom(Me)
+        Return result
     End Function
 
 End Class

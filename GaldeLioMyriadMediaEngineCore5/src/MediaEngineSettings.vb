@@ -10,7 +10,31 @@ Public Class MediaEngineSettings
 
     Public Enum LoadProfileAppTypeEnum
         EngineHost = 0
+        Playout = 1
     End Enum
+
+    ''' <summary>
+    ''' How new media is made.
+    ''' </summary>
+    <DataContract>
+    Public Class NewMediaSettings
+        ''' <summary>
+        ''' Recordings are made in the temporary folder and moved to the media folder when saved.
+        ''' </summary>
+        <DataMember> Public Property RecordMediaLocally As Boolean
+    End Class
+
+    ''' <summary>
+    ''' The devices used for making media.
+    ''' </summary>
+    <DataContract>
+    Public Class MediaDevicesSettings
+        ''' <summary>
+        ''' The capture device recorders record from: its index among the capture devices, -1 for
+        ''' the default device.
+        ''' </summary>
+        <DataMember> Public Property RecordAudio As Short = -1
+    End Class
 
     ''' <summary>
     ''' One player's output: the render device's name (empty for the default device) and the
@@ -35,24 +59,33 @@ Public Class MediaEngineSettings
 
     <DataMember> Public Property Players As New List(Of PlayerOutput)
 
+    <DataMember> Public Property NewMedia As New NewMediaSettings
+
+    <DataMember> Public Property MediaDevices As New MediaDevicesSettings
+
     Private _SettingsFilename As String = ""
 
     ''' <summary>
-    ''' Reads the profile's file; a missing file gives the defaults (4 players on the default
-    ''' device's channels 1-2). Players is made as long as NumberPlayers.
+    ''' Reads the profile's file; a missing file gives the defaults (defaultNumberPlayers players
+    ''' on the default device's channels 1-2). There are at most maxNumberPlayers players, and
+    ''' Players is made as long as NumberPlayers.
     ''' </summary>
-    Public Sub LoadProfile(profileName As String, settingsSuffix As String)
+    Public Sub LoadProfile(profileName As String, settingsSuffix As String, Optional defaultNumberPlayers As Integer = DefaultNumberPlayers, Optional maxNumberPlayers As Integer = Integer.MaxValue)
         Me.ProfileName = profileName
         _SettingsFilename = Path.Combine(MediaEngCoreShared.GetMyriadLocalFilesDirectory(profileName), $"MediaEngineSettings{settingsSuffix}.xml")
         Players.Clear()
+        NumberPlayers = defaultNumberPlayers
         If File.Exists(_SettingsFilename) Then
             Dim root = XDocument.Load(_SettingsFilename).Root
-            NumberPlayers = XmlFn.ReadXmlValue(root, "numberPlayers", DefaultNumberPlayers)
+            NumberPlayers = XmlFn.ReadXmlValue(root, "numberPlayers", defaultNumberPlayers)
             PreviewDeviceName = XmlFn.ReadXmlValue(root, "previewDevice", "")
+            NewMedia.RecordMediaLocally = XmlFn.ReadXmlValue(root, "recordMediaLocally", False)
+            MediaDevices.RecordAudio = CShort(XmlFn.ReadXmlValue(root, "recordAudio", -1))
             For Each element In root.Elements("player")
                 Players.Add(New PlayerOutput With {.DeviceName = XmlFn.ReadXmlValue(element, "device", ""), .ChannelPair = XmlFn.ReadXmlValue(element, "channelPair", 0)})
             Next
         End If
+        NumberPlayers = Math.Min(NumberPlayers, maxNumberPlayers)
         Do While Players.Count < NumberPlayers
             Players.Add(New PlayerOutput)
         Loop
@@ -61,7 +94,9 @@ Public Class MediaEngineSettings
     Public Sub SaveProfile()
         Dim root As New XElement("mediaEngineSettings",
                                  XmlFn.ToXElement(NumberPlayers, "numberPlayers"),
-                                 XmlFn.ToXElement(PreviewDeviceName, "previewDevice"))
+                                 XmlFn.ToXElement(PreviewDeviceName, "previewDevice"),
+                                 XmlFn.ToXElement(NewMedia.RecordMediaLocally, "recordMediaLocally"),
+                                 XmlFn.ToXElement(CInt(MediaDevices.RecordAudio), "recordAudio"))
         For Each player In Players.Take(NumberPlayers)
             root.Add(New XElement("player", XmlFn.ToXElement(player.DeviceName, "device"), XmlFn.ToXElement(player.ChannelPair, "channelPair")))
         Next

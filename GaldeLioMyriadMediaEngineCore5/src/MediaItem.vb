@@ -1,5 +1,8 @@
+Imports System.IO
+
 ''' <summary>
-''' One item a player can cue: its audio file and what it is.
+''' One item a player can cue: its audio file, what it is, and its timings: the audio played
+''' (MediaLength), the intro, hook and extro, and its loops.
 ''' </summary>
 <DataContract>
 Public Class MediaItem
@@ -10,11 +13,48 @@ Public Class MediaItem
         ''' A stop point in a list: the list's next item is cued, not played.
         ''' </summary>
         Pause = 1
+        Music = 2
+        Speech = 3
+        Voicetrack = 4
+        Group = 5
+        Command = 6
     End Enum
+
+    ''' <summary>
+    ''' How much of an item the database reads or writes with it.
+    ''' </summary>
+    Public Enum AdditionalInfoEnum
+        None = 0
+        All = -1
+    End Enum
+
+    ''' <summary>
+    ''' The RIFF chunk in which WriteToFile keeps the item in its WAV file.
+    ''' </summary>
+    Private Const ItemChunkId As String = "glmi"
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(mediaId As Integer)
+        Me.MediaId = mediaId
+    End Sub
+
+    ''' <summary>
+    ''' An item whose audio, totalLength long, is played whole.
+    ''' </summary>
+    Public Sub New(mediaId As Integer, itemTitle As String, totalLength As TimeSpan)
+        Me.MediaId = mediaId
+        Me.ItemTitle = itemTitle
+        Me.TotalLength = totalLength
+        MediaLength.SetStartAndEnd(TimeSpan.Zero, totalLength)
+    End Sub
 
     <DataMember> Public Property MediaId As Integer
 
     <DataMember> Public Property ItemTitle As String = ""
+
+    <DataMember> Public Property ItemDescription As String = ""
 
     <DataMember> Public Property ContentType As ContentTypesEnum = ContentTypesEnum.Audio
 
@@ -23,7 +63,233 @@ Public Class MediaItem
     ''' </summary>
     <DataMember> Public Property MediaLocation As String = ""
 
+    ''' <summary>
+    ''' The length of the whole audio file.
+    ''' </summary>
+    <DataMember> Public Property TotalLength As TimeSpan
+
+    ''' <summary>
+    ''' The audio played: from MediaLength.Start to MediaLength.End.
+    ''' </summary>
+    <DataMember> Public Property MediaLength As New MediaTiming
+
+    ''' <summary>
+    ''' The intro, up to the vocal; Middle is a point within it.
+    ''' </summary>
+    <DataMember> Public Property Intro As New MediaTiming
+
+    <DataMember> Public Property Hook As New MediaTiming
+
+    ''' <summary>
+    ''' The ending, from which the next item may start.
+    ''' </summary>
+    <DataMember> Public Property Extro As New MediaTiming
+
     <DataMember> Public Property Loops As New List(Of MediaLoopTiming)
+
+    ''' <summary>
+    ''' Set for an item (a recording) that is to be deleted.
+    ''' </summary>
+    <DataMember> Public Property MarkForDelete As Boolean
+
+    ''' <summary>
+    ''' The item's custom fields, by field number (from 1).
+    ''' </summary>
+    <DataMember> Public Property CustomFields As New Dictionary(Of Integer, String)
+
+    ''' <summary>
+    ''' When the item may be scheduled, by station id (0 for every station).
+    ''' </summary>
+    <DataMember> Public Property ItemScheduling As New Dictionary(Of Integer, MediaItemScheduling)
+
+    ''' <summary>
+    ''' The positions of the item's timing points (MediaItemTimingPointsEnum, loop n at
+    ''' Loop00Start + n), as CreateMarkersFromTiming sets them for the editor's waveform.
+    ''' </summary>
+    <DataMember> Public Property Markers As New SortedDictionary(Of Integer, TimeSpan)
+
+    Public ReadOnly Property HasLength As Boolean
+        Get
+            Return MediaLength.HasLength
+        End Get
+    End Property
+
+    Public ReadOnly Property HasLoops As Boolean
+        Get
+            Return Loops.Count > 0
+        End Get
+    End Property
+
+#Region "Timings"
+
+    ''' <summary>
+    ''' Keeps the timings inside the audio: MediaLength within TotalLength, the intro, hook,
+    ''' extro and loops within MediaLength, the intro's middle within the intro.
+    ''' </summary>
+    Public Sub CheckTimings()
+        If TotalLength > TimeSpan.Zero Then MediaLength.SetStartAndEnd(Clamp(MediaLength.Start, TimeSpan.Zero, TotalLength), Clamp(MediaLength.End, TimeSpan.Zero, TotalLength))
+        If MediaLength.End < MediaLength.Start Then MediaLength.End = MediaLength.Start
+        For Each timing In {Intro, Hook, Extro}.Concat(Loops)
+            timing.SetStartAndEnd(Clamp(timing.Start, MediaLength.Start, MediaLength.End), Clamp(timing.End, MediaLength.Start, MediaLength.End))
+            If timing.End < timing.Start Then timing.End = timing.Start
+        Next
+        If Intro.Middle <> TimeSpan.Zero Then Intro.Middle = Clamp(Intro.Middle, Intro.Start, Intro.End)
+    End Sub
+
+    Private Shared Function Clamp(value As TimeSpan, low As TimeSpan, high As TimeSpan) As TimeSpan
+        Return If(value < low, low, If(value > high, high, value))
+    End Function
+
+    ''' <summary>
+    ''' Sets Markers from the timings: the start of the audio, the intro's start and middle, the
+    ''' hook's and extro's starts, and the loops' starts.
+    ''' </summary>
+    Public Sub CreateMarkersFromTiming()
+        Markers.Clear()
+        Markers(MediaItemTimingPointsEnum.MediaLength) = MediaLength.Start
+        If Intro.HasLength Then
+            Markers(MediaItemTimingPointsEnum.IntroStart) = Intro.Start
+            If Intro.Middle > Intro.Start Then Markers(MediaItemTimingPointsEnum.IntroMiddle) = Intro.Middle
+        End If
+        If Hook.HasLength Then Markers(MediaItemTimingPointsEnum.HookStart) = Hook.Start
+        If Extro.HasLength Then Markers(MediaItemTimingPointsEnum.ExtroStart) = Extro.Start
+        UpdateLoopMarkers()
+    End Sub
+
+    ''' <summary>
+    ''' Sets the loops' markers afresh, after loops were added or removed.
+    ''' </summary>
+    Public Sub UpdateLoopMarkers()
+        For Each key In Markers.Keys.Where(Function(k) k >= MediaItemTimingPointsEnum.Loop00Start).ToList()
+            Markers.Remove(key)
+        Next
+        For i = 0 To Loops.Count - 1
+            Markers(MediaItemTimingPointsEnum.Loop00Start + i) = Loops(i).Start
+        Next
+    End Sub
+
+#End Region
+
+#Region "Files"
+
+    ''' <summary>
+    ''' Makes this the item of an audio file: its location and length and, when WriteToFile
+    ''' kept an item in it, that item's information and timings. Without one, the whole audio is
+    ''' played. False (and the reason in the debug log, or shown unless silentMode) when the file
+    ''' can't be read.
+    ''' </summary>
+    Public Function ReadFromFile(fileName As String, silentMode As Boolean) As Boolean
+        ___BRDebug.EnterMethod2(DebugMode.Normal, fileName)
+        Try
+            Dim stored = ReadItemChunk(fileName)
+            If stored IsNot Nothing Then
+                For Each member In GetType(MediaItem).GetProperties().Where(Function(p) p.IsDefined(GetType(DataMemberAttribute), False))
+                    member.SetValue(Me, member.GetValue(stored))
+                Next
+            End If
+            MediaLocation = fileName
+            TotalLength = Multimedia5.ReadAudioFileLength(fileName)
+            If stored Is Nothing Then MediaLength.SetStartAndEnd(TimeSpan.Zero, TotalLength)
+            ___BRDebug.ExitMethod2(DebugMode.Normal, If(stored Is Nothing, "audio only", "with item"))
+            Return True
+        Catch ex As Exception
+            ___BRDebug.ReportError($"reading the media item from '{fileName}'", ex, silentMode)
+            ___BRDebug.ExitMethod2(DebugMode.Normal, "failed")
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Keeps the item (information and timings) in its WAV file, in a RIFF chunk of its own that
+    ''' players skip, replacing one written before.
+    ''' </summary>
+    Public Function WriteToFile(fileName As String, silentMode As Boolean) As Boolean
+        ___BRDebug.EnterMethod2(DebugMode.Normal, fileName)
+        Try
+            Dim xml As Byte()
+            Using buffer As New MemoryStream
+                Call New DataContractSerializer(GetType(MediaItem)).WriteObject(buffer, Me)
+                xml = buffer.ToArray()
+            End Using
+            Using stream As New FileStream(fileName, FileMode.Open, FileAccess.ReadWrite)
+                Dim chunk = FindChunks(stream).FirstOrDefault(Function(c) c.Id = ItemChunkId)
+                If chunk IsNot Nothing Then
+                    If chunk.Offset + 8 + chunk.Size + (chunk.Size And 1) >= stream.Length Then
+                        stream.SetLength(chunk.Offset)
+                    Else
+                        ' An earlier item chunk within the file is left as JUNK, which readers skip.
+                        stream.Position = chunk.Offset
+                        stream.Write(Text.Encoding.ASCII.GetBytes("JUNK"), 0, 4)
+                    End If
+                End If
+                stream.Position = stream.Length
+                Using writer As New BinaryWriter(stream, Text.Encoding.ASCII, True)
+                    writer.Write(Text.Encoding.ASCII.GetBytes(ItemChunkId))
+                    writer.Write(xml.Length)
+                    writer.Write(xml)
+                    If (xml.Length And 1) = 1 Then writer.Write(CByte(0))
+                    writer.Seek(4, SeekOrigin.Begin)
+                    writer.Write(CInt(stream.Length - 8))
+                End Using
+            End Using
+            ___BRDebug.ExitMethod2(DebugMode.Normal, "Success")
+            Return True
+        Catch ex As Exception
+            ___BRDebug.ReportError($"writing the media item into '{fileName}'", ex, silentMode)
+            ___BRDebug.ExitMethod2(DebugMode.Normal, "failed")
+            Return False
+        End Try
+    End Function
+
+    Private Class RiffChunk
+        Public Property Id As String
+        Public Property Offset As Long
+        Public Property Size As Long
+    End Class
+
+    ''' <summary>
+    ''' The chunks of a RIFF file; none when it isn't one.
+    ''' </summary>
+    Private Shared Function FindChunks(stream As Stream) As List(Of RiffChunk)
+        Dim result As New List(Of RiffChunk)
+        Dim reader As New BinaryReader(stream, Text.Encoding.ASCII, True)
+        stream.Position = 0
+        If stream.Length < 12 OrElse New String(reader.ReadChars(4)) <> "RIFF" Then Return result
+        stream.Position = 12
+        Do While stream.Position + 8 <= stream.Length
+            Dim chunk As New RiffChunk With {.Offset = stream.Position, .Id = New String(reader.ReadChars(4)), .Size = reader.ReadUInt32()}
+            result.Add(chunk)
+            stream.Position = chunk.Offset + 8 + chunk.Size + (chunk.Size And 1)
+        Loop
+        Return result
+    End Function
+
+    Private Shared Function ReadItemChunk(fileName As String) As MediaItem
+        Using stream = File.OpenRead(fileName)
+            Dim chunk = FindChunks(stream).FirstOrDefault(Function(c) c.Id = ItemChunkId)
+            If chunk Is Nothing Then Return Nothing
+            stream.Position = chunk.Offset + 8
+            Dim xml(CInt(chunk.Size) - 1) As Byte
+            stream.Read(xml, 0, xml.Length)
+            Using buffer As New MemoryStream(xml)
+                Return DirectCast(New DataContractSerializer(GetType(MediaItem)).ReadObject(buffer), MediaItem)
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' A copy sharing nothing with this item.
+    ''' </summary>
+    Public Function DeepCopy() As MediaItem
+        Dim serializer As New DataContractSerializer(GetType(MediaItem))
+        Using buffer As New MemoryStream
+            serializer.WriteObject(buffer, Me)
+            buffer.Position = 0
+            Return DirectCast(serializer.ReadObject(buffer), MediaItem)
+        End Using
+    End Function
+
+#End Region
 
     Public Overrides Function ToString() As String
         Return $"{MediaId} '{ItemTitle}' ({ContentType})"

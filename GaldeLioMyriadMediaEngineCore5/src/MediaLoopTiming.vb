@@ -8,4 +8,16 @@ Public Class MediaLoopTiming
 
     <DataMember> Public Property Repeats As Integer = 1
 
+    ''' <summary>
+    ''' The loop's name, as the editor shows it.
+    ''' </summary>
+    <DataMember> Public Property Caption As String = ""
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(start As TimeSpan, [end] As TimeSpan)
+        MyBase.New(start, [end])
+    End Sub
+
 End Class

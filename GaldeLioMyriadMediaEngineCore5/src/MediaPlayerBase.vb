@@ -40,9 +40,55 @@ Public MustInherit Class MediaPlayerBase
         _ReportErrors = reportErrors
     End Sub
 
-    Public MustOverride Function Close(actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Boolean
+    ''' <summary>
+    ''' The playout program's reference of the log item the player holds (0 for none).
+    ''' </summary>
+    Public Property LogReference As Long
+
+    ''' <summary>
+    ''' The id of the item (or list) the player holds, 0 when empty.
+    ''' </summary>
+    Public ReadOnly Property MediaId As Integer
+        Get
+            Dim item = State.MediaItem
+            Return If(item Is Nothing, 0, item.MediaId)
+        End Get
+    End Property
+
+    Public MustOverride Property CurrentVolume As Single
+
+    ''' <summary>
+    ''' Items cued from now on play on the preview output.
+    ''' </summary>
+    Public MustOverride Property PreviewMode As Boolean
+
+    Public MustOverride Function Close(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Unknown) As Boolean
+    Public MustOverride Function CueItem(newMediaItem As MediaItem, Optional params As ItemParams = Nothing) As Boolean
     Public MustOverride Function CueList(mediaList As MediaList, params As ItemParams) As Boolean
-    Public MustOverride Function Play(actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As Boolean
+    Public MustOverride Function PlayItem(newMediaItem As MediaItem, Optional params As ItemParams = Nothing) As Boolean
+    Public MustOverride Function ReCue(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Unknown) As Boolean
+    Public MustOverride Function Play(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Unknown) As Boolean
+    Public MustOverride Function Pause(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Unknown) As Boolean
+    Public MustOverride Function SeekActualPosition(newPosition As TimeSpan, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Unknown) As Boolean
+    Public MustOverride Function SeekActualPercent(seekPercentage As Double, Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Unknown) As Boolean
+    Public MustOverride Function Fade(startTime As TimeSpan, duration As TimeSpan, notifyVolume As Single, changeReference As MediaPlayerState.VolumeChangeReasonEnum) As Boolean
+    Public MustOverride Function FadeTo(startTime As TimeSpan, duration As TimeSpan, toVolume As Single, changeReference As MediaPlayerState.VolumeChangeReasonEnum) As Boolean
+    Public MustOverride Function CompleteActiveLoop(jumpToLoopEnd As Boolean) As Boolean
+
+    ''' <summary>
+    ''' Plays a cued or paused player and pauses a playing one.
+    ''' </summary>
+    Public Function PlayPause(Optional actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Unknown) As Boolean
+        Return If(State.Status = MediaPlayerState.StatusEnum.Playing, Pause(actionSource), Play(actionSource))
+    End Function
+
+    ''' <summary>
+    ''' Sets PreviewMode; True when it was set.
+    ''' </summary>
+    Public Function RequestPreviewMode(newPreviewMode As Boolean) As Boolean
+        PreviewMode = newPreviewMode
+        Return PreviewMode = newPreviewMode
+    End Function
 
     Protected Function NewEventArgs(action As MediaPlayerState.PlayerEventArgs.ActionEnum, actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As MediaPlayerState.PlayerEventArgs
         Return New MediaPlayerState.PlayerEventArgs With {.PlayerReference = Reference, .Action = action, .ActionSource = actionSource,

@@ -59,7 +59,7 @@ Public Class MediaPlayerLocal
 #Region "Properties"
 
     Private _CurrentVolume As Single = 1
-    Public Property CurrentVolume As Single
+    Public Overrides Property CurrentVolume As Single
         Get
             Return _CurrentVolume
         End Get
@@ -91,7 +91,12 @@ Public Class MediaPlayerLocal
     ''' <summary>
     ''' Items cued from now on play on the preview output.
     ''' </summary>
-    Public Property PreviewMode As Boolean
+    Public Overrides Property PreviewMode As Boolean
+
+    ''' <summary>
+    ''' Whether what the player plays goes into the engine's play logs.
+    ''' </summary>
+    Friend Property LogPlays As Boolean = True
 
     ''' <summary>
     ''' The left and right levels of the audio now playing, 0 to 1.
@@ -108,7 +113,7 @@ Public Class MediaPlayerLocal
 
 #Region "Cue"
 
-    Public Function CueItem(newMediaItem As MediaItem, params As ItemParams) As Boolean
+    Public Overrides Function CueItem(newMediaItem As MediaItem, Optional params As ItemParams = Nothing) As Boolean
         Return CueEntries(SingleItemList(newMediaItem), newMediaItem, Nothing, MediaPlayerState.SegmentTypeEnum.None, params)
     End Function
 
@@ -120,7 +125,7 @@ Public Class MediaPlayerLocal
         Return CueEntries(SingleItemList(newMediaItem), newMediaItem, segment, segmentType, params)
     End Function
 
-    Public Function PlayItem(newMediaItem As MediaItem, params As ItemParams) As Boolean
+    Public Overrides Function PlayItem(newMediaItem As MediaItem, Optional params As ItemParams = Nothing) As Boolean
         Return CueItem(newMediaItem, params) AndAlso Play(SourceOf(params))
     End Function
 
@@ -135,7 +140,7 @@ Public Class MediaPlayerLocal
     ''' <summary>
     ''' Cues what is cued again, from its first entry.
     ''' </summary>
-    Public Function ReCue(actionSource As PlayerEventArgs.ActionSourceEnum) As Boolean
+    Public Overrides Function ReCue(Optional actionSource As PlayerEventArgs.ActionSourceEnum = PlayerEventArgs.ActionSourceEnum.Unknown) As Boolean
         If State.MediaItem Is Nothing Then Return False
         Return CueEntries(_List, State.MediaItem, _Segment, State.SegmentType, New ItemParams With {.ActionSource = actionSource})
     End Function
@@ -196,13 +201,15 @@ Public Class MediaPlayerLocal
         Try
             If _Smx.State <> Smx.PlayerStateEnum.Closed Then _Smx.CloseAsync().Wait()
             _Loops.Clear()
+            ' The segment cued, else the entry's MediaLength when it has one, else the whole file.
+            Dim played = If(_Segment, If(entry.MediaLength IsNot Nothing AndAlso entry.MediaLength.HasLength, entry.MediaLength, Nothing))
             _Played = TimeSpan.Zero
-            _PlayedFrom = If(_Segment Is Nothing, TimeSpan.Zero, _Segment.Start)
+            _PlayedFrom = If(played Is Nothing, TimeSpan.Zero, played.Start)
             _Smx.OpenAsync(entry.MediaLocation, SmxTypes.AudioSourceTypeEnum.AudioFile, If(PreviewMode, _PreviewDevice, _Device), _Channels, Smx.OpenTimeout).Wait()
             _Smx.CueAsync().Wait()
-            If _Segment IsNot Nothing Then
-                _Smx.MaxDuration = _Segment.End
-                _Smx.Seek(_Segment.Start)
+            If played IsNot Nothing Then
+                _Smx.MaxDuration = played.End
+                If _Segment IsNot Nothing OrElse played.Start > TimeSpan.Zero Then _Smx.Seek(played.Start)
             End If
             For Each loopTiming In entry.Loops
                 Dim loopReference As Integer
@@ -224,7 +231,7 @@ Public Class MediaPlayerLocal
 
 #Region "Play, Pause, Close"
 
-    Public Overrides Function Play(actionSource As PlayerEventArgs.ActionSourceEnum) As Boolean
+    Public Overrides Function Play(Optional actionSource As PlayerEventArgs.ActionSourceEnum = PlayerEventArgs.ActionSourceEnum.Unknown) As Boolean
         If (State.Status And (MediaPlayerState.StatusEnum.Cued Or MediaPlayerState.StatusEnum.Paused)) = 0 Then Return False
         If Not PreviewAction(PlayerEventArgs.ActionEnum.Started, actionSource) Then Return False
         SyncLock _Lock
@@ -237,7 +244,7 @@ Public Class MediaPlayerLocal
         End SyncLock
     End Function
 
-    Public Function Pause(actionSource As PlayerEventArgs.ActionSourceEnum) As Boolean
+    Public Overrides Function Pause(Optional actionSource As PlayerEventArgs.ActionSourceEnum = PlayerEventArgs.ActionSourceEnum.Unknown) As Boolean
         If State.Status <> MediaPlayerState.StatusEnum.Playing Then Return False
         If Not PreviewAction(PlayerEventArgs.ActionEnum.Paused, actionSource) Then Return False
         SyncLock _Lock
@@ -251,7 +258,7 @@ Public Class MediaPlayerLocal
         End SyncLock
     End Function
 
-    Public Overrides Function Close(actionSource As PlayerEventArgs.ActionSourceEnum) As Boolean
+    Public Overrides Function Close(Optional actionSource As PlayerEventArgs.ActionSourceEnum = PlayerEventArgs.ActionSourceEnum.Unknown) As Boolean
         If State.Status = MediaPlayerState.StatusEnum.Idle Then Return False
         If Not PreviewAction(PlayerEventArgs.ActionEnum.Closed, actionSource) Then Return False
         SyncLock _Lock
@@ -287,7 +294,9 @@ Public Class MediaPlayerLocal
 
     Private Sub LogPlayedEntry()
         If _PlayStartedUtc Is Nothing Then Return
-        Dim log As New PlayLogItem With {.MediaId = _List.Items(_ListIndex).MediaId, .PlayerReference = Reference, .StartedUtc = _PlayStartedUtc.Value,
+        If Not LogPlays Then _PlayStartedUtc = Nothing : Return
+        Dim log As New PlayLogItem With {.MediaId = _List.Items(_ListIndex).MediaId, .MediaItem = _List.Items(_ListIndex), .PlayerNumber = Reference,
+                                         .StartDateTimeUtc = _PlayStartedUtc.Value, .PreviewMode = PreviewMode,
                                          .PlayedDuration = _Played + If(State.Status = MediaPlayerState.StatusEnum.Playing, _Smx.Position - _PlayedFrom, TimeSpan.Zero)}
         _PlayStartedUtc = Nothing
         RaiseEvent ItemPlayedEvent(Me, log)
@@ -325,7 +334,7 @@ Public Class MediaPlayerLocal
     ''' <summary>
     ''' Seeks to a position of the audio file.
     ''' </summary>
-    Public Function SeekActualPosition(newPosition As TimeSpan, actionSource As PlayerEventArgs.ActionSourceEnum) As Boolean
+    Public Overrides Function SeekActualPosition(newPosition As TimeSpan, Optional actionSource As PlayerEventArgs.ActionSourceEnum = PlayerEventArgs.ActionSourceEnum.Unknown) As Boolean
         If State.Status = MediaPlayerState.StatusEnum.Idle Then Return False
         If Not PreviewAction(PlayerEventArgs.ActionEnum.PositionChange, actionSource) Then Return False
         SyncLock _Lock
@@ -340,7 +349,7 @@ Public Class MediaPlayerLocal
         End SyncLock
     End Function
 
-    Public Function SeekActualPercent(seekPercentage As Double, actionSource As PlayerEventArgs.ActionSourceEnum) As Boolean
+    Public Overrides Function SeekActualPercent(seekPercentage As Double, Optional actionSource As PlayerEventArgs.ActionSourceEnum = PlayerEventArgs.ActionSourceEnum.Unknown) As Boolean
         Return SeekActualPosition(TimeSpan.FromTicks(CLng(_Smx.Duration.Ticks * seekPercentage / 100)), actionSource)
     End Function
 
@@ -383,12 +392,12 @@ Public Class MediaPlayerLocal
     ''' Fades the item out from startTime over duration and closes it; FadeNotification is raised
     ''' when the volume falls to notifyVolume.
     ''' </summary>
-    Public Function Fade(startTime As TimeSpan, duration As TimeSpan, notifyVolume As Single, changeReference As MediaPlayerState.VolumeChangeReasonEnum) As Boolean
+    Public Overrides Function Fade(startTime As TimeSpan, duration As TimeSpan, notifyVolume As Single, changeReference As MediaPlayerState.VolumeChangeReasonEnum) As Boolean
         Return AddOrUpdateVolumeChange(New SmoothStream5.VolumeChange With {.Reference = changeReference, .StartTime = startTime, .Duration = duration,
                                                                             .ToVolume = 0, .NotifyVolume = notifyVolume, .CloseWhenComplete = True})
     End Function
 
-    Public Function FadeTo(startTime As TimeSpan, duration As TimeSpan, toVolume As Single, changeReference As MediaPlayerState.VolumeChangeReasonEnum) As Boolean
+    Public Overrides Function FadeTo(startTime As TimeSpan, duration As TimeSpan, toVolume As Single, changeReference As MediaPlayerState.VolumeChangeReasonEnum) As Boolean
         Return AddOrUpdateVolumeChange(New SmoothStream5.VolumeChange With {.Reference = changeReference, .StartTime = startTime, .Duration = duration, .ToVolume = toVolume})
     End Function
 
@@ -457,7 +466,7 @@ Public Class MediaPlayerLocal
     ''' <summary>
     ''' Leaves the loop now playing: at once, or at the end of its current pass.
     ''' </summary>
-    Public Function CompleteActiveLoop(jumpToLoopEnd As Boolean) As Boolean
+    Public Overrides Function CompleteActiveLoop(jumpToLoopEnd As Boolean) As Boolean
         SyncLock _Lock
             If State.ActiveLoop Is Nothing Then Return False
             Return _Smx.ExitLoop(If(jumpToLoopEnd, Smx.ExitLoopEnum.ExitNow, Smx.ExitLoopEnum.ExitAtNextEnd)) = 0

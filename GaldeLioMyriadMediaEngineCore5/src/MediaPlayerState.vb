@@ -9,14 +9,26 @@ Public Class MediaPlayerState
     ''' A player is in one of the single states; Stopped and Running are the sets that callers
     ''' ask about (a stopped player holds nothing or has not started).
     ''' </summary>
+    ''' <remarks>The second names of a state are those the playout program uses for it; NotReady is
+    ''' a remote player whose engine host can't be reached, Loading a remote player cueing.</remarks>
     <Flags>
     Public Enum StatusEnum
         Idle = 1
         Cued = 2
         Playing = 4
         Paused = 8
+        NotReady = 16
+        Loading = 32
         Stopped = Idle Or Cued
         Running = Playing Or Paused
+        Closed = Idle
+        IdleNoMedia = Idle
+        Ready = Cued
+        eReady = Cued
+        StoppedAtStart = Cued
+        eRunning = Playing
+        eNotReady = NotReady
+        eLoading = Loading
     End Enum
 
     Public Enum SegmentTypeEnum
@@ -67,6 +79,9 @@ Public Class MediaPlayerState
             PositionNotification = 5
             FadeNotification = 6
             Closed = 7
+            eReady = Cued
+            Loaded = Cued
+            ePositionNotification = PositionNotification
         End Enum
 
         Public Enum ActionSourceEnum
@@ -74,6 +89,13 @@ Public Class MediaPlayerState
             ApplicationCode = 1
             Playback = 2
             User = 3
+            ''' <summary>
+            ''' A request of the media service (the web or a remote control).
+            ''' </summary>
+            MediaService = 4
+            ApplicationCommand = ApplicationCode
+            eManual = User
+            UserAction = User
         End Enum
 
         <DataMember> Public Property PlayerReference As Integer
@@ -92,6 +114,15 @@ Public Class MediaPlayerState
         <DataMember> Public Property NotifyReference As Long
 
         <DataMember> Public Property UserData As Long
+
+        ''' <summary>
+        ''' The position notification's UserData, which the playout program gives as a media id to play.
+        ''' </summary>
+        Public ReadOnly Property NewValue2 As Long
+            Get
+                Return UserData
+            End Get
+        End Property
 
         ''' <summary>
         ''' Set by a PreviewAction handler that has dealt with the action: the player then

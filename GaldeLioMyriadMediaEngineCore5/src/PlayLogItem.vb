@@ -1,15 +1,48 @@
 ''' <summary>
-''' A record that a player played an item: when it started and for how long it played.
+''' A record that a player played an item: when it started and for how long it played. The player
+''' fills in what it knows; the playout program adds the station, location, user and on-air mode
+''' before it stores the record.
 ''' </summary>
 <DataContract>
 Public Class PlayLogItem
 
+    <Flags>
+    Public Enum OnAirModeFlags
+        None = 0
+        Controller = 1
+        Client = 2
+        Server = 4
+    End Enum
+
     <DataMember> Public Property MediaId As Integer
 
-    <DataMember> Public Property PlayerReference As Integer
+    ''' <summary>
+    ''' The entry played (for a list, the list's item).
+    ''' </summary>
+    <DataMember> Public Property MediaItem As MediaItem
 
-    <DataMember> Public Property StartedUtc As DateTime
+    <DataMember> Public Property PlayerNumber As Integer
+
+    <DataMember> Public Property StartDateTimeUtc As DateTime
 
     <DataMember> Public Property PlayedDuration As TimeSpan
+
+    ''' <summary>
+    ''' Played on the preview output.
+    ''' </summary>
+    <DataMember> Public Property PreviewMode As Boolean
+
+    <DataMember> Public Property StationId As Integer = -1
+
+    <DataMember> Public Property PlayedLocationId As Integer
+
+    <DataMember> Public Property MyriadLoginName As String = ""
+
+    ''' <summary>
+    ''' The hardware lines that were on, as the playout program describes them.
+    ''' </summary>
+    <DataMember> Public Property HardwareState As String = ""
+
+    <DataMember> Public Property OnAirMode As OnAirModeFlags
 
 End Class

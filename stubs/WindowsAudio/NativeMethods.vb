@@ -64,10 +64,12 @@ Friend NotInheritable Class NativeMethods
     End Function
 
     ''' <summary>
-    ''' Capture devices are listed by the stand-in enumerator but cannot be read.
+    ''' The capture endpoint named by the attributes, as a live source of its line input
+    ''' (CaptureSource.vb).
     ''' </summary>
     Public Shared Function MFCreateDeviceSource(attributes As IMFAttributes, ByRef source As IMFMediaSource) As Integer
-        Return E_NOTIMPL
+        source = CaptureSource.Create(CStr(DirectCast(attributes, MediaAttributes).Values(Guids.Attributes.MF_DEVSOURCE_ATTRIBUTE_SOURCE_TYPE_AUDCAP_ENDPOINT_ID)))
+        Return 0
     End Function
 
     Public Shared Function PSCreateMemoryPropertyStore(ByRef riid As Guid, ByRef store As IntPtr) As Integer

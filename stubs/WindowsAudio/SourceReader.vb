@@ -23,6 +23,10 @@ Namespace MediaFoundation
         ''' The next frame to read.
         ''' </summary>
         Private _Position As Long
+        ''' <summary>
+        ''' For a live source: the time since the first sample was asked for.
+        ''' </summary>
+        Private ReadOnly _LiveClock As New Stopwatch
 
         Public Sub New(source As WaveMediaSource)
             _Source = source
@@ -80,7 +84,7 @@ Namespace MediaFoundation
                                    ByRef timestamp As Long, ByRef sample As IMFSample) As Integer Implements IMFSourceReader.ReadSample
             actualStreamIndex = 0
             timestamp = FramesToTicks(_Position)
-            Dim frames As Integer = CInt(Math.Min(_Source.SampleRate \ 10, _Source.Frames - _Position))
+            Dim frames As Integer = CInt(Math.Min(_Source.SampleRate \ 10, If(_Source.IsLive, Long.MaxValue, _Source.Frames - _Position)))
             If frames <= 0 Then
                 streamFlags = MF_SOURCE_READER_FLAG.MF_SOURCE_READERF_ENDOFSTREAM
                 sample = Nothing
@@ -88,8 +92,19 @@ Namespace MediaFoundation
             End If
 
             Dim source(frames * _Source.BlockAlign - 1) As Byte
-            _File.Position = _Source.DataOffset + _Position * _Source.BlockAlign
-            _File.Read(source, 0, source.Length)
+            If _Source.IsLive Then
+                ' A line input gives its audio as it comes: the 100 ms are there once they have passed.
+                If Not _LiveClock.IsRunning Then _LiveClock.Start()
+                Dim wait As Long = FramesToTicks(_Position + frames) - _LiveClock.Elapsed.Ticks
+                If wait > 0 Then Threading.Thread.Sleep(TimeSpan.FromTicks(wait))
+                For frame As Integer = 0 To frames - 1
+                    _File.Position = _Source.DataOffset + ((_Position + frame) Mod _Source.Frames) * _Source.BlockAlign
+                    _File.Read(source, frame * _Source.BlockAlign, _Source.BlockAlign)
+                Next
+            Else
+                _File.Position = _Source.DataOffset + _Position * _Source.BlockAlign
+                _File.Read(source, 0, source.Length)
+            End If
             Dim output As Byte() = source
             If _OutputChannels = 2 AndAlso _Source.Channels = 1 Then
                 output = New Byte(frames * 4 - 1) {}

@@ -79,6 +79,10 @@ Namespace MediaFoundation
         Public ReadOnly Property DataOffset As Long
         Public ReadOnly Property Frames As Long
         Public ReadOnly Property Tags As New Dictionary(Of String, String)
+        ''' <summary>
+        ''' A capture endpoint's line input: read in real time, over and over, never ending.
+        ''' </summary>
+        Public Property IsLive As Boolean
 
         Public Sub New(url As String)
             _Path = If(url.StartsWith("file:", StringComparison.OrdinalIgnoreCase), New Uri(url).LocalPath, url)

@@ -1,5 +1,9 @@
 Imports System.IO
 
+' The tests play, record and serve in real time through one audio library: one at a time, so
+' none is slowed by another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Test profiles in a folder of their own, and WAV files to play.
 ''' </summary>

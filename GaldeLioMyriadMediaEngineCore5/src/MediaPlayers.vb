@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The media engine's players, keyed by their reference (1 to NumberPlayers).
 ''' </summary>
-Public Class MediaPlayerCollection
+Public Class MediaPlayers
 
     Public ReadOnly Property Players As New Dictionary(Of Integer, MediaPlayerBase)
 
@@ -28,7 +28,21 @@ Public Class MediaPlayerCollection
     End Function
 
     ''' <summary>
-    ''' The first empty player; every local player plays every content type.
+    ''' The reference of GetPlayerByMediaId's player; 0 when there is none.
+    ''' </summary>
+    Public Function GetPlayerIndexByMediaId(mediaId As Integer, Optional ignorePlayerReference As Integer = 0, Optional status As MediaPlayerState.StatusEnum = MediaPlayerState.StatusEnum.Cued Or MediaPlayerState.StatusEnum.Running) As Integer
+        Return If(GetPlayerByMediaId(mediaId, ignorePlayerReference, status)?.Reference, 0)
+    End Function
+
+    ''' <summary>
+    ''' The reference of GetAvailablePlayer's player; 0 when there is none.
+    ''' </summary>
+    Public Function GetAvailablePlayerIndex(contentType As MediaItem.ContentTypesEnum) As Integer
+        Return If(GetAvailablePlayer(contentType)?.Reference, 0)
+    End Function
+
+    ''' <summary>
+    ''' The first empty player; every player plays every content type.
     ''' </summary>
     Public Function GetAvailablePlayer(contentType As MediaItem.ContentTypesEnum) As MediaPlayerBase
         Return Players.Values.OrderBy(Function(p) p.Reference).FirstOrDefault(Function(p) p.State.Status = MediaPlayerState.StatusEnum.Idle)

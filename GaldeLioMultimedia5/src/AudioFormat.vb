@@ -4,8 +4,8 @@
 Public Class AudioFormat
 
     ''' <summary>
-    ''' TWOLAME is MPEG audio layer II (".mp2") as the TwoLAME encoder writes it (MP2 names it
-    ''' too). Unknown is no audio format: that of a file whose extension names none.
+    ''' TWOLAME is MPEG audio layer II (".mp2") as the TwoLAME encoder writes it. Unknown is no
+    ''' audio format: that of a file whose extension names none.
     ''' </summary>
     Public Enum FormatTypeEnum
         WAV
@@ -13,7 +13,6 @@ Public Class AudioFormat
         TWOLAME
         Ogg
         WMA
-        MP2 = TWOLAME
         Unknown = -1
     End Enum
 

@@ -9,7 +9,6 @@ Public Class CopyAudioFile
 
     Public Enum CopyResultEnum
         Success = 0
-        OK = Success
         ErrorSourceNotFound = 1
         ErrorAccessTempFolder = 2
         ErrorReadingSource = 3

@@ -18,12 +18,18 @@ Public Class MediaEngine
         ''' Players on this computer's devices, for this program.
         ''' </summary>
         Local = 2
-        ProPlayer = Local
         ''' <summary>
         ''' The players of the media engine host at RemoteEngineAddress.
         ''' </summary>
         Remote = 3
-        RemoteEngineHost = Remote
+        ''' <summary>
+        ''' The playout program's setting for Local.
+        ''' </summary>
+        ProPlayer = 4
+        ''' <summary>
+        ''' The playout program's setting for Remote.
+        ''' </summary>
+        RemoteEngineHost = 5
     End Enum
 
     Public Class NewPlayLogsAvailableEventArgs
@@ -155,12 +161,15 @@ Public Class MediaEngine
     End Function
 
     ''' <summary>
-    ''' Creates the players: for Remote, connects to the engine host at RemoteEngineAddress and
-    ''' takes its players; otherwise starts the audio library and creates Settings.NumberPlayers
-    ''' players, each on its output.
+    ''' Creates the players: for Remote (RemoteEngineHost), connects to the engine host at
+    ''' RemoteEngineAddress and takes its players; otherwise starts the audio library and creates
+    ''' Settings.NumberPlayers players, each on its output. PlayersType is then Remote, Local (for
+    ''' ProPlayer too) or EngineHost.
     ''' </summary>
     Public Function CreatePlayers(playerType As PlayerTypeEnum, silentMode As Boolean) As Boolean
         ___BRDebug.EnterMethod2(DebugMode.Normal, playerType.ToString())
+        If playerType = PlayerTypeEnum.RemoteEngineHost Then playerType = PlayerTypeEnum.Remote
+        If playerType = PlayerTypeEnum.ProPlayer OrElse playerType = PlayerTypeEnum.None Then playerType = PlayerTypeEnum.Local
         Try
             If playerType = PlayerTypeEnum.Remote Then
                 _RemoteMediaEngineClient = New RemoteMediaEngineClient(Me, RemoteEngineAddress)
@@ -263,6 +272,13 @@ Public Class MediaEngine
             Return result
         End SyncLock
     End Function
+
+    ''' <summary>
+    ''' Adds a play log of something played outside the engine's players.
+    ''' </summary>
+    Public Sub AddLocalPlayLog(log As PlayLogItem)
+        AddPlayLogs({log})
+    End Sub
 
     ''' <summary>
     ''' Adds play logs (those a remote engine's host sent) and tells NewPlayLogsAvailableEvent.

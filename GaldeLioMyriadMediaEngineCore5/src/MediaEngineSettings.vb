@@ -13,28 +13,6 @@ Public Class MediaEngineSettings
         Playout = 1
     End Enum
 
-    ''' <summary>
-    ''' How new media is made.
-    ''' </summary>
-    <DataContract>
-    Public Class NewMediaSettings
-        ''' <summary>
-        ''' Recordings are made in the temporary folder and moved to the media folder when saved.
-        ''' </summary>
-        <DataMember> Public Property RecordMediaLocally As Boolean
-    End Class
-
-    ''' <summary>
-    ''' The devices used for making media.
-    ''' </summary>
-    <DataContract>
-    Public Class MediaDevicesSettings
-        ''' <summary>
-        ''' The capture device recorders record from: its index among the capture devices, -1 for
-        ''' the default device.
-        ''' </summary>
-        <DataMember> Public Property RecordAudio As Short = -1
-    End Class
 
     ''' <summary>
     ''' One player's output: the render device's name (empty for the default device) and the
@@ -80,7 +58,9 @@ Public Class MediaEngineSettings
             NumberPlayers = XmlFn.ReadXmlValue(root, "numberPlayers", defaultNumberPlayers)
             PreviewDeviceName = XmlFn.ReadXmlValue(root, "previewDevice", "")
             NewMedia.RecordMediaLocally = XmlFn.ReadXmlValue(root, "recordMediaLocally", False)
+            NewMedia.AllowNonGlobalFormat = XmlFn.ReadXmlValue(root, "allowNonGlobalFormat", False)
             MediaDevices.RecordAudio = CShort(XmlFn.ReadXmlValue(root, "recordAudio", -1))
+            MediaDevices.EditAudio = CShort(XmlFn.ReadXmlValue(root, "editAudio", -1))
             For Each element In root.Elements("player")
                 Players.Add(New PlayerOutput With {.DeviceName = XmlFn.ReadXmlValue(element, "device", ""), .ChannelPair = XmlFn.ReadXmlValue(element, "channelPair", 0)})
             Next
@@ -96,11 +76,45 @@ Public Class MediaEngineSettings
                                  XmlFn.ToXElement(NumberPlayers, "numberPlayers"),
                                  XmlFn.ToXElement(PreviewDeviceName, "previewDevice"),
                                  XmlFn.ToXElement(NewMedia.RecordMediaLocally, "recordMediaLocally"),
-                                 XmlFn.ToXElement(CInt(MediaDevices.RecordAudio), "recordAudio"))
+                                 XmlFn.ToXElement(NewMedia.AllowNonGlobalFormat, "allowNonGlobalFormat"),
+                                 XmlFn.ToXElement(CInt(MediaDevices.RecordAudio), "recordAudio"),
+                                 XmlFn.ToXElement(CInt(MediaDevices.EditAudio), "editAudio"))
         For Each player In Players.Take(NumberPlayers)
             root.Add(New XElement("player", XmlFn.ToXElement(player.DeviceName, "device"), XmlFn.ToXElement(player.ChannelPair, "channelPair")))
         Next
         root.Save(_SettingsFilename)
     End Sub
 
+End Class
+
+''' <summary>
+''' How new media is made.
+''' </summary>
+<DataContract>
+Public Class NewMediaSettings
+    ''' <summary>
+    ''' Recordings are made in the temporary folder and moved to the media folder when saved.
+    ''' </summary>
+    <DataMember> Public Property RecordMediaLocally As Boolean
+    ''' <summary>
+    ''' Media may be imported in its own format rather than the database's.
+    ''' </summary>
+    <DataMember> Public Property AllowNonGlobalFormat As Boolean
+End Class
+
+''' <summary>
+''' The devices used for making media.
+''' </summary>
+<DataContract>
+Public Class MediaDevicesSettings
+    ''' <summary>
+    ''' The capture device recorders record from: its index among the capture devices, -1 for
+    ''' the default device.
+    ''' </summary>
+    <DataMember> Public Property RecordAudio As Short = -1
+    ''' <summary>
+    ''' The output device the audio editor plays to: its index among the render devices, -1 for
+    ''' the default device.
+    ''' </summary>
+    <DataMember> Public Property EditAudio As Short = -1
 End Class

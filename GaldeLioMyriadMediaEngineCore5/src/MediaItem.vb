@@ -1,3 +1,4 @@
+Imports System.ComponentModel
 Imports System.IO
 
 ''' <summary>
@@ -33,10 +34,20 @@ Public Class MediaItem
     ''' </summary>
     Private Const ItemChunkId As String = "glmi"
 
+    ''' <summary>
+    ''' A property of one of the item's timings (MediaLength, Intro, Hook, Extro) has changed.
+    ''' </summary>
+    Public Event MediaTimingPropertyChangedEvent(sender As MediaTiming, e As PropertyChangedEventArgs)
+
     Public Sub New()
+        MediaLength = New MediaTiming
+        Intro = New MediaTiming
+        Hook = New MediaTiming
+        Extro = New MediaTiming
     End Sub
 
     Public Sub New(mediaId As Integer)
+        Me.New()
         Me.MediaId = mediaId
     End Sub
 
@@ -44,6 +55,7 @@ Public Class MediaItem
     ''' An item whose audio, totalLength long, is played whole.
     ''' </summary>
     Public Sub New(mediaId As Integer, itemTitle As String, totalLength As TimeSpan)
+        Me.New()
         Me.MediaId = mediaId
         Me.ItemTitle = itemTitle
         Me.TotalLength = totalLength
@@ -68,22 +80,58 @@ Public Class MediaItem
     ''' </summary>
     <DataMember> Public Property TotalLength As TimeSpan
 
+    Private _MediaLength As MediaTiming
     ''' <summary>
     ''' The audio played: from MediaLength.Start to MediaLength.End.
     ''' </summary>
-    <DataMember> Public Property MediaLength As New MediaTiming
+    <DataMember> Public Property MediaLength As MediaTiming
+        Get
+            Return _MediaLength
+        End Get
+        Set(value As MediaTiming)
+            WatchTiming(_MediaLength, value)
+            _MediaLength = value
+        End Set
+    End Property
 
+    Private _Intro As MediaTiming
     ''' <summary>
     ''' The intro, up to the vocal; Middle is a point within it.
     ''' </summary>
-    <DataMember> Public Property Intro As New MediaTiming
+    <DataMember> Public Property Intro As MediaTiming
+        Get
+            Return _Intro
+        End Get
+        Set(value As MediaTiming)
+            WatchTiming(_Intro, value)
+            _Intro = value
+        End Set
+    End Property
 
-    <DataMember> Public Property Hook As New MediaTiming
+    Private _Hook As MediaTiming
+    <DataMember> Public Property Hook As MediaTiming
+        Get
+            Return _Hook
+        End Get
+        Set(value As MediaTiming)
+            WatchTiming(_Hook, value)
+            _Hook = value
+        End Set
+    End Property
 
+    Private _Extro As MediaTiming
     ''' <summary>
     ''' The ending, from which the next item may start.
     ''' </summary>
-    <DataMember> Public Property Extro As New MediaTiming
+    <DataMember> Public Property Extro As MediaTiming
+        Get
+            Return _Extro
+        End Get
+        Set(value As MediaTiming)
+            WatchTiming(_Extro, value)
+            _Extro = value
+        End Set
+    End Property
 
     <DataMember> Public Property Loops As New List(Of MediaLoopTiming)
 
@@ -121,6 +169,15 @@ Public Class MediaItem
     End Property
 
 #Region "Timings"
+
+    Private Sub WatchTiming(oldTiming As MediaTiming, newTiming As MediaTiming)
+        If oldTiming IsNot Nothing Then RemoveHandler oldTiming.PropertyChanged, AddressOf TimingPropertyChanged
+        If newTiming IsNot Nothing Then AddHandler newTiming.PropertyChanged, AddressOf TimingPropertyChanged
+    End Sub
+
+    Private Sub TimingPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
+        RaiseEvent MediaTimingPropertyChangedEvent(DirectCast(sender, MediaTiming), e)
+    End Sub
 
     ''' <summary>
     ''' Keeps the timings inside the audio: MediaLength within TotalLength, the intro, hook,

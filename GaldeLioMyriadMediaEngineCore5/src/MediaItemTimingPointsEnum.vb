@@ -1,6 +1,6 @@
 ''' <summary>
-''' The timing points of an item that the editor marks on the audio, under the names its parts use;
-''' loop n's start is Loop00Start + n.
+''' The timing points of an item that the editor marks on the audio, under the names its parts use
+''' (so a point may have two names, and ToString gives either); loop n's start is Loop00Start + n.
 ''' </summary>
 Public Enum MediaItemTimingPointsEnum
     None = 0

@@ -39,6 +39,15 @@ Public Class MediaList
         End Get
     End Property
 
+    ''' <summary>
+    ''' The length played of all the list's items.
+    ''' </summary>
+    Public ReadOnly Property TotalLength As TimeSpan
+        Get
+            Return TimeSpan.FromTicks(Items.Sum(Function(i) If(i.MediaLength Is Nothing, 0L, i.MediaLength.Length.Ticks)))
+        End Get
+    End Property
+
     Public Sub AddItem(item As MediaItem)
         Items.Add(item)
     End Sub

@@ -9,8 +9,7 @@ Public Class MediaPlayerState
     ''' A player is in one of the single states; Stopped and Running are the sets that callers
     ''' ask about (a stopped player holds nothing or has not started).
     ''' </summary>
-    ''' <remarks>The second names of a state are those the playout program uses for it; NotReady is
-    ''' a remote player whose engine host can't be reached, Loading a remote player cueing.</remarks>
+    ''' <remarks>NotReady is a remote player whose engine host can't be reached.</remarks>
     <Flags>
     Public Enum StatusEnum
         Idle = 1
@@ -18,17 +17,8 @@ Public Class MediaPlayerState
         Playing = 4
         Paused = 8
         NotReady = 16
-        Loading = 32
         Stopped = Idle Or Cued
         Running = Playing Or Paused
-        Closed = Idle
-        IdleNoMedia = Idle
-        Ready = Cued
-        eReady = Cued
-        StoppedAtStart = Cued
-        eRunning = Playing
-        eNotReady = NotReady
-        eLoading = Loading
     End Enum
 
     Public Enum SegmentTypeEnum
@@ -36,6 +26,18 @@ Public Class MediaPlayerState
         Intro = 1
         Hook = 2
         Extro = 3
+    End Enum
+
+    ''' <summary>
+    ''' Where the position is in the item's timings: before its intro, in it, after it, or in the
+    ''' extro.
+    ''' </summary>
+    Public Enum CurrentSectionEnum
+        None = 0
+        PreIntro = 1
+        Intro = 2
+        PostIntro = 3
+        Extro = 4
     End Enum
 
     Public Enum VolumeChangeReasonEnum
@@ -64,6 +66,47 @@ Public Class MediaPlayerState
     ''' </summary>
     <DataMember> Public Property ActiveLoop As MediaLoopTiming
 
+    Public ReadOnly Property IsPlaying As Boolean
+        Get
+            Return Status = StatusEnum.Playing
+        End Get
+    End Property
+
+    Public ReadOnly Property HasContent As Boolean
+        Get
+            Return MediaItem IsNot Nothing
+        End Get
+    End Property
+
+    Public ReadOnly Property CurrentSection As CurrentSectionEnum
+        Get
+            Dim item = MediaItem
+            If item Is Nothing OrElse item.Intro Is Nothing OrElse item.Extro Is Nothing Then Return CurrentSectionEnum.None
+            Dim position = PlayedTimeActual
+            If item.Extro.HasLength AndAlso position >= item.Extro.Start Then Return CurrentSectionEnum.Extro
+            If Not item.Intro.HasLength OrElse position >= item.Intro.End Then Return CurrentSectionEnum.PostIntro
+            Return If(position < item.Intro.Start, CurrentSectionEnum.PreIntro, CurrentSectionEnum.Intro)
+        End Get
+    End Property
+
+    Public ReadOnly Property HasActiveLoop As Boolean
+        Get
+            Return ActiveLoop IsNot Nothing
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The time until the item's extro starts (until its end when it has no extro); zero once
+    ''' the extro has been reached.
+    ''' </summary>
+    Public ReadOnly Property RemainingTimeToExtro As TimeSpan
+        Get
+            Dim extro = MediaItem?.Extro
+            If extro Is Nothing OrElse Not extro.HasLength Then Return RemainingTimeActual
+            Return If(extro.Start > PlayedTimeActual, extro.Start - PlayedTimeActual, TimeSpan.Zero)
+        End Get
+    End Property
+
     ''' <summary>
     ''' What a player did (Action) or is about to do (PreviewAction), and who asked.
     ''' </summary>
@@ -79,9 +122,6 @@ Public Class MediaPlayerState
             PositionNotification = 5
             FadeNotification = 6
             Closed = 7
-            eReady = Cued
-            Loaded = Cued
-            ePositionNotification = PositionNotification
         End Enum
 
         Public Enum ActionSourceEnum
@@ -93,9 +133,6 @@ Public Class MediaPlayerState
             ''' A request of the media service (the web or a remote control).
             ''' </summary>
             MediaService = 4
-            ApplicationCommand = ApplicationCode
-            eManual = User
-            UserAction = User
         End Enum
 
         <DataMember> Public Property PlayerReference As Integer

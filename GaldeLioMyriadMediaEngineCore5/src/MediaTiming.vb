@@ -60,6 +60,16 @@ Public Class MediaTiming
         End Set
     End Property
 
+    ''' <summary>
+    ''' For a timing made of other items' audio (a segment): the items its start, middle and end
+    ''' are in; 0 for this item's own audio.
+    ''' </summary>
+    <DataMember> Public Property StartMediaId As Integer
+
+    <DataMember> Public Property MiddleMediaId As Integer
+
+    <DataMember> Public Property EndMediaId As Integer
+
     Public ReadOnly Property Duration As TimeSpan
         Get
             Return [End] - Start

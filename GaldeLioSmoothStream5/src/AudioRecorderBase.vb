@@ -27,7 +27,6 @@ Public Class AudioRecorderBase
             ''' Waits for a level of LevelTriggerPercent (of full scale) on the input.
             ''' </summary>
             WhenLevelTriggered = 1
-            LevelTrigger = WhenLevelTriggered
             ''' <summary>
             ''' Waits, paused, for ResumeRecording.
             ''' </summary>

@@ -33,7 +33,8 @@ Public Class MediaPlayerRemote
         State.Status = summary.Status
         State.PlayedTimeActual = summary.PlayedTimeActual
         State.RemainingTimeActual = summary.RemainingTimeActual
-        If summary.MediaId = 0 Then State.MediaItem = Nothing
+        ' The host tells only the id of the item its player holds.
+        State.MediaItem = If(summary.MediaId = 0, Nothing, New MediaItem(summary.MediaId))
     End Sub
 
     ''' <summary>

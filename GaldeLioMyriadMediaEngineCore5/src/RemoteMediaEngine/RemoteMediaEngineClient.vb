@@ -63,13 +63,6 @@ Public Class RemoteMediaEngineClient
     End Function
 
     ''' <summary>
-    ''' The host's media engine settings.
-    ''' </summary>
-    Friend Function GetMediaEngineSettings() As MediaEngineSettings
-        Return _Channel.GetMediaEngineSettings()
-    End Function
-
-    ''' <summary>
     ''' Collects the host's play logs into the engine's.
     ''' </summary>
     Public Function RetrievePlayLogsAsync() As Task

@@ -30,12 +30,14 @@ Public Class MediaRecorderAudio
             eRecordToPersonalRange = 6
         End Enum
 
+        ''' <remarks>Unknown and User have the values of MediaPlayerState.PlayerEventArgs.ActionSourceEnum's,
+        ''' as the playout program passes one for the other.</remarks>
         Public Enum ActionSourceEnum
             Unknown = 0
-            User = 1
-            Auto = 2
-            Script = 3
-            ePlayDeck = 4
+            User = 3
+            Auto = 5
+            Script = 6
+            ePlayDeck = 7
         End Enum
 
         Public Property Action As ActionEnum

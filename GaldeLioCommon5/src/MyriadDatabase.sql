@@ -66,3 +66,26 @@ CREATE TABLE [Settings] (
     [Name] NVARCHAR(200) NOT NULL PRIMARY KEY,
     [Value] NVARCHAR(MAX) NOT NULL
 )
+GO
+-- The rest of a media item (MyriadMedia.WriteItem): the MediaItem as DataContract XML, with its
+-- timings, custom fields and scheduling; '' for an item written with its title alone.
+ALTER TABLE [Media] ADD [ItemData] NVARCHAR(MAX) NOT NULL DEFAULT ''
+GO
+-- Media ids held for items being made (MyriadMedia.ReserveItem) until they are written or
+-- released. ItemStatus: MediaItem.ItemStatusFlags.
+CREATE TABLE [ReservedMedia] (
+    [MediaId] INT NOT NULL PRIMARY KEY,
+    [ItemStatus] INT NOT NULL,
+    [ItemTitle] NVARCHAR(200) NOT NULL,
+    [ItemDescription] NVARCHAR(200) NOT NULL,
+    [LocationName] NVARCHAR(100) NOT NULL,
+    [ReservedDateUtc] DATETIME NOT NULL
+)
+GO
+-- The media ids kept for one item type (MyriadMedia.FindFirstAvailableIdByItemType).
+CREATE TABLE [MediaRanges] (
+    [StartMediaId] INT NOT NULL PRIMARY KEY,
+    [EndMediaId] INT NOT NULL,
+    [ItemType] INT NOT NULL,
+    [IsSweeper] BIT NOT NULL
+)

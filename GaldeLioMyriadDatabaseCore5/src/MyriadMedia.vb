@@ -59,7 +59,60 @@ Public Class MyriadMedia
         Public Property Progress As ProgressClass
     End Class
 
+    ''' <summary>
+    ''' How WriteItem writes an item. SuppressErrors reports errors to the debug log only,
+    ''' DontLogHistory leaves the write out of the history, SkipCheckTimingInfo writes the
+    ''' timings as they are (otherwise MediaItem.CheckTimings keeps them inside the audio); the
+    ''' others change nothing here.
+    ''' </summary>
+    <Flags>
+    Public Enum WriteMediaItemFlags
+        None = 0
+        DontLogHistory = 1
+        SuppressErrors = 2
+        SkipCheckTimingInfo = 4
+        FullDBUpdate = 8
+        SmoothEdit = 16
+        IgnoreNegativeLogTime = 32
+        AllAudioTimingAndLoopData = 64
+        SaveWithLength = 128
+        SaveApplicationDirectory = 256
+    End Enum
+
+    Public Class MyriadMediaEventArgsBase
+        Inherits EventArgs
+
+        ''' <summary>
+        ''' What happened to the media. This class raises ItemAdded and ItemDeleted; the others
+        ''' are those of other programs on the same media.
+        ''' </summary>
+        Public Enum ActionFlags
+            ItemAdded = 1
+            ItemDeleted = 2
+            ItemRestored = 3
+            ReplaceCollection = 4
+            CheckMediaFileErrors = 5
+            CheckOrphanedMediaRecords = 6
+        End Enum
+
+        Public Property Action As ActionFlags
+        Public Property MediaId As Integer
+    End Class
+
+    ''' <summary>
+    ''' ParamObject: the MediaItem written, for ItemAdded.
+    ''' </summary>
+    Public Class MyriadMediaActionEventArgs
+        Inherits MyriadMediaEventArgsBase
+        Public Property ParamObject As Object
+    End Class
+
 #End Region
+
+    ''' <summary>
+    ''' An item was added to or deleted from the media (by this instance).
+    ''' </summary>
+    Public Event ActionEvent(sender As MyriadMedia, e As MyriadMediaActionEventArgs)
 
 #Region "items"
 
@@ -78,11 +131,12 @@ Public Class MyriadMedia
     End Function
 
     ''' <summary>
-    ''' The item's audio file in the media folder.
+    ''' The item's audio file in the media folder, a file of formatType (the items this class
+    ''' imports are WAV files).
     ''' </summary>
-    Private Function GetItemFilename(mediaId As Integer) As String
+    Public Function GetItemFilename(mediaId As Integer, Optional formatType As AudioFormat.FormatTypeEnum = AudioFormat.FormatTypeEnum.WAV) As String
         If String.IsNullOrWhiteSpace(_Database.FileLocations?.Media) Then Throw New InvalidOperationException("The profile names no media folder (FileLocations.Media)")
-        Return IO.Path.Combine(_Database.FileLocations.Media, GetMediaItemFileTitle(mediaId) & ".wav")
+        Return IO.Path.Combine(_Database.FileLocations.Media, GetMediaItemFileTitle(mediaId) & AudioFormat.GetAudioFileExtension(formatType))
     End Function
 
     ''' <summary>
@@ -113,17 +167,26 @@ Public Class MyriadMedia
     End Function
 
     ''' <summary>
-    ''' Removes the item and its audio; True also when there is no item at the id.
+    ''' Removes the item; its audio goes to the recycle bin, the folder Recycle in the media
+    ''' folder, replacing an earlier one of the same id. True also when there is no item at the id.
     ''' </summary>
-    Public Async Function DeleteItemAsync(mediaId As Integer, progress As ProgressClass, silent As Boolean) As Task(Of Boolean)
+    Public Async Function DeleteItemAsync(mediaId As Integer, Optional progress As ProgressClass = Nothing, Optional silent As Boolean = False) As Task(Of Boolean)
         Return Await Task.Run(
             Function()
                 EnterMethod2(DbCoreShared.DebugMode, mediaId.ToString())
+                Dim deleted As Boolean
                 Try
                     Using connection As SqlConnection = _Database.GetNewDbConnection(), transaction As SqlTransaction = connection.BeginTransaction(),
                           command As New SqlCommand("DELETE FROM [Media] WHERE [MediaId] = @MediaId", connection, transaction)
                         command.Parameters.AddWithValue("@MediaId", mediaId)
-                        If command.ExecuteNonQuery() > 0 AndAlso IO.File.Exists(GetItemFilename(mediaId)) Then IO.File.Delete(GetItemFilename(mediaId))
+                        deleted = command.ExecuteNonQuery() > 0
+                        Dim audio As String = GetItemFilename(mediaId)
+                        If deleted AndAlso IO.File.Exists(audio) Then
+                            Dim recycled As String = IO.Path.Combine(_Database.FileLocations.Media, "Recycle", IO.Path.GetFileName(audio))
+                            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(recycled))
+                            If IO.File.Exists(recycled) Then IO.File.Delete(recycled)
+                            IO.File.Move(audio, recycled)
+                        End If
                         transaction.Commit()
                     End Using
                 Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
@@ -132,6 +195,7 @@ Public Class MyriadMedia
                     Return False
                 End Try
                 If progress IsNot Nothing Then progress.CurrentActionProgress = 100
+                If deleted Then RaiseEvent ActionEvent(Me, New MyriadMediaActionEventArgs With {.Action = MyriadMediaEventArgsBase.ActionFlags.ItemDeleted, .MediaId = mediaId})
                 ExitMethod2(DbCoreShared.DebugMode, "deleted")
                 Return True
             End Function)
@@ -166,6 +230,244 @@ Public Class MyriadMedia
         ExitMethod2(DbCoreShared.DebugMode, $"{result.Count} ids")
         Return result
     End Function
+
+    ''' <summary>
+    ''' The ids in use from startMediaId to endMediaId, in order; Nothing when they can't be read.
+    ''' </summary>
+    Public Function ReadIdsInUse(startMediaId As Integer, endMediaId As Integer, flag As Boolean, silent As Boolean) As List(Of Integer)
+        Return ReadIdsInUse(startMediaId, endMediaId, flag, "", Nothing, silent)
+    End Function
+
+    ''' <summary>
+    ''' The first id from fromMediaId to MaxMediaId that has no item and is not reserved; 0 when
+    ''' there is none or the ids can't be read.
+    ''' </summary>
+    Public Function ReadFirstAvailableId(fromMediaId As Integer, silent As Boolean) As Integer
+        Return FindFirstFreeId(fromMediaId, _Database.DatabaseSettings.Media.MaxMediaId, silent)
+    End Function
+
+    ''' <summary>
+    ''' The first free id (ReadFirstAvailableId) of the user's personal range
+    ''' (MyriadPermissions.MediaItems); 0 when the user has none or it is full.
+    ''' </summary>
+    Public Function FindFirstAvailablePersonalMediaId(user As MyriadUser, silent As Boolean) As Integer
+        Dim range = user?.MyriadPermissions?.MediaItems
+        If range Is Nothing OrElse range.PersonalMediaRangeStartId <= 0 Then Return 0
+        Return FindFirstFreeId(range.PersonalMediaRangeStartId, range.PersonalMediaRangeEndId, silent)
+    End Function
+
+    ''' <summary>
+    ''' The first free id of the media ranges ([MediaRanges]) kept for the item type (sweepers or
+    ''' not); 0 when there is none. The callers all pass False for flag, which changes nothing here.
+    ''' </summary>
+    Public Function FindFirstAvailableIdByItemType(itemType As Integer, isSweeper As Boolean, flag As Boolean, silent As Boolean) As Integer
+        Dim ranges As New List(Of (Start As Integer, [End] As Integer))
+        Try
+            Using connection As SqlConnection = _Database.GetNewDbConnection(),
+                  command As New SqlCommand("SELECT [StartMediaId], [EndMediaId] FROM [MediaRanges] WHERE [ItemType] = @ItemType AND [IsSweeper] = @IsSweeper ORDER BY [StartMediaId]", connection)
+                command.Parameters.AddWithValue("@ItemType", itemType)
+                command.Parameters.AddWithValue("@IsSweeper", isSweeper)
+                Using reader As SqlDataReader = command.ExecuteReader()
+                    While reader.Read()
+                        ranges.Add((reader.GetInt32(0), reader.GetInt32(1)))
+                    End While
+                End Using
+            End Using
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+            ReportError($"reading the media ranges of item type {itemType}", ex, silent)
+            Return 0
+        End Try
+        For Each range In ranges
+            Dim mediaId As Integer = FindFirstFreeId(range.Start, range.End, silent)
+            If mediaId > 0 Then Return mediaId
+        Next
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' The first id from startMediaId to endMediaId (within 1 to MaxMediaId) that has no item and
+    ''' is not reserved; 0 when there is none or the ids can't be read.
+    ''' </summary>
+    Private Function FindFirstFreeId(startMediaId As Integer, endMediaId As Integer, silent As Boolean) As Integer
+        EnterMethod2(DbCoreShared.DebugMode, $"{startMediaId} to {endMediaId}")
+        Dim inUse As New HashSet(Of Integer)
+        Try
+            Using connection As SqlConnection = _Database.GetNewDbConnection(),
+                  command As New SqlCommand("SELECT [MediaId] FROM [Media] WHERE [MediaId] BETWEEN @StartMediaId AND @EndMediaId " &
+                                            "UNION SELECT [MediaId] FROM [ReservedMedia] WHERE [MediaId] BETWEEN @StartMediaId AND @EndMediaId", connection)
+                command.Parameters.AddWithValue("@StartMediaId", startMediaId)
+                command.Parameters.AddWithValue("@EndMediaId", endMediaId)
+                Using reader As SqlDataReader = command.ExecuteReader()
+                    While reader.Read()
+                        inUse.Add(reader.GetInt32(0))
+                    End While
+                End Using
+            End Using
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+            ReportError("reading the media ids in use", ex, silent)
+            ExitMethod2(DbCoreShared.DebugMode, "failed")
+            Return 0
+        End Try
+        For mediaId As Integer = Math.Max(startMediaId, 1) To Math.Min(endMediaId, _Database.DatabaseSettings.Media.MaxMediaId)
+            If Not inUse.Contains(mediaId) Then
+                ExitMethod2(DbCoreShared.DebugMode, mediaId.ToString())
+                Return mediaId
+            End If
+        Next
+        ExitMethod2(DbCoreShared.DebugMode, "none")
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' Holds the free id for an item being made (itemStatus: MediaItem.ItemStatusFlags), so that
+    ''' the first available ids pass it by, until the item is written or the id released. False
+    ''' when it is reserved already or can't be.
+    ''' </summary>
+    Public Function ReserveItem(mediaId As Integer, itemStatus As Integer, itemTitle As String, itemDescription As String, locationName As String, silent As Boolean) As Task(Of Boolean)
+        Return Task.Run(
+            Function()
+                Try
+                    Using connection As SqlConnection = _Database.GetNewDbConnection(),
+                          command As New SqlCommand("INSERT INTO [ReservedMedia] ([MediaId], [ItemStatus], [ItemTitle], [ItemDescription], [LocationName], [ReservedDateUtc]) " &
+                                                    "VALUES (@MediaId, @ItemStatus, @ItemTitle, @ItemDescription, @LocationName, @ReservedDateUtc)", connection)
+                        command.Parameters.AddWithValue("@MediaId", mediaId)
+                        command.Parameters.AddWithValue("@ItemStatus", itemStatus)
+                        command.Parameters.AddWithValue("@ItemTitle", itemTitle)
+                        command.Parameters.AddWithValue("@ItemDescription", itemDescription)
+                        command.Parameters.AddWithValue("@LocationName", locationName)
+                        command.Parameters.AddWithValue("@ReservedDateUtc", Date.UtcNow)
+                        command.ExecuteNonQuery()
+                    End Using
+                    Return True
+                Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+                    ReportError($"reserving media item {mediaId}", ex, silent)
+                    Return False
+                End Try
+            End Function)
+    End Function
+
+    ''' <summary>
+    ''' Frees an id that ReserveItem held; True also when it was not reserved.
+    ''' </summary>
+    Public Function ReleaseReservedItemAsync(mediaId As Integer, silent As Boolean) As Task(Of Boolean)
+        Return Task.Run(
+            Function()
+                Try
+                    Using connection As SqlConnection = _Database.GetNewDbConnection()
+                        ReleaseReservedItem(connection, Nothing, mediaId)
+                    End Using
+                    Return True
+                Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+                    ReportError($"releasing media item {mediaId}", ex, silent)
+                    Return False
+                End Try
+            End Function)
+    End Function
+
+    Private Shared Sub ReleaseReservedItem(connection As SqlConnection, transaction As SqlTransaction, mediaId As Integer)
+        Using command As New SqlCommand("DELETE FROM [ReservedMedia] WHERE [MediaId] = @MediaId", connection, transaction)
+            command.Parameters.AddWithValue("@MediaId", mediaId)
+            command.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The item at the id, with everything WriteItem wrote of it unless additionalInfo is None
+    ''' (then its id, title and audio file); Nothing when there is none or it can't be read. The
+    ''' callers pass either value for flag, which changes nothing here.
+    ''' </summary>
+    Public Function ReadItem(mediaId As Integer, Optional additionalInfo As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.All, Optional flag As Boolean = False, Optional silent As Boolean = True) As MediaItem
+        EnterMethod2(DbCoreShared.DebugMode, mediaId.ToString())
+        Dim item As MediaItem
+        Try
+            Using connection As SqlConnection = _Database.GetNewDbConnection(),
+                  command As New SqlCommand("SELECT [ItemTitle], [ItemData] FROM [Media] WHERE [MediaId] = @MediaId", connection)
+                command.Parameters.AddWithValue("@MediaId", mediaId)
+                Using reader As SqlDataReader = command.ExecuteReader()
+                    If Not reader.Read() Then
+                        ExitMethod2(DbCoreShared.DebugMode, "none")
+                        Return Nothing
+                    End If
+                    Dim data As String = reader.GetString(1)
+                    If additionalInfo = MediaItem.AdditionalInfoEnum.None OrElse data = "" Then
+                        item = New MediaItem(mediaId)
+                    Else
+                        Using stream As New IO.StringReader(data), xml As System.Xml.XmlReader = System.Xml.XmlReader.Create(stream)
+                            item = DirectCast(New DataContractSerializer(GetType(MediaItem)).ReadObject(xml), MediaItem)
+                        End Using
+                    End If
+                    item.MediaId = mediaId
+                    item.ItemTitle = reader.GetString(0)
+                End Using
+            End Using
+            If item.MediaLocation = "" AndAlso Not String.IsNullOrWhiteSpace(_Database.FileLocations?.Media) Then item.MediaLocation = GetItemFilename(mediaId)
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is SerializationException OrElse TypeOf ex Is Xml.XmlException
+            ReportError($"reading media item {mediaId}", ex, silent)
+            ExitMethod2(DbCoreShared.DebugMode, "failed")
+            Return Nothing
+        End Try
+        ExitMethod2(DbCoreShared.DebugMode, item.ToString())
+        Return item
+    End Function
+
+    ''' <summary>
+    ''' Writes the item at its id, adding it or replacing the one there, and frees the id if it
+    ''' was reserved. With additionalInfo None only its title is written (an item added so has
+    ''' nothing more); otherwise the whole item, its timings, custom fields and scheduling too.
+    ''' Unless flags say otherwise, the write goes into the history (LogActionToHistory).
+    ''' </summary>
+    Public Function WriteItem(item As MediaItem, Optional additionalInfo As MediaItem.AdditionalInfoEnum = MediaItem.AdditionalInfoEnum.All, Optional flags As WriteMediaItemFlags = WriteMediaItemFlags.None) As Boolean
+        EnterMethod2(DbCoreShared.DebugMode, item.ToString())
+        Dim added As Boolean
+        Try
+            If (flags And WriteMediaItemFlags.SkipCheckTimingInfo) = 0 Then item.CheckTimings()
+            Dim data As String = Nothing
+            If additionalInfo <> MediaItem.AdditionalInfoEnum.None Then
+                Dim text As New Text.StringBuilder
+                Using xml As System.Xml.XmlWriter = System.Xml.XmlWriter.Create(text)
+                    Call New DataContractSerializer(GetType(MediaItem)).WriteObject(xml, item)
+                End Using
+                data = text.ToString()
+            End If
+            Using connection As SqlConnection = _Database.GetNewDbConnection(), transaction As SqlTransaction = connection.BeginTransaction()
+                Using command As New SqlCommand("UPDATE [Media] SET [ItemTitle] = @ItemTitle, [LastModifiedDateUtc] = @LastModifiedDateUtc" &
+                                                If(data Is Nothing, "", ", [ItemData] = @ItemData") & " WHERE [MediaId] = @MediaId", connection, transaction)
+                    command.Parameters.AddWithValue("@MediaId", item.MediaId)
+                    command.Parameters.AddWithValue("@ItemTitle", item.ItemTitle)
+                    command.Parameters.AddWithValue("@LastModifiedDateUtc", Date.UtcNow)
+                    If data IsNot Nothing Then command.Parameters.AddWithValue("@ItemData", data)
+                    added = command.ExecuteNonQuery() = 0
+                    If added Then
+                        command.CommandText = "INSERT INTO [Media] ([MediaId], [ItemTitle], [LastModifiedDateUtc], [ItemData]) VALUES (@MediaId, @ItemTitle, @LastModifiedDateUtc, @ItemData)"
+                        If data Is Nothing Then command.Parameters.AddWithValue("@ItemData", "")
+                        command.ExecuteNonQuery()
+                    End If
+                End Using
+                ReleaseReservedItem(connection, transaction, item.MediaId)
+                transaction.Commit()
+            End Using
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is SerializationException
+            ReportError($"writing media item {item.MediaId}", ex, (flags And WriteMediaItemFlags.SuppressErrors) <> 0)
+            ExitMethod2(DbCoreShared.DebugMode, "failed")
+            Return False
+        End Try
+        If (flags And WriteMediaItemFlags.DontLogHistory) = 0 Then
+            LogActionToHistory(If(added, SecurityLogging.MediaWallEventIdsEnum.CreateNewAudio, SecurityLogging.MediaWallEventIdsEnum.UpdateMediaItem), item.MediaId)
+        End If
+        If added Then RaiseEvent ActionEvent(Me, New MyriadMediaActionEventArgs With {.Action = MyriadMediaEventArgsBase.ActionFlags.ItemAdded, .MediaId = item.MediaId, .ParamObject = item})
+        ExitMethod2(DbCoreShared.DebugMode, If(added, "added", "updated"))
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Puts an event of the Media Wall area (eventId: SecurityLogging.MediaWallEventIdsEnum) on
+    ''' the item into the history: the database's LogActionEvent, which the program adds to the
+    ''' directory, as done by the current user.
+    ''' </summary>
+    Public Sub LogActionToHistory(eventId As Integer, mediaId As Integer, Optional action As String = "", Optional strDetails As String = "", Optional eventStatus As EventItem.DirectoryEventStatusEnum = EventItem.DirectoryEventStatusEnum.Success)
+        Dim details As String = String.Join(": ", {$"Media item {mediaId}", action, strDetails}.Where(Function(s) s > ""))
+        _Database.OnLogAction(New EventItem(SecurityLogging.ApplicationAreaEnum.MediaWall, eventId, details, eventStatus) With {.ContactReference = If(_Database.CurrentUser?.Reference, 0)})
+    End Sub
 
 #End Region
 
@@ -231,8 +533,10 @@ Public Class MyriadMedia
                 command.Parameters.AddWithValue("@ItemTitle", title)
                 command.Parameters.AddWithValue("@LastModifiedDateUtc", Date.UtcNow)
                 command.ExecuteNonQuery()
+                ReleaseReservedItem(connection, Nothing, mediaId)
             End Using
             result.Success = True
+            RaiseEvent ActionEvent(Me, New MyriadMediaActionEventArgs With {.Action = MyriadMediaEventArgsBase.ActionFlags.ItemAdded, .MediaId = mediaId, .ParamObject = New MediaItem(mediaId) With {.ItemTitle = title, .MediaLocation = audio}})
         Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException OrElse
                                    TypeOf ex Is IO.InvalidDataException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is NotSupportedException OrElse
                                    TypeOf ex Is Xml.XmlException
@@ -302,6 +606,46 @@ Public Class MyriadMedia
         If progress IsNot Nothing Then progress.CurrentActionProgress = 100
         ExitMethod2(DbCoreShared.DebugMode, "exported")
         Return True
+    End Function
+
+#End Region
+
+#Region "images"
+
+    Private Shared ReadOnly _ImageExtensions As String() = {".jpg", ".jpeg", ".png", ".gif", ".bmp"}
+
+    ''' <summary>
+    ''' The item's images: the image files in the media folder named after the item, its file
+    ''' title and "_" and a number (ImportImageForMediaItem), in order of the number. The callers
+    ''' pass either value for flag, which changes nothing here.
+    ''' </summary>
+    Public Function ReadItemImages(mediaId As Integer, Optional flag As Boolean = False) As List(Of MediaImage)
+        Dim folder As String = _Database.FileLocations?.Media
+        If String.IsNullOrWhiteSpace(folder) OrElse Not IO.Directory.Exists(folder) Then Return New List(Of MediaImage)
+        Dim index = Function(file As String) CInt(Val(IO.Path.GetFileNameWithoutExtension(file).Substring(GetMediaItemFileTitle(mediaId).Length + 1)))
+        Return IO.Directory.GetFiles(folder, GetMediaItemFileTitle(mediaId) & "_*").
+            Where(Function(f) _ImageExtensions.Contains(IO.Path.GetExtension(f).ToLowerInvariant())).
+            OrderBy(index).Select(Function(f) New MediaImage With {.Location = f}).ToList()
+    End Function
+
+    ''' <summary>
+    ''' Copies the image file in as the item's image number index (from 1), replacing one of
+    ''' that number. Nothing when it can't be copied.
+    ''' </summary>
+    Public Function ImportImageForMediaItem(mediaId As Integer, fileName As String, index As Integer, silent As Boolean) As MediaImage
+        Try
+            If Not _ImageExtensions.Contains(IO.Path.GetExtension(fileName).ToLowerInvariant()) Then Throw New IO.InvalidDataException($"'{fileName}' is not an image file")
+            Dim title As String = $"{GetMediaItemFileTitle(mediaId)}_{index}"
+            For Each earlier In ReadItemImages(mediaId).Where(Function(i) IO.Path.GetFileNameWithoutExtension(i.Location) = title)
+                IO.File.Delete(earlier.Location)
+            Next
+            Dim image As New MediaImage With {.Location = IO.Path.Combine(_Database.FileLocations.Media, title & IO.Path.GetExtension(fileName).ToLowerInvariant())}
+            IO.File.Copy(fileName, image.Location, True)
+            Return image
+        Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException
+            ReportError($"importing '{fileName}' as an image of media item {mediaId}", ex, silent)
+            Return Nothing
+        End Try
     End Function
 
 #End Region

@@ -1,0 +1,48 @@
+''' <summary>
+''' A media item as the lists and windows show it.
+''' </summary>
+Public Class MediaItemViewModel
+
+    ''' <summary>
+    ''' The callers pass either value for flag, which changes nothing here.
+    ''' </summary>
+    Public Sub New(mediaItem As MediaItem, Optional flag As Boolean = False)
+        Me.MediaItem = mediaItem
+    End Sub
+
+    Public ReadOnly Property MediaItem As MediaItem
+
+    Public ReadOnly Property MediaId As Integer
+        Get
+            Return MediaItem.MediaId
+        End Get
+    End Property
+
+    Public ReadOnly Property ItemTitle As String
+        Get
+            Return MediaItem.ItemTitle
+        End Get
+    End Property
+
+    Public ReadOnly Property ItemDescription As String
+        Get
+            Return MediaItem.ItemDescription
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The line under the title: the item's description.
+    ''' </summary>
+    Public ReadOnly Property ItemSubTitle As String
+        Get
+            Return MediaItem.ItemDescription
+        End Get
+    End Property
+
+    Public ReadOnly Property ContentType As MediaItem.ContentTypesEnum
+        Get
+            Return MediaItem.ContentType
+        End Get
+    End Property
+
+End Class

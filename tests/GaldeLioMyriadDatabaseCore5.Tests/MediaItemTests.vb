@@ -1,0 +1,40 @@
+''' <summary>
+''' Media items in a Myriad database on the SQL Server stand-in, as 006 writes and reads them.
+''' </summary>
+Public Class MediaItemTests
+    Implements IClassFixture(Of StandInServer)
+
+    Private ReadOnly _Server As StandInServer
+
+    Public Sub New(server As StandInServer)
+        _Server = server
+    End Sub
+
+    <Fact>
+    Public Sub AnItemSavedWithCustomFieldsAndSchedulingIsFoundAgain()
+        Assert.True(Databases.CreateDatabase(_Server.ConnectionString(), "Media", DatabaseDescription.DatabaseTypeEnum.Myriad, True))
+        Dim database As New MyriadDatabase(Nothing, New SharedSettings.FileLocationsClass With {.Media = Path.Combine(_Server.DataFolder, "Media")})
+        Assert.True(database.OpenDatabase("Media", _Server.ConnectionString(), False, True))
+        Dim history As New List(Of EventItem)
+        AddHandler database.LogActionEvent, Sub(sender, logItem) history.Add(logItem)
+
+        Dim item As New MediaItem(40, "Morning Jingle", TimeSpan.FromSeconds(12)) With {.ItemDescription = "Station ident"}
+        item.Extro.SetStartAndEnd(TimeSpan.FromSeconds(10), TimeSpan.FromSeconds(12))
+        item.CustomFields(1) = "Composer: Ann"
+        item.CustomFields(3) = "Mood: bright"
+        item.ItemScheduling(0) = New MediaItemScheduling(0) With {.SchedulingInhibited = True}
+        Assert.True(database.Media.WriteItem(item, MediaItem.AdditionalInfoEnum.All, MyriadMedia.WriteMediaItemFlags.None))
+
+        Assert.Equal({40}, database.Media.ReadIdsInUse(1, 100, False, True))
+        Assert.Equal(41, database.Media.ReadFirstAvailableId(40, True))
+        Dim found As MediaItem = database.Media.ReadItem(40, MediaItem.AdditionalInfoEnum.All, False, True)
+        Assert.Equal("Morning Jingle", found.ItemTitle)
+        Assert.Equal("Station ident", found.ItemDescription)
+        Assert.Equal(TimeSpan.FromSeconds(10), found.Extro.Start)
+        Assert.Equal({"Composer: Ann", "Mood: bright"}, found.CustomFields.OrderBy(Function(f) f.Key).Select(Function(f) f.Value))
+        Assert.True(found.ItemScheduling(0).SchedulingInhibited)
+        Assert.Equal(database.Media.GetItemFilename(40), found.MediaLocation)
+        Assert.Equal(SecurityLogging.MediaWallEventIdsEnum.CreateNewAudio, CType(history.Single().EventSubType, SecurityLogging.MediaWallEventIdsEnum))
+    End Sub
+
+End Class

@@ -1,9 +1,10 @@
 ''' <summary>
-''' The media items of a Myriad database: each is a row of [Media] (its title, and when it last
-''' changed) and its audio, a WAV file in the profile's media folder (FileLocations.Media) named
-''' after its id. A transport file is a zip of one item: its data in MediaItem.xml
-''' (&lt;MediaItem&gt;&lt;MediaId&gt; the id it was exported from, &lt;ItemTitle&gt;) and its audio in
-''' Audio.wav. Audio files of the other formats of <see cref="AudioFormat.FormatTypeEnum"/>
+''' The media items of a Myriad database: each is a row of [Media] (its title, when it last
+''' changed, and the rest of the MediaItem that WriteItem wrote) and its audio, a WAV file in the
+''' profile's media folder (FileLocations.Media) named after its id. Ids can be reserved
+''' ([ReservedMedia]) for items being made. A transport file is a zip of one item: its data in
+''' MediaItem.xml (&lt;MediaItem&gt;&lt;MediaId&gt; the id it was exported from,
+''' &lt;ItemTitle&gt;) and its audio in Audio.wav. Audio files of the other formats of <see cref="AudioFormat.FormatTypeEnum"/>
 ''' are converted from and to WAV by ffmpeg, which must be on the PATH.
 ''' </summary>
 Public Class MyriadMedia
@@ -42,12 +43,60 @@ Public Class MyriadMedia
         End Function
     End Class
 
+    ''' <summary>
+    ''' Flags: CreatePeakFile writes the audio's peak file beside it, AdjustTopOfAudio cuts the
+    ''' silence at its top; AllowNonGlobalFormat changes nothing here, where the audio is always
+    ''' made a WAV file.
+    ''' </summary>
     Public Class ImportMediaFileParams
+
+        <Flags>
+        Public Enum ImportFlags
+            None = 0
+            CreatePeakFile = 1
+            AllowNonGlobalFormat = 2
+            AdjustTopOfAudio = 4
+        End Enum
+
+        Public Sub New(Optional flags As ImportFlags = ImportFlags.None)
+            Me.Flags = flags
+        End Sub
+
+        Public Property Flags As ImportFlags
         Public Property Progress As ProgressClass
+
+        ''' <summary>
+        ''' Captions Progress with the file imported.
+        ''' </summary>
+        Public Sub PrepareProgress(database As MyriadDatabase, fileName As String)
+            If Progress IsNot Nothing Then Progress.CurrentActionCaption = $"Importing '{IO.Path.GetFileName(fileName)}'"
+        End Sub
     End Class
 
+    ''' <summary>
+    ''' Flags: AllowNonGlobalFormat changes nothing here, where the audio is always a WAV file.
+    ''' </summary>
     Public Class ImportTransportFileParams
+
+        <Flags>
+        Public Enum ImportFlags
+            None = 0
+            AllowNonGlobalFormat = 2
+        End Enum
+
+        Public Sub New(Optional flags As ImportFlags = ImportFlags.None)
+            Me.Flags = flags
+        End Sub
+
+        Public Property Flags As ImportFlags
         Public Property Progress As ProgressClass
+
+        ''' <summary>
+        ''' Captions Progress with the file imported.
+        ''' </summary>
+        Public Sub PrepareProgress(database As MyriadDatabase, fileName As String)
+            If Progress IsNot Nothing Then Progress.CurrentActionCaption = $"Importing '{IO.Path.GetFileName(fileName)}'"
+        End Sub
     End Class
 
     Public Class ExportFileParams
@@ -481,14 +530,21 @@ Public Class MyriadMedia
         Return Await Task.Run(
             Function() ImportItem(mediaId, fileName, p.Progress, silent,
                                   Function(audio)
-                                      Select Case AudioFormat.GetAudioFormatTypeFromFileExtension(fileName)
-                                          Case AudioFormat.FormatTypeEnum.WAV
-                                              IO.File.Copy(fileName, audio, True)
-                                          Case AudioFormat.FormatTypeEnum.Unknown
-                                              Throw New IO.InvalidDataException($"'{fileName}' is not an audio file")
-                                          Case Else
-                                              ConvertAudioFile(fileName, audio, "-codec:a pcm_s16le -f wav")
-                                      End Select
+                                      If (p.Flags And ImportMediaFileParams.ImportFlags.AdjustTopOfAudio) <> 0 Then
+                                          If New CopyAudioFile With {.AutoTop = True}.CopyAudioFile(fileName, audio, Nothing, silent) <> CopyAudioFile.CopyResultEnum.Success Then
+                                              Throw New IO.InvalidDataException($"The top of '{fileName}' can't be cut")
+                                          End If
+                                      Else
+                                          Select Case AudioFormat.GetAudioFormatTypeFromFileExtension(fileName)
+                                              Case AudioFormat.FormatTypeEnum.WAV
+                                                  IO.File.Copy(fileName, audio, True)
+                                              Case AudioFormat.FormatTypeEnum.Unknown
+                                                  Throw New IO.InvalidDataException($"'{fileName}' is not an audio file")
+                                              Case Else
+                                                  ConvertAudioFile(fileName, audio, "-codec:a pcm_s16le -f wav")
+                                          End Select
+                                      End If
+                                      If (p.Flags And ImportMediaFileParams.ImportFlags.CreatePeakFile) <> 0 Then Call New PeakFile().ScanAudioFile(audio, PeakFile.GetPeakFilename(audio), True)
                                       Return IO.Path.GetFileNameWithoutExtension(fileName)
                                   End Function))
     End Function

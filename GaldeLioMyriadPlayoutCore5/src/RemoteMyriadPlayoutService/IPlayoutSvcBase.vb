@@ -1,0 +1,35 @@
+Namespace RemoteMyriadPlayoutService
+
+    ''' <summary>
+    ''' The operations both playout services offer: over net.tcp (IPlayoutDuplexSvc) and over
+    ''' HTTP (IPlayoutSimpleSvc, where a call that changes something is a POST with its parameters
+    ''' in a JSON object, and the others a GET with them in the query).
+    ''' </summary>
+    <ServiceContract>
+    Public Interface IPlayoutSvcBase
+
+        ''' <summary>
+        ''' The playout program's version.
+        ''' </summary>
+        <DataContract>
+        Class ApplicationVersion
+            <DataMember> Public Property AssemblyVersion As String = ""
+            <DataMember> Public Property InformationVersion As String = ""
+            <DataMember> Public Property FileVersion As String = ""
+        End Class
+
+        <OperationContract>
+        <WebInvoke(BodyStyle:=WebMessageBodyStyle.WrappedRequest)>
+        Function HardwareWriteLine(deviceIndex As Integer, lineIndex As Integer, lineState As HardwareLineStateEnum) As Boolean
+
+        <OperationContract>
+        <WebInvoke(BodyStyle:=WebMessageBodyStyle.WrappedRequest)>
+        Function OnAirControlRequest() As Boolean
+
+        <OperationContract>
+        <WebInvoke(BodyStyle:=WebMessageBodyStyle.WrappedRequest)>
+        Function OnAirControlRelease() As Boolean
+
+    End Interface
+
+End Namespace

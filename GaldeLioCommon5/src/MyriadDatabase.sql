@@ -53,6 +53,70 @@ CREATE TABLE [LogItems] (
     PRIMARY KEY ([StationId], [ItemSequence])
 )
 GO
+-- A station's state beyond its name and logs: whether it can be opened, whether it is a
+-- training station (opened without its links to the studio), and the station whose scheduling
+-- it shares (a child's parent; NULL for a station of its own family).
+ALTER TABLE [Stations] ADD [IsEnabled] BIT NOT NULL DEFAULT 1
+GO
+ALTER TABLE [Stations] ADD [IsTrainingStation] BIT NOT NULL DEFAULT 0
+GO
+ALTER TABLE [Stations] ADD [ParentStationId] INT NULL
+GO
+-- A station's settings by name (StationSettings); those of StationId 0 stand for every station
+-- that has no value of its own.
+CREATE TABLE [StationSettings] (
+    [StationId] INT NOT NULL,
+    [Name] NVARCHAR(200) NOT NULL,
+    [Value] NVARCHAR(MAX) NOT NULL,
+    PRIMARY KEY ([StationId], [Name])
+)
+GO
+-- The attributes of a station family (StationAttribute): numbered values of a type
+-- (AttributeTypeInfo.AttributesTypeEnum) for an item type.
+CREATE TABLE [StationAttributes] (
+    [FamilyStationId] INT NOT NULL,
+    [AttributeType] INT NOT NULL,
+    [ItemType] INT NOT NULL,
+    [AttributeNumber] INT NOT NULL,
+    [Description] NVARCHAR(200) NOT NULL,
+    PRIMARY KEY ([FamilyStationId], [AttributeType], [ItemType], [AttributeNumber])
+)
+GO
+-- The places (a computer and a profile) that the programs run at.
+CREATE TABLE [Locations] (
+    [LocationId] INT IDENTITY(1,1) PRIMARY KEY,
+    [ComputerName] NVARCHAR(100) NOT NULL,
+    [ProfileName] NVARCHAR(100) NOT NULL,
+    [LocationName] NVARCHAR(200) NOT NULL
+)
+GO
+-- Which location controls each station on air, which one asks for control (0: none) and the
+-- controller's lock level (OnAirControl).
+CREATE TABLE [OnAirControl] (
+    [StationId] INT NOT NULL PRIMARY KEY,
+    [ControllerLocationId] INT NOT NULL,
+    [RequestedByLocationId] INT NOT NULL,
+    [LockLevel] INT NOT NULL
+)
+GO
+-- What the players played (IPlayLog.AddPlayLogAsync). PlayedDuration in ticks (100 ns);
+-- ContentType: MediaItem.ContentTypesEnum; OnAirMode: PlayLogItem.OnAirModeFlags.
+CREATE TABLE [PlayLogs] (
+    [Reference] INT IDENTITY(1,1) PRIMARY KEY,
+    [MediaId] INT NOT NULL,
+    [ItemTitle] NVARCHAR(200) NOT NULL,
+    [ContentType] INT NOT NULL,
+    [PlayerNumber] INT NOT NULL,
+    [StartDateTimeUtc] DATETIME NOT NULL,
+    [PlayedDuration] BIGINT NOT NULL,
+    [PreviewMode] BIT NOT NULL,
+    [StationId] INT NOT NULL,
+    [PlayedLocationId] INT NOT NULL,
+    [MyriadLoginName] NVARCHAR(100) NOT NULL,
+    [HardwareState] NVARCHAR(MAX) NOT NULL,
+    [OnAirMode] INT NOT NULL
+)
+GO
 -- The media items. An item's audio is a WAV file in the profile's media folder
 -- (FileLocations.Media), named after its id (MyriadMedia.GetItemFilename).
 CREATE TABLE [Media] (

@@ -27,9 +27,93 @@ Public Class DatabaseSettings
             End Get
         End Property
 
+        ''' <summary>
+        ''' New recordings get their extro found (the setting "Media.AutoExtroRecordings", False
+        ''' when it is not set).
+        ''' </summary>
+        Public ReadOnly Property AutoExtroRecordings As Boolean
+            Get
+                Return Boolean.Parse(_Settings.Setting("Media.AutoExtroRecordings", "False"))
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The level, in percent of the peak, below which the end of an item is its extro
+        ''' ("Media.AutoExtroThresholdPercent", 10 when it is not set).
+        ''' </summary>
+        Public ReadOnly Property AutoExtroThresholdPercent As Single
+            Get
+                Return Single.Parse(_Settings.Setting("Media.AutoExtroThresholdPercent", "10"), Globalization.CultureInfo.InvariantCulture)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The format of new audio ("Media.NewAudioFormat", a name of AudioFormat.FormatTypeEnum;
+        ''' WAV when it is not set).
+        ''' </summary>
+        Public ReadOnly Property NewAudioFormat As AudioFormat
+            Get
+                Return New AudioFormat With {.FormatType = CType([Enum].Parse(GetType(AudioFormat.FormatTypeEnum), _Settings.Setting("Media.NewAudioFormat", "WAV"), True), AudioFormat.FormatTypeEnum)}
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Recordings write their peak file as they record ("Media.PeakFilesCreateWhileRecording",
+        ''' True when it is not set).
+        ''' </summary>
+        Public ReadOnly Property PeakFilesCreateWhileRecording As Boolean
+            Get
+                Return Boolean.Parse(_Settings.Setting("Media.PeakFilesCreateWhileRecording", "True"))
+            End Get
+        End Property
+
     End Class
 
+    Private ReadOnly _Metrics As New Metrics.ObjectWatcher(Me)
+
     Public ReadOnly Property Media As MediaSettings
+
+    ''' <summary>
+    ''' When SendDatabaseSettingsMetrics last ran (the setting "LastSettingsSummarisedUtc");
+    ''' Date.MinValue when it never did.
+    ''' </summary>
+    Public ReadOnly Property LastSettingsSummarisedUtc As Date
+        Get
+            Return Date.Parse(Setting("LastSettingsSummarisedUtc", "0001-01-01T00:00:00Z"), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AdjustToUniversal)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Records (Metrics, locally) every setting, with the caller's properties, and the time it
+    ''' did in LastSettingsSummarisedUtc.
+    ''' </summary>
+    Public Sub SendDatabaseSettingsMetrics(properties As Dictionary(Of String, String))
+        Dim values As New Dictionary(Of String, String)(properties)
+        For Each pair In ReadAll()
+            values(pair.Key) = pair.Value
+        Next
+        _Metrics.TrackEvent("DatabaseSettings", values)
+        Setting("LastSettingsSummarisedUtc", "") = Date.UtcNow.ToString("o", Globalization.CultureInfo.InvariantCulture)
+    End Sub
+
+    ''' <summary>
+    ''' Every setting kept, by name; none when they can't be read.
+    ''' </summary>
+    Friend Function ReadAll() As Dictionary(Of String, String)
+        Dim result As New Dictionary(Of String, String)
+        Try
+            Using connection As SqlConnection = _Database.GetNewDbConnection(),
+                  command As New SqlCommand("SELECT [Name], [Value] FROM [Settings] ORDER BY [Name]", connection),
+                  reader As SqlDataReader = command.ExecuteReader()
+                While reader.Read()
+                    result(reader.GetString(0)) = reader.GetString(1)
+                End While
+            End Using
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+            ReportError("reading the settings", ex)
+        End Try
+        Return result
+    End Function
 
     ''' <summary>
     ''' The setting's value; defaultValue when it is not set or can't be read. Setting it

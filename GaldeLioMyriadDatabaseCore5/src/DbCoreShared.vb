@@ -4,6 +4,19 @@
 Public NotInheritable Class DbCoreShared
 
     ''' <summary>
+    ''' The modes of a station's audio engine (QAE): Standby, not playing the log; Auto, playing
+    ''' it from the item it was started at; Go, playing on from the item cued; Pause, stopped at
+    ''' the end of an item; PauseWaiting, about to pause at the end of the item playing.
+    ''' </summary>
+    Public Enum QaeModeEnum
+        Standby = 0
+        Auto
+        Go
+        Pause
+        PauseWaiting
+    End Enum
+
+    ''' <summary>
     ''' The debug mode at which this library writes to the application's debug log; Off keeps it
     ''' out of the log.
     ''' </summary>

@@ -29,6 +29,16 @@ Public Class LogItem
     End Enum
 
     Public Property ItemSequence As LogItemSequence
+
+    ''' <summary>
+    ''' The item's reference in the station's log: its sequence's value, unique in the log.
+    ''' </summary>
+    Public ReadOnly Property Reference As Long
+        Get
+            Return ItemSequence.Reference
+        End Get
+    End Property
+
     Public Property ItemType As MyriadItemTypes
     Public Property ItemStatus As LogItemStatusEnum
     Public Property MediaId As Integer

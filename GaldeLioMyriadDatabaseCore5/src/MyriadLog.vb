@@ -6,16 +6,24 @@
 Public Class MyriadLog
     Implements ILog
 
-    Private ReadOnly _Database As MyriadDatabase
+    Private ReadOnly _Database As MyriadDatabaseBase
 
-    Friend Sub New(database As MyriadDatabase, stationInfo As StationInfo, stationSettings As StationSettings)
+    Friend Sub New(database As MyriadDatabaseBase, stationInfo As StationInfo, stationSettings As StationSettings)
         _Database = database
         Me.StationInfo = stationInfo
         Me.StationSettings = stationSettings
+        OnAirControl = New OnAirControl(database, stationInfo.StationId)
     End Sub
 
     Public ReadOnly Property StationInfo As StationInfo
-    Public ReadOnly Property StationSettings As StationSettings
+    Public ReadOnly Property StationSettings As StationSettings Implements ILog.StationSettings
+    Public Property QaeState As QaeStateInfo Implements ILog.QaeState
+
+    ''' <summary>
+    ''' Which location controls the station on air, as this program (the database's LocationId)
+    ''' sees and changes it.
+    ''' </summary>
+    Public ReadOnly Property OnAirControl As OnAirControl
 
 #Region "parameters and results"
 
@@ -200,6 +208,73 @@ Public Class MyriadLog
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The log's hours from the hour of fromUtc to that of toUtc; Nothing when they can't be read
+    ''' (or the token was cancelled first).
+    ''' </summary>
+    Public Async Function ReadHourStartItemsAsync(fromUtc As Date, toUtc As Date, token As Threading.CancellationToken, silent As Boolean) As Task(Of List(Of ILog.HourStartItem))
+        Try
+            Return Await Task.Run(Function() ReadHourStartItems(fromUtc, toUtc), token)
+        Catch ex As OperationCanceledException
+            Return Nothing
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+            ReportError("reading log hours", ex, silent)
+            Return Nothing
+        End Try
+    End Function
+
+    Private Function ReadHourStartItems(fromUtc As Date, toUtc As Date) As List(Of ILog.HourStartItem)
+        Dim result As New List(Of ILog.HourStartItem)
+        Using connection As SqlConnection = _Database.GetNewDbConnection(),
+              command As New SqlCommand("SELECT [HourStartDateTimeUtc], [AdvertsMerged] FROM [LogHours] WHERE [StationId] = @StationId AND [HourStartDateTimeUtc] BETWEEN @Start AND @End ORDER BY [HourStartDateTimeUtc]", connection)
+            command.Parameters.AddWithValue("@StationId", StationInfo.StationId)
+            command.Parameters.AddWithValue("@Start", GetSequenceWithHourStartIndex(fromUtc).HourStartDateTimeUtc)
+            command.Parameters.AddWithValue("@End", toUtc)
+            Using reader As SqlDataReader = command.ExecuteReader()
+                While reader.Read()
+                    result.Add(New ILog.HourStartItem With {.HourStartDateTimeUtc = Date.SpecifyKind(reader.GetDateTime(0), DateTimeKind.Utc), .AdvertsMerged = reader.GetBoolean(1)})
+                End While
+            End Using
+        End Using
+        Return result
+    End Function
+
+    Public Function ReadHourStartItem(sequenceBase As Integer, silent As Boolean) As ILog.HourStartItem Implements ILog.ReadHourStartItem
+        Dim hourUtc As Date = New LogItemSequence(sequenceBase, 0).HourStartDateTimeUtc
+        Try
+            Return ReadHourStartItems(hourUtc, hourUtc).FirstOrDefault()
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+            ReportError($"reading the log hour {hourUtc:o}", ex, silent)
+            Return Nothing
+        End Try
+    End Function
+
+    Public Function ReadFirstItemSequenceAfterTime(timeUtc As Date) As LogItemSequence Implements ILog.ReadFirstItemSequenceAfterTime
+        Return ReadSequence("SELECT TOP 1 [ItemSequence] FROM [LogItems] WHERE [StationId] = @StationId AND [ReferenceDateTimeUtc] >= @Value ORDER BY [ItemSequence]", timeUtc)
+    End Function
+
+    Public Function ReadItemSequence(reference As Long) As LogItemSequence Implements ILog.ReadItemSequence
+        Return ReadSequence("SELECT [ItemSequence] FROM [LogItems] WHERE [StationId] = @StationId AND [ItemSequence] = @Value", reference)
+    End Function
+
+    ''' <summary>
+    ''' The sequence that the query (on @StationId and @Value) gives; empty when none, or when it
+    ''' can't be read.
+    ''' </summary>
+    Private Function ReadSequence(sql As String, value As Object) As LogItemSequence
+        Try
+            Using connection As SqlConnection = _Database.GetNewDbConnection(), command As New SqlCommand(sql, connection)
+                command.Parameters.AddWithValue("@StationId", StationInfo.StationId)
+                command.Parameters.AddWithValue("@Value", value)
+                Dim result As Object = command.ExecuteScalar()
+                Return If(result Is Nothing, New LogItemSequence, New LogItemSequence(CLng(result)))
+            End Using
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+            ReportError("reading a log item's place", ex, True)
+            Return New LogItemSequence
+        End Try
+    End Function
+
 #End Region
 
 #Region "actions"
@@ -300,6 +375,7 @@ Public Class MyriadLog
                     Return False
                 End Try
                 If p.Progress IsNot Nothing Then p.Progress.CurrentActionProgress = 100
+                TryCast(_Database, MyriadDatabase)?.LogAction(MyriadDatabase.LogActionEnum.LogHoursRemoved, $"Station {StationInfo}: {p.StartDateUtc:u} to {p.EndDateUtc:u}")
                 ExitMethod2(DbCoreShared.DebugMode, "removed")
                 Return True
             End Function)

@@ -15,11 +15,12 @@ Public Class AutoSchedule
     Public Class AutoScheduleParams
 
         ''' <summary>
-        ''' manualSchedule: a user asked for the hours; PlayoutStart: the playout program schedules
+        ''' manualSchedule (Manual): a user asked for the hours; PlayoutStart: the playout program schedules
         ''' the hours ahead of the one playing, and merges the station's advert log into them.
         ''' </summary>
         Public Enum ReasonEnum
             manualSchedule
+            Manual = manualSchedule
             PlayoutStart
         End Enum
 

@@ -29,6 +29,12 @@ Public Interface ILog
     Function ReadHourStartItem(sequenceBase As Integer, silent As Boolean) As HourStartItem
 
     ''' <summary>
+    ''' The hour that hourUtc falls in, when it is in the log; Nothing when it is not, or can't be
+    ''' read.
+    ''' </summary>
+    Function ReadHourStartItem(hourUtc As Date, silent As Boolean) As HourStartItem
+
+    ''' <summary>
     ''' The first item of the log, in log order, whose reference time is at or after timeUtc;
     ''' an empty sequence (Reference 0) when there is none.
     ''' </summary>
@@ -39,6 +45,11 @@ Public Interface ILog
     ''' (SequenceBase 0) when the log has no such item.
     ''' </summary>
     Function ReadItemSequence(reference As Long) As LogItemSequence
+
+    ''' <summary>
+    ''' A new log item (not yet in the log) that plays the media item.
+    ''' </summary>
+    Function GetNewLogItemFromMediaItem(mediaItem As MyriadMediaEngineCore5.MediaItem) As LogItem
 
 End Interface
 

@@ -3,4 +3,9 @@
 ''' </summary>
 Public Class LogItems
     Inherits List(Of LogItem)
+
+    Public Sub AddItems(items As LogItems)
+        AddRange(items)
+    End Sub
+
 End Class

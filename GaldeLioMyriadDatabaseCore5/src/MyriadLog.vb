@@ -28,10 +28,12 @@ Public Class MyriadLog
 #Region "parameters and results"
 
     ''' <summary>
-    ''' What an import reports beyond its result; None: nothing.
+    ''' What an import reports beyond its result: nothing, or its errors (which it reports
+    ''' anyway, unless silent).
     ''' </summary>
     Public Enum ImportLogReportingEnum
         None
+        ErrorsOnly
     End Enum
 
     Public Class ImportLogParams
@@ -69,6 +71,10 @@ Public Class MyriadLog
         Public Property Success As Boolean
         Public Property TotalBreaksFound As Integer
         Public Property TotalAdvertsMerged As Integer
+
+        Public Function GetResultsString() As String
+            Return If(Success, $"{TotalAdvertsMerged} adverts merged in {TotalBreaksFound} breaks", "Failed")
+        End Function
     End Class
 
     Public Class DeleteHoursParams
@@ -82,12 +88,17 @@ Public Class MyriadLog
 
 #Region "sequences"
 
+    ''' <summary>
+    ''' The last index of an hour.
+    ''' </summary>
+    Public Const SequenceLastHourIndex As Integer = CInt(LogItemSequence.IndexesPerHour - 1)
+
     Public Shared Function GetSequenceWithHourStartIndex(hourUtc As Date) As LogItemSequence
         Return New LogItemSequence(hourUtc, 0)
     End Function
 
     Public Shared Function GetSequenceWithLastIndex(hourUtc As Date) As LogItemSequence
-        Return New LogItemSequence(hourUtc, CInt(LogItemSequence.IndexesPerHour - 1))
+        Return New LogItemSequence(hourUtc, SequenceLastHourIndex)
     End Function
 
     ''' <summary>
@@ -240,7 +251,11 @@ Public Class MyriadLog
     End Function
 
     Public Function ReadHourStartItem(sequenceBase As Integer, silent As Boolean) As ILog.HourStartItem Implements ILog.ReadHourStartItem
-        Dim hourUtc As Date = New LogItemSequence(sequenceBase, 0).HourStartDateTimeUtc
+        Return ReadHourStartItem(New LogItemSequence(sequenceBase, 0).HourStartDateTimeUtc, silent)
+    End Function
+
+    Public Function ReadHourStartItem(hourUtc As Date, silent As Boolean) As ILog.HourStartItem Implements ILog.ReadHourStartItem
+        hourUtc = GetSequenceWithHourStartIndex(hourUtc).HourStartDateTimeUtc
         Try
             Return ReadHourStartItems(hourUtc, hourUtc).FirstOrDefault()
         Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
@@ -251,6 +266,10 @@ Public Class MyriadLog
 
     Public Function ReadFirstItemSequenceAfterTime(timeUtc As Date) As LogItemSequence Implements ILog.ReadFirstItemSequenceAfterTime
         Return ReadSequence("SELECT TOP 1 [ItemSequence] FROM [LogItems] WHERE [StationId] = @StationId AND [ReferenceDateTimeUtc] >= @Value ORDER BY [ItemSequence]", timeUtc)
+    End Function
+
+    Public Function GetNewLogItemFromMediaItem(mediaItem As MyriadMediaEngineCore5.MediaItem) As LogItem Implements ILog.GetNewLogItemFromMediaItem
+        Return New LogItem With {.ItemType = MyriadItemTypes.Music, .ItemStatus = LogItemStatusEnum.Ok, .MediaId = mediaItem.MediaId, .ItemTitle = mediaItem.ItemTitle}
     End Function
 
     Public Function ReadItemSequence(reference As Long) As LogItemSequence Implements ILog.ReadItemSequence

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The settings kept in a Myriad database ([Settings]), as texts by name.
 ''' </summary>
-Public Class DatabaseSettings
+Partial Public Class DatabaseSettings
 
     Private ReadOnly _Database As MyriadDatabase
 
@@ -10,7 +10,7 @@ Public Class DatabaseSettings
         Media = New MediaSettings(Me)
     End Sub
 
-    Public Class MediaSettings
+    Partial Public Class MediaSettings
 
         Private ReadOnly _Settings As DatabaseSettings
 

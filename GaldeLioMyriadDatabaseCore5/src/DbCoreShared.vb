@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Settings shared by the whole GaldeLio.MyriadDatabaseCore5 library.
 ''' </summary>
-Public NotInheritable Class DbCoreShared
+Partial Public NotInheritable Class DbCoreShared
 
     ''' <summary>
     ''' The modes of a station's audio engine (QAE): Standby, not playing the log; Auto, playing

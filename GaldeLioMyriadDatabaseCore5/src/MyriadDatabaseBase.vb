@@ -162,22 +162,23 @@ Partial Public Class MyriadDatabaseBase
     ''' or it can't be read.
     ''' </summary>
     Public Async Function ReadStationInfoAsync(stationId As Integer, silent As Boolean) As Task(Of StationInfo)
-        Return Await Task.Run(
-            Function()
-                Dim station As New StationInfo With {.StationId = stationId}
-                Try
-                    Using connection As SqlConnection = GetNewDbConnection()
-                        If Not ReadStationDetails(connection, station) Then Return Nothing
-                    End Using
-                Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
-                    ReportError($"reading station {stationId}", ex, silent)
-                    Return Nothing
-                End Try
-                SyncLock Stations
-                    Stations(stationId) = station
-                End SyncLock
-                Return station
-            End Function)
+        Return Await Task.Run(Function() ReadStationInfo(stationId, silent))
+    End Function
+
+    Private Function ReadStationInfo(stationId As Integer, silent As Boolean) As StationInfo
+        Dim station As New StationInfo With {.StationId = stationId}
+        Try
+            Using connection As SqlConnection = GetNewDbConnection()
+                If Not ReadStationDetails(connection, station) Then Return Nothing
+            End Using
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+            ReportError($"reading station {stationId}", ex, silent)
+            Return Nothing
+        End Try
+        SyncLock Stations
+            Stations(stationId) = station
+        End SyncLock
+        Return station
     End Function
 
     ''' <summary>
@@ -213,7 +214,7 @@ Partial Public Class MyriadDatabaseBase
     ''' when its log is loaded. False when they can't be read.
     ''' </summary>
     Public Function RefreshStationSettings(stationId As Integer, silent As Boolean) As Boolean
-        If ReadStationInfoAsync(stationId, silent).Result Is Nothing Then Return False
+        If ReadStationInfo(stationId, silent) Is Nothing Then Return False
         Dim log As MyriadLog = Nothing
         SyncLock _Logs
             _Logs.TryGetValue(stationId, log)

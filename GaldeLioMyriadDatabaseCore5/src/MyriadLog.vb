@@ -234,7 +234,7 @@ Public Class MyriadLog
         End Try
     End Function
 
-    Private Function ReadHourStartItems(fromUtc As Date, toUtc As Date) As List(Of ILog.HourStartItem)
+    Friend Function ReadHourStartItems(fromUtc As Date, toUtc As Date) As List(Of ILog.HourStartItem)
         Dim result As New List(Of ILog.HourStartItem)
         Using connection As SqlConnection = _Database.GetNewDbConnection(),
               command As New SqlCommand("SELECT [HourStartDateTimeUtc], [AdvertsMerged] FROM [LogHours] WHERE [StationId] = @StationId AND [HourStartDateTimeUtc] BETWEEN @Start AND @End ORDER BY [HourStartDateTimeUtc]", connection)

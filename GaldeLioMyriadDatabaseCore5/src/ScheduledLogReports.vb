@@ -68,8 +68,13 @@ Namespace Reports
         Private Shared Function Run(owner As Window, title As String, log As ILog, fromUtc As Date, toUtc As Date, silent As Boolean,
                                     addLines As Action(Of Date, ILog.HourStartItem, LogItems, List(Of ReportWindow.ReportItem))) As ReportWindow
             Dim playoutLog = DirectCast(log, MyriadLog)
-            Dim hours = playoutLog.ReadHourStartItemsAsync(fromUtc, toUtc, System.Threading.CancellationToken.None, silent).Result
-            If hours Is Nothing Then Return Nothing
+            Dim hours As List(Of ILog.HourStartItem)
+            Try
+                hours = playoutLog.ReadHourStartItems(fromUtc, toUtc)
+            Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+                ReportError("reading log hours", ex, silent)
+                Return Nothing
+            End Try
             Dim result As New List(Of ReportWindow.ReportItem)
             For Each hourUtc As Date In MyriadLog.GetHours(fromUtc, toUtc)
                 Dim hour = hours.FirstOrDefault(Function(h) h.HourStartDateTimeUtc = hourUtc)

@@ -4,11 +4,6 @@
 Partial Public Class MyriadDatabase
 
     ''' <summary>
-    ''' An event to go into the directory's history (MyriadMedia.LogActionToHistory).
-    ''' </summary>
-    Public Event LogActionEvent(sender As MyriadDatabase, logItem As EventItem)
-
-    ''' <summary>
     ''' The user logged in, who does what the database is asked to do; Nothing for nobody.
     ''' </summary>
     Public Property CurrentUser As MyriadUser

@@ -156,6 +156,29 @@ Public Class MediaItem
     ''' </summary>
     <DataMember> Public Property Markers As New SortedDictionary(Of Integer, TimeSpan)
 
+    ''' <summary>
+    ''' The item's attributes (its categories and the like), each as station family id (0 for every
+    ''' station), attribute type and value.
+    ''' </summary>
+    <DataMember> Public Property Attributes As New List(Of Integer())
+
+    ''' <summary>
+    ''' The first value of an attribute type for a station family, or 0 when there is none.
+    ''' </summary>
+    Public Function GetFirstAttribute(stationId As Integer, attributeType As Integer) As Integer
+        Dim found = Attributes.FirstOrDefault(Function(a) a(0) = stationId AndAlso a(1) = attributeType)
+        Return If(found Is Nothing, 0, found(2))
+    End Function
+
+    ''' <summary>
+    ''' Sets the first value of an attribute type for a station family; 0 removes it.
+    ''' </summary>
+    Public Sub SetFirstAttribute(stationId As Integer, attributeType As Integer, value As Integer)
+        Dim index = Attributes.FindIndex(Function(a) a(0) = stationId AndAlso a(1) = attributeType)
+        If index >= 0 Then Attributes.RemoveAt(index)
+        If value <> 0 Then Attributes.Insert(Math.Max(index, 0), {stationId, attributeType, value})
+    End Sub
+
     Public ReadOnly Property HasLength As Boolean
         Get
             Return MediaLength.HasLength

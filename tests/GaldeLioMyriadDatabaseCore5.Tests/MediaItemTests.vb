@@ -11,7 +11,7 @@ Public Class MediaItemTests
     End Sub
 
     <Fact>
-    Public Sub AnItemSavedWithCustomFieldsAndSchedulingIsFoundAgain()
+    Public Sub AnItemSavedWithCategoriesCustomFieldsAndSchedulingIsFoundAgain()
         Assert.True(Databases.CreateDatabase(_Server.ConnectionString(), "Media", DatabaseDescription.DatabaseTypeEnum.Myriad, True))
         Dim database As New MyriadDatabase(Nothing, New SharedSettings.FileLocationsClass With {.Media = Path.Combine(_Server.DataFolder, "Media")})
         Assert.True(database.OpenDatabase("Media", _Server.ConnectionString(), False, True))
@@ -20,6 +20,7 @@ Public Class MediaItemTests
 
         Dim item As New MediaItem(40, "Morning Jingle", TimeSpan.FromSeconds(12)) With {.ItemDescription = "Station ident"}
         item.Extro.SetStartAndEnd(TimeSpan.FromSeconds(10), TimeSpan.FromSeconds(12))
+        item.SetFirstAttribute(0, AttributeTypeInfo.AttributesTypeEnum.Category, 3)
         item.CustomFields(1) = "Composer: Ann"
         item.CustomFields(3) = "Mood: bright"
         item.ItemScheduling(0) = New MediaItemScheduling(0) With {.SchedulingInhibited = True}
@@ -31,6 +32,7 @@ Public Class MediaItemTests
         Assert.Equal("Morning Jingle", found.ItemTitle)
         Assert.Equal("Station ident", found.ItemDescription)
         Assert.Equal(TimeSpan.FromSeconds(10), found.Extro.Start)
+        Assert.Equal(3, found.GetFirstAttribute(0, AttributeTypeInfo.AttributesTypeEnum.Category))
         Assert.Equal({"Composer: Ann", "Mood: bright"}, found.CustomFields.OrderBy(Function(f) f.Key).Select(Function(f) f.Value))
         Assert.True(found.ItemScheduling(0).SchedulingInhibited)
         Assert.Equal(database.Media.GetItemFilename(40), found.MediaLocation)

@@ -71,6 +71,15 @@ Namespace Hardware
                 End Set
             End Property
 
+            ''' <summary>
+            ''' A number that sorts addresses by connection, then line.
+            ''' </summary>
+            Public ReadOnly Property LineReference As Integer
+                Get
+                    Return ConnectionReference * 10000 + LineIndex
+                End Get
+            End Property
+
             Public Overrides Function ToString() As String
                 Return AddressString
             End Function
@@ -94,6 +103,15 @@ Namespace Hardware
             Public Property Description As String = ""
             Public Property State As HardwareLineStateEnum
 
+            ''' <summary>
+            ''' Whether an action or a display has been chosen for the line.
+            ''' </summary>
+            Public ReadOnly Property IsValid As Boolean
+                Get
+                    Return Assignment IsNot Nothing
+                End Get
+            End Property
+
         End Class
 
         ''' <summary>
@@ -109,8 +127,13 @@ Namespace Hardware
             Public Property Description As String = ""
             Public Property ServerConnection As ServerConnection
 
+            ''' <summary>
+            ''' The device as the service described it (its lines), when it was chosen from the service.
+            ''' </summary>
+            Public Property DeviceConfiguration As DeviceBase
+
             Public Function GetCopy() As DeviceConnection
-                Return New DeviceConnection With {.ServerAddress = ServerAddress, .ServerPort = ServerPort, .DeviceReference = DeviceReference, .Description = Description}
+                Return New DeviceConnection With {.ServerAddress = ServerAddress, .ServerPort = ServerPort, .DeviceReference = DeviceReference, .Description = Description, .DeviceConfiguration = DeviceConfiguration}
             End Function
 
             Public Overrides Function ToString() As String

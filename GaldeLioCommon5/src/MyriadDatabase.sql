@@ -117,6 +117,15 @@ CREATE TABLE [PlayLogs] (
     [OnAirMode] INT NOT NULL
 )
 GO
+-- PlayMode: PlayLogItem.PlayModeEnum; ExtSchedulerReference: the item's reference in the
+-- scheduler that made the log.
+ALTER TABLE [PlayLogs] ADD [PlayMode] INT NOT NULL DEFAULT 0
+GO
+ALTER TABLE [PlayLogs] ADD [ExtSchedulerReference] NVARCHAR(100) NOT NULL DEFAULT ''
+GO
+-- ChainType: LogItemChainTypeEnum (MyriadLog.SetItemChainTypeAsync).
+ALTER TABLE [LogItems] ADD [ChainType] INT NOT NULL DEFAULT 0
+GO
 -- The media items. An item's audio is a WAV file in the profile's media folder
 -- (FileLocations.Media), named after its id (MyriadMedia.GetItemFilename).
 CREATE TABLE [Media] (

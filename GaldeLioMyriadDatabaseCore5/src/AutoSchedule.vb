@@ -118,4 +118,12 @@ Public Class AutoSchedule
             End Function)
     End Function
 
+    ''' <summary>
+    ''' AutoScheduleAsync, waited for: it runs away from the caller's thread, so a caller on the
+    ''' UI thread doesn't hang.
+    ''' </summary>
+    Public Function AutoSchedule(p As AutoScheduleParams) As Boolean
+        Return Task.Run(Function() AutoScheduleAsync(p)).GetAwaiter().GetResult()
+    End Function
+
 End Class

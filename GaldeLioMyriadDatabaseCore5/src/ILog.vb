@@ -14,6 +14,19 @@ Public Interface ILog
         Public Property AdvertsMerged As Boolean
     End Class
 
+    ''' <summary>
+    ''' What changed of a log item (ItemChangedEvent).
+    ''' </summary>
+    Enum ItemChangeTypeEnum
+        ChainType
+    End Enum
+
+    ''' <summary>
+    ''' An item of the log changed: the item with that reference (LogItem.Reference), what changed
+    ''' of it, and its new value.
+    ''' </summary>
+    Event ItemChangedEvent(sender As ILog, reference As Long, changeType As ItemChangeTypeEnum, newValue As Object)
+
     ReadOnly Property StationSettings As StationSettings
 
     ''' <summary>
@@ -50,6 +63,21 @@ Public Interface ILog
     ''' A new log item (not yet in the log) that plays the media item.
     ''' </summary>
     Function GetNewLogItemFromMediaItem(mediaItem As MyriadMediaEngineCore5.MediaItem) As LogItem
+
+    ''' <summary>
+    ''' Puts the hour that hourUtc starts in the log with these items, in this order (AddHour gives
+    ''' them their sequences). An hour already in the log is replaced only with overwriteExisting.
+    ''' With logAction, the database's event log tells it, with the reason. False when the hour is
+    ''' there (and stays) or can't be written.
+    ''' </summary>
+    Function AddHour(hourUtc As Date, items As LogItems, overwriteExisting As Boolean, reason As String, logAction As Boolean, silent As Boolean) As Boolean
+
+    ''' <summary>
+    ''' Writes the items (those playing and next) to the station's billboard file
+    ''' (StationSettings "Billboard.FilePath"): a line an item, with its time, media id and
+    ''' title. Nothing is written when the station has no such file. False when it can't be written.
+    ''' </summary>
+    Function WriteBillboardFileAsync(items As LogItems) As Task(Of Boolean)
 
 End Interface
 

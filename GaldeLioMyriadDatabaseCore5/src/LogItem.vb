@@ -4,14 +4,45 @@
 Public Enum MyriadItemTypes
     Music = 0
     Advert = 1
+    SegueIn = 2
+    SegueOut = 3
+    TimeMarker = 4
+    Variamax = 5
 End Enum
 
 ''' <summary>
-''' NoMedia: a slot without media yet, such as an advert break before the adverts are merged.
+''' NoMedia: a slot without media yet, such as an advert break before the adverts are merged;
+''' isPlaying: a player is playing the item.
 ''' </summary>
+<Flags>
 Public Enum LogItemStatusEnum
     Ok = 0
     NoMedia = 1
+    isPlaying = 2
+End Enum
+
+''' <summary>
+''' Where a player is with the item.
+''' </summary>
+Public Enum LogItemPlayingStateEnum
+    Empty = 0
+End Enum
+
+''' <summary>
+''' VariamaxHasBeenRun: the hour's Variamax item has already fitted the hour.
+''' </summary>
+<Flags>
+Public Enum LogItemFlagsEnum
+    None = 0
+    VariamaxHasBeenRun = 1
+End Enum
+
+''' <summary>
+''' How the item leads into the next one when it ends (MyriadLog.SetItemChainTypeAsync).
+''' </summary>
+Public Enum LogItemChainTypeEnum
+    None = 0
+    ChainToOutroSelect = 1
 End Enum
 
 ''' <summary>
@@ -26,6 +57,14 @@ Public Class LogItem
     <Flags>
     Public Enum AdditionalInfoEnum
         AdditionalInfoMask = 1
+        All = AdditionalInfoMask
+    End Enum
+
+    ''' <summary>
+    ''' How the player trims the item to fit (by AutoTrim).
+    ''' </summary>
+    Public Enum AutoTrimModeEnum
+        None = 0
     End Enum
 
     Public Property ItemSequence As LogItemSequence
@@ -47,5 +86,45 @@ Public Class LogItem
     ''' The item's time in its hour; adverts with the same time form one break.
     ''' </summary>
     Public Property ReferenceDateTimeUtc As Date
+
+#Region "playout"
+
+    ' What the playout program tracks of the item while it plays the log; [LogItems] does not
+    ' keep these (ReadItems leaves them at their defaults, WriteHour drops them).
+
+    ''' <summary>
+    ''' When the item was played, and for how long, at which location.
+    ''' </summary>
+    Public Property PlayedDateTime As Date
+    Public Property PlayedLength As TimeSpan
+    Public Property PlayedLocation As Integer
+    Public Property PlayingState As LogItemPlayingStateEnum
+    ''' <summary>
+    ''' The location whose player has the item.
+    ''' </summary>
+    Public Property PlayingLocation As Integer
+    Public Property AutoTrimMode As AutoTrimModeEnum
+    Public Property AutoTrim As TimeSpan
+    Public Property CreatedDateTime As Date
+    Public Property LastEditLocationId As Integer
+    Public Property LastMajorEditAction As String = ""
+    Public Property ItemTitleId As Integer
+    ''' <summary>
+    ''' The item's information fields, 1 to 6 (0 is not used).
+    ''' </summary>
+    Public Property Information As Integer() = New Integer(6) {}
+    Public Property InformationString As String() = {"", "", "", "", "", "", ""}
+    ''' <summary>
+    ''' Where the item starts and its extro, in its audio.
+    ''' </summary>
+    Public Property StartOffset As TimeSpan
+    Public Property ExtroOffset As TimeSpan
+    ''' <summary>
+    ''' The length the item plays for.
+    ''' </summary>
+    Public Property ActualLength As TimeSpan
+    Public Property ItemFlags As LogItemFlagsEnum
+
+#End Region
 
 End Class

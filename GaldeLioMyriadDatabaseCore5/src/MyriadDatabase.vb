@@ -15,6 +15,7 @@ Partial Public Class MyriadDatabase
     Public Enum LogActionEnum
         <ComponentModel.Description("Log hours scheduled")> LogScheduled = 30
         <ComponentModel.Description("Log hours removed")> LogHoursRemoved = 31
+        <ComponentModel.Description("Log hour added")> LogHourAdded = 32
     End Enum
 
     ''' <summary>

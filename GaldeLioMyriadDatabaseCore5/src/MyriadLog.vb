@@ -19,6 +19,8 @@ Public Class MyriadLog
     Public ReadOnly Property StationSettings As StationSettings Implements ILog.StationSettings
     Public Property QaeState As QaeStateInfo Implements ILog.QaeState
 
+    Public Event ItemChangedEvent(sender As ILog, reference As Long, changeType As ILog.ItemChangeTypeEnum, newValue As Object) Implements ILog.ItemChangedEvent
+
     ''' <summary>
     ''' Which location controls the station on air, as this program (the database's LocationId)
     ''' sees and changes it.
@@ -82,6 +84,17 @@ Public Class MyriadLog
         Public Property EndDateUtc As Date
         Public Property Progress As ProgressClass
         Public Property Reporting As ImportLogReportingEnum
+        ''' <summary>
+        ''' Errors are logged, not shown.
+        ''' </summary>
+        Public Property SilentMode As Boolean
+    End Class
+
+    ''' <summary>
+    ''' The items ReadDisplayItemsAsync read.
+    ''' </summary>
+    Public Class ReadDisplayItemsResult
+        Public Property LogItems As LogItems
     End Class
 
 #End Region
@@ -389,13 +402,160 @@ Public Class MyriadLog
                         transaction.Commit()
                     End Using
                 Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
-                    ReportError("removing log hours", ex)
+                    ReportError("removing log hours", ex, p.SilentMode)
                     ExitMethod2(DbCoreShared.DebugMode, "failed")
                     Return False
                 End Try
                 If p.Progress IsNot Nothing Then p.Progress.CurrentActionProgress = 100
                 TryCast(_Database, MyriadDatabase)?.LogAction(MyriadDatabase.LogActionEnum.LogHoursRemoved, $"Station {StationInfo}: {p.StartDateUtc:u} to {p.EndDateUtc:u}")
                 ExitMethod2(DbCoreShared.DebugMode, "removed")
+                Return True
+            End Function)
+    End Function
+
+    ''' <summary>
+    ''' Removes the hour that hourUtc falls in, with its items (DeleteHoursAsync for one hour).
+    ''' </summary>
+    Public Function DeleteHourAsync(hourUtc As Date, silent As Boolean) As Task(Of Boolean)
+        Return DeleteHoursAsync(New DeleteHoursParams With {.StartDateUtc = hourUtc, .EndDateUtc = hourUtc, .SilentMode = silent})
+    End Function
+
+    ''' <summary>
+    ''' Takes the merged adverts out of the breaks of the hours from the hour of startDateUtc to
+    ''' that of endDateUtc. With leaveEmptyBreaks each break (the adverts that share a reference
+    ''' time) becomes one empty NoMedia slot again, for MergeAdvertLogAsync to fill; without, its
+    ''' adverts go altogether. The hours are marked as not merged. False when the log can't be
+    ''' read or written.
+    ''' </summary>
+    Public Function RemoveAdvertsAsync(startDateUtc As Date, endDateUtc As Date, leaveEmptyBreaks As Boolean, progress As ProgressClass, silent As Boolean) As Task(Of Boolean)
+        Return Task.Run(
+            Function()
+                EnterMethod2(DbCoreShared.DebugMode, $"{startDateUtc:o} to {endDateUtc:o}")
+                progress?.AddAction($"Removing adverts {startDateUtc.ToLocalTime:g} to {endDateUtc.ToLocalTime:g}")
+                Try
+                    Dim hours As List(Of ILog.HourStartItem) = ReadHourStartItems(startDateUtc, endDateUtc)
+                    For h As Integer = 0 To hours.Count - 1
+                        Dim hourUtc As Date = hours(h).HourStartDateTimeUtc
+                        Dim items As LogItems = ReadItems(GetSequenceWithHourStartIndex(hourUtc), GetSequenceWithLastIndex(hourUtc), LogItem.AdditionalInfoEnum.All, "", silent)
+                        If items Is Nothing Then Throw New InvalidOperationException($"The log hour {hourUtc:o} could not be read")
+                        Dim kept As New List(Of LogItem)
+                        For Each item As LogItem In items
+                            If item.ItemType <> MyriadItemTypes.Advert Then
+                                kept.Add(item)
+                            ElseIf leaveEmptyBreaks AndAlso Not kept.Any(Function(k) k.ItemType = MyriadItemTypes.Advert AndAlso k.ReferenceDateTimeUtc = item.ReferenceDateTimeUtc) Then
+                                kept.Add(New LogItem With {.ItemType = MyriadItemTypes.Advert, .ItemStatus = LogItemStatusEnum.NoMedia, .ReferenceDateTimeUtc = item.ReferenceDateTimeUtc})
+                            End If
+                        Next
+                        WriteHour(hourUtc, kept, False)
+                        If progress IsNot Nothing Then progress.CurrentActionProgress = (h + 1) * 100 / hours.Count
+                    Next
+                Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+                    ReportError("removing adverts from the log", ex, silent)
+                    ExitMethod2(DbCoreShared.DebugMode, "failed")
+                    Return False
+                End Try
+                ExitMethod2(DbCoreShared.DebugMode, "removed")
+                Return True
+            End Function)
+    End Function
+
+    Public Function AddHour(hourUtc As Date, items As LogItems, overwriteExisting As Boolean, reason As String, logAction As Boolean, silent As Boolean) As Boolean Implements ILog.AddHour
+        EnterMethod2(DbCoreShared.DebugMode, $"{hourUtc:o}, {items.Count} items: {reason}")
+        hourUtc = GetSequenceWithHourStartIndex(hourUtc).HourStartDateTimeUtc
+        Try
+            If Not overwriteExisting AndAlso ReadHourStartItems(hourUtc, hourUtc).Count > 0 Then
+                ExitMethod2(DbCoreShared.DebugMode, "the hour is in the log")
+                Return False
+            End If
+            WriteHour(hourUtc, items, items.Any(Function(i) i.ItemType = MyriadItemTypes.Advert AndAlso i.ItemStatus = LogItemStatusEnum.Ok))
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+            ReportError($"adding the log hour {hourUtc:o}", ex, silent)
+            ExitMethod2(DbCoreShared.DebugMode, "failed")
+            Return False
+        End Try
+        If logAction Then TryCast(_Database, MyriadDatabase)?.LogAction(MyriadDatabase.LogActionEnum.LogHourAdded, $"Station {StationInfo}: {hourUtc:u}: {reason}")
+        ExitMethod2(DbCoreShared.DebugMode, "added")
+        Return True
+    End Function
+
+#End Region
+
+#Region "playout"
+
+    ''' <summary>
+    ''' The items from one sequence to another, in log order (ReadItems); Nothing when they can't
+    ''' be read.
+    ''' </summary>
+    Public Function ReadDisplayItemsAsync(fromSequence As LogItemSequence, toSequence As LogItemSequence, silent As Boolean) As Task(Of ReadDisplayItemsResult)
+        Return Task.Run(
+            Function()
+                Dim items As LogItems = ReadItems(fromSequence, toSequence, LogItem.AdditionalInfoEnum.All, "", silent)
+                Return If(items Is Nothing, Nothing, New ReadDisplayItemsResult With {.LogItems = items})
+            End Function)
+    End Function
+
+    ''' <summary>
+    ''' The items of the hours from one sequence base to another, in log order. With
+    ''' populateMissingSequences each hour without items gives one empty (NoMedia) item at its
+    ''' start, so every hour shows. Nothing when they can't be read.
+    ''' </summary>
+    Public Function ReadDisplayItemsForHoursAsync(startSequenceBase As Integer, endSequenceBase As Integer, populateMissingSequences As Boolean, silent As Boolean) As Task(Of LogItems)
+        Return Task.Run(
+            Function()
+                Dim items As LogItems = ReadItems(New LogItemSequence(startSequenceBase, 0), New LogItemSequence(endSequenceBase, SequenceLastHourIndex), LogItem.AdditionalInfoEnum.All, "", silent)
+                If items Is Nothing OrElse Not populateMissingSequences Then Return items
+                Dim result As New LogItems
+                For sequenceBase As Integer = startSequenceBase To endSequenceBase
+                    Dim hourItems As List(Of LogItem) = items.Where(Function(i) i.ItemSequence.SequenceBase = sequenceBase).ToList()
+                    If hourItems.Count = 0 Then
+                        Dim hourStart As New LogItemSequence(sequenceBase, 0)
+                        hourItems.Add(New LogItem With {.ItemSequence = hourStart, .ItemStatus = LogItemStatusEnum.NoMedia, .ReferenceDateTimeUtc = hourStart.HourStartDateTimeUtc})
+                    End If
+                    result.AddRange(hourItems)
+                Next
+                Return result
+            End Function)
+    End Function
+
+    ''' <summary>
+    ''' Sets how the item at that place leads into the next one ([LogItems].[ChainType]), and
+    ''' tells ItemChangedEvent. False when it can't be written.
+    ''' </summary>
+    Public Function SetItemChainTypeAsync(itemSequence As LogItemSequence, chainType As LogItemChainTypeEnum, silent As Boolean) As Task(Of Boolean)
+        Return Task.Run(
+            Function()
+                EnterMethod2(DbCoreShared.DebugMode, $"{itemSequence.Value}: {chainType}")
+                Try
+                    Using connection As SqlConnection = _Database.GetNewDbConnection(),
+                          command As New SqlCommand("UPDATE [LogItems] SET [ChainType] = @ChainType WHERE [StationId] = @StationId AND [ItemSequence] = @ItemSequence", connection)
+                        command.Parameters.AddWithValue("@ChainType", CInt(chainType))
+                        command.Parameters.AddWithValue("@StationId", StationInfo.StationId)
+                        command.Parameters.AddWithValue("@ItemSequence", itemSequence.Value)
+                        command.ExecuteNonQuery()
+                    End Using
+                Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+                    ReportError("setting a log item's chain type", ex, silent)
+                    ExitMethod2(DbCoreShared.DebugMode, "failed")
+                    Return False
+                End Try
+                RaiseEvent ItemChangedEvent(Me, itemSequence.Reference, ILog.ItemChangeTypeEnum.ChainType, chainType)
+                ExitMethod2(DbCoreShared.DebugMode, "set")
+                Return True
+            End Function)
+    End Function
+
+    Public Function WriteBillboardFileAsync(items As LogItems) As Task(Of Boolean) Implements ILog.WriteBillboardFileAsync
+        Dim filePath As String = StationSettings.StringSetting("Billboard.FilePath", "")
+        Dim lines As List(Of String) = items.Select(Function(i) $"{i.ReferenceDateTimeUtc:o}{vbTab}{i.MediaId}{vbTab}{i.ItemTitle}").ToList()
+        Return Task.Run(
+            Function()
+                If String.IsNullOrWhiteSpace(filePath) Then Return True
+                Try
+                    IO.File.WriteAllLines(filePath, lines)
+                Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                    ReportError($"writing the billboard file '{filePath}'", ex, True)
+                    Return False
+                End Try
                 Return True
             End Function)
     End Function

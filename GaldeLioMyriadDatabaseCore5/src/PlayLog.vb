@@ -54,8 +54,8 @@ Friend Class MyriadPlayLog
             Function()
                 Try
                     Using connection As SqlConnection = _Database.GetNewDbConnection(),
-                          command As New SqlCommand("INSERT INTO [PlayLogs] ([MediaId], [ItemTitle], [ContentType], [PlayerNumber], [StartDateTimeUtc], [PlayedDuration], [PreviewMode], [StationId], [PlayedLocationId], [MyriadLoginName], [HardwareState], [OnAirMode]) " &
-                                                    "VALUES (@MediaId, @ItemTitle, @ContentType, @PlayerNumber, @StartDateTimeUtc, @PlayedDuration, @PreviewMode, @StationId, @PlayedLocationId, @MyriadLoginName, @HardwareState, @OnAirMode)", connection)
+                          command As New SqlCommand("INSERT INTO [PlayLogs] ([MediaId], [ItemTitle], [ContentType], [PlayerNumber], [StartDateTimeUtc], [PlayedDuration], [PreviewMode], [StationId], [PlayedLocationId], [MyriadLoginName], [HardwareState], [OnAirMode], [PlayMode], [ExtSchedulerReference]) " &
+                                                    "VALUES (@MediaId, @ItemTitle, @ContentType, @PlayerNumber, @StartDateTimeUtc, @PlayedDuration, @PreviewMode, @StationId, @PlayedLocationId, @MyriadLoginName, @HardwareState, @OnAirMode, @PlayMode, @ExtSchedulerReference)", connection)
                         With command.Parameters
                             .AddWithValue("@MediaId", log.MediaId)
                             .AddWithValue("@ItemTitle", If(log.MediaItem?.ItemTitle, ""))
@@ -69,6 +69,8 @@ Friend Class MyriadPlayLog
                             .AddWithValue("@MyriadLoginName", If(log.MyriadLoginName, ""))
                             .AddWithValue("@HardwareState", If(log.HardwareState, ""))
                             .AddWithValue("@OnAirMode", CInt(log.OnAirMode))
+                            .AddWithValue("@PlayMode", CInt(log.PlayMode))
+                            .AddWithValue("@ExtSchedulerReference", If(log.ExtSchedulerReference, ""))
                         End With
                         command.ExecuteNonQuery()
                     End Using
@@ -88,7 +90,7 @@ Friend Class MyriadPlayLog
                 Try
                     Using connection As SqlConnection = _Database.GetNewDbConnection(),
                           command As New SqlCommand("SELECT [PlayLogs].[MediaId], [ItemTitle], [ContentType], [PlayerNumber], [StartDateTimeUtc], [PlayedDuration], [PreviewMode], [PlayLogs].[StationId], " &
-                                                    "[PlayedLocationId], [MyriadLoginName], [HardwareState], [OnAirMode], [StationName], [LocationName], [ComputerName] FROM [PlayLogs] " &
+                                                    "[PlayedLocationId], [MyriadLoginName], [HardwareState], [OnAirMode], [StationName], [LocationName], [ComputerName], [Reference], [PlayMode], [ExtSchedulerReference] FROM [PlayLogs] " &
                                                     "LEFT JOIN [Stations] ON [Stations].[StationId] = [PlayLogs].[StationId] LEFT JOIN [Locations] ON [Locations].[LocationId] = [PlayLogs].[PlayedLocationId] " &
                                                     "WHERE [StartDateTimeUtc] BETWEEN @Start AND @End AND [PlayLogs].[MediaId] <= @EndMediaId " &
                                                     "AND (@StationId = -1 OR [PlayLogs].[StationId] = @StationId) AND (@LocationId = -1 OR [PlayedLocationId] = @LocationId) " &
@@ -118,7 +120,10 @@ Friend Class MyriadPlayLog
                                     .PlayedLocationId = reader.GetInt32(8),
                                     .MyriadLoginName = reader.GetString(9),
                                     .HardwareState = reader.GetString(10),
-                                    .OnAirMode = CType(reader.GetInt32(11), PlayLogItem.OnAirModeFlags)}
+                                    .OnAirMode = CType(reader.GetInt32(11), PlayLogItem.OnAirModeFlags),
+                                    .Reference = reader.GetInt32(15),
+                                    .PlayMode = CType(reader.GetInt32(16), PlayLogItem.PlayModeEnum),
+                                    .ExtSchedulerReference = reader.GetString(17)}
                                 result.Add(New PlayLogItemViewModel(log) With {
                                     .StationName = If(reader.IsDBNull(12), "", reader.GetString(12)),
                                     .LocationName = If(reader.IsDBNull(13), "", reader.GetString(13)),

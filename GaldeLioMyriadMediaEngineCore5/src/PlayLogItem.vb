@@ -14,6 +14,19 @@ Public Class PlayLogItem
         Server = 4
     End Enum
 
+    ''' <summary>
+    ''' How the item came to play: a user started it, or the automation (the station's log).
+    ''' </summary>
+    Public Enum PlayModeEnum
+        Manual = 0
+        Automatic = 1
+    End Enum
+
+    ''' <summary>
+    ''' The play log's reference in the database ([PlayLogs].[Reference]); 0 until it is stored.
+    ''' </summary>
+    <DataMember> Public Property Reference As Integer
+
     <DataMember> Public Property MediaId As Integer
 
     ''' <summary>
@@ -44,5 +57,12 @@ Public Class PlayLogItem
     <DataMember> Public Property HardwareState As String = ""
 
     <DataMember> Public Property OnAirMode As OnAirModeFlags
+
+    <DataMember> Public Property PlayMode As PlayModeEnum
+
+    ''' <summary>
+    ''' The item's reference in the scheduler that made the log, when it came from one.
+    ''' </summary>
+    <DataMember> Public Property ExtSchedulerReference As String = ""
 
 End Class

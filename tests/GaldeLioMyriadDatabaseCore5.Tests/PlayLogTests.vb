@@ -21,7 +21,8 @@ Public Class PlayLogTests
             Assert.True(Await database.PlayLog.AddPlayLogAsync(New PlayLogItem With {
                 .MediaId = 1009, .MediaItem = New MediaItem(1009, "Song 09", TimeSpan.FromMinutes(3)), .PlayerNumber = 2, .StartDateTimeUtc = started,
                 .PlayedDuration = TimeSpan.FromSeconds(175.5), .PreviewMode = preview, .StationId = 1, .PlayedLocationId = database.LocationId,
-                .MyriadLoginName = "anna", .OnAirMode = PlayLogItem.OnAirModeFlags.Controller}, True))
+                .MyriadLoginName = "anna", .OnAirMode = PlayLogItem.OnAirModeFlags.Controller,
+                .PlayMode = PlayLogItem.PlayModeEnum.Automatic, .ExtSchedulerReference = "S-42"}, True))
         Next
 
         Dim search As New IPlayLog.ReadDisplayItemsParams With {.StartDateTimeUtc = started.Date, .EndDateTimeUtc = started.Date.AddDays(1).AddSeconds(-1), .EndMediaId = database.MaxMediaId, .OnAirOnly = True}
@@ -29,6 +30,8 @@ Public Class PlayLogTests
         Dim played As PlayLogItemViewModel = Assert.Single(results)
         Assert.Equal("Song 09|North|Studio A (Test)|2|anna|175.5|Controller", $"{played.ItemTitle}|{played.StationName}|{played.LocationName}|{played.PlayLog.PlayerNumber}|{played.PlayLog.MyriadLoginName}|{played.PlayLog.PlayedDuration.TotalSeconds}|{played.OnAirCaption}")
         Assert.Equal(started, played.PlayLog.StartDateTimeUtc)
+        Assert.Equal($"Automatic S-42 {played.PlayLog.Reference}", $"{played.PlayLog.PlayMode} {played.PlayLog.ExtSchedulerReference} {played.PlayLog.Reference}")
+        Assert.NotEqual(0, played.PlayLog.Reference)
         search.IncludePreviews = True
         search.StationId = 2
         Assert.Empty(Await database.PlayLog.ReadDisplayItemsAsync(search, True))

@@ -30,4 +30,12 @@ Partial Public NotInheritable Class DbCoreShared
         DebugMode = mode
     End Sub
 
+    ''' <summary>
+    ''' Whether the user may edit (or record into) the media item: a user must be logged in. The
+    ''' callers pass either value for silent, which changes nothing here.
+    ''' </summary>
+    Public Shared Function CanEditMediaItem(mediaId As Integer, user As MyriadUser, Optional silent As Boolean = False) As Boolean
+        Return user IsNot Nothing
+    End Function
+
 End Class

@@ -11,6 +11,31 @@ Public Class MediaItemsViewModel
     ''' </summary>
     Public Event SelectedMediaItemChangedEvent(sender As MediaItemsViewModel, selectedItem As MediaItemViewModel)
 
+    ''' <summary>
+    ''' A media item dragged over the list or dropped on it; a handler sets Handled to refuse it.
+    ''' </summary>
+    Public Class DragDropEventArgs
+        Inherits EventArgs
+
+        Public Sub New(mediaItem As MediaItem)
+            Me.MediaItem = mediaItem
+        End Sub
+
+        Public ReadOnly Property MediaItem As MediaItem
+
+        Public Property Handled As Boolean
+    End Class
+
+    ''' <summary>
+    ''' A media item is being dropped on the list (OnDragDropPreview), before it is added.
+    ''' </summary>
+    Public Event DragDropPreviewEvent(sender As MediaItemsViewModel, e As DragDropEventArgs)
+
+    ''' <summary>
+    ''' A media item is being dragged over the list (OnDragOverPreview).
+    ''' </summary>
+    Public Event DragOverPreviewEvent(sender As MediaItemsViewModel, e As DragDropEventArgs)
+
     Public Sub New(items As IEnumerable(Of MediaItemViewModel))
         MyBase.New(items)
     End Sub
@@ -27,5 +52,27 @@ Public Class MediaItemsViewModel
             RaiseEvent SelectedMediaItemChangedEvent(Me, If(value >= 0 AndAlso value < Count, Item(value), Nothing))
         End Set
     End Property
+
+    ''' <summary>
+    ''' Asks the handlers of DragOverPreviewEvent about an item dragged over the list; True when
+    ''' it may be dropped.
+    ''' </summary>
+    Public Function OnDragOverPreview(mediaItem As MediaItem) As Boolean
+        Dim e As New DragDropEventArgs(mediaItem)
+        RaiseEvent DragOverPreviewEvent(Me, e)
+        Return Not e.Handled
+    End Function
+
+    ''' <summary>
+    ''' Asks the handlers of DragDropPreviewEvent about an item dropped on the list and, unless
+    ''' one refuses it, adds it; True when it was added.
+    ''' </summary>
+    Public Function OnDragDropPreview(mediaItem As MediaItem) As Boolean
+        Dim e As New DragDropEventArgs(mediaItem)
+        RaiseEvent DragDropPreviewEvent(Me, e)
+        If e.Handled Then Return False
+        Add(New MediaItemViewModel(mediaItem))
+        Return True
+    End Function
 
 End Class

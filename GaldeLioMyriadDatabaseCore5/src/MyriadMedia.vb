@@ -372,7 +372,7 @@ Public Class MyriadMedia
     ''' the first available ids pass it by, until the item is written or the id released. False
     ''' when it is reserved already or can't be.
     ''' </summary>
-    Public Function ReserveItem(mediaId As Integer, itemStatus As Integer, itemTitle As String, itemDescription As String, locationName As String, silent As Boolean) As Task(Of Boolean)
+    Public Function ReserveItem(mediaId As Integer, itemStatus As MediaItem.ItemStatusFlags, itemTitle As String, itemDescription As String, locationName As String, silent As Boolean) As Task(Of Boolean)
         Return Task.Run(
             Function()
                 Try
@@ -380,7 +380,7 @@ Public Class MyriadMedia
                           command As New SqlCommand("INSERT INTO [ReservedMedia] ([MediaId], [ItemStatus], [ItemTitle], [ItemDescription], [LocationName], [ReservedDateUtc]) " &
                                                     "VALUES (@MediaId, @ItemStatus, @ItemTitle, @ItemDescription, @LocationName, @ReservedDateUtc)", connection)
                         command.Parameters.AddWithValue("@MediaId", mediaId)
-                        command.Parameters.AddWithValue("@ItemStatus", itemStatus)
+                        command.Parameters.AddWithValue("@ItemStatus", CInt(itemStatus))
                         command.Parameters.AddWithValue("@ItemTitle", itemTitle)
                         command.Parameters.AddWithValue("@ItemDescription", itemDescription)
                         command.Parameters.AddWithValue("@LocationName", locationName)

@@ -30,6 +30,17 @@ Public Class MediaItem
     End Enum
 
     ''' <summary>
+    ''' The state of an item whose id is held (MyriadMedia.ReserveItem) while it is made:
+    ''' Incomplete, not yet whole; Imported, made by an import.
+    ''' </summary>
+    <Flags>
+    Public Enum ItemStatusFlags
+        None = 0
+        Incomplete = 1
+        Imported = 2
+    End Enum
+
+    ''' <summary>
     ''' The RIFF chunk in which WriteToFile keeps the item in its WAV file.
     ''' </summary>
     Private Const ItemChunkId As String = "glmi"
@@ -161,6 +172,66 @@ Public Class MediaItem
     ''' station), attribute type and value.
     ''' </summary>
     <DataMember> Public Property Attributes As New List(Of Integer())
+
+    ''' <summary>
+    ''' What the item is: a MyriadDatabaseCore5.MediaItemTypes value (song, link and so on).
+    ''' </summary>
+    <DataMember> Public Property ItemType As Integer
+
+    ''' <summary>
+    ''' Set for a sweeper, whose ids come from the sweepers' media ranges.
+    ''' </summary>
+    <DataMember> Public Property IsSweeper As Boolean
+
+    <DataMember> Public Property Artists As New List(Of ArtistInfo)
+
+    ''' <summary>
+    ''' Adds an artist after those the item has.
+    ''' </summary>
+    Public Sub AddArtist(artistId As Integer, artistName As String)
+        Artists.Add(New ArtistInfo(artistId, artistName))
+    End Sub
+
+    ''' <summary>
+    ''' Set when the item is shown in its own colours (BackColor, TextColor) rather than the
+    ''' defaults.
+    ''' </summary>
+    <DataMember> Public Property UseCustomColors As Boolean
+
+    Private _BackColor As String = ""
+    ''' <summary>
+    ''' The item's background colour as "#AARRGGBB" ("" for none). A colour given (a WPF Color,
+    ''' whose text is that form) is kept as its text, so that this library needs no WPF.
+    ''' </summary>
+    <DataMember> Public Property BackColor As Object
+        Get
+            Return _BackColor
+        End Get
+        Set(value As Object)
+            _BackColor = If(value Is Nothing, "", value.ToString())
+        End Set
+    End Property
+
+    Private _TextColor As String = ""
+    ''' <summary>
+    ''' The item's text colour, kept as BackColor is.
+    ''' </summary>
+    <DataMember> Public Property TextColor As Object
+        Get
+            Return _TextColor
+        End Get
+        Set(value As Object)
+            _TextColor = If(value Is Nothing, "", value.ToString())
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The colours items are shown in without their own, as the application's skin sets them
+    ''' (WPF Colors, kept as given); Nothing until it does.
+    ''' </summary>
+    Public Shared Property DefaultBackColor As Object
+
+    Public Shared Property DefaultTextColor As Object
 
     ''' <summary>
     ''' The first value of an attribute type for a station family, or 0 when there is none.

@@ -153,3 +153,14 @@ CREATE TABLE [MediaRanges] (
     [ItemType] INT NOT NULL,
     [IsSweeper] BIT NOT NULL
 )
+GO
+-- What an item made in a media range starts with (MyriadMedia.ReadMediaRangeForId): its colours
+-- (ARGB, NULL for the defaults) and how the editor normalises its audio (NormaliseMode:
+-- MyriadMedia.NormaliseModeEnum, to NormaliseLevel percent).
+ALTER TABLE [MediaRanges] ADD [BackColor] INT NULL
+GO
+ALTER TABLE [MediaRanges] ADD [TextColor] INT NULL
+GO
+ALTER TABLE [MediaRanges] ADD [NormaliseMode] INT NOT NULL DEFAULT 0
+GO
+ALTER TABLE [MediaRanges] ADD [NormaliseLevel] INT NOT NULL DEFAULT 0

@@ -128,6 +128,16 @@ Public Class MyriadMedia
         SaveApplicationDirectory = 256
     End Enum
 
+    ''' <summary>
+    ''' How the editor normalises an item's audio (MediaRange.Settings): None, not set for the
+    ''' range; PeakNormalise, by its loudest sample; RMSNormalise, by its average level.
+    ''' </summary>
+    Public Enum NormaliseModeEnum
+        None = 0
+        PeakNormalise = 1
+        RMSNormalise = 2
+    End Enum
+
     Public Class MyriadMediaEventArgsBase
         Inherits EventArgs
 
@@ -506,6 +516,159 @@ Public Class MyriadMedia
         If added Then RaiseEvent ActionEvent(Me, New MyriadMediaActionEventArgs With {.Action = MyriadMediaEventArgsBase.ActionFlags.ItemAdded, .MediaId = item.MediaId, .ParamObject = item})
         ExitMethod2(DbCoreShared.DebugMode, If(added, "added", "updated"))
         Return True
+    End Function
+
+    ''' <summary>
+    ''' Sets when the item last changed ([LastModifiedDateUtc]) to lastUpdatedUtc, leaving the
+    ''' rest of it; False when it can't be written.
+    ''' </summary>
+    Public Function WriteItemLastUpdatedAsync(mediaId As Integer, lastUpdatedUtc As Date) As Task(Of Boolean)
+        Return Task.Run(
+            Function()
+                Try
+                    Using connection As SqlConnection = _Database.GetNewDbConnection(),
+                          command As New SqlCommand("UPDATE [Media] SET [LastModifiedDateUtc] = @LastModifiedDateUtc WHERE [MediaId] = @MediaId", connection)
+                        command.Parameters.AddWithValue("@MediaId", mediaId)
+                        command.Parameters.AddWithValue("@LastModifiedDateUtc", lastUpdatedUtc)
+                        command.ExecuteNonQuery()
+                    End Using
+                    Return True
+                Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+                    ReportError($"writing when media item {mediaId} last changed", ex, True)
+                    Return False
+                End Try
+            End Function)
+    End Function
+
+    ''' <summary>
+    ''' The media range ([MediaRanges]) the id is in; Nothing when it is in none, or they can't
+    ''' be read.
+    ''' </summary>
+    Public Function ReadMediaRangeForId(mediaId As Integer) As MediaRange
+        Try
+            Using connection As SqlConnection = _Database.GetNewDbConnection(),
+                  command As New SqlCommand("SELECT [StartMediaId], [EndMediaId], [ItemType], [IsSweeper], [BackColor], [TextColor], [NormaliseMode], [NormaliseLevel] " &
+                                            "FROM [MediaRanges] WHERE @MediaId BETWEEN [StartMediaId] AND [EndMediaId] ORDER BY [StartMediaId]", connection)
+                command.Parameters.AddWithValue("@MediaId", mediaId)
+                Using reader As SqlDataReader = command.ExecuteReader()
+                    If Not reader.Read() Then Return Nothing
+                    Dim range As New MediaRange With {.StartMediaId = reader.GetInt32(0), .EndMediaId = reader.GetInt32(1), .ItemType = reader.GetInt32(2), .IsSweeper = reader.GetBoolean(3)}
+                    With range.Settings
+                        If Not reader.IsDBNull(4) Then .BackColor = reader.GetInt32(4)
+                        If Not reader.IsDBNull(5) Then .TextColor = reader.GetInt32(5)
+                        .NormaliseMode = CType(reader.GetInt32(6), NormaliseModeEnum)
+                        .NormaliseLevel = reader.GetInt32(7)
+                    End With
+                    Return range
+                End Using
+            End Using
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+            ReportError($"reading the media range of id {mediaId}", ex, True)
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Moves the item to the id toMediaId, which must be free, with its files (audio, peak file,
+    ''' images); False when it can't be. The callers pass either Nothing or a ProgressClass for
+    ''' progress, which is set to 100 when done.
+    ''' </summary>
+    Public Function MoveItemAsync(fromMediaId As Integer, toMediaId As Integer, progress As ProgressClass, silent As Boolean) As Task(Of Boolean)
+        Return Task.Run(Function() TransferItem(fromMediaId, toMediaId, progress, silent, True))
+    End Function
+
+    ''' <summary>
+    ''' Copies the item to the id toMediaId, which must be free, with its files (audio, peak
+    ''' file, images); False when it can't be.
+    ''' </summary>
+    Public Function CopyItemAsync(fromMediaId As Integer, toMediaId As Integer, progress As ProgressClass, silent As Boolean) As Task(Of Boolean)
+        Return Task.Run(Function() TransferItem(fromMediaId, toMediaId, progress, silent, False))
+    End Function
+
+    ''' <summary>
+    ''' Writes the item at fromMediaId at toMediaId, its files (those in the media folder named
+    ''' after its file title) renamed to the new one, and, to move it, removes it from
+    ''' fromMediaId.
+    ''' </summary>
+    Private Function TransferItem(fromMediaId As Integer, toMediaId As Integer, progress As ProgressClass, silent As Boolean, move As Boolean) As Boolean
+        EnterMethod2(DbCoreShared.DebugMode, $"{fromMediaId} to {toMediaId}, move {move}")
+        Try
+            Dim item As MediaItem = ReadItem(fromMediaId, MediaItem.AdditionalInfoEnum.All, False, silent)
+            If item Is Nothing Then Throw New InvalidOperationException($"There is no media item {fromMediaId}")
+            If Not IsMediaIdValid(toMediaId) OrElse ReadItemTitle(toMediaId) IsNot Nothing Then Throw New InvalidOperationException($"Media id {toMediaId} is not free")
+            Dim fromTitle As String = GetMediaItemFileTitle(fromMediaId), toTitle As String = GetMediaItemFileTitle(toMediaId)
+            Dim folder As String = _Database.FileLocations.Media
+            For Each file In IO.Directory.GetFiles(folder, fromTitle & ".*").Concat(IO.Directory.GetFiles(folder, fromTitle & "_*"))
+                Dim target As String = IO.Path.Combine(folder, toTitle & IO.Path.GetFileName(file).Substring(fromTitle.Length))
+                If move Then IO.File.Move(file, target) Else IO.File.Copy(file, target)
+                If String.Equals(file, item.MediaLocation, StringComparison.OrdinalIgnoreCase) Then item.MediaLocation = target
+            Next
+            item.MediaId = toMediaId
+            If Not WriteItem(item, MediaItem.AdditionalInfoEnum.All, WriteMediaItemFlags.SkipCheckTimingInfo Or If(silent, WriteMediaItemFlags.SuppressErrors, WriteMediaItemFlags.None)) Then
+                ExitMethod2(DbCoreShared.DebugMode, "failed")
+                Return False
+            End If
+            If move Then
+                Using connection As SqlConnection = _Database.GetNewDbConnection(),
+                      command As New SqlCommand("DELETE FROM [Media] WHERE [MediaId] = @MediaId", connection)
+                    command.Parameters.AddWithValue("@MediaId", fromMediaId)
+                    command.ExecuteNonQuery()
+                End Using
+                RaiseEvent ActionEvent(Me, New MyriadMediaActionEventArgs With {.Action = MyriadMediaEventArgsBase.ActionFlags.ItemDeleted, .MediaId = fromMediaId})
+            End If
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
+            ReportError($"{If(move, "moving", "copying")} media item {fromMediaId} to {toMediaId}", ex, silent)
+            ExitMethod2(DbCoreShared.DebugMode, "failed")
+            Return False
+        End Try
+        If progress IsNot Nothing Then progress.CurrentActionProgress = 100
+        ExitMethod2(DbCoreShared.DebugMode, "Success")
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The album titles of the items, each once, in order, with current among them when it is
+    ''' not empty (so that a list of them shows the item's own).
+    ''' </summary>
+    Public Function ReadAllAlbumTitlesAsync(current As String) As Task(Of List(Of String))
+        Return Task.Run(Function() ReadAllValues(Function(item) item.AlbumTitle, current))
+    End Function
+
+    ''' <summary>
+    ''' The values of a field of the items' copyright information (fieldName: a property of
+    ''' MediaCopyright, "Performer" say), each once, in order, with current among them when it is
+    ''' not empty.
+    ''' </summary>
+    Public Function ReadAllCopyrightFieldEntriesAsync(fieldName As String, current As String) As Task(Of List(Of String))
+        Dim field = GetType(MediaCopyright).GetProperty(fieldName)
+        Return Task.Run(Function() ReadAllValues(Function(item) If(item.Copyright Is Nothing, Nothing, CStr(field.GetValue(item.Copyright))), current))
+    End Function
+
+    ''' <summary>
+    ''' A value of every item written whole, each once, in order, with current; empty when the
+    ''' items can't be read.
+    ''' </summary>
+    Private Function ReadAllValues(valueOf As Func(Of MediaItem, String), current As String) As List(Of String)
+        Dim values As New SortedSet(Of String)(StringComparer.CurrentCultureIgnoreCase)
+        If current > "" Then values.Add(current)
+        Try
+            Using connection As SqlConnection = _Database.GetNewDbConnection(),
+                  command As New SqlCommand("SELECT [ItemData] FROM [Media] WHERE [ItemData] <> @Empty", connection)
+                command.Parameters.AddWithValue("@Empty", "")
+                Using reader As SqlDataReader = command.ExecuteReader()
+                    Dim serializer As New DataContractSerializer(GetType(MediaItem))
+                    While reader.Read()
+                        Using stream As New IO.StringReader(reader.GetString(0)), xml As System.Xml.XmlReader = System.Xml.XmlReader.Create(stream)
+                            Dim value As String = valueOf(DirectCast(serializer.ReadObject(xml), MediaItem))
+                            If value > "" Then values.Add(value)
+                        End Using
+                    End While
+                End Using
+            End Using
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is SerializationException OrElse TypeOf ex Is Xml.XmlException
+            ReportError("reading the media items' values", ex, True)
+        End Try
+        Return values.ToList()
     End Function
 
     ''' <summary>

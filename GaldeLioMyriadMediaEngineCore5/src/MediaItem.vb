@@ -193,6 +193,19 @@ Public Class MediaItem
     End Sub
 
     ''' <summary>
+    ''' The artists' names, as one line.
+    ''' </summary>
+    Public ReadOnly Property ArtistNames As String
+        Get
+            Return String.Join(" / ", Artists.Select(Function(a) a.ArtistName))
+        End Get
+    End Property
+
+    <DataMember> Public Property AlbumTitle As String = ""
+
+    <DataMember> Public Property Copyright As New MediaCopyright
+
+    ''' <summary>
     ''' Set when the item is shown in its own colours (BackColor, TextColor) rather than the
     ''' defaults.
     ''' </summary>
@@ -201,14 +214,15 @@ Public Class MediaItem
     Private _BackColor As String = ""
     ''' <summary>
     ''' The item's background colour as "#AARRGGBB" ("" for none). A colour given (a WPF Color,
-    ''' whose text is that form) is kept as its text, so that this library needs no WPF.
+    ''' whose text is that form, or an ARGB Integer) is kept as that text, so that this library
+    ''' needs no WPF.
     ''' </summary>
     <DataMember> Public Property BackColor As Object
         Get
             Return _BackColor
         End Get
         Set(value As Object)
-            _BackColor = If(value Is Nothing, "", value.ToString())
+            _BackColor = ColorText(value)
         End Set
     End Property
 
@@ -221,9 +235,19 @@ Public Class MediaItem
             Return _TextColor
         End Get
         Set(value As Object)
-            _TextColor = If(value Is Nothing, "", value.ToString())
+            _TextColor = ColorText(value)
         End Set
     End Property
+
+    ''' <summary>
+    ''' A colour as "#AARRGGBB": an ARGB Integer formatted so, anything else (a WPF Color, text) as
+    ''' its text; "" for Nothing.
+    ''' </summary>
+    Private Shared Function ColorText(value As Object) As String
+        If value Is Nothing Then Return ""
+        If TypeOf value Is Integer Then Return "#" & CInt(value).ToString("X8")
+        Return value.ToString()
+    End Function
 
     ''' <summary>
     ''' The colours items are shown in without their own, as the application's skin sets them
@@ -441,6 +465,15 @@ Public Class MediaItem
     End Function
 
 #End Region
+
+    ''' <summary>
+    ''' The item in a few words, for messages: its id and title.
+    ''' </summary>
+    Public ReadOnly Property Summary As String
+        Get
+            Return $"{MediaId} '{ItemTitle}'"
+        End Get
+    End Property
 
     Public Overrides Function ToString() As String
         Return $"{MediaId} '{ItemTitle}' ({ContentType})"

@@ -31,6 +31,21 @@ Partial Public NotInheritable Class DbCoreShared
     End Sub
 
     ''' <summary>
+    ''' Fills in what the view model shows from the database for a station: the attribute of the
+    ''' item's category in the station's family (the item's category for the family, else its
+    ''' category for every station; Nothing when it has none).
+    ''' </summary>
+    Public Shared Sub SetMediaItemViewModelFromDatabase(viewModel As MediaItemViewModel, database As MyriadDatabaseBase, stationId As Integer)
+        Dim station As StationInfo = Nothing
+        Dim familyStationId As Integer = If(database.Stations.TryGetValue(stationId, station), station.FamilyStationId, stationId)
+        Dim item As MediaItem = viewModel.MediaItem
+        Dim category As Integer = item.GetFirstAttribute(familyStationId, AttributeTypeInfo.AttributesTypeEnum.Category)
+        If category = 0 Then category = item.GetFirstAttribute(0, AttributeTypeInfo.AttributesTypeEnum.Category)
+        viewModel.CategoryAttribute = database.ReadStationAttributes(familyStationId, item.ItemType, AttributeTypeInfo.AttributesTypeEnum.Category, True)?.
+            FirstOrDefault(Function(a) category <> 0 AndAlso a.AttributeNumber = category)
+    End Sub
+
+    ''' <summary>
     ''' Whether the user may edit (or record into) the media item: a user must be logged in. The
     ''' callers pass either value for silent, which changes nothing here.
     ''' </summary>

@@ -39,6 +39,12 @@ Public Class MediaItemViewModel
         End Get
     End Property
 
+    ''' <summary>
+    ''' The station attribute of the item's category, as DbCoreShared.SetMediaItemViewModelFromDatabase
+    ''' reads it for a station; Nothing for none.
+    ''' </summary>
+    Public Property CategoryAttribute As StationAttribute
+
     Public ReadOnly Property ContentType As MediaItem.ContentTypesEnum
         Get
             Return MediaItem.ContentType

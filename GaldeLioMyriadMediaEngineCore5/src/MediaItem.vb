@@ -87,6 +87,11 @@ Public Class MediaItem
     <DataMember> Public Property MediaLocation As String = ""
 
     ''' <summary>
+    ''' The format of the audio file, as the item was recorded or imported.
+    ''' </summary>
+    <DataMember> Public Property AudioFormat As New Multimedia5.AudioFormat
+
+    ''' <summary>
     ''' The length of the whole audio file.
     ''' </summary>
     <DataMember> Public Property TotalLength As TimeSpan

@@ -30,6 +30,17 @@ Public Class MediaItem
     End Enum
 
     ''' <summary>
+    ''' The state of an item whose id is held (MyriadMedia.ReserveItem) while it is made:
+    ''' Incomplete, not yet whole; Imported, made by an import.
+    ''' </summary>
+    <Flags>
+    Public Enum ItemStatusFlags
+        None = 0
+        Incomplete = 1
+        Imported = 2
+    End Enum
+
+    ''' <summary>
     ''' The RIFF chunk in which WriteToFile keeps the item in its WAV file.
     ''' </summary>
     Private Const ItemChunkId As String = "glmi"
@@ -74,6 +85,11 @@ Public Class MediaItem
     ''' The audio file.
     ''' </summary>
     <DataMember> Public Property MediaLocation As String = ""
+
+    ''' <summary>
+    ''' The format of the audio file, as the item was recorded or imported.
+    ''' </summary>
+    <DataMember> Public Property AudioFormat As New Multimedia5.AudioFormat
 
     ''' <summary>
     ''' The length of the whole audio file.
@@ -161,6 +177,90 @@ Public Class MediaItem
     ''' station), attribute type and value.
     ''' </summary>
     <DataMember> Public Property Attributes As New List(Of Integer())
+
+    ''' <summary>
+    ''' What the item is: a MyriadDatabaseCore5.MediaItemTypes value (song, link and so on).
+    ''' </summary>
+    <DataMember> Public Property ItemType As Integer
+
+    ''' <summary>
+    ''' Set for a sweeper, whose ids come from the sweepers' media ranges.
+    ''' </summary>
+    <DataMember> Public Property IsSweeper As Boolean
+
+    <DataMember> Public Property Artists As New List(Of ArtistInfo)
+
+    ''' <summary>
+    ''' Adds an artist after those the item has.
+    ''' </summary>
+    Public Sub AddArtist(artistId As Integer, artistName As String)
+        Artists.Add(New ArtistInfo(artistId, artistName))
+    End Sub
+
+    ''' <summary>
+    ''' The artists' names, as one line.
+    ''' </summary>
+    Public ReadOnly Property ArtistNames As String
+        Get
+            Return String.Join(" / ", Artists.Select(Function(a) a.ArtistName))
+        End Get
+    End Property
+
+    <DataMember> Public Property AlbumTitle As String = ""
+
+    <DataMember> Public Property Copyright As New MediaCopyright
+
+    ''' <summary>
+    ''' Set when the item is shown in its own colours (BackColor, TextColor) rather than the
+    ''' defaults.
+    ''' </summary>
+    <DataMember> Public Property UseCustomColors As Boolean
+
+    Private _BackColor As String = ""
+    ''' <summary>
+    ''' The item's background colour as "#AARRGGBB" ("" for none). A colour given (a WPF Color,
+    ''' whose text is that form, or an ARGB Integer) is kept as that text, so that this library
+    ''' needs no WPF.
+    ''' </summary>
+    <DataMember> Public Property BackColor As Object
+        Get
+            Return _BackColor
+        End Get
+        Set(value As Object)
+            _BackColor = ColorText(value)
+        End Set
+    End Property
+
+    Private _TextColor As String = ""
+    ''' <summary>
+    ''' The item's text colour, kept as BackColor is.
+    ''' </summary>
+    <DataMember> Public Property TextColor As Object
+        Get
+            Return _TextColor
+        End Get
+        Set(value As Object)
+            _TextColor = ColorText(value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' A colour as "#AARRGGBB": an ARGB Integer formatted so, anything else (a WPF Color, text) as
+    ''' its text; "" for Nothing.
+    ''' </summary>
+    Private Shared Function ColorText(value As Object) As String
+        If value Is Nothing Then Return ""
+        If TypeOf value Is Integer Then Return "#" & CInt(value).ToString("X8")
+        Return value.ToString()
+    End Function
+
+    ''' <summary>
+    ''' The colours items are shown in without their own, as the application's skin sets them
+    ''' (WPF Colors, kept as given); Nothing until it does.
+    ''' </summary>
+    Public Shared Property DefaultBackColor As Object
+
+    Public Shared Property DefaultTextColor As Object
 
     ''' <summary>
     ''' The first value of an attribute type for a station family, or 0 when there is none.
@@ -370,6 +470,15 @@ Public Class MediaItem
     End Function
 
 #End Region
+
+    ''' <summary>
+    ''' The item in a few words, for messages: its id and title.
+    ''' </summary>
+    Public ReadOnly Property Summary As String
+        Get
+            Return $"{MediaId} '{ItemTitle}'"
+        End Get
+    End Property
 
     Public Overrides Function ToString() As String
         Return $"{MediaId} '{ItemTitle}' ({ContentType})"

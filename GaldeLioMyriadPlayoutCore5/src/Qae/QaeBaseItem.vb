@@ -1,0 +1,101 @@
+Imports GaldeLio.MyriadDatabaseCore5
+Imports GaldeLio.MyriadMediaEngineCore5
+
+''' <summary>
+''' An item of the engine's active items: a log item, and the player it is cued or playing on.
+''' </summary>
+<DataContract>
+Public MustInherit Class QaeBaseItem
+
+#Region "events"
+
+    Public Class StateChangeEventArgs
+        Inherits EventArgs
+
+        Public Enum ChangeTypeEnum
+            CurrentPosition = 0
+            [Error]
+            Warning
+            [Stop]
+            Pause
+            Play
+        End Enum
+
+        Public Sub New(changeType As ChangeTypeEnum)
+            Me.ChangeType = changeType
+        End Sub
+
+        Public ReadOnly Property ChangeType As ChangeTypeEnum
+    End Class
+
+    ''' <summary>
+    ''' A position change, with the player's times.
+    ''' </summary>
+    Public Class StateChangePositionEventArgs
+        Inherits StateChangeEventArgs
+
+        Public Sub New(state As MediaPlayerState)
+            MyBase.New(ChangeTypeEnum.CurrentPosition)
+            PlayedTimeActual = state.PlayedTimeActual
+            RemainingTimeActual = state.RemainingTimeActual
+            ReminingTimeToNext = state.RemainingTimeActual
+            CurrentSection = state.CurrentSection
+            PercentPlayedActual = state.OverallPercentPlayedActual
+        End Sub
+
+        Public ReadOnly Property PlayedTimeActual As TimeSpan
+        Public ReadOnly Property ReminingTimeToNext As TimeSpan
+        Public ReadOnly Property RemainingTimeActual As TimeSpan
+        Public ReadOnly Property CurrentSection As MediaPlayerState.CurrentSectionEnum
+        Public ReadOnly Property PercentPlayedActual As Double
+        Public Property WarningSeconds As Integer
+    End Class
+
+    Public Event StateChangeEvent(sender As QaeBaseItem, e As StateChangeEventArgs)
+
+    Protected Sub RaiseStateChange(e As StateChangeEventArgs)
+        RaiseEvent StateChangeEvent(Me, e)
+    End Sub
+
+#End Region
+
+    Protected Sub New(logItem As LogItem)
+        _LogItem = logItem
+    End Sub
+
+    <DataMember> Private _LogItem As LogItem
+    Public ReadOnly Property LogItem As LogItem
+        Get
+            Return _LogItem
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The item that plays with this one (a voice link over its end); Nothing when none.
+    ''' </summary>
+    Public Property SecondaryQaeItem As QaeBaseItem
+
+    ''' <summary>
+    ''' The item chains to the next by a chain type of its own. Log items carry none yet.
+    ''' </summary>
+    Public Overridable ReadOnly Property HasChainType As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The item has played to its end, or was stopped or dumped.
+    ''' </summary>
+    <DataMember> Public Property IsCompleted As Boolean
+
+    Public MustOverride ReadOnly Property CurrentSection As MediaPlayerState.CurrentSectionEnum
+
+    ''' <summary>
+    ''' The item's place in the engine's active items; -1 when it is not there.
+    ''' </summary>
+    Public Function GetIndex(qae As QnxtAudioEngine) As Integer
+        Return qae.ActiveItems.QaeItems.IndexOf(Me)
+    End Function
+
+End Class

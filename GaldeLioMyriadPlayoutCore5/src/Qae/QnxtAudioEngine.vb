@@ -1,0 +1,318 @@
+Imports GaldeLio.MyriadDatabaseCore5
+Imports GaldeLio.MyriadMediaEngineCore5
+Imports PlayerEventArgs = GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.PlayerEventArgs
+
+''' <summary>
+''' The Qnxt Audio Engine: plays a station's log automatically through the media engine. It
+''' takes the log's items into its active items, cues the next ones on free players, plays the
+''' next when the one playing ends (or on Go) and tells of positions, items and modes.
+''' </summary>
+Public Class QnxtAudioEngine
+    Inherits QaeBase
+
+#Region "types and events"
+
+    Public Enum QaeGoReasonEnum
+        User = 0
+        LegacyCommand
+        Command
+        BoothController
+    End Enum
+
+    ''' <summary>
+    ''' The current item's position, as CurrentItemPositionChanged tells it.
+    ''' </summary>
+    Public Class QaeItemPositionUpdate
+        Inherits EventArgs
+
+        Public Sub New(played As TimeSpan, remainingToNext As TimeSpan, remaining As TimeSpan, section As MediaPlayerState.CurrentSectionEnum, percentPlayed As Double, warningSeconds As Integer)
+            PlayedTs = played
+            RemainingToNextTs = remainingToNext
+            RemainingTs = remaining
+            CurrentSection = section
+            PercentPlayed = percentPlayed
+            Me.WarningSeconds = warningSeconds
+        End Sub
+
+        Public ReadOnly Property PlayedTs As TimeSpan
+        Public ReadOnly Property RemainingToNextTs As TimeSpan
+        Public ReadOnly Property RemainingTs As TimeSpan
+        Public ReadOnly Property CurrentSection As MediaPlayerState.CurrentSectionEnum
+        Public ReadOnly Property PercentPlayed As Double
+        Public ReadOnly Property WarningSeconds As Integer
+    End Class
+
+    Public Class ModeChangedEventArgs
+        Inherits EventArgs
+
+        Public Sub New(newMode As DbCoreShared.QaeModeEnum, reason As ChangeModeReasonEnum)
+            Me.NewMode = newMode
+            Me.Reason = reason
+        End Sub
+
+        Public ReadOnly Property NewMode As DbCoreShared.QaeModeEnum
+        Public ReadOnly Property Reason As ChangeModeReasonEnum
+    End Class
+
+    Public Event CurrentItemPositionChanged(sender As QaeBaseItem, e As QaeItemPositionUpdate)
+    Public Event ActiveItemLogItemUpdatedEvent(sender As QnxtAudioEngine, e As QaeItemEventArgs)
+    Public Event ActiveItemPromotedEvent(sender As QnxtAudioEngine, e As QaeItemEventArgs)
+    Public Event ItemCompletedEvent(sender As QnxtAudioEngine, e As QaeItemEventArgs)
+    Public Event ModeChangedEvent(sender As QnxtAudioEngine, e As ModeChangedEventArgs)
+
+#End Region
+
+    ''' <summary>
+    ''' How many items ahead of the one playing are kept cued on players.
+    ''' </summary>
+    Private Const NumberItemsToCue As Integer = 2
+
+    Private ReadOnly _MyriadDatabase As MyriadDatabase
+    Private WithEvents _MediaEngine As MediaEngine
+    Private ReadOnly _Ocp As MyriadNetConnectionBase
+    Private ReadOnly _Network As MyriadNetworkBase
+    Private ReadOnly _HardwareManager As Hardware.HardwareManager
+    Private ReadOnly _Processor As Commands.ProcessorBase
+    Private WithEvents _ActiveItems As New QaeItems
+    Private ReadOnly _Lock As New Object
+
+    ''' <summary>
+    ''' A training station's engine has no OCP or network link, hardware manager or command
+    ''' processor (Nothing).
+    ''' </summary>
+    Public Sub New(myriadDatabase As MyriadDatabase, mediaEngine As MediaEngine, ocp As MyriadNetConnectionBase, network As MyriadNetworkBase, hardwareManager As Hardware.HardwareManager, processor As Commands.ProcessorBase)
+        _MyriadDatabase = myriadDatabase
+        _MediaEngine = mediaEngine
+        _Ocp = ocp
+        _Network = network
+        _HardwareManager = hardwareManager
+        _Processor = processor
+    End Sub
+
+#Region "properties"
+
+    Public Property StationId As Integer
+    Public Property AppCallback As Object
+    Public Property PlayoutSettings As PlayoutSettingsCore
+    Public Property SharedSettings As SharedSettings
+
+    ''' <summary>
+    ''' Shared with the station's log (ILog.QaeState) while the engine runs it.
+    ''' </summary>
+    Public ReadOnly Property QaeState As New QaeStateInfo
+
+    Public ReadOnly Property ActiveItems As QaeItems
+        Get
+            Return _ActiveItems
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The log item the log view last highlighted; where a mode change by command starts.
+    ''' </summary>
+    Public Property LastHighlightedLogItemSequence As LogItemSequence
+
+    Public ReadOnly Property FullLog As MyriadLog
+        Get
+            Return TryCast(_MyriadDatabase.GetSharedPlayoutLog(StationId, True), MyriadLog)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The first active item: the one playing, or the next to play; Nothing when none.
+    ''' </summary>
+    Public ReadOnly Property CurrentItem As QaeBaseItem
+        Get
+            Return _ActiveItems.GetAllItems().FirstOrDefault()
+        End Get
+    End Property
+
+#End Region
+
+#Region "modes"
+
+    Public Function ChangeModeAsync(p As ChangeModeParams) As Task(Of Boolean)
+        Return ChangeModeAsync(p.StartSequence, p.NewMode, p.Reason, p.PromptStartAfterCurrent, p.ForceTakeOnAirControl, p.SilentMode)
+    End Function
+
+    Public Function ChangeModeAsync(startSequence As LogItemSequence, newMode As DbCoreShared.QaeModeEnum, reason As ChangeModeReasonEnum, promptStartAfterCurrent As Boolean, forceTakeOnAirControl As Boolean, silentMode As Boolean) As Task(Of Boolean)
+        Return Task.Run(Function() ChangeMode(startSequence, newMode, reason, promptStartAfterCurrent, forceTakeOnAirControl, silentMode))
+    End Function
+
+    ''' <summary>
+    ''' Changes mode. Leaving Standby takes the log's items from startSequence (an empty one:
+    ''' the first item at or after now) and cues the first; Standby drops the items not playing.
+    ''' False when the log has no item to play from there.
+    ''' </summary>
+    Public Function ChangeMode(startSequence As LogItemSequence, newMode As DbCoreShared.QaeModeEnum, reason As ChangeModeReasonEnum, promptStartAfterCurrent As Boolean, forceTakeOnAirControl As Boolean, silentMode As Boolean) As Boolean
+        EnterMethod2(DebugMode.Normal, $"{newMode} from {startSequence.Value} ({reason})")
+        SyncLock _Lock
+            If newMode = DbCoreShared.QaeModeEnum.Standby Then
+                For Each item In _ActiveItems.GetAllItems().OfType(Of QaeMediaItem)().Where(Function(i) Not i.IsPlaying)
+                    DropItem(item)
+                Next
+            ElseIf QaeState.Mode = DbCoreShared.QaeModeEnum.Standby Then
+                Dim log As MyriadLog = FullLog
+                If startSequence.Value = 0 AndAlso log IsNot Nothing Then startSequence = log.ReadFirstItemSequenceAfterTime(Date.UtcNow)
+                If log Is Nothing OrElse startSequence.Value = 0 OrElse LoadItems(log, startSequence) = 0 Then
+                    ExitMethod2(DebugMode.Normal, "nothing to play")
+                    Return False
+                End If
+            End If
+            SetMode(newMode, reason)
+            CheckEnoughMediaItemsFullyCued(silentMode)
+        End SyncLock
+        ExitMethod2(DebugMode.Normal)
+        Return True
+    End Function
+
+    Public Function ChangeToStandbyMode(reason As ChangeModeReasonEnum, silentMode As Boolean) As Boolean
+        Return ChangeMode(New LogItemSequence, DbCoreShared.QaeModeEnum.Standby, reason, False, False, silentMode)
+    End Function
+
+    Private Sub SetMode(newMode As DbCoreShared.QaeModeEnum, reason As ChangeModeReasonEnum)
+        If QaeState.Mode = newMode Then Return
+        QaeState.Mode = newMode
+        QaeState.IsRunning = newMode <> DbCoreShared.QaeModeEnum.Standby
+        RaiseEvent ModeChangedEvent(Me, New ModeChangedEventArgs(newMode, reason))
+    End Sub
+
+    ''' <summary>
+    ''' Stops the engine for good: every item's player is closed and the engine let go.
+    ''' </summary>
+    Public Sub TerminateQae()
+        EnterMethod2(DebugMode.Normal)
+        SyncLock _Lock
+            SetMode(DbCoreShared.QaeModeEnum.Standby, ChangeModeReasonEnum.ApplicationExiting)
+            For Each item In _ActiveItems.GetAllItems().OfType(Of QaeMediaItem)()
+                DropItem(item)
+            Next
+            _MediaEngine = Nothing
+        End SyncLock
+        ExitMethod2(DebugMode.Normal)
+    End Sub
+
+#End Region
+
+#Region "playing"
+
+    ''' <summary>
+    ''' Plays the next item; the one playing is stopped. False when the engine is in Standby or
+    ''' has nothing to play.
+    ''' </summary>
+    Public Function GoPressed(reason As QaeGoReasonEnum) As Boolean
+        EnterMethod2(DebugMode.Normal, reason.ToString())
+        Dim result As Boolean
+        SyncLock _Lock
+            If QaeState.IsRunning Then
+                For Each item In _ActiveItems.GetAllItems().OfType(Of QaeMediaItem)().Where(Function(i) i.IsPlaying)
+                    CompleteItem(item)
+                    item.Player.Close(PlayerEventArgs.ActionSourceEnum.ApplicationCode)
+                    item.Player = Nothing
+                Next
+                If QaeState.Mode <> DbCoreShared.QaeModeEnum.Auto Then SetMode(DbCoreShared.QaeModeEnum.Go, ChangeModeReasonEnum.User)
+                result = PlayNextItem()
+            End If
+        End SyncLock
+        ExitMethod2(DebugMode.Normal, result.ToString())
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Keeps the next items cued on free players; items whose media can't be cued stay uncued.
+    ''' </summary>
+    Public Sub CheckEnoughMediaItemsFullyCued(silentMode As Boolean)
+        SyncLock _Lock
+            If _MediaEngine Is Nothing Then Return
+            For Each item In _ActiveItems.GetAllItems().OfType(Of QaeMediaItem)().Take(NumberItemsToCue + 1)
+                If item.Player IsNot Nothing Then Continue For
+                Dim player As MediaPlayerBase = _MediaEngine.MediaPlayers.GetAvailablePlayer(item.MediaItem.ContentType)
+                If player Is Nothing Then Return
+                If player.CueItem(item.MediaItem, New MediaPlayerBase.ItemParams With {.ActionSource = PlayerEventArgs.ActionSourceEnum.ApplicationCode}) Then
+                    player.LogReference = item.LogItem.Reference
+                    item.Player = player
+                End If
+            Next
+        End SyncLock
+    End Sub
+
+    Private Function PlayNextItem() As Boolean
+        Dim nextItem = _ActiveItems.GetAllItems().OfType(Of QaeMediaItem)().FirstOrDefault()
+        If nextItem Is Nothing Then Return False
+        If nextItem.Player Is Nothing Then CheckEnoughMediaItemsFullyCued(True)
+        If nextItem.Player Is Nothing OrElse Not nextItem.Player.Play(PlayerEventArgs.ActionSourceEnum.ApplicationCode) Then Return False
+        QaeState.CurrentHourDateTimeUtc = nextItem.LogItem.ItemSequence.HourStartDateTimeUtc
+        RaiseEvent ActiveItemPromotedEvent(Me, New QaeItemEventArgs(nextItem))
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Takes the item out of the active items as completed, and tops them up from the log.
+    ''' </summary>
+    Private Sub CompleteItem(item As QaeMediaItem)
+        item.IsCompleted = True
+        _ActiveItems.Remove(item)
+        RaiseEvent ItemCompletedEvent(Me, New QaeItemEventArgs(item))
+        Dim last As QaeBaseItem = _ActiveItems.GetAllItems().LastOrDefault()
+        If _ActiveItems.ItemsCount <= NumberItemsToCue Then
+            Dim log As MyriadLog = FullLog
+            Dim after As LogItemSequence = If(last, item).LogItem.ItemSequence
+            If log IsNot Nothing Then LoadItems(log, New LogItemSequence(after.Value + 1))
+        End If
+    End Sub
+
+    Private Sub DropItem(item As QaeMediaItem)
+        item.Player?.Close(PlayerEventArgs.ActionSourceEnum.ApplicationCode)
+        item.Player = Nothing
+        _ActiveItems.Remove(item)
+    End Sub
+
+    ''' <summary>
+    ''' Adds the log's items with media from fromSequence to the end of the next hour; returns
+    ''' how many were added.
+    ''' </summary>
+    Private Function LoadItems(log As MyriadLog, fromSequence As LogItemSequence) As Integer
+        Dim logItems As LogItems = log.ReadItems(fromSequence, MyriadLog.GetSequenceWithLastIndex(fromSequence.HourStartDateTimeUtc.AddHours(1)), LogItem.AdditionalInfoEnum.AdditionalInfoMask, "", True)
+        Dim count As Integer
+        For Each logItem In If(logItems, New LogItems).Where(Function(i) i.ItemStatus = LogItemStatusEnum.Ok AndAlso i.MediaId <> 0)
+            Dim mediaItem As MediaItem = _MyriadDatabase.Media.ReadItem(logItem.MediaId)
+            If mediaItem Is Nothing Then Continue For
+            _ActiveItems.Add(New QaeMediaItem(logItem, mediaItem))
+            count += 1
+        Next
+        Return count
+    End Function
+
+    ''' <summary>
+    ''' An item that ends by itself completes; the next plays unless the engine is to pause,
+    ''' which it then does. Handled apart from the player's thread.
+    ''' </summary>
+    Private Sub _MediaEngine_ActionEvent(sender As MediaEngine, player As MediaPlayerBase, e As PlayerEventArgs) Handles _MediaEngine.ActionEvent
+        If e.Action <> PlayerEventArgs.ActionEnum.Closed OrElse e.ActionSource <> PlayerEventArgs.ActionSourceEnum.Playback Then Return
+        Task.Run(Sub()
+                     SyncLock _Lock
+                         Dim item = _ActiveItems.GetAllItems().OfType(Of QaeMediaItem)().FirstOrDefault(Function(i) i.Player Is player)
+                         If item Is Nothing Then Return
+                         item.Player = Nothing
+                         CompleteItem(item)
+                         Select Case QaeState.Mode
+                             Case DbCoreShared.QaeModeEnum.Auto, DbCoreShared.QaeModeEnum.Go
+                                 PlayNextItem()
+                             Case DbCoreShared.QaeModeEnum.PauseWaiting
+                                 SetMode(DbCoreShared.QaeModeEnum.Pause, ChangeModeReasonEnum.User)
+                         End Select
+                         CheckEnoughMediaItemsFullyCued(True)
+                     End SyncLock
+                 End Sub)
+    End Sub
+
+    Private Sub _ActiveItems_QaeItemStateChangeEvent(sender As QaeBaseItem, e As QaeBaseItem.StateChangeEventArgs) Handles _ActiveItems.QaeItemStateChangeEvent
+        Dim position = TryCast(e, QaeBaseItem.StateChangePositionEventArgs)
+        If position Is Nothing OrElse sender IsNot CurrentItem Then Return
+        RaiseEvent CurrentItemPositionChanged(sender, New QaeItemPositionUpdate(position.PlayedTimeActual, position.ReminingTimeToNext, position.RemainingTimeActual,
+                                                                               position.CurrentSection, position.PercentPlayedActual, position.WarningSeconds))
+    End Sub
+
+#End Region
+
+End Class

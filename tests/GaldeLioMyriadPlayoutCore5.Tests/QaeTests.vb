@@ -7,8 +7,8 @@ Imports PlayerEventArgs = GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.Playe
 Public Class QaeTests
     Implements IDisposable
 
-    Private ReadOnly _Radio As New StationTestDatabase
     Private ReadOnly _Engine As New MediaEngine
+    Private _Radio As StationTestDatabase
 
     ''' <summary>
     ''' A 48 kHz stereo 16-bit WAV file of silence (as the engine tests' TestAudio.NewWaveFile, which
@@ -37,7 +37,7 @@ Public Class QaeTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _Engine.TerminatePlayers()
-        _Radio.Dispose()
+        _Radio?.Dispose()
     End Sub
 
     ''' <summary>
@@ -48,39 +48,59 @@ Public Class QaeTests
         Return "Profile-" & Guid.NewGuid().ToString("N")
     End Function
 
+    ''' <summary>
+    ''' Runs on a thread of its own: the hardware manager's tests (WCF under mono) leave a
+    ''' completed transaction scope on pool threads, where SqlConnection.Open then fails.
+    ''' </summary>
     <Fact>
-    Public Async Function TheLogsItemsPlayInTurnWithoutGo() As Task
+    Public Sub TheLogsItemsPlayInTurnWithoutGo()
+        Dim failure As Runtime.ExceptionServices.ExceptionDispatchInfo = Nothing
+        Dim worker As New Thread(Sub()
+                                     Try
+                                         PlayTwoLogItems()
+                                     Catch ex As Exception
+                                         failure = Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(ex)
+                                     End Try
+                                 End Sub)
+        worker.Start()
+        worker.Join()
+        failure?.Throw()
+    End Sub
+
+    Private Sub PlayTwoLogItems()
+        _Radio = New StationTestDatabase
         Dim nine As New Date(2030, 1, 1, 9, 0, 0, DateTimeKind.Utc)
         Dim database As MyriadDatabase = _Radio.Open("Studio A")
         Dim tone As String = NewWaveFile(TimeSpan.FromSeconds(0.5))
-        For hour As Integer = 0 To 23
-            Assert.True(database.Media.WriteItem(New MediaItem(1000 + hour, $"Song {hour:00}", TimeSpan.FromSeconds(0.5)) With {.MediaLocation = tone}))
-        Next
-        Assert.True(Await New AutoSchedule(database, 1).AutoScheduleAsync(New AutoSchedule.AutoScheduleParams(Me, nine, nine.AddHours(1), AutoSchedule.AutoScheduleParams.ReasonEnum.PlayoutStart, Nothing) With {.SilentMode = True}))
+        Assert.True(database.Media.WriteItem(New MediaItem(1, "One", TimeSpan.FromSeconds(0.5)) With {.MediaLocation = tone}))
+        Assert.True(database.Media.WriteItem(New MediaItem(2, "Two", TimeSpan.FromSeconds(0.5)) With {.MediaLocation = tone}))
+        ' Song One, an advert break with no media yet, Song Two.
+        _Radio.Execute("INSERT INTO [LogHours] ([StationId], [HourStartDateTimeUtc], [AdvertsMerged]) VALUES (1, @p0, 0)", nine)
+        _Radio.Execute("INSERT INTO [LogItems] ([StationId], [ItemSequence], [ItemType], [ItemStatus], [MediaId], [ItemTitle], [ReferenceDateTimeUtc]) VALUES " &
+                       "(1, @p1, 0, 0, 1, 'One', @p0), (1, @p2, 1, 1, 0, 'Break', @p0), (1, @p3, 0, 0, 2, 'Two', @p0)",
+                       nine, New LogItemSequence(nine, 0).Value, New LogItemSequence(nine, 1).Value, New LogItemSequence(nine, 2).Value)
         Assert.True(_Engine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.EngineHost, NewProfile(), "", True) AndAlso _Engine.CreatePlayers(MediaEngine.PlayerTypeEnum.EngineHost, True))
 
         Dim qae As New QnxtAudioEngine(database, _Engine, Nothing, Nothing, Nothing, Nothing) With {.StationId = 1}
-        Dim started As New Concurrent.BlockingCollection(Of Integer)
-        Dim completed As New Concurrent.BlockingCollection(Of String)
+        Dim started As New BlockingCollection(Of Integer)
+        Dim completed As New BlockingCollection(Of String)
         AddHandler _Engine.ActionEvent, Sub(s, player, e) If e.Action = PlayerEventArgs.ActionEnum.Started Then started.Add(e.MediaItem.MediaId)
         AddHandler qae.ItemCompletedEvent, Sub(s, e) completed.Add(e.Item.LogItem.ItemTitle)
-        Assert.True(Await qae.ChangeModeAsync(New IQae.ChangeModeParams With {.StartSequence = MyriadLog.GetSequenceWithHourStartIndex(nine), .NewMode = DbCoreShared.QaeModeEnum.Auto, .SilentMode = True}))
-        Dim first As Integer = 1000 + nine.ToLocalTime().Hour, second As Integer = 1000 + nine.AddHours(1).ToLocalTime().Hour
-        ' The hour's song, then the next hour's (the break between has no media).
-        Assert.Equal({first, second}, qae.ActiveItems.GetAllItems().Select(Function(i) i.LogItem.MediaId))
+        Assert.True(qae.ChangeMode(New LogItemSequence(nine, 0), DbCoreShared.QaeModeEnum.Auto, IQae.ChangeModeReasonEnum.User, False, False, True))
+        Assert.Equal({"One", "Two"}, qae.ActiveItems.GetAllItems().Select(Function(i) i.LogItem.ItemTitle))
         Assert.True(qae.QaeState.IsRunning)
 
         Assert.True(qae.GoPressed(QnxtAudioEngine.QaeGoReasonEnum.User))
         Dim mediaId As Integer
         Assert.True(started.TryTake(mediaId, TimeSpan.FromSeconds(10)))
-        Assert.Equal(first, mediaId)
-        ' The first ends and the second starts by itself.
+        Assert.Equal(1, mediaId)
+        ' One ends and Two starts by itself.
         Assert.True(started.TryTake(mediaId, TimeSpan.FromSeconds(10)))
-        Assert.Equal(second, mediaId)
+        Assert.Equal(2, mediaId)
         Dim title As String = Nothing
         Assert.True(completed.TryTake(title, TimeSpan.FromSeconds(10)))
-        Assert.Equal($"Song {nine.ToLocalTime().Hour:00}", title)
+        Assert.Equal("One", title)
         qae.TerminateQae()
-    End Function
+    End Sub
 
 End Class

@@ -87,6 +87,7 @@ Public Class QnxtAudioEngine
         _Network = network
         _HardwareManager = hardwareManager
         _Processor = processor
+        GoCommand = New Prism.Commands.DelegateCommand(Of QaeGoReasonEnum)(Sub(reason) GoPressed(reason))
     End Sub
 
 #Region "properties"
@@ -197,6 +198,11 @@ Public Class QnxtAudioEngine
 #Region "playing"
 
     ''' <summary>
+    ''' GoPressed for a key or button, with the reason as the parameter.
+    ''' </summary>
+    Public ReadOnly Property GoCommand As Prism.Commands.DelegateCommand(Of QaeGoReasonEnum)
+
+    ''' <summary>
     ''' Plays the next item; the one playing is stopped. False when the engine is in Standby or
     ''' has nothing to play.
     ''' </summary>
@@ -235,6 +241,30 @@ Public Class QnxtAudioEngine
             Next
         End SyncLock
     End Sub
+
+    ''' <summary>
+    ''' Takes the active item at the index out, stopping it if it plays, and cues the next ones.
+    ''' False when there is no item there. A standalone dump leaves its secondary item in.
+    ''' </summary>
+    Public Function DumpItemAsync(index As Integer, dumpType As DumpTypeEnum, silentMode As Boolean) As Task(Of Boolean)
+        Return Task.Run(Function()
+                            EnterMethod2(DebugMode.Normal, $"{index} {dumpType}")
+                            SyncLock _Lock
+                                Dim item = TryCast(_ActiveItems.GetAllItems().ElementAtOrDefault(index), QaeMediaItem)
+                                If item Is Nothing Then
+                                    ExitMethod2(DebugMode.Normal, "no item")
+                                    Return False
+                                End If
+                                Dim secondary = TryCast(item.SecondaryQaeItem, QaeMediaItem)
+                                item.IsCompleted = True
+                                DropItem(item)
+                                If dumpType = DumpTypeEnum.WithSecondary AndAlso secondary IsNot Nothing Then DropItem(secondary)
+                                CheckEnoughMediaItemsFullyCued(silentMode)
+                            End SyncLock
+                            ExitMethod2(DebugMode.Normal)
+                            Return True
+                        End Function)
+    End Function
 
     Private Function PlayNextItem() As Boolean
         Dim nextItem = _ActiveItems.GetAllItems().OfType(Of QaeMediaItem)().FirstOrDefault()

@@ -6,6 +6,7 @@ Imports GaldeLio.MyriadMediaEngineCore5
 ''' A tile of a layout: the application starts and stops it and gives it the user and settings.
 ''' </summary>
 Public Interface IViewTile
+    Inherits IXMLStorable
     Property CurrentUser As MyriadUser
     ReadOnly Property HasRibbon As Boolean
     Property IsRibbonMinimised As Boolean
@@ -17,8 +18,14 @@ Public Interface IViewTile
     Sub StartTile()
     Sub RestartTile()
     Sub StopTile(unloading As Boolean)
+End Interface
+
+''' <summary>
+''' An object whose settings are kept in the layout's XML.
+''' </summary>
+Public Interface IXMLStorable
     ''' <summary>
-    ''' Reads the tile's settings from the layout; layoutBasePath: the layout file's folder.
+    ''' Reads the settings; layoutBasePath: the layout file's folder.
     ''' </summary>
     Function SetXml(x As XElement, layoutBasePath As String) As Boolean
     Function GetXml() As XElement

@@ -14,6 +14,12 @@ Friend Class AppCallbackHandler
     End Function
 
     ''' <summary>
+    ''' Program shows the progress on the console already.
+    ''' </summary>
+    Public Sub DisplayDockedProgressBar(sender As Object, progress As ProgressClass) Implements IAppCallback.DisplayDockedProgressBar
+    End Sub
+
+    ''' <summary>
     ''' The console keeps what it has shown.
     ''' </summary>
     Public Sub ReleaseDockedProgressBar(sender As Object, progress As ProgressClass) Implements IAppCallback.ReleaseDockedProgressBar

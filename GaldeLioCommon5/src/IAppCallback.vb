@@ -18,6 +18,10 @@ Public Interface IAppCallback
     ''' Returns the progress the library reports its work to.
     ''' </summary>
     Function RequestDockedProgressBar(sender As Object, style As RequestProgressBarStyleEnum) As ProgressClass
+    ''' <summary>
+    ''' Shows the progress the library was given, once it has its actions.
+    ''' </summary>
+    Sub DisplayDockedProgressBar(sender As Object, progress As ProgressClass)
     Sub ReleaseDockedProgressBar(sender As Object, progress As ProgressClass)
 
 End Interface

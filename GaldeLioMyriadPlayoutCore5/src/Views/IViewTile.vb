@@ -41,11 +41,11 @@ Public Interface IViewTileStation
 End Interface
 
 ''' <summary>
-''' A tile of a station given the station's QAE (a QnxtAudioEngine; Object until that type is built).
+''' A tile of a station given the station's QAE.
 ''' </summary>
 Public Interface IViewTileQae
     Inherits IViewTileStation
-    Property Qae As Object
+    Property Qae As QnxtAudioEngine
 End Interface
 
 Public Interface IViewTileDatabaseBasic
@@ -125,7 +125,7 @@ Public Interface IViewTileEditable
     ''' </summary>
     Class ImportFilesEventArgs
         Inherits EventArgs
-        Public Property FilesToImport As New List(Of Object)
+        Public Property FilesToImport As New List(Of ImportFileDetailsClass)
         Public Property StartMediaId As Integer
     End Class
 
@@ -153,14 +153,11 @@ Public Interface IViewTileSmartInfoSource
         Public Property EngineIndex As Integer
     End Class
 
-    ''' <summary>
-    ''' Qae: the station's QnxtAudioEngine (Object until that type is built).
-    ''' </summary>
     Class DisplayInfoItemEventArgs
         Inherits EventArgs
         Public Property Item As Object
         Public Property StationId As Integer
-        Public Property Qae As Object
+        Public Property Qae As QnxtAudioEngine
     End Class
 
     Event DisplaySmartInfo(sender As IViewTileSmartInfoSource, e As DisplaySmartInfoItemEventArgs)

@@ -173,3 +173,15 @@ GO
 ALTER TABLE [MediaRanges] ADD [NormaliseMode] INT NOT NULL DEFAULT 0
 GO
 ALTER TABLE [MediaRanges] ADD [NormaliseLevel] INT NOT NULL DEFAULT 0
+GO
+-- The split groups of a station, as the Myriad Network last told them
+-- (MyriadDatabase.WriteSplitGroupsAsync). The lengths in ticks (100 ns).
+CREATE TABLE [SplitGroups] (
+    [StationId] INT NOT NULL,
+    [GroupId] INT NOT NULL,
+    [GroupTitle] NVARCHAR(200) NOT NULL,
+    [ShortestLength] BIGINT NOT NULL,
+    [LongestLength] BIGINT NOT NULL,
+    [PriorityLength] BIGINT NOT NULL,
+    PRIMARY KEY ([StationId], [GroupId])
+)

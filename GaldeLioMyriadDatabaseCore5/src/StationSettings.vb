@@ -1,11 +1,12 @@
 Imports System.Globalization
+Imports GaldeLio.MyriadPlayoutCore5
 
 ''' <summary>
 ''' A station's settings kept in the database: the log files its log imports (columns of
 ''' [Stations]) and the others by name ([StationSettings]: "NowPlaying.NumberHoursToCheck",
 ''' "NowPlaying.SendNextItemsCount", "Scheduling.AutoScheduleHoursAhead" (a name or number of
 ''' AutoScheduleHoursEnum), "Scheduling.AutoScheduleHoursAheadMinsPastHour", "Ocp.IsEnabled",
-''' "Split.IsEnabled", and any StringSetting). A value that station 0 holds stands for every
+''' "Ocp.ComputerAddress", "Ocp.ComputerPort", the same three of "Split.", and any StringSetting). A value that station 0 holds stands for every
 ''' station without one of its own.
 ''' </summary>
 Public Class StationSettings
@@ -69,23 +70,6 @@ Public Class StationSettings
     End Class
 
     ''' <summary>
-    ''' A link of the station to the studio: whether the database enables it, and what the
-    ''' program's command line forces on it.
-    ''' </summary>
-    Public Class ConnectionSettings
-        Public Property IsEnabled As Boolean
-        Public Property ForceComputerAddress As String = ""
-        Public Property ForceComputerPort As Integer
-        Public Property ForceDisabled As Boolean
-
-        Public ReadOnly Property EffectiveEnabled As Boolean
-            Get
-                Return IsEnabled AndAlso Not ForceDisabled
-            End Get
-        End Property
-    End Class
-
-    ''' <summary>
     ''' The main (music) log, read by MyriadLog.ImportLogAsync.
     ''' </summary>
     Public Property MainLogs As New LogImportSettings
@@ -98,11 +82,11 @@ Public Class StationSettings
     ''' <summary>
     ''' The link to the OCP (the studio's on-air control panel).
     ''' </summary>
-    Public Property Ocp As New ConnectionSettings
+    Public Property Ocp As New StationConnectionSettings
     ''' <summary>
     ''' The link to the Myriad network (splits).
     ''' </summary>
-    Public Property Split As New ConnectionSettings
+    Public Property Split As New StationConnectionSettings
 
     ''' <summary>
     ''' Reads the settings anew: the log files of a station, and the settings by name. False
@@ -139,9 +123,15 @@ Public Class StationSettings
         Scheduling = New SchedulingSettings With {
             .AutoScheduleHoursAhead = CType([Enum].Parse(GetType(AutoScheduleHoursEnum), StringSetting("Scheduling.AutoScheduleHoursAhead", "none"), True), AutoScheduleHoursEnum),
             .AutoScheduleHoursAheadMinsPastHour = ReadInteger("Scheduling.AutoScheduleHoursAheadMinsPastHour", 0)}
-        Ocp = New ConnectionSettings With {.IsEnabled = Boolean.Parse(StringSetting("Ocp.IsEnabled", "False"))}
-        Split = New ConnectionSettings With {.IsEnabled = Boolean.Parse(StringSetting("Split.IsEnabled", "False"))}
+        Ocp = ReadConnectionSettings("Ocp")
+        Split = ReadConnectionSettings("Split")
         Return True
+    End Function
+
+    Private Function ReadConnectionSettings(prefix As String) As StationConnectionSettings
+        Return New StationConnectionSettings With {.Enabled = Boolean.Parse(StringSetting(prefix & ".IsEnabled", "False")),
+                                                   .ComputerAddress = StringSetting(prefix & ".ComputerAddress", ""),
+                                                   .ComputerPort = ReadInteger(prefix & ".ComputerPort", 0)}
     End Function
 
     Private Function ReadInteger(name As String, defaultValue As Integer) As Integer

@@ -110,6 +110,10 @@ Public Class LogItem
     Public Property LastMajorEditAction As String = ""
     Public Property ItemTitleId As Integer
     ''' <summary>
+    ''' The item's artists, first to last.
+    ''' </summary>
+    Public Property Artists As New List(Of ArtistInfo)
+    ''' <summary>
     ''' The item's information fields, 1 to 6 (0 is not used).
     ''' </summary>
     Public Property Information As Integer() = New Integer(6) {}
@@ -119,6 +123,10 @@ Public Class LogItem
     ''' </summary>
     Public Property StartOffset As TimeSpan
     Public Property ExtroOffset As TimeSpan
+    ''' <summary>
+    ''' The changes of volume the item plays with.
+    ''' </summary>
+    Public Property VolumePoints As New List(Of MediaVolumePoint)
     ''' <summary>
     ''' The length the item plays for.
     ''' </summary>

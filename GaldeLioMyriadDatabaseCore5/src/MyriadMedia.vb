@@ -848,6 +848,15 @@ Public Class MyriadMedia
     End Function
 
     ''' <summary>
+    ''' The file of the item's first image, of imageType; "" when the item has no image. The
+    ''' items of mediaType keep their images as ReadItemImages reads them.
+    ''' </summary>
+    Public Function GetMediaItemImageFilename(mediaId As Integer, mediaType As MediaType, imageType As MediaImage.ImageTypeEnum) As String
+        Dim image As MediaImage = ReadItemImages(mediaId).FirstOrDefault()
+        Return If(image Is Nothing, "", image.GetLocation(imageType))
+    End Function
+
+    ''' <summary>
     ''' Copies the image file in as the item's image number index (from 1), replacing one of
     ''' that number. Nothing when it can't be copied.
     ''' </summary>

@@ -19,6 +19,10 @@ Public Class MediaItem
         Voicetrack = 4
         Group = 5
         Command = 6
+        ''' <summary>
+        ''' A MusicTrak music bed, exported in that format.
+        ''' </summary>
+        MusicTrak = 7
     End Enum
 
     ''' <summary>
@@ -207,6 +211,52 @@ Public Class MediaItem
     End Property
 
     <DataMember> Public Property AlbumTitle As String = ""
+
+    ''' <summary>
+    ''' The year the recording was first released; Nothing when it is not known.
+    ''' </summary>
+    <DataMember> Public Property FirstReleaseYear As Short?
+
+    ''' <summary>
+    ''' The item's own identity, which stays with it whatever its media id.
+    ''' </summary>
+    <DataMember> Public Property Guid As Guid
+
+    ''' <summary>
+    ''' When the item was made and last changed; Nothing when not known.
+    ''' </summary>
+    <DataMember> Public Property CreatedDateTime As Date?
+    <DataMember> Public Property LastModifiedDateTime As Date?
+
+    ''' <summary>
+    ''' When the item may first and last be played, and when it is to be deleted; Nothing for no
+    ''' such date.
+    ''' </summary>
+    <DataMember> Public Property StartDateTime As Date?
+    <DataMember> Public Property EndDateTime As Date?
+    <DataMember> Public Property DeleteDateTime As Date?
+
+    ''' <summary>
+    ''' The content type items are compared by when they are put together in one list: the
+    ''' item's ContentType.
+    ''' </summary>
+    Public ReadOnly Property EffectiveContentType As ContentTypesEnum
+        Get
+            Return ContentType
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The item's images (the database reads them from the media folder).
+    ''' </summary>
+    <DataMember> Public Property ImageLocations As New List(Of MediaImage)
+
+    ''' <summary>
+    ''' Sets the item's images to those given.
+    ''' </summary>
+    Public Sub SetImageLocations(images As List(Of MediaImage))
+        ImageLocations = images
+    End Sub
 
     <DataMember> Public Property Copyright As New MediaCopyright
 

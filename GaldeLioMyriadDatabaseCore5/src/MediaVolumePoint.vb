@@ -1,0 +1,6 @@
+''' <summary>
+''' A change of volume in an item as it plays (LogItem.VolumePoints).
+''' </summary>
+Public Class MediaVolumePoint
+
+End Class

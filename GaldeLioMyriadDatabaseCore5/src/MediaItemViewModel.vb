@@ -51,4 +51,43 @@ Public Class MediaItemViewModel
         End Get
     End Property
 
+    Public ReadOnly Property ItemTypeInfo As MediaItemTypeInfo
+        Get
+            Return New MediaItemTypeInfo(MediaItem.ItemType)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Where the item's intro ends.
+    ''' </summary>
+    Public ReadOnly Property IntroEnd As TimeSpan
+        Get
+            Return MediaItem.Intro.End
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Where the item's extro starts.
+    ''' </summary>
+    Public ReadOnly Property Extro As TimeSpan
+        Get
+            Return MediaItem.Extro.Start
+        End Get
+    End Property
+
+    Public ReadOnly Property HasHook As Boolean
+        Get
+            Return MediaItem.Hook.HasLength
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Where the item's audio ends as it is played (MediaItem.MediaLength).
+    ''' </summary>
+    Public ReadOnly Property Ending As TimeSpan
+        Get
+            Return MediaItem.MediaLength.End
+        End Get
+    End Property
+
 End Class

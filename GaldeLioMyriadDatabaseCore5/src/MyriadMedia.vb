@@ -881,6 +881,26 @@ Public Class MyriadMedia
 #Region "audio files"
 
     ''' <summary>
+    ''' Scans the item's audio file (MediaLocation) and writes its peak file beside it
+    ''' (Multimedia5.PeakFile); progress, when given, shows how far the scan has got and how it
+    ''' ended. False when the audio can't be scanned or the peak file written.
+    ''' </summary>
+    Public Shared Function CreatePeakFile(item As MediaItem, progress As ProgressItem, silent As Boolean) As Boolean
+        EnterMethod2(DbCoreShared.DebugMode, item.MediaLocation)
+        Dim peaks As New PeakFile()
+        Dim result As PeakFile.PeakFileErrorEnum = peaks.ScanAudioFile(item.MediaLocation, PeakFile.GetPeakFilename(item.MediaLocation), True,
+                                                                       If(progress Is Nothing, Nothing, New Progress(Of Double)(Sub(percent) progress.Progress = percent)))
+        If progress IsNot Nothing Then progress.Success = If(result = PeakFile.PeakFileErrorEnum.None, ProgressItem.SuccessEnum.Success, ProgressItem.SuccessEnum.Failure)
+        If result <> PeakFile.PeakFileErrorEnum.None Then
+            ReportError($"creating the peak file of media item {item.MediaId}: {peaks.LastErrorDescription}", Nothing, silent)
+            ExitMethod2(DbCoreShared.DebugMode, result.ToString())
+            Return False
+        End If
+        ExitMethod2(DbCoreShared.DebugMode, "created")
+        Return True
+    End Function
+
+    ''' <summary>
     ''' Whether the file is a RIFF WAVE file with a format chunk before its data chunk.
     ''' </summary>
     Private Shared Function IsWavFile(fileName As String) As Boolean

@@ -848,6 +848,15 @@ Public Class MyriadMedia
     End Function
 
     ''' <summary>
+    ''' The file of the item's first image, of imageType; "" when the item has no image. The
+    ''' items of mediaType keep their images as ReadItemImages reads them.
+    ''' </summary>
+    Public Function GetMediaItemImageFilename(mediaId As Integer, mediaType As MediaType, imageType As MediaImage.ImageTypeEnum) As String
+        Dim image As MediaImage = ReadItemImages(mediaId).FirstOrDefault()
+        Return If(image Is Nothing, "", image.GetLocation(imageType))
+    End Function
+
+    ''' <summary>
     ''' Copies the image file in as the item's image number index (from 1), replacing one of
     ''' that number. Nothing when it can't be copied.
     ''' </summary>
@@ -870,6 +879,26 @@ Public Class MyriadMedia
 #End Region
 
 #Region "audio files"
+
+    ''' <summary>
+    ''' Scans the item's audio file (MediaLocation) and writes its peak file beside it
+    ''' (Multimedia5.PeakFile); progress, when given, shows how far the scan has got and how it
+    ''' ended. False when the audio can't be scanned or the peak file written.
+    ''' </summary>
+    Public Shared Function CreatePeakFile(item As MediaItem, progress As ProgressItem, silent As Boolean) As Boolean
+        EnterMethod2(DbCoreShared.DebugMode, item.MediaLocation)
+        Dim peaks As New PeakFile()
+        Dim result As PeakFile.PeakFileErrorEnum = peaks.ScanAudioFile(item.MediaLocation, PeakFile.GetPeakFilename(item.MediaLocation), True,
+                                                                       If(progress Is Nothing, Nothing, New Progress(Of Double)(Sub(percent) progress.Progress = percent)))
+        If progress IsNot Nothing Then progress.Success = If(result = PeakFile.PeakFileErrorEnum.None, ProgressItem.SuccessEnum.Success, ProgressItem.SuccessEnum.Failure)
+        If result <> PeakFile.PeakFileErrorEnum.None Then
+            ReportError($"creating the peak file of media item {item.MediaId}: {peaks.LastErrorDescription}", Nothing, silent)
+            ExitMethod2(DbCoreShared.DebugMode, result.ToString())
+            Return False
+        End If
+        ExitMethod2(DbCoreShared.DebugMode, "created")
+        Return True
+    End Function
 
     ''' <summary>
     ''' Whether the file is a RIFF WAVE file with a format chunk before its data chunk.

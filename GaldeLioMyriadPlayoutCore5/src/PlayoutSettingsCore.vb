@@ -4,8 +4,8 @@ Imports GaldeLio.MyriadMediaEngineCore5
 
 ''' <summary>
 ''' A profile's playout settings, kept in PlayoutSettings.xml in the profile's folder. This class
-''' reads and writes its own sections (startup, multiStation, connections, keyboard, logging)
-''' under the root element; the program's settings class adds its sections through
+''' reads and writes its own sections (startup, multiStation, connections, keyboard, logging,
+''' onAirControl) under the root element; the program's settings class adds its sections through
 ''' LoadSettingsFromXML and StoreSettingsIntoXML. A profile without the file is imported from the
 ''' legacy registry profile (LoadLegacyProfile).
 ''' </summary>
@@ -154,6 +154,18 @@ Public MustInherit Class PlayoutSettingsCore
 
     Public ReadOnly Property Logging As New LoggingSettings
 
+    ''' <summary>
+    ''' How the program takes on-air control of the stations it opens (OnAirControl.ControlMode
+    ''' and LockLevel), and whether it takes it when a log starts.
+    ''' </summary>
+    Public Class OnAirControlSettings
+        Public Property ControlMode As GaldeLio.MyriadDatabaseCore5.OnAirControl.ControlModeEnum = GaldeLio.MyriadDatabaseCore5.OnAirControl.ControlModeEnum.Off
+        Public Property LockLevel As Integer
+        Public Property TakeAtLogStart As Boolean
+    End Class
+
+    Public ReadOnly Property OnAirControl As New OnAirControlSettings
+
 #End Region
 
 #Region "Load and save"
@@ -207,6 +219,11 @@ Public MustInherit Class PlayoutSettingsCore
         Connections.LoadFromXml(xDoc)
         Keyboard.UseLegacyPlayerShortcuts = XmlFn.ReadSettingFromXml(xDoc, "./keyboard/useLegacyPlayerShortcuts", Keyboard.UseLegacyPlayerShortcuts)
         Logging.LogGoPressesInDirectory = XmlFn.ReadSettingFromXml(xDoc, "./logging/logGoPressesInDirectory", Logging.LogGoPressesInDirectory)
+        With OnAirControl
+            .ControlMode = XmlFn.ReadSettingFromXml(xDoc, "./onAirControl/controlMode", .ControlMode)
+            .LockLevel = XmlFn.ReadSettingFromXml(xDoc, "./onAirControl/lockLevel", .LockLevel)
+            .TakeAtLogStart = XmlFn.ReadSettingFromXml(xDoc, "./onAirControl/takeAtLogStart", .TakeAtLogStart)
+        End With
 
         Dim loaded = LoadSettingsFromXML(xDoc)
         ExitMethod2(DebugMode.Normal, $"loaded {loaded}")
@@ -234,7 +251,11 @@ Public MustInherit Class PlayoutSettingsCore
                                                                                                    XmlFn.ToXElement(s.MediaEngineMode, "mediaEngineMode")))),
                                  Connections.StoreIntoXml(),
                                  New XElement("keyboard", XmlFn.ToXElement(Keyboard.UseLegacyPlayerShortcuts, "useLegacyPlayerShortcuts")),
-                                 New XElement("logging", XmlFn.ToXElement(Logging.LogGoPressesInDirectory, "logGoPressesInDirectory")))
+                                 New XElement("logging", XmlFn.ToXElement(Logging.LogGoPressesInDirectory, "logGoPressesInDirectory")),
+                                 New XElement("onAirControl",
+                                              XmlFn.ToXElement(OnAirControl.ControlMode, "controlMode"),
+                                              XmlFn.ToXElement(OnAirControl.LockLevel, "lockLevel"),
+                                              XmlFn.ToXElement(OnAirControl.TakeAtLogStart, "takeAtLogStart")))
         If Not StoreSettingsIntoXML(root) Then
             ExitMethod2(DebugMode.Normal, "not stored")
             Return False

@@ -53,6 +53,28 @@ Namespace RemoteMyriadPlayoutService
         Function MediaReadItem(mediaId As Integer) As MediaItem
 
         ''' <summary>
+        ''' The media item's image of that type, as the bytes of its file.
+        ''' </summary>
+        <OperationContract>
+        Function MediaReadImage(mediaId As Integer, imageType As MediaImage.ImageTypeEnum) As Byte()
+
+        <OperationContract>
+        Function FavouritesGetCurrentSet() As FavouritesSet
+
+        <OperationContract>
+        Function FavouritesGetSet(setsType As FavouritesTypeEnum, title As String) As FavouritesSet
+
+        <OperationContract>
+        Function FavouritesGetSetsList(setsType As FavouritesTypeEnum) As FavouritesSetList
+
+        ''' <summary>
+        ''' Plays the favourite of the current set (by its index, else by its media id); gives the
+        ''' player's reference.
+        ''' </summary>
+        <OperationContract>
+        Function FavouritesPlayItem(favouriteIndex As Integer, mediaId As Integer, playMode As FavouritesPreferences.PlayModeEnum) As Integer
+
+        ''' <summary>
         ''' Cues the media item in the player; gives the player's index.
         ''' </summary>
         <OperationContract>
@@ -72,6 +94,15 @@ Namespace RemoteMyriadPlayoutService
 
         <OperationContract>
         Sub QaeToggleItemChainType(itemIndex As Integer)
+
+        <OperationContract>
+        Function QaeChangeMode(mode As DbCoreShared.QaeModeEnum) As Boolean
+
+        <OperationContract>
+        Function QaeGetMode() As DbCoreShared.QaeModeEnum
+
+        <OperationContract>
+        Function OnAirControlGetStatus() As OnAirControl.StatusEnum
 
     End Interface
 

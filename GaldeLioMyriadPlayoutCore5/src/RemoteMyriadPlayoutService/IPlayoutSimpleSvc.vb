@@ -43,6 +43,14 @@ Namespace RemoteMyriadPlayoutService
         Function PlayersPlayMedia(player As Integer, mediaId As Integer) As Integer
 
         ''' <summary>
+        ''' Cues the favourite of the current set (by its index, else by its media id); gives the
+        ''' player's reference, or 0.
+        ''' </summary>
+        <OperationContract>
+        <WebInvoke(BodyStyle:=WebMessageBodyStyle.WrappedRequest)>
+        Function FavouritesCueItem(favouriteIndex As Integer, mediaId As Integer, playMode As FavouritesPreferences.PlayModeEnum) As Integer
+
+        ''' <summary>
         ''' Cues the media item in the player; gives the player's index.
         ''' </summary>
         <OperationContract>
@@ -72,6 +80,26 @@ Namespace RemoteMyriadPlayoutService
         <WebInvoke(BodyStyle:=WebMessageBodyStyle.WrappedRequest)>
         Sub QaeToggleItemChainType(itemIndex As Integer)
 
+        <OperationContract>
+        <WebInvoke(BodyStyle:=WebMessageBodyStyle.WrappedRequest)>
+        Function QaeChangeMode(mode As DbCoreShared.QaeModeEnum) As Boolean
+
+        ''' <summary>
+        ''' The QAE's first active item, or Nothing.
+        ''' </summary>
+        <OperationContract>
+        <WebGet>
+        <ServiceKnownType(GetType(QaeMediaItem))>
+        Function QaeGetCurrentItem() As QaeBaseItem
+
+        ''' <summary>
+        ''' The items the QAE is playing or is about to play.
+        ''' </summary>
+        <OperationContract>
+        <WebGet>
+        <ServiceKnownType(GetType(QaeMediaItem))>
+        Function QaeGetCurrentItems() As QaeItems
+
         ''' <summary>
         ''' The QAE's mode by name.
         ''' </summary>
@@ -93,6 +121,16 @@ Namespace RemoteMyriadPlayoutService
         <OperationContract>
         <WebGet>
         Function DatabaseGetInformation() As DatabaseDescription
+
+        <OperationContract>
+        <WebGet>
+        Function CurrentUserGetInfo() As MyriadUser
+
+        ''' <summary>
+        ''' The playout's user; setting it tells the net.tcp subscribers (CurrentUserChanged). Not
+        ''' an operation of the service.
+        ''' </summary>
+        Property CurrentUser As MyriadUser
 
     End Interface
 

@@ -1,3 +1,5 @@
+Imports GaldeLio.MyriadPlayoutCore5.SmartInfo.Weather
+
 Namespace RemoteMyriadPlayoutService
 
     ''' <summary>
@@ -29,6 +31,10 @@ Namespace RemoteMyriadPlayoutService
         <OperationContract>
         <WebInvoke(BodyStyle:=WebMessageBodyStyle.WrappedRequest)>
         Function OnAirControlRelease() As Boolean
+
+        <OperationContract>
+        <WebGet>
+        Function SmartInfoGetCurrentWeather() As WeatherReport
 
     End Interface
 

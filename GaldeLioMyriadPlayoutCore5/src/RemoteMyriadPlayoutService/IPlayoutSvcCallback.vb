@@ -1,4 +1,6 @@
 Imports GaldeLio.MyriadDatabaseCore5
+Imports GaldeLio.MyriadPlayoutCore5.SmartInfo
+Imports GaldeLio.MyriadPlayoutCore5.SmartInfo.Weather
 
 Namespace RemoteMyriadPlayoutService
 
@@ -30,6 +32,31 @@ Namespace RemoteMyriadPlayoutService
 
         <OperationContract(IsOneWay:=True)>
         Sub StationOpenedCallback(stationInfo As StationInfo)
+
+        <OperationContract(IsOneWay:=True)>
+        Sub CurrentUserChanged(user As MyriadUser)
+
+        ''' <summary>
+        ''' A log item changed: its reference, what changed and the new value in JSON.
+        ''' </summary>
+        <OperationContract(IsOneWay:=True)>
+        Sub LogItemChanged(reference As Integer, changeType As ILog.ItemChangeTypeEnum, newValue As String)
+
+        <OperationContract(IsOneWay:=True)>
+        Sub SmartInfoCurrentItemUpdate(info As SmartInfoItem)
+
+        <OperationContract(IsOneWay:=True)>
+        Sub SmartInfoWeatherUpdate(info As WeatherReport)
+
+        <OperationContract(IsOneWay:=True)>
+        <ServiceKnownType(GetType(QaeMediaItem))>
+        Sub QaeItemsUpdate(items As QaeItems)
+
+        ''' <summary>
+        ''' The position in the QAE's current item, by the item's log reference.
+        ''' </summary>
+        <OperationContract(IsOneWay:=True)>
+        Sub QaeItemPositionUpdate(itemReference As Long, position As QnxtAudioEngine.QaeItemPositionUpdate)
 
     End Interface
 

@@ -1,4 +1,5 @@
 Imports GaldeLio.MyriadDatabaseCore5
+Imports GaldeLio.MyriadPlayoutCore5.SmartInfo
 
 Namespace RemoteMyriadPlayoutService
 
@@ -22,6 +23,20 @@ Namespace RemoteMyriadPlayoutService
         <OperationContract>
         <WebGet>
         Function LogReadDisplayItemsForHours(startSequenceBase As Integer, endSequenceBase As Integer, populateMissingSequences As Boolean) As LogItems
+
+        ''' <summary>
+        ''' Sets how the log item leads into the next one.
+        ''' </summary>
+        <OperationContract>
+        <WebInvoke(BodyStyle:=WebMessageBodyStyle.WrappedRequest)>
+        Function LogSetItemChainType(logReference As Integer, chainType As LogItemChainTypeEnum) As Boolean
+
+        ''' <summary>
+        ''' The smart info of the item playing now.
+        ''' </summary>
+        <OperationContract>
+        <WebGet>
+        Function SmartInfoGetCurrentItemInfo() As SmartInfoItem
 
     End Interface
 

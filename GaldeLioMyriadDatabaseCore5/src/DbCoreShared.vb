@@ -17,6 +17,15 @@ Partial Public NotInheritable Class DbCoreShared
     End Enum
 
     ''' <summary>
+    ''' Whose favourites sets: the user's own, the ones shared by all users, or the station network's.
+    ''' </summary>
+    Public Enum FavouritesTypeEnum
+        PersonalType
+        SharedType
+        StationNetworkType
+    End Enum
+
+    ''' <summary>
     ''' The debug mode at which this library writes to the application's debug log; Off keeps it
     ''' out of the log.
     ''' </summary>
@@ -54,3 +63,15 @@ Partial Public NotInheritable Class DbCoreShared
     End Function
 
 End Class
+
+''' <summary>
+''' How an item is quick played: Default and Normal, on a free player; Playdeck, from a playdeck
+''' (the web's position notification); SinglePlay, on the player already holding the item when
+''' one does, so it does not play twice.
+''' </summary>
+Public Enum QuickPlayMediaModeEnum
+    [Default] = 0
+    Normal
+    Playdeck
+    SinglePlay
+End Enum

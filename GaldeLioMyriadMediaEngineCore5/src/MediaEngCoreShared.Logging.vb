@@ -7,14 +7,19 @@ Imports System.IO
 Partial Public Class MediaEngCoreShared
 
     ''' <summary>
-    ''' How much goes to the history log; each level includes those before it.
+    ''' How much goes to the history log; each level includes those before it. Settings keep
+    ''' the level by name. Error, ListenConnections, Minor and Verbose are the playout service's.
     ''' </summary>
     Public Enum LoggingLevelEnum
         Critical = 0
         SeriousError = 1
-        Normal = 2
-        Detailed = 3
-        FullTrace = 4
+        [Error] = 2
+        ListenConnections = 3
+        Normal = 4
+        Minor = 5
+        Detailed = 6
+        Verbose = 7
+        FullTrace = 8
     End Enum
 
     Public Shared ReadOnly Property AppLog As New AppLog

@@ -4,6 +4,18 @@
 Public NotInheritable Class MediaEngCoreShared
 
     ''' <summary>
+    ''' Who asked for an item to be played: Unknown, not stated; MediaService, the
+    ''' playout service; RemoteControl, a remote control through the service; eWeb, the web
+    ''' (its position notification).
+    ''' </summary>
+    Public Enum PlayMediaSourceEnum
+        Unknown = 0
+        MediaService
+        RemoteControl
+        eWeb
+    End Enum
+
+    ''' <summary>
     ''' The debug mode at which this library writes to the application's debug log; Off keeps it
     ''' out of the log.
     ''' </summary>

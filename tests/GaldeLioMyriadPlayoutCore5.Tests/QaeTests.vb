@@ -103,4 +103,19 @@ Public Class QaeTests
         qae.TerminateQae()
     End Sub
 
+    <Fact>
+    Public Sub QuickPlayPutsTheItemOnAFreePlayerAndPlaysIt()
+        Assert.True(_Engine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.EngineHost, NewProfile(), "", True) AndAlso _Engine.CreatePlayers(MediaEngine.PlayerTypeEnum.EngineHost, True))
+        Dim started As New BlockingCollection(Of Integer)
+        AddHandler _Engine.ActionEvent, Sub(s, p, e) If e.Action = PlayerEventArgs.ActionEnum.Started Then started.Add(p.Reference)
+        Dim item As New MediaItem(7, "Jingle", TimeSpan.FromSeconds(2)) With {.MediaLocation = NewWaveFile(TimeSpan.FromSeconds(2))}
+
+        Dim player As MediaPlayerBase = PlayoutCoreShared.QuickPlayMediaItem(item, owner:=_Engine)
+        Assert.NotNull(player)
+        Assert.Equal(7, player.State.MediaItem.MediaId)
+        Dim reference As Integer
+        Assert.True(started.TryTake(reference, TimeSpan.FromSeconds(10)))
+        Assert.Equal(player.Reference, reference)
+    End Sub
+
 End Class

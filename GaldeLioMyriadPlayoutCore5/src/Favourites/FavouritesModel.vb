@@ -105,13 +105,13 @@ Public Class FavouritesModel
         EnterMethod2(DebugMode.Normal)
         Dim personalFolder As String = If(String.IsNullOrEmpty(CurrentUser?.Preferences?.BaseDirectory), "", IO.Path.Combine(CurrentUser.Preferences.BaseDirectory, "Favourites"))
         Dim sharedFolder As String = If(String.IsNullOrEmpty(SharedSettings?.FileLocations?.Data), "", IO.Path.Combine(SharedSettings.FileLocations.Data, "Favourites"))
-        PersonalSets = FavouritesSetList.ReadFromFolder(FavouritesTypeEnum.PersonalType, personalFolder)
-        SharedSets = FavouritesSetList.ReadFromFolder(FavouritesTypeEnum.SharedType, sharedFolder)
+        PersonalSets = FavouritesSetList.ReadFromFolder(DbCoreShared.FavouritesTypeEnum.PersonalType, personalFolder)
+        SharedSets = FavouritesSetList.ReadFromFolder(DbCoreShared.FavouritesTypeEnum.SharedType, sharedFolder)
         Dim first = If(PersonalSets.Items.FirstOrDefault(), SharedSets.Items.FirstOrDefault())
         If first Is Nothing Then
             CurrentSet = Nothing
         Else
-            Dim newSet As New FavouritesSet(If(PersonalSets.Items.Contains(first), FavouritesTypeEnum.PersonalType, FavouritesTypeEnum.SharedType), _MyriadDatabase, StationId)
+            Dim newSet As New FavouritesSet(If(PersonalSets.Items.Contains(first), DbCoreShared.FavouritesTypeEnum.PersonalType, DbCoreShared.FavouritesTypeEnum.SharedType), _MyriadDatabase, StationId)
             CurrentSet = If(newSet.LoadFromFile(first.Filename), newSet, Nothing)
         End If
         ExitMethod2(DebugMode.Normal, $"{PersonalSets.Items.Count} personal, {SharedSets.Items.Count} shared")

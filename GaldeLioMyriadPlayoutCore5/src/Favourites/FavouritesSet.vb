@@ -1,17 +1,6 @@
 Imports GaldeLio.MyriadDatabaseCore5
 
 ''' <summary>
-''' Whose favourites sets: the user's own, the ones shared by all users, or the station network's.
-''' </summary>
-''' <remarks>006 names it DbCoreShared.FavouritesTypeEnum; it stands here until the database's
-''' DbCoreShared has it.</remarks>
-Public Enum FavouritesTypeEnum
-    PersonalType
-    SharedType
-    StationNetworkType
-End Enum
-
-''' <summary>
 ''' How a favourite is played.
 ''' </summary>
 Public Class FavouritesPreferences
@@ -80,7 +69,7 @@ Public Class FavouritesSet
 
 #Region "Constructors"
 
-    Public Sub New(setsType As FavouritesTypeEnum, database As MyriadDatabase, stationId As Integer)
+    Public Sub New(setsType As DbCoreShared.FavouritesTypeEnum, database As MyriadDatabase, stationId As Integer)
         Me.SetsType = setsType
         _MyriadDatabase = database
         Me.StationId = stationId
@@ -94,7 +83,7 @@ Public Class FavouritesSet
     Public Property Title As String = ""
 
     <DataMember>
-    Public Property SetsType As FavouritesTypeEnum
+    Public Property SetsType As DbCoreShared.FavouritesTypeEnum
 
     Public Property StationId As Integer
 
@@ -180,7 +169,7 @@ End Class
 Public Class FavouritesSetList
 
     <DataMember>
-    Public Property SetsType As FavouritesTypeEnum
+    Public Property SetsType As DbCoreShared.FavouritesTypeEnum
 
     <DataMember>
     Public Property Items As New List(Of FavouritesSetListItem)
@@ -188,7 +177,7 @@ Public Class FavouritesSetList
     ''' <summary>
     ''' Lists the set files (*.xml) in the folder, by the titles in them.
     ''' </summary>
-    Public Shared Function ReadFromFolder(setsType As FavouritesTypeEnum, folder As String) As FavouritesSetList
+    Public Shared Function ReadFromFolder(setsType As DbCoreShared.FavouritesTypeEnum, folder As String) As FavouritesSetList
         Dim retval As New FavouritesSetList With {.SetsType = setsType}
         If String.IsNullOrEmpty(folder) OrElse Not IO.Directory.Exists(folder) Then Return retval
         For Each filename In IO.Directory.GetFiles(folder, "*.xml").OrderBy(Function(f) f)

@@ -76,13 +76,19 @@ Public MustInherit Class QaeBaseItem
     Public Property SecondaryQaeItem As QaeBaseItem
 
     ''' <summary>
-    ''' The item chains to the next by a chain type of its own. Log items carry none yet.
+    ''' The item chains to the next by a chain type of its own (ChainType): it is a log item's.
     ''' </summary>
     Public Overridable ReadOnly Property HasChainType As Boolean
         Get
-            Return False
+            Return _LogItem IsNot Nothing
         End Get
     End Property
+
+    ''' <summary>
+    ''' How the item leads into the next one, as last set through the engine
+    ''' (QnxtAudioEngine.ChangeItemChainTypeAsync); None until then, as the log's reads leave it out.
+    ''' </summary>
+    <DataMember> Public Property ChainType As LogItemChainTypeEnum
 
     ''' <summary>
     ''' The item has played to its end, or was stopped or dumped.

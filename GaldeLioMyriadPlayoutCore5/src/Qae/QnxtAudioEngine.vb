@@ -74,6 +74,8 @@ Public Class QnxtAudioEngine
     Private ReadOnly _HardwareManager As Hardware.HardwareManager
     Private ReadOnly _Processor As Commands.ProcessorBase
     Private WithEvents _ActiveItems As New QaeItems
+    Private WithEvents _Log As MyriadLog
+    Private Shared ReadOnly _Metrics As New Metrics
     Private ReadOnly _Lock As New Object
 
     ''' <summary>
@@ -88,6 +90,11 @@ Public Class QnxtAudioEngine
         _HardwareManager = hardwareManager
         _Processor = processor
         GoCommand = New Prism.Commands.DelegateCommand(Of QaeGoReasonEnum)(Sub(reason) GoPressed(reason))
+        PreCueCommand = New Prism.Commands.DelegateCommand(Sub() CheckEnoughMediaItemsFullyCued(False))
+        ToggleItemChainTypeCommand = New Prism.Commands.DelegateCommand(Of QaeBaseItem)(Sub(item) ToggleItemChainTypeAsync(item))
+        ToggleCurrentItemChainTypeCommand = New Prism.Commands.DelegateCommand(Sub()
+                                                                                   If CurrentItem IsNot Nothing Then ToggleItemChainTypeAsync(CurrentItem)
+                                                                               End Sub)
     End Sub
 
 #Region "properties"
@@ -128,6 +135,29 @@ Public Class QnxtAudioEngine
         End Get
     End Property
 
+    ''' <summary>
+    ''' The engine's mode (QaeState.Mode).
+    ''' </summary>
+    Public Function GetState() As DbCoreShared.QaeModeEnum
+        Return QaeState.Mode
+    End Function
+
+    ''' <summary>
+    ''' Records the engine's mode and its active items in the metrics, each item's title too
+    ''' when includeItems.
+    ''' </summary>
+    Public Sub SendMetrics(includeItems As Boolean, properties As Dictionary(Of String, String))
+        Dim props = If(properties Is Nothing, New Dictionary(Of String, String), New Dictionary(Of String, String)(properties))
+        props("qaeMode") = QaeState.Mode.ToString()
+        Dim items = _ActiveItems.GetAllItems().ToList()
+        If includeItems Then
+            For i = 0 To items.Count - 1
+                props($"item{i + 1}") = items(i).LogItem?.ItemTitle
+            Next
+        End If
+        _Metrics.TrackEvent("Qae.Statistics", props, New Dictionary(Of String, Double) From {{"activeItems", items.Count}})
+    End Sub
+
 #End Region
 
 #Region "modes"
@@ -154,6 +184,7 @@ Public Class QnxtAudioEngine
                 Next
             ElseIf QaeState.Mode = DbCoreShared.QaeModeEnum.Standby Then
                 Dim log As MyriadLog = FullLog
+                _Log = log
                 If startSequence.Value = 0 AndAlso log IsNot Nothing Then startSequence = log.ReadFirstItemSequenceAfterTime(Date.UtcNow)
                 If log Is Nothing OrElse startSequence.Value = 0 OrElse LoadItems(log, startSequence) = 0 Then
                     ExitMethod2(DebugMode.Normal, "nothing to play")
@@ -192,6 +223,45 @@ Public Class QnxtAudioEngine
         End SyncLock
         ExitMethod2(DebugMode.Normal)
     End Sub
+
+#End Region
+
+#Region "chain types"
+
+    ''' <summary>
+    ''' ToggleItemChainTypeAsync for the item given as the parameter.
+    ''' </summary>
+    Public ReadOnly Property ToggleItemChainTypeCommand As Prism.Commands.DelegateCommand(Of QaeBaseItem)
+
+    ''' <summary>
+    ''' ToggleItemChainTypeAsync for the current item, when there is one.
+    ''' </summary>
+    Public ReadOnly Property ToggleCurrentItemChainTypeCommand As Prism.Commands.DelegateCommand
+
+    ''' <summary>
+    ''' Sets how the item leads into the next one, in the log; the item takes it, and
+    ''' ActiveItemLogItemUpdatedEvent tells, when the log tells of the change. False when the item
+    ''' has no log item or the log can't be written.
+    ''' </summary>
+    Public Function ChangeItemChainTypeAsync(item As QaeBaseItem, chainType As LogItemChainTypeEnum) As Task(Of Boolean)
+        EnterMethod2(DebugMode.Normal, $"{item?.LogItem?.Reference}: {chainType}")
+        Dim log As MyriadLog = If(_Log, FullLog)
+        If item?.LogItem Is Nothing OrElse log Is Nothing Then
+            ExitMethod2(DebugMode.Normal, "no log item")
+            Return Task.FromResult(False)
+        End If
+        ExitMethod2(DebugMode.Normal)
+        Return log.SetItemChainTypeAsync(item.LogItem.ItemSequence, chainType, True)
+    End Function
+
+    ''' <summary>
+    ''' Chains the item to its outro (ChainToOutroSelect) when it has no chain type, else takes
+    ''' its chain type off (None).
+    ''' </summary>
+    Public Function ToggleItemChainTypeAsync(item As QaeBaseItem) As Task(Of Boolean)
+        If item Is Nothing Then Return Task.FromResult(False)
+        Return ChangeItemChainTypeAsync(item, If(item.ChainType = LogItemChainTypeEnum.None, LogItemChainTypeEnum.ChainToOutroSelect, LogItemChainTypeEnum.None))
+    End Function
 
 #End Region
 
@@ -266,6 +336,41 @@ Public Class QnxtAudioEngine
                         End Function)
     End Function
 
+    ''' <summary>
+    ''' Cues the next items on free players (CheckEnoughMediaItemsFullyCued, the operator told
+    ''' of failures).
+    ''' </summary>
+    Public ReadOnly Property PreCueCommand As Prism.Commands.DelegateCommand
+
+    ''' <summary>
+    ''' Fades out the items playing over the duration; each completes when its player closes.
+    ''' </summary>
+    Public Sub FadeAllCompletingItems(duration As TimeSpan)
+        EnterMethod2(DebugMode.Normal, duration.ToString())
+        SyncLock _Lock
+            For Each item In _ActiveItems.GetAllItems().OfType(Of QaeMediaItem)().Where(Function(i) i.IsPlaying)
+                item.Player.Fade(TimeSpan.Zero, duration, 0, MediaPlayerState.VolumeChangeReasonEnum.Fade)
+            Next
+        End SyncLock
+        ExitMethod2(DebugMode.Normal)
+    End Sub
+
+    ''' <summary>
+    ''' Stops the items playing at once; they complete, and nothing more is played.
+    ''' </summary>
+    Public Sub CloseAllCompletingItems()
+        EnterMethod2(DebugMode.Normal)
+        SyncLock _Lock
+            For Each item In _ActiveItems.GetAllItems().OfType(Of QaeMediaItem)().Where(Function(i) i.IsPlaying).ToList()
+                Dim player As MediaPlayerBase = item.Player
+                item.Player = Nothing
+                CompleteItem(item)
+                player.Close(PlayerEventArgs.ActionSourceEnum.ApplicationCode)
+            Next
+        End SyncLock
+        ExitMethod2(DebugMode.Normal)
+    End Sub
+
     Private Function PlayNextItem() As Boolean
         Dim nextItem = _ActiveItems.GetAllItems().OfType(Of QaeMediaItem)().FirstOrDefault()
         If nextItem Is Nothing Then Return False
@@ -334,6 +439,14 @@ Public Class QnxtAudioEngine
                          CheckEnoughMediaItemsFullyCued(True)
                      End SyncLock
                  End Sub)
+    End Sub
+
+    Private Sub _Log_ItemChangedEvent(sender As ILog, reference As Long, changeType As ILog.ItemChangeTypeEnum, newValue As Object) Handles _Log.ItemChangedEvent
+        If changeType <> ILog.ItemChangeTypeEnum.ChainType Then Return
+        For Each item In _ActiveItems.GetAllItems().Where(Function(i) i.LogItem IsNot Nothing AndAlso i.LogItem.Reference = reference)
+            item.ChainType = CType(newValue, LogItemChainTypeEnum)
+            RaiseEvent ActiveItemLogItemUpdatedEvent(Me, New QaeItemEventArgs(item))
+        Next
     End Sub
 
     Private Sub _ActiveItems_QaeItemStateChangeEvent(sender As QaeBaseItem, e As QaeBaseItem.StateChangeEventArgs) Handles _ActiveItems.QaeItemStateChangeEvent

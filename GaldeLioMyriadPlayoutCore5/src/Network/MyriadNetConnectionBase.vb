@@ -67,6 +67,12 @@ Public MustInherit Class MyriadNetConnectionBase
     ''' </summary>
     Public Shared Property SendNextItemsCount As Integer = 1
 
+    ''' <summary>
+    ''' How many hours of the log, from the current item's hour, UpdateCurrentAndNextLogItems
+    ''' looks through for the next items.
+    ''' </summary>
+    Public Shared Property NumberHoursToCheck As Integer = 1
+
     Private Shared ReadOnly _StationCurrentInfos As New Dictionary(Of Integer, StationCurrentInformation)
 
     ''' <summary>
@@ -82,6 +88,31 @@ Public MustInherit Class MyriadNetConnectionBase
             Return info
         End SyncLock
     End Function
+
+    ''' <summary>
+    ''' Makes the engine's station's CurrentOcpLogItems its current item's log item and the
+    ''' SendNextItemsCount log items with media after it, within NumberHoursToCheck hours; empty
+    ''' when the engine has no current item.
+    ''' </summary>
+    Public Shared Sub UpdateCurrentAndNextLogItems(qae As QnxtAudioEngine)
+        EnterMethod2(DebugMode.Normal, $"station {qae.StationId}")
+        Dim current As LogItem = qae.CurrentItem?.LogItem
+        Dim log As MyriadLog = If(current Is Nothing, Nothing, qae.FullLog)
+        Dim found As New List(Of LogItem)
+        If log IsNot Nothing Then
+            Dim fromSequence As LogItemSequence = current.ItemSequence
+            Dim toSequence As LogItemSequence = MyriadLog.GetSequenceWithLastIndex(fromSequence.HourStartDateTimeUtc.AddHours(Math.Max(1, NumberHoursToCheck) - 1))
+            found.Add(current)
+            found.AddRange(If(log.ReadItems(New LogItemSequence(fromSequence.Value + 1), toSequence, LogItem.AdditionalInfoEnum.AdditionalInfoMask, "", True), New LogItems).
+                           Where(Function(i) i.ItemStatus = LogItemStatusEnum.Ok AndAlso i.MediaId <> 0).Take(SendNextItemsCount))
+        End If
+        Dim items As LogItems = GetStationCurrentInfo(qae.StationId).CurrentOcpLogItems
+        SyncLock items
+            items.Clear()
+            items.AddRange(found)
+        End SyncLock
+        ExitMethod2(DebugMode.Normal, $"{found.Count} items")
+    End Sub
 
 #End Region
 
@@ -101,6 +132,11 @@ Public MustInherit Class MyriadNetConnectionBase
     ''' Where to connect (the station's settings for this link).
     ''' </summary>
     Public Property Settings As StationConnectionSettings
+
+    ''' <summary>
+    ''' The station's on-air control, when it has one (Nothing when not).
+    ''' </summary>
+    Public Property OnAirControl As OnAirControl
 
     Private _Status As StatusEnum
     ''' <summary>

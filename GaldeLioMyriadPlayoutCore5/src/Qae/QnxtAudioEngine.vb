@@ -90,6 +90,7 @@ Public Class QnxtAudioEngine
         _HardwareManager = hardwareManager
         _Processor = processor
         GoCommand = New Prism.Commands.DelegateCommand(Of QaeGoReasonEnum)(Sub(reason) GoPressed(reason))
+        ToggleModeCommand = New Prism.Commands.DelegateCommand(Sub() ToggleMode())
         PreCueCommand = New Prism.Commands.DelegateCommand(Sub() CheckEnoughMediaItemsFullyCued(False))
         ToggleItemChainTypeCommand = New Prism.Commands.DelegateCommand(Of QaeBaseItem)(Sub(item) ToggleItemChainTypeAsync(item))
         ToggleCurrentItemChainTypeCommand = New Prism.Commands.DelegateCommand(Sub()
@@ -200,6 +201,26 @@ Public Class QnxtAudioEngine
 
     Public Function ChangeToStandbyMode(reason As ChangeModeReasonEnum, silentMode As Boolean) As Boolean
         Return ChangeMode(New LogItemSequence, DbCoreShared.QaeModeEnum.Standby, reason, False, False, silentMode)
+    End Function
+
+    ''' <summary>
+    ''' ToggleMode, for the pause key or a button.
+    ''' </summary>
+    Public ReadOnly Property ToggleModeCommand As Prism.Commands.DelegateCommand
+
+    ''' <summary>
+    ''' Auto becomes PauseWaiting (a pause at the end of the item playing); Go, Pause and
+    ''' PauseWaiting become Auto. Standby stays. False when in Standby.
+    ''' </summary>
+    Public Function ToggleMode() As Boolean
+        Select Case QaeState.Mode
+            Case DbCoreShared.QaeModeEnum.Standby
+                Return False
+            Case DbCoreShared.QaeModeEnum.Auto
+                Return ChangeMode(New LogItemSequence, DbCoreShared.QaeModeEnum.PauseWaiting, ChangeModeReasonEnum.User, False, False, True)
+            Case Else
+                Return ChangeMode(New LogItemSequence, DbCoreShared.QaeModeEnum.Auto, ChangeModeReasonEnum.User, False, False, True)
+        End Select
     End Function
 
     Private Sub SetMode(newMode As DbCoreShared.QaeModeEnum, reason As ChangeModeReasonEnum)

@@ -3,6 +3,7 @@ Imports System.Collections.Specialized
 ''' <summary>
 ''' The engine's active items in play order: the first is the one playing (or next to play).
 ''' </summary>
+<DataContract>
 Public Class QaeItems
 
     Public Event QaeItemStateChangeEvent(sender As QaeBaseItem, e As QaeBaseItem.StateChangeEventArgs)
@@ -17,7 +18,7 @@ Public Class QaeItems
         Next
     End Sub
 
-    Public ReadOnly Property QaeItems As New List(Of QaeBaseItem)
+    <DataMember> Public Property QaeItems As New List(Of QaeBaseItem)
 
     Public ReadOnly Property ItemsCount As Integer
         Get

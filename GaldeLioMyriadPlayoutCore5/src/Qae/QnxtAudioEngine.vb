@@ -22,24 +22,28 @@ Public Class QnxtAudioEngine
     ''' <summary>
     ''' The current item's position, as CurrentItemPositionChanged tells it.
     ''' </summary>
+    <DataContract>
     Public Class QaeItemPositionUpdate
         Inherits EventArgs
+
+        Public Sub New()
+        End Sub
 
         Public Sub New(played As TimeSpan, remainingToNext As TimeSpan, remaining As TimeSpan, section As MediaPlayerState.CurrentSectionEnum, percentPlayed As Double, warningSeconds As Integer)
             PlayedTs = played
             RemainingToNextTs = remainingToNext
             RemainingTs = remaining
             CurrentSection = section
-            PercentPlayed = percentPlayed
+            Me.PercentPlayed = percentPlayed
             Me.WarningSeconds = warningSeconds
         End Sub
 
-        Public ReadOnly Property PlayedTs As TimeSpan
-        Public ReadOnly Property RemainingToNextTs As TimeSpan
-        Public ReadOnly Property RemainingTs As TimeSpan
-        Public ReadOnly Property CurrentSection As MediaPlayerState.CurrentSectionEnum
-        Public ReadOnly Property PercentPlayed As Double
-        Public ReadOnly Property WarningSeconds As Integer
+        <DataMember> Public Property PlayedTs As TimeSpan
+        <DataMember> Public Property RemainingToNextTs As TimeSpan
+        <DataMember> Public Property RemainingTs As TimeSpan
+        <DataMember> Public Property CurrentSection As MediaPlayerState.CurrentSectionEnum
+        <DataMember> Public Property PercentPlayed As Double
+        <DataMember> Public Property WarningSeconds As Integer
     End Class
 
     Public Class ModeChangedEventArgs

@@ -62,10 +62,10 @@ Namespace RemoteMyriadPlayoutService
         Function FavouritesGetCurrentSet() As FavouritesSet
 
         <OperationContract>
-        Function FavouritesGetSet(setsType As FavouritesTypeEnum, title As String) As FavouritesSet
+        Function FavouritesGetSet(setsType As DbCoreShared.FavouritesTypeEnum, title As String) As FavouritesSet
 
         <OperationContract>
-        Function FavouritesGetSetsList(setsType As FavouritesTypeEnum) As FavouritesSetList
+        Function FavouritesGetSetsList(setsType As DbCoreShared.FavouritesTypeEnum) As FavouritesSetList
 
         ''' <summary>
         ''' Plays the favourite of the current set (by its index, else by its media id); gives the

@@ -44,11 +44,27 @@ Public Class MyriadMedia
     End Class
 
     ''' <summary>
+    ''' What the import parameters share: the progress an import reports to.
+    ''' </summary>
+    Public MustInherit Class ImportParamsBase
+
+        Public Property Progress As ProgressClass
+
+        ''' <summary>
+        ''' Captions Progress with the file imported.
+        ''' </summary>
+        Public Sub PrepareProgress(database As MyriadDatabase, fileName As String)
+            If Progress IsNot Nothing Then Progress.CurrentActionCaption = $"Importing '{IO.Path.GetFileName(fileName)}'"
+        End Sub
+    End Class
+
+    ''' <summary>
     ''' Flags: CreatePeakFile writes the audio's peak file beside it, AdjustTopOfAudio cuts the
     ''' silence at its top; AllowNonGlobalFormat changes nothing here, where the audio is always
     ''' made a WAV file.
     ''' </summary>
     Public Class ImportMediaFileParams
+        Inherits ImportParamsBase
 
         <Flags>
         Public Enum ImportFlags
@@ -63,20 +79,13 @@ Public Class MyriadMedia
         End Sub
 
         Public Property Flags As ImportFlags
-        Public Property Progress As ProgressClass
-
-        ''' <summary>
-        ''' Captions Progress with the file imported.
-        ''' </summary>
-        Public Sub PrepareProgress(database As MyriadDatabase, fileName As String)
-            If Progress IsNot Nothing Then Progress.CurrentActionCaption = $"Importing '{IO.Path.GetFileName(fileName)}'"
-        End Sub
     End Class
 
     ''' <summary>
     ''' Flags: AllowNonGlobalFormat changes nothing here, where the audio is always a WAV file.
     ''' </summary>
     Public Class ImportTransportFileParams
+        Inherits ImportParamsBase
 
         <Flags>
         Public Enum ImportFlags
@@ -89,14 +98,6 @@ Public Class MyriadMedia
         End Sub
 
         Public Property Flags As ImportFlags
-        Public Property Progress As ProgressClass
-
-        ''' <summary>
-        ''' Captions Progress with the file imported.
-        ''' </summary>
-        Public Sub PrepareProgress(database As MyriadDatabase, fileName As String)
-            If Progress IsNot Nothing Then Progress.CurrentActionCaption = $"Importing '{IO.Path.GetFileName(fileName)}'"
-        End Sub
     End Class
 
     Public Class ExportFileParams

@@ -21,9 +21,6 @@ Partial Public Class Application
     Implements IAppCallback
     Implements System.ComponentModel.INotifyPropertyChanged
 
-    Friend Property HardwareManager As Hardware.HardwareManager
-    Public Property SharedPlayoutServiceHost As PlayoutSvcHost
-    Public Property MixerInterface As MixerInterface
 
     Friend Property DirectoryDatabase As Directory5.DirectoryDatabase
         Get
@@ -278,12 +275,7 @@ Partial Public Class Application
     End Sub
 
     'app callback interface
-    Public ReadOnly Property ActiveStations As ObservableDictionary(Of Integer, ActiveStationInfo)
-    Public Property Favourites As FavouritesModel
-    Public Property SharedSettings As SharedSettings
-    Public Property LayoutManager As Layouts.LayoutManager
-    Public ReadOnly Property EventNotifier As EventNotifier
-    Friend ReadOnly Property ActiveTiles As List(Of IViewTile) 'keeps track of all loaded ViewTiles
+    Public ReadOnly Property EventNotifier As New EventNotifier
 
     Private Sub SendEventNotificationHandler(sender As IViewTileNotification, notification As EventNotificationStructure)
         EventNotifier.SendNotification(notification)

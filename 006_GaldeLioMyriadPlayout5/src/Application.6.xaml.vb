@@ -13,7 +13,7 @@ Partial Public Class Application
     ''' Returns the reference of the player that started the item. Returns 0 when nothing started,
     ''' and -1 when a group command ran without a player.
     ''' </summary>
-    Public Async Function QuickPlayMediaItemAsync(ByVal sender As Object, ByVal params As QuickPlayParams) As Threading.Tasks.Task(Of Integer)
+    Public Async Function QuickPlayMediaItemAsync(ByVal sender As Object, ByVal params As QuickPlayParams) As Task(Of Integer)
 
         Dim Mode As DebugMode = DebugMode.Normal
         EnterMethod2(Mode, "")
@@ -89,7 +89,7 @@ Partial Public Class Application
     ''' always give -1.
     ''' </summary>
     Public Async Function QuickCueMediaItemAsync(ByVal sender As Object, _
-                                            ByVal params As QuickPlayParams) As Threading.Tasks.Task(Of Integer)
+                                            ByVal params As QuickPlayParams) As Task(Of Integer)
 
         If params.Item Is Nothing Then
 
@@ -102,7 +102,7 @@ Partial Public Class Application
         If ContentType = MediaItem.ContentTypesEnum.Group Then
 
             ' This keeps the method awaitable without any real asynchronous work.
-            Await Threading.Tasks.Task.CompletedTask
+            Await Task.CompletedTask
             'we are adding the command processor but they cue feature is not going in yet.
             Return -1
 
@@ -122,7 +122,7 @@ Partial Public Class Application
         End If
     End Function 'QuickCueMediaItemAsync
 
-    Private Async Function LoadXKeysHandlerAsync() As Threading.Tasks.Task(Of Boolean)
+    Private Async Function LoadXKeysHandlerAsync() As Task(Of Boolean)
 
         Dim Mode As DebugMode = DebugMode.Normal
         EnterMethod2(Mode, "")

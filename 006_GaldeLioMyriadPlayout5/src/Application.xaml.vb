@@ -574,7 +574,6 @@ Partial Public Class Application : Inherits Windows.Application : Implements IAp
 	''' <summary>
 	''' Class Event Object and instance for the Common WPF TimeLine control - instance MUST be stationInfo specific because all events interact with the DB for updates
 	''' </summary>
-	Private _EventNotifier As New EventNotifier
 
 #End Region
 

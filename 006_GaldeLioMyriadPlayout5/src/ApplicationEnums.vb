@@ -16,6 +16,21 @@ Partial Public Class Application
         MainMenuLogout = 1
     End Enum
 
+    ''' <summary>
+    ''' How the start ended: the program's exit code when it fails (OK = 0).
+    ''' </summary>
+    Friend Enum ExitCodesEnum As Integer
+        OK = 0
+        UserCancelled
+        InitialSettingsError
+        PlayoutSettingsError
+        MediaEngineError
+        DirectoryAccessError
+        NoDatabaseSelected
+        DatabaseOpenError
+        DatabaseLocationError
+    End Enum
+
     Public Enum SkinEnum As Integer
         Regular = 0
         Dark = 1

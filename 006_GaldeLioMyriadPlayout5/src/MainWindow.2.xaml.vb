@@ -64,7 +64,7 @@ Partial Class MainWindow
 
 #Region "Edit Clock Assignments (etc) Command"
 
-    Public ReadOnly Property EditClockAssignmentsCommand As DelegateCommand(Of MainWindowActiveStation)
+    Public ReadOnly Property EditClockAssignmentsCommand As New Prism.Commands.DelegateCommand(Of MainWindowActiveStation)(AddressOf ExecuteEditClockAssignments, AddressOf CanExecuteEditClockAssignments)
 
     Private Function CanExecuteEditClockAssignments(ByVal item As MainWindowActiveStation) As Boolean
         ' A null item gives False. A null anywhere in the permission chain makes the comparison
@@ -334,7 +334,7 @@ Partial Class MainWindow
 
 #Region "Ribbon Backstage commands"
 
-    Public ReadOnly Property DisplayLicensingCommand As DelegateCommand
+    Public ReadOnly Property DisplayLicensingCommand As New Prism.Commands.DelegateCommand(AddressOf DisplayLicenseManager, AddressOf CanDisplayLicenseManager)
 
     Private Function CanDisplayLicenseManager() As Boolean
         ' No logged-in user means the licence manager cannot be opened.
@@ -356,7 +356,7 @@ Partial Class MainWindow
         End If
     End Sub
 
-    Public ReadOnly Property DisplayMediaBrowserCommand As DelegateCommand
+    Public ReadOnly Property DisplayMediaBrowserCommand As New Prism.Commands.DelegateCommand(AddressOf DisplayMediaBrowser)
 
 #End Region
 
@@ -371,7 +371,7 @@ Partial Class MainWindow
 #End Region
 
 #Region "Play Logs report"
-    Public ReadOnly Property DisplayPlayLogsReportCommand As DelegateCommand
+    Public ReadOnly Property DisplayPlayLogsReportCommand As New Prism.Commands.DelegateCommand(AddressOf DisplayPlayLogsReport)
 
     Private Sub DisplayPlayLogsReport()
         _WindowWatcher.TrackEvent("DisplayPlayLogsReport")
@@ -385,7 +385,7 @@ Partial Class MainWindow
 
 #Region "Media Report"
 
-    Public ReadOnly Property DisplayMediaReportCommand As DelegateCommand
+    Public ReadOnly Property DisplayMediaReportCommand As New Prism.Commands.DelegateCommand(AddressOf DisplayMediaReport, AddressOf CanExecuteDisplayMediaReport)
 
     Private Function CanExecuteDisplayMediaReport() As Boolean
         Return True
@@ -406,7 +406,7 @@ Partial Class MainWindow
 
 #Region "ReportWithNoParams Schedule Warnings report"
 
-    Public ReadOnly Property RunScheduleWarningsReportCommand As DelegateCommand
+    Public ReadOnly Property RunScheduleWarningsReportCommand As New Prism.Commands.DelegateCommand(AddressOf ExecuteRunScheduleWarningsReport, AddressOf CanExecuteRunScheduleWarningsReport)
 
     Private Function CanExecuteRunScheduleWarningsReport() As Boolean
         ' The report reads the first active station, so at least one must exist.
@@ -455,7 +455,7 @@ Partial Class MainWindow
 
 #Region "ReportWithNoParams Schedule Discrepancies report"
 
-    Public ReadOnly Property RunScheduleDiscrepanciesReportCommand As DelegateCommand
+    Public ReadOnly Property RunScheduleDiscrepanciesReportCommand As New Prism.Commands.DelegateCommand(AddressOf ExecuteRunScheduleDiscrepanciesReport, AddressOf CanExecuteRunScheduleDiscrepanciesReport)
 
     Private Function CanExecuteRunScheduleDiscrepanciesReport() As Boolean
         ' The report reads the first active station, so at least one must exist.
@@ -500,7 +500,7 @@ Partial Class MainWindow
 
 #End Region
 
-    Public ReadOnly Property RunScheduledHourInfoReportCommand As DelegateCommand
+    Public ReadOnly Property RunScheduledHourInfoReportCommand As New Prism.Commands.DelegateCommand(AddressOf ExecuteRunScheduledHourInfoReport, AddressOf CanExecuteRunScheduledHourInfoReport)
 
     Private Function CanExecuteRunScheduledHourInfoReport() As Boolean
         ' Requires an active station, the same as the other scheduled log reports.

@@ -115,13 +115,13 @@ Partial Class MainWindow
 
 #Region "Check for Updates Command"
 
-    Public ReadOnly Property CheckForUpdatesCommand As DelegateCommand
+    Public ReadOnly Property CheckForUpdatesCommand As New Prism.Commands.DelegateCommand(AddressOf ExecuteCheckUpdatesCommandAsync)
 
 #End Region
 
 #Region "Tasked Threads"
 
-    Public ReadOnly Property ActiveTasks As ActiveTasks
+    Public ReadOnly Property ActiveTasks As New ActiveTasks()
 
 #End Region ' #Region "Tasked Threads"
 
@@ -144,7 +144,7 @@ Partial Class MainWindow
 
 #Region "HideDemoPackBarCommand"
 
-    Public ReadOnly Property HideDemoPackBarCommand As DelegateCommand 'NotAProperty
+    Public ReadOnly Property HideDemoPackBarCommand As New Prism.Commands.DelegateCommand(AddressOf HideDemoPackBar) 'NotAProperty
 
     Private Sub HideDemoPackBar()
         IsDemoPackBarVisible = False
@@ -154,7 +154,7 @@ Partial Class MainWindow
 
 #Region "NeverShowDemoBarCommand"
 
-    Public ReadOnly Property NeverShowDemoBarCommand As DelegateCommand 'NotAProperty
+    Public ReadOnly Property NeverShowDemoBarCommand As New Prism.Commands.DelegateCommand(AddressOf NeverShowDemoBar) 'NotAProperty
 
     Private Sub NeverShowDemoBar()
         ' The message is shown before the setting is saved, and appears whether or not the save
@@ -175,7 +175,7 @@ Partial Class MainWindow
 
 #Region "DownloadDemoPackCommand"
 
-    Public ReadOnly Property DownloadDemoPackCommand As DelegateCommand
+    Public ReadOnly Property DownloadDemoPackCommand As New Prism.Commands.DelegateCommand(AddressOf DownloadDemoPackAsync)
 
 #End Region '#Region "DownloadDemoPackCommand"
 
@@ -220,7 +220,7 @@ Partial Class MainWindow
 
 #Region "ShowLiveReadScriptCommand"
 
-    Public ReadOnly Property ShowLiveReadScriptCommand As DelegateCommand(Of LiveReadScriptInfo) 'NotAProperty
+    Public ReadOnly Property ShowLiveReadScriptCommand As New Prism.Commands.DelegateCommand(Of MyriadDatabaseBase.LiveReadScriptInfo)(AddressOf ExecuteShowLiveReadScript) 'NotAProperty
 
     Private Sub ExecuteShowLiveReadScript(ByVal arg As LiveReadScriptInfo)
 

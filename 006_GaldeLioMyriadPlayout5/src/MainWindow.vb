@@ -503,38 +503,24 @@ Partial Friend Class MainWindow
 		End If
 	End Sub
 
-	Private _EditClockAssignmentsCommand As New Prism.Commands.DelegateCommand(Of MainWindowActiveStation)(AddressOf ExecuteEditClockAssignments, AddressOf CanExecuteEditClockAssignments)
 
 #End Region
 
 #Region " Help Menu Command handlers "
 
-	Private _DisplayLicensingCommand As New Prism.Commands.DelegateCommand(AddressOf DisplayLicenseManager, AddressOf CanDisplayLicenseManager)
-	Private _DisplayMediaBrowserCommand As New Prism.Commands.DelegateCommand(AddressOf DisplayMediaBrowser)
-	Private _DisplayPlayLogsReportCommand As New Prism.Commands.DelegateCommand(AddressOf DisplayPlayLogsReport)
-	Private _DisplayMediaReportCommand As New Prism.Commands.DelegateCommand(AddressOf DisplayMediaReport, AddressOf CanExecuteDisplayMediaReport)
-	Private _RunScheduleWarningsReportCommand As New Prism.Commands.DelegateCommand(AddressOf ExecuteRunScheduleWarningsReport, AddressOf CanExecuteRunScheduleWarningsReport)
-	Private _RunScheduleDiscrepanciesReportCommand As New Prism.Commands.DelegateCommand(AddressOf ExecuteRunScheduleDiscrepanciesReport, AddressOf CanExecuteRunScheduleDiscrepanciesReport)
-	Private _RunScheduledHourInfoReportCommand As New Prism.Commands.DelegateCommand(AddressOf ExecuteRunScheduledHourInfoReport, AddressOf CanExecuteRunScheduledHourInfoReport)
-	Private _CheckForUpdatesCommand As New Prism.Commands.DelegateCommand(AddressOf ExecuteCheckUpdatesCommandAsync)
 
 #End Region
 
-	Private _ActiveTasks As New ActiveTasks()
 
 #Region " Demo Pack Bar "
 
-	Private _HideDemoPackBarCommand As New Prism.Commands.DelegateCommand(AddressOf HideDemoPackBar)
 
-	Private _NeverShowDemoBarCommand As New Prism.Commands.DelegateCommand(AddressOf NeverShowDemoBar)
 
-	Private _DownloadDemoPackCommand As New Prism.Commands.DelegateCommand(AddressOf DownloadDemoPackAsync)
 
 #End Region
 
 #Region " Live Read Scripts "
 
-	Private _ShowLiveReadScriptCommand As New Prism.Commands.DelegateCommand(Of MyriadDatabaseBase.LiveReadScriptInfo)(AddressOf ExecuteShowLiveReadScript)
 
 #End Region
 

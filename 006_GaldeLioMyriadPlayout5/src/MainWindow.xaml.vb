@@ -23,7 +23,6 @@ Partial Class MainWindow
     Inherits Window
     Implements INotifyPropertyChanged, IDropTarget, IMainWindow
 
-    Private ReadOnly _WindowWatcher As WindowWatcher
 
 #Region "Boilerplate Code"
 
@@ -36,7 +35,6 @@ Partial Class MainWindow
 
 #Region "INotifyPropertyChanged Implementation"
 
-    Private _FinishedLoading As Boolean
 
 #End Region 'INotifyPropertyChanged Implementation
 
@@ -112,11 +110,8 @@ Partial Class MainWindow
 
 #Region "Stations Menu"
 
-    Friend WithEvents _HardwareManager As HardwareManager
 
-    Private _ShowLargeTabHeaders As Boolean
 
-    Private _ReloadStationSettingsCommand As DelegateCommand(Of MainWindowActiveStation)
 
 #End Region
 
@@ -182,9 +177,7 @@ Partial Class MainWindow
 
 #Region "Station Tabs"
 
-    Private _ActiveStations As ObservableCollection(Of MainWindowActiveStation)
 
-    Private _LoggedOutActiveStations As ObservableCollection(Of MainWindowActiveStation)
 
     Public ReadOnly Property ActiveStations As ObservableCollection(Of MainWindowActiveStation)
         Get
@@ -219,7 +212,6 @@ Partial Class MainWindow
 
 #Region "Close Station"
 
-    Private _CloseStationCommand As DelegateCommand(Of ActiveStationInfo)
 
     ''' <summary>
     ''' Command to close the specified station
@@ -307,7 +299,6 @@ Partial Class MainWindow
 
 #Region "Preferences"
 
-    Private _DisplayPreferencesCommand As DelegateCommand
 
     Public ReadOnly Property DisplayPreferencesCommand As DelegateCommand
         Get
@@ -320,7 +311,6 @@ Partial Class MainWindow
         preferencesWindow.ShowDialog()
     End Sub
 
-    Private _ChangePasswordCommand As DelegateCommand
 
     Public ReadOnly Property ChangePasswordCommand As DelegateCommand
         Get

@@ -16,8 +16,6 @@ Partial Public Class PlayoutSvcHost
 
 #Region "Fields"
 
-    Private ReadOnly Property MetricsWatcher As ObjectWatcher
-    Private Property _ServiceSubscribers As ObservableCollection(Of PlayoutSvcSubscriber)
 
 #End Region '// Fields
 

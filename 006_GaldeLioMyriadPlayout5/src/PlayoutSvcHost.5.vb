@@ -3,6 +3,8 @@ Imports System.Net
 Imports System.ServiceModel.Web
 Imports GaldeLio.Common5.Metrics
 Imports GaldeLio.MyriadDatabaseCore5
+Imports GaldeLio.MyriadDatabaseCore5.DbCoreShared
+Imports GaldeLio.HardwareServiceCore5
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.MyriadMediaEngineCore5.MediaEngCoreShared
 Imports GaldeLio.MyriadMediaEngineCore5.MediaPlayerState

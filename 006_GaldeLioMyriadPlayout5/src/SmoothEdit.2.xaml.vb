@@ -17,33 +17,18 @@ Imports GaldeLio.Multimedia5
 Partial Public Class SmoothEditWindow
     Inherits DevComponents.WpfRibbon.RibbonWindow
 
-    ''' <summary>
-    ''' This placeholder title is given to new recordings and to items opened in the external editor
-    ''' without a title.
-    ''' </summary>
-    Private Const NEW_MEDIA_STRING As String = "New Media"
 
 #Region " Private Variables "
-    Private _MyriadDatabase As MyriadDatabase
 
-    Public Property CurrentUser As MyriadUser
-    Public Property FirstArtist As String
 
-    Private Property _AxEditor As PSQAudioEditorAx
-    Private Property _Player As MediaPlayerLocal
 
-    Private Property _CopyAudioFile As CopyAudioFile
 #End Region
 
 #Region " Properties "
 
 
-    Private Property _MediaItem As MediaItem
 
-    Private _OpenEditorMode As EditMediaTypeEnum
 
-    Private _IsEdited As Boolean
-    Private _IsAudioEdited As Boolean
 
 #End Region
 
@@ -228,7 +213,6 @@ Partial Public Class SmoothEditWindow
 
 #Region " External Editor "
 
-    Private WithEvents _ExternalEditorProcess As Process
     Private _ExternalEditorActive As Boolean
     Public Property ExternalEditorActive() As Boolean
         Get

@@ -218,15 +218,11 @@ Partial Public Class SmoothEditWindow
 
     Private _PlayMode As PSQAudioEditorAx.PlayModeEnum
     Private _TransportStatus As SmoothEditTransportStatusEnum
-    Private _FindExtroCommand As DelegateCommand
 
 #End Region
 
 #Region " External Editor "
 
-    Private _ExternalEditorActive As Boolean
-    Private _WasOpenBeforeExternalEdit As EditMediaTypeEnum
-    Private _ExternalEditorCommand As DelegateCommand
     ''' <summary>
     ''' Process raises Exited only when EnableRaisingEvents is True. It raises it on a thread pool
     ''' thread unless SynchronizingObject is set, so handlers that touch WPF controls need the
@@ -238,17 +234,6 @@ Partial Public Class SmoothEditWindow
 
 #Region " Information and Rights "
 
-    Private _CopyTitleToDisplayAsCommand As DelegateCommand
-    Private _CopyArtistToDisplayByCommand As DelegateCommand
-    Private _CopyTitleToCopyrightTitleCommand As DelegateCommand
-    Private _CopyArtistToPerformerCommand As DelegateCommand
-    Private _SearchForISRCCommand As DelegateCommand
-    Private _AvailableCopyrightTitles As List(Of String)
-    Private _AvailablePerformers As List(Of String)
-    Private _AvailableRecordingNumbers As List(Of String)
-    Private _AvailableISRCs As List(Of String)
-    Private _AvailableRecordLabels As List(Of String)
-    Private _AvailableLicenses As List(Of String)
     Private _AvailableComposers As List(Of String)
     Private _AvailableLyricists As List(Of String)
     Private _AvailablePublishers As List(Of String)

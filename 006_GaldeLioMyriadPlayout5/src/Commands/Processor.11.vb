@@ -12,7 +12,6 @@ Namespace Commands
 
 #Region "TCP Listener"
 
-  Private Property _TcpListenerHost As TCPListenerHost
 
   Public Function StartTcpListener(listenTCPPort As Integer, connectionTimeout As TimeSpan) As Boolean
    MetricsWatcher.TrackEvent("StartTcpListener", Metrics.GetPropertiesFromPairsArray(New String() {"listenTcpPort", listenTCPPort.ToString}), Nothing)

@@ -418,7 +418,7 @@ Partial Public Class Processor
   End Function
 
   '------------------------------------------------------------------------------
-  Public Overrides Function PerformMediaItemCommand(item As MediaItem, source As CommandSourceEnum, sourceReference As Integer) As ExecutionerBase
+  Public Overrides Function PerformMediaItemCommand(item As MediaItem, Optional source As CommandSourceEnum = CommandSourceEnum.Inline, Optional sourceReference As Integer = 0) As ExecutionerBase
     Const EnterExitDebugMode = DebugMode.Maximum
     ___BRDebug.EnterMethod2(EnterExitDebugMode, $"commandText: {If(item?.ToString, "")}, source:{source.ToString}, sourceReference:{sourceReference.ToString} ",
                             NameOf(PerformMediaItemCommand),

@@ -69,7 +69,7 @@ Partial Public Class Processor
         End Try
     End Sub
 
-    Public Overrides Async Function PerformCommandAsync(commandText As String, commandCaption As String, source As CommandSourceEnum, sourceReference As Integer) As Task(Of PerformResult)
+    Public Overrides Async Function PerformCommandAsync(commandText As String, Optional commandCaption As String = "", Optional source As CommandSourceEnum = CommandSourceEnum.Inline, Optional sourceReference As Integer = 0) As Task(Of PerformResult)
         Dim returnResult As PerformResult
         Dim tmpMsg As String
 
@@ -108,7 +108,7 @@ Partial Public Class Processor
         Return returnResult
     End Function
 
-    Public Overrides Async Function PerformMediaItemCommandAsync(item As MediaItem, source As CommandSourceEnum, sourceReference As Integer) As Task(Of PerformResult)
+    Public Overrides Async Function PerformMediaItemCommandAsync(item As MediaItem, Optional source As CommandSourceEnum = CommandSourceEnum.Inline, Optional sourceReference As Integer = 0) As Task(Of PerformResult)
         Dim returnResult As PerformResult
         Dim tmpMsg As String
 

@@ -40,12 +40,6 @@ Namespace Commands
             ToggleSegueEditor
         End Enum
 
-        Private Enum FavouriteCommandTypeEnum
-            Unknown
-            PlayItem
-            CueItem
-        End Enum
-
         Private Enum SplitsCommandTypeEnum
             Unknown
             PlaySplitGroup
@@ -69,19 +63,6 @@ Namespace Commands
             Unknown
             Open
             OpenWithStyle
-        End Enum
-
-        Private Enum StationCommandTypeEnum
-            Unknown
-            Open
-            Close
-            GetActiveStationId
-        End Enum
-
-        Private Enum MediaItemInfoViewCommandTypeEnum
-            Unknown
-            PlayPause
-            PlayStop
         End Enum
 
         Private Enum MediaCommandTypeEnum
@@ -179,14 +160,6 @@ Namespace Commands
             Unknown
             ReadLine
             WriteLine
-        End Enum
-
-        Private Enum NumberCommandTypeEnum
-            Unknown
-            Add
-            Subtract
-            Multiply
-            Divide
         End Enum
 
         Private Enum OnAirCommandTypeEnum

@@ -93,13 +93,11 @@ Namespace Global.GaldeLio.MyriadDatabaseCore5
 
     ''' <summary>
     ''' A tile that sends and receives notifications of events (a recording saved ...).
-    ''' EventSubscriber and the notification are Object until EventSubscriber and
-    ''' EventNotificationStructure are built.
     ''' </summary>
     Public Interface IViewTileNotification
         Inherits IViewTileStation
-        ReadOnly Property EventSubscriber As Object
-        Event SendEventNotification(sender As IViewTileNotification, e As Object)
+        ReadOnly Property EventSubscriber As EventSubscriber
+        Event SendEventNotification(sender As IViewTileNotification, e As EventNotificationStructure)
     End Interface
 
     ''' <summary>

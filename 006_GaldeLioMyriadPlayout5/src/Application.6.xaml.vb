@@ -63,7 +63,7 @@ Partial Public Class Application
             ' maps to -1.
             ExitMethod2(DebugMode.Normal, "Command result:" & Result.ToString())
             'We don't want to do anything else since processing the Item will handle updating the table information
-            Return If(Result.Result = Commands.PerformResult.ResultEnum.SuccessfulNoPlayer, -1, 0)
+            Return If(Result.Result = GaldeLio.MyriadPlayoutCore5.Commands.PerformResult.ResultEnum.SuccessfulNoPlayer, -1, 0)
 
         Else
 

@@ -144,7 +144,7 @@ Partial Public Class Application
 
     Private Async Sub Application_Exit(sender As Object, e As ExitEventArgs) Handles Me.Exit
 
-        DebugMode.EnterMethod($"Exit Code: {e.ApplicationExitCode}")
+        ___BRDebug.EnterMethod($"Exit Code: {e.ApplicationExitCode}")
 
         ' ShutdownApplicationAsync repeats this check, so calling it from here after an earlier
         ' shutdown does nothing.
@@ -152,7 +152,7 @@ Partial Public Class Application
             Await ShutdownApplicationAsync()
         End If
 
-        DebugMode.ExitMethod()
+        ___BRDebug.ExitMethod()
 
     End Sub
 
@@ -166,10 +166,10 @@ Partial Public Class Application
 
     Friend Async Function ShutdownApplicationAsync() As Task
 
-        DebugMode.EnterMethod()
+        ___BRDebug.EnterMethod()
 
         If _IsShutdown Then
-            DebugMode.ExitMethod("Already shutdown")
+            ___BRDebug.ExitMethod("Already shutdown")
             Exit Function
         End If
 
@@ -291,9 +291,9 @@ Partial Public Class Application
         MainPlayoutWindow = Nothing
         MainWindow = Nothing
 
-        Call Smx5.TerminateSmx5Library()
+        Call Smx5.Smx.TerminateLibrary()
 
-        DebugMode.ExitMethod()
+        ___BRDebug.ExitMethod()
 
     End Function
 

@@ -344,7 +344,7 @@ Partial Friend Class DesktopAppShared
                 Return True
             Else
                 ExitMethod(methodName, "failed to record")
-                Return True
+                Return False
             End If
         End With
     End Function

@@ -289,13 +289,13 @@ Partial Class MainWindow
         End If
     End Sub
 
-    Public Property PlayoutSettingsCommand As DelegateCommand(Of MainWindow)
+    Public Property PlayoutSettingsCommand As New DelegateCommand(Of MainWindow)(AddressOf ExecuteEditPlayoutSettings, AddressOf CanExecuteEditPlayoutSettings)
 
 #End Region
 
 #Region "Edit MediaEngine Settings"
 
-    Public Property MediaEngineSettingsCommand As DelegateCommand(Of MainWindow)
+    Public Property MediaEngineSettingsCommand As New DelegateCommand(Of MainWindow)(AddressOf ExecuteEditMediaEngineSettings, AddressOf CanExecuteEditMediaEngineSettings)
 
     Private Function CanExecuteEditMediaEngineSettings() As Boolean
         Return True
@@ -348,7 +348,7 @@ Partial Class MainWindow
         lw.ShowDialog()
         ' The licence check is skipped if no licence manager exists after the dialog.
         If My.Application?.LicenseManager Is Nothing Then Exit Sub
-        If My.Application.LicenseManager.LicenseType = LicenseManager.LicenseTypeEnum.Unlicensed Then
+        If My.Application.LicenseManager.LicenseType = GaldeLio.Licensing5.WPF.LicenseTypeEnum.None Then
             ' If we fell out here because our license has been revoked
             My.Application.ExitInProgress = True
             ' Runs only when the licence is Unlicensed after the licence window closes.

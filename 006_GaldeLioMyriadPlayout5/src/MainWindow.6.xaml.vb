@@ -37,7 +37,7 @@ Partial Class MainWindow
         If ActiveStations.Count > 0 Then
             'First check that we aren't doing anything
             For Each station In ActiveStations
-                If station.ActiveStationInfo.AutoScheduleStatus <> ActiveStationInfo.AutoScheduleStatusEnum.IsIdle Then
+                If station.ActiveStationInfo.AutoScheduleStatus <> ActiveStationInfo.AutoScheduleStatusEnum.Off Then
                     MessageBox.Show("You must wait until Auto Schedule has finished", GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Warning)
                     e.Cancel = True
                     Exit Sub
@@ -109,7 +109,7 @@ Partial Class MainWindow
         ' e.Cancel decision has to be made above this line, and a Closing raised during logout
         ' falls through at the top.
         My.Application.ExitInProgress = True
-        Await My.Application.LogoutAsync(Application.LogoutReasonEnum.Shutdown)
+        Await My.Application.LogoutAsync(Application.LogoutReasonEnum.Shutdown, False)
         _WindowWatcher.TrackEvent("windowClosing", ConfirmationMetricProperties, ConfirmationMetricMeasures)
         Exit Sub
     End Sub
@@ -160,9 +160,9 @@ Partial Class MainWindow
 
         ' Runs until _LoginOutTestRunning is set to False, at least 6 seconds per cycle.
         While _LoginOutTestRunning
-            If CurrentUser IsNot Nothing Then Await My.Application.LogoutAsync(Application.LogoutReasonEnum.MainMenuLogout)
+            If CurrentUser IsNot Nothing Then Await My.Application.LogoutAsync(Application.LogoutReasonEnum.MainMenuLogout, False)
             Await Task.Delay(1000)
-            Await My.Application.PromptForLoginAsync(Application.LoginReasonEnum.MainWindowButtonClick, CurrentUserName)
+            Await My.Application.PromptForLoginAsync(Application.LoginReasonEnum.MainWindowButtonClick, CurrentUserName, False)
             Await Task.Delay(5000)
             cycleCount += 1
         End While

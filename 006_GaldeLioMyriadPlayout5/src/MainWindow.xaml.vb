@@ -18,6 +18,7 @@ Imports GongSolutions.Wpf.DragDrop
 Imports Prism.Commands
 Imports GaldeLio.MyriadDatabaseCore5.MyriadDatabaseBase
 Imports GaldeLio.MyriadPlayoutCore5
+Imports GaldeLio.MyriadPlayout5.DesktopAppShared
 
 Partial Class MainWindow
     Inherits Window

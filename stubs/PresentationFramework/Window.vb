@@ -46,4 +46,8 @@ Namespace System.Windows.Controls
         Inherits Control
     End Class
 
+    Public Class Panel
+        Inherits FrameworkElement
+    End Class
+
 End Namespace

@@ -100,4 +100,90 @@ Partial Public NotInheritable Class PlayoutCoreShared
 
 #End Region
 
+#Region "screens"
+
+    ''' <summary>
+    ''' A screen's shape as bit flags: a 21:9 screen also carries the 16:9 flag of its height
+    ''' (1080 below 1440 pixels high, else 1440); MultipleScreens when more than one is used.
+    ''' </summary>
+    <Flags>
+    Public Enum ScreenAspectRatioEnum
+        Unknown = 0
+        _4_3_Landscape = 1
+        _16_10_Landscape = 2
+        _16_9_Landscape_1080 = 4
+        _16_9_Landscape_1440 = 8
+        _21_9_Landscape = 16
+        Portrait = 32
+        MultipleScreens = 64
+    End Enum
+
+    ''' <summary>
+    ''' The shape of screen firstScreen (1-based, in the system's order of monitors) when
+    ''' screenCount screens are used; Unknown when there is no such screen.
+    ''' </summary>
+    Public Shared Function GetSystemAspectRatio(firstScreen As Integer, screenCount As Integer) As ScreenAspectRatioEnum
+        Dim bounds As New List(Of MonitorRect)
+        EnumDisplayMonitors(IntPtr.Zero, IntPtr.Zero, Function(m As IntPtr, dc As IntPtr, ByRef r As MonitorRect, d As IntPtr)
+                                                          bounds.Add(r)
+                                                          Return True
+                                                      End Function, IntPtr.Zero)
+        If firstScreen < 1 OrElse firstScreen > bounds.Count Then Return ScreenAspectRatioEnum.Unknown
+        Dim b = bounds(firstScreen - 1)
+        Return GetAspectRatio(b.Right - b.Left, b.Bottom - b.Top) Or If(screenCount > 1, ScreenAspectRatioEnum.MultipleScreens, ScreenAspectRatioEnum.Unknown)
+    End Function
+
+    ''' <summary>
+    ''' The shape of a screen of width x height pixels.
+    ''' </summary>
+    Private Shared Function GetAspectRatio(width As Integer, height As Integer) As ScreenAspectRatioEnum
+        If width <= 0 OrElse height <= 0 Then Return ScreenAspectRatioEnum.Unknown
+        Dim ratio As Double = width / height
+        Dim heightFlag = If(height < 1440, ScreenAspectRatioEnum._16_9_Landscape_1080, ScreenAspectRatioEnum._16_9_Landscape_1440)
+        If ratio < 1 Then Return ScreenAspectRatioEnum.Portrait
+        If ratio < 1.45 Then Return ScreenAspectRatioEnum._4_3_Landscape
+        If ratio < 1.7 Then Return ScreenAspectRatioEnum._16_10_Landscape
+        If ratio < 2 Then Return heightFlag
+        Return ScreenAspectRatioEnum._21_9_Landscape Or heightFlag
+    End Function
+
+    Private Structure MonitorRect
+        Public Left, Top, Right, Bottom As Integer
+    End Structure
+
+    Private Delegate Function MonitorEnumProc(monitor As IntPtr, dc As IntPtr, ByRef bounds As MonitorRect, data As IntPtr) As Boolean
+
+    <Runtime.InteropServices.DllImport("user32.dll")>
+    Private Shared Function EnumDisplayMonitors(dc As IntPtr, clip As IntPtr, callback As MonitorEnumProc, data As IntPtr) As Boolean
+    End Function
+
+#End Region
+
+#Region "commands and services"
+
+    ''' <summary>
+    ''' Who executed the command whose call stack this is: the macro command processor
+    ''' (a Commands namespace), the hardware (a Hardware namespace) or else the user.
+    ''' </summary>
+    Public Shared Function GetDelegateCommandCallerType(stack As StackTrace) As DelegateCommandCallerTypeEnum
+        For Each f In stack.GetFrames()
+            Dim ns As String = If(f.GetMethod()?.DeclaringType?.Namespace, "")
+            If ns.EndsWith(".Commands") Then Return DelegateCommandCallerTypeEnum.ExternalCommand
+            If ns.EndsWith(".Hardware") Then Return DelegateCommandCallerTypeEnum.Hardware
+        Next
+        Return DelegateCommandCallerTypeEnum.User
+    End Function
+
+    ''' <summary>
+    ''' Tells the user how to let the playout service listen on the HTTP port (URL reservation and firewall).
+    ''' </summary>
+    Public Shared Sub DisplayHttpServiceInformation(port As Integer)
+        System.Windows.MessageBox.Show(String.Format("To let Myriad listen for HTTP control on port {0}, run these commands as an administrator:" & vbLf & vbLf &
+                                                     "netsh http add urlacl url=http://+:{0}/ user=Everyone" & vbLf &
+                                                     "netsh advfirewall firewall add rule name=""Myriad Playout HTTP"" dir=in action=allow protocol=TCP localport={0}", port),
+                                       GetApplicationTitle(), System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Information)
+    End Sub
+
+#End Region
+
 End Class

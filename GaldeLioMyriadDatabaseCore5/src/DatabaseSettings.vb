@@ -97,6 +97,16 @@ Partial Public Class DatabaseSettings
     End Sub
 
     ''' <summary>
+    ''' The kinds of note items can have, each named by the setting "NoteTypes.{kind}" (the kind's
+    ''' own name when it is not set).
+    ''' </summary>
+    Public Function ReadNoteTypes() As List(Of NoteType)
+        Dim names = ReadAll()
+        Return [Enum].GetValues(GetType(NoteType.NotesTypeEnum)).Cast(Of NoteType.NotesTypeEnum)().
+            Select(Function(t) New NoteType(t, If(names.ContainsKey($"NoteTypes.{t}"), names($"NoteTypes.{t}"), t.ToString()))).ToList()
+    End Function
+
+    ''' <summary>
     ''' Every setting kept, by name; none when they can't be read.
     ''' </summary>
     Friend Function ReadAll() As Dictionary(Of String, String)

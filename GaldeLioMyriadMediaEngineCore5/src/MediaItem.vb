@@ -1,3 +1,5 @@
+Imports System.Collections.ObjectModel
+Imports System.Collections.Specialized
 Imports System.ComponentModel
 Imports System.IO
 
@@ -53,6 +55,11 @@ Public Class MediaItem
     ''' A property of one of the item's timings (MediaLength, Intro, Hook, Extro) has changed.
     ''' </summary>
     Public Event MediaTimingPropertyChangedEvent(sender As MediaTiming, e As PropertyChangedEventArgs)
+
+    ''' <summary>
+    ''' A note was added to or removed from Notes.
+    ''' </summary>
+    Public Event NotesPropertyChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
 
     Public Sub New()
         MediaLength = New MediaTiming
@@ -259,6 +266,26 @@ Public Class MediaItem
     End Sub
 
     <DataMember> Public Property Copyright As New MediaCopyright
+
+    Private _Notes As ObservableCollection(Of MediaNote)
+    ''' <summary>
+    ''' The item's notes; adding or removing one raises NotesPropertyChanged.
+    ''' </summary>
+    <DataMember> Public Property Notes As ObservableCollection(Of MediaNote)
+        Get
+            If _Notes Is Nothing Then Me.Notes = New ObservableCollection(Of MediaNote)
+            Return _Notes
+        End Get
+        Set(value As ObservableCollection(Of MediaNote))
+            If _Notes IsNot Nothing Then RemoveHandler _Notes.CollectionChanged, AddressOf NotesChanged
+            _Notes = value
+            If value IsNot Nothing Then AddHandler value.CollectionChanged, AddressOf NotesChanged
+        End Set
+    End Property
+
+    Private Sub NotesChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
+        RaiseEvent NotesPropertyChanged(sender, e)
+    End Sub
 
     ''' <summary>
     ''' Set when the item is shown in its own colours (BackColor, TextColor) rather than the

@@ -19,6 +19,8 @@ Public MustInherit Class MediaPlayerBase
     Public Event DefaultVolumeChangedEvent(sender As MediaPlayerBase, newVolume As Single)
     Public Event PositionChangedEvent(sender As MediaPlayerBase, state As MediaPlayerState)
     Public Event PlayerError(sender As MediaPlayerBase, e As SmoothStream5.AudioPlayer.PlayerErrorEventArgs)
+    Public Event ActualPositionChangedEvent(sender As MediaPlayerBase, e As SmoothStream5.AudioPlayer.PositionChangedEventArgs)
+    Public Event CurrentLevelsChanged(sender As MediaPlayerBase, levels As Multimedia5.LevelsStructure)
 
     ''' <summary>
     ''' The player's number in the engine, from 1.
@@ -122,6 +124,15 @@ Public MustInherit Class MediaPlayerBase
 
     Protected Sub RaisePositionChanged()
         RaiseEvent PositionChangedEvent(Me, State)
+    End Sub
+
+    ''' <summary>
+    ''' Raises ActualPositionChangedEvent with the position in the audio and CurrentLevelsChanged
+    ''' with the levels (left, right) of the audio playing there.
+    ''' </summary>
+    Protected Sub RaiseActualPositionAndLevels(position As TimeSpan, duration As TimeSpan, left As Double, right As Double)
+        RaiseEvent ActualPositionChangedEvent(Me, New SmoothStream5.AudioPlayer.PositionChangedEventArgs(position, duration))
+        RaiseEvent CurrentLevelsChanged(Me, New Multimedia5.LevelsStructure(left, right))
     End Sub
 
     ''' <summary>

@@ -510,6 +510,8 @@ Public Class MediaPlayerLocal
             If State.Status <> MediaPlayerState.StatusEnum.Playing Then Return
             UpdatePosition()
             RaisePositionChanged()
+            Dim levels = CurrentLevels
+            RaiseActualPositionAndLevels(State.PlayedTimeActual, _Smx.Duration, levels(0), levels(1))
             RunPositionNotifications(State.PlayedTimeActual)
             RunVolumeChanges(State.PlayedTimeActual)
         Finally

@@ -11,7 +11,7 @@ Public Class MediaItemTests
     End Sub
 
     <Fact>
-    Public Sub AnItemSavedWithCategoriesCustomFieldsAndSchedulingIsFoundAgain()
+    Public Sub AnItemSavedWithCategoriesCustomFieldsSchedulingAndNotesIsFoundAgain()
         Assert.True(Databases.CreateDatabase(_Server.ConnectionString(), "Media", DatabaseDescription.DatabaseTypeEnum.Myriad, True))
         Dim database As New MyriadDatabase(Nothing, New SharedSettings.FileLocationsClass With {.Media = Path.Combine(_Server.DataFolder, "Media")})
         Assert.True(database.OpenDatabase("Media", _Server.ConnectionString(), False, True))
@@ -24,6 +24,7 @@ Public Class MediaItemTests
         item.CustomFields(1) = "Composer: Ann"
         item.CustomFields(3) = "Mood: bright"
         item.ItemScheduling(0) = New MediaItemScheduling(0) With {.SchedulingInhibited = True}
+        item.Notes.Add(New MediaNote("Fade early", NoteType.NotesTypeEnum.Presenter))
         Assert.True(database.Media.WriteItem(item, MediaItem.AdditionalInfoEnum.All, MyriadMedia.WriteMediaItemFlags.None))
 
         Assert.Equal({40}, database.Media.ReadIdsInUse(1, 100, False, True))
@@ -35,6 +36,8 @@ Public Class MediaItemTests
         Assert.Equal(3, found.GetFirstAttribute(0, AttributeTypeInfo.AttributesTypeEnum.Category))
         Assert.Equal({"Composer: Ann", "Mood: bright"}, found.CustomFields.OrderBy(Function(f) f.Key).Select(Function(f) f.Value))
         Assert.True(found.ItemScheduling(0).SchedulingInhibited)
+        Assert.Equal(NoteType.NotesTypeEnum.Presenter, found.Notes.Single().NoteType)
+        Assert.Equal("Fade early", found.Notes.Single().Text)
         Assert.Equal(database.Media.GetItemFilename(40), found.MediaLocation)
         Assert.Equal(SecurityLogging.MediaWallEventIdsEnum.CreateNewAudio, CType(history.Single().EventSubType, SecurityLogging.MediaWallEventIdsEnum))
     End Sub

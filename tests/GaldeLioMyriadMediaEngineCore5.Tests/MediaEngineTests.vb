@@ -49,6 +49,8 @@ Public Class MediaEngineTests
         Dim p = Player(1)
         Dim cued As MediaPlayerLocal.ItemCuedEventClass = Nothing
         AddHandler p.ItemCuedEvent, Sub(s, e) cued = e
+        Dim positions As New ConcurrentQueue(Of SmoothStream5.AudioPlayer.PositionChangedEventArgs)
+        AddHandler p.ActualPositionChangedEvent, Sub(s, e) positions.Enqueue(e)
 
         Assert.True(p.CueItem(Item(42, TimeSpan.FromSeconds(0.6)), Nothing))
         Assert.Equal(42, cued.MediaItem.MediaId)
@@ -64,6 +66,8 @@ Public Class MediaEngineTests
         Assert.Equal(PlayerEventArgs.ActionSourceEnum.Playback, closed.ActionSource)
         Assert.Equal(42, closed.MediaItem.MediaId)
         Assert.Equal(MediaPlayerState.StatusEnum.Idle, p.State.Status)
+        Assert.NotEmpty(positions)
+        Assert.All(positions, Sub(e) Assert.InRange(e.Position, TimeSpan.Zero, e.Duration))
         Assert.True(logsAvailable.Wait(TimeSpan.FromSeconds(5)))
         Dim log = _Engine.GetPlayLogs(True).Single()
         Assert.Equal(42, log.MediaId)

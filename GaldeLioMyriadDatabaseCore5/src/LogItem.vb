@@ -12,13 +12,14 @@ End Enum
 
 ''' <summary>
 ''' NoMedia: a slot without media yet, such as an advert break before the adverts are merged;
-''' isPlaying: a player is playing the item.
+''' isPlaying: a player is playing the item; SoftDeleted: taken out of play, but kept to restore.
 ''' </summary>
 <Flags>
 Public Enum LogItemStatusEnum
     Ok = 0
     NoMedia = 1
     isPlaying = 2
+    SoftDeleted = 4
 End Enum
 
 ''' <summary>

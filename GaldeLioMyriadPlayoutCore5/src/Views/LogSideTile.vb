@@ -108,8 +108,13 @@ Public Class LogSideTile
         StartTile()
     End Sub
 
+    ''' <summary>
+    ''' Unloading (the tile is torn down): lets go of the QAE and the database.
+    ''' </summary>
     Public Overridable Sub StopTile(unloading As Boolean) Implements IViewTile.StopTile
-        If unloading Then Qae = Nothing
+        If Not unloading Then Return
+        Qae = Nothing
+        MyriadDatabase = Nothing
     End Sub
 
 End Class

@@ -2,6 +2,7 @@ Imports System.Collections.ObjectModel
 Imports System.Collections.Specialized
 Imports System.ComponentModel
 Imports System.IO
+Imports System.Runtime.CompilerServices
 
 ''' <summary>
 ''' One item a player can cue: its audio file, what it is, and its timings: the audio played
@@ -9,6 +10,28 @@ Imports System.IO
 ''' </summary>
 <DataContract>
 Public Class MediaItem
+    Implements INotifyPropertyChanged
+
+    ''' <summary>
+    ''' The title, artists, type, content type, a timing or the loops were replaced.
+    ''' </summary>
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+
+    ''' <summary>
+    ''' A field of Copyright has changed.
+    ''' </summary>
+    Public Event CopyrightPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
+
+    ''' <summary>
+    ''' CustomFields was replaced.
+    ''' </summary>
+    Public Event CustomFieldsPropertyChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
+
+    Private Sub SetValue(Of T)(ByRef field As T, value As T, <CallerMemberName> Optional name As String = "")
+        If Equals(field, value) Then Return
+        field = value
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(name))
+    End Sub
 
     Public Enum ContentTypesEnum
         Audio = 0
@@ -66,6 +89,7 @@ Public Class MediaItem
         Intro = New MediaTiming
         Hook = New MediaTiming
         Extro = New MediaTiming
+        Copyright = New MediaCopyright
     End Sub
 
     Public Sub New(mediaId As Integer)
@@ -86,11 +110,27 @@ Public Class MediaItem
 
     <DataMember> Public Property MediaId As Integer
 
-    <DataMember> Public Property ItemTitle As String = ""
+    Private _ItemTitle As String = ""
+    <DataMember> Public Property ItemTitle As String
+        Get
+            Return _ItemTitle
+        End Get
+        Set(value As String)
+            SetValue(_ItemTitle, value)
+        End Set
+    End Property
 
     <DataMember> Public Property ItemDescription As String = ""
 
-    <DataMember> Public Property ContentType As ContentTypesEnum = ContentTypesEnum.Audio
+    Private _ContentType As ContentTypesEnum = ContentTypesEnum.Audio
+    <DataMember> Public Property ContentType As ContentTypesEnum
+        Get
+            Return _ContentType
+        End Get
+        Set(value As ContentTypesEnum)
+            SetValue(_ContentType, value)
+        End Set
+    End Property
 
     ''' <summary>
     ''' The audio file.
@@ -117,7 +157,7 @@ Public Class MediaItem
         End Get
         Set(value As MediaTiming)
             WatchTiming(_MediaLength, value)
-            _MediaLength = value
+            SetValue(_MediaLength, value)
         End Set
     End Property
 
@@ -131,7 +171,7 @@ Public Class MediaItem
         End Get
         Set(value As MediaTiming)
             WatchTiming(_Intro, value)
-            _Intro = value
+            SetValue(_Intro, value)
         End Set
     End Property
 
@@ -142,7 +182,7 @@ Public Class MediaItem
         End Get
         Set(value As MediaTiming)
             WatchTiming(_Hook, value)
-            _Hook = value
+            SetValue(_Hook, value)
         End Set
     End Property
 
@@ -156,11 +196,19 @@ Public Class MediaItem
         End Get
         Set(value As MediaTiming)
             WatchTiming(_Extro, value)
-            _Extro = value
+            SetValue(_Extro, value)
         End Set
     End Property
 
-    <DataMember> Public Property Loops As New List(Of MediaLoopTiming)
+    Private _Loops As List(Of MediaLoopTiming) = New List(Of MediaLoopTiming)
+    <DataMember> Public Property Loops As List(Of MediaLoopTiming)
+        Get
+            Return _Loops
+        End Get
+        Set(value As List(Of MediaLoopTiming))
+            SetValue(_Loops, value)
+        End Set
+    End Property
 
     ''' <summary>
     ''' Set for an item (a recording) that is to be deleted.
@@ -170,7 +218,16 @@ Public Class MediaItem
     ''' <summary>
     ''' The item's custom fields, by field number (from 1).
     ''' </summary>
-    <DataMember> Public Property CustomFields As New Dictionary(Of Integer, String)
+    Private _CustomFields As Dictionary(Of Integer, String) = New Dictionary(Of Integer, String)
+    <DataMember> Public Property CustomFields As Dictionary(Of Integer, String)
+        Get
+            Return _CustomFields
+        End Get
+        Set(value As Dictionary(Of Integer, String))
+            _CustomFields = value
+            RaiseEvent CustomFieldsPropertyChanged(Me, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset))
+        End Set
+    End Property
 
     ''' <summary>
     ''' When the item may be scheduled, by station id (0 for every station).
@@ -192,14 +249,30 @@ Public Class MediaItem
     ''' <summary>
     ''' What the item is: a MyriadDatabaseCore5.MediaItemTypes value (song, link and so on).
     ''' </summary>
+    Private _ItemType As Integer
     <DataMember> Public Property ItemType As Integer
+        Get
+            Return _ItemType
+        End Get
+        Set(value As Integer)
+            SetValue(_ItemType, value)
+        End Set
+    End Property
 
     ''' <summary>
     ''' Set for a sweeper, whose ids come from the sweepers' media ranges.
     ''' </summary>
     <DataMember> Public Property IsSweeper As Boolean
 
-    <DataMember> Public Property Artists As New List(Of ArtistInfo)
+    Private _Artists As List(Of ArtistInfo) = New List(Of ArtistInfo)
+    <DataMember> Public Property Artists As List(Of ArtistInfo)
+        Get
+            Return _Artists
+        End Get
+        Set(value As List(Of ArtistInfo))
+            SetValue(_Artists, value)
+        End Set
+    End Property
 
     ''' <summary>
     ''' Adds an artist after those the item has.
@@ -265,7 +338,22 @@ Public Class MediaItem
         ImageLocations = images
     End Sub
 
-    <DataMember> Public Property Copyright As New MediaCopyright
+    Private _Copyright As MediaCopyright
+
+    Private Sub CopyrightChanged(sender As Object, e As PropertyChangedEventArgs)
+        RaiseEvent CopyrightPropertyChanged(sender, e)
+    End Sub
+
+    <DataMember> Public Property Copyright As MediaCopyright
+        Get
+            Return _Copyright
+        End Get
+        Set(value As MediaCopyright)
+            If _Copyright IsNot Nothing Then RemoveHandler _Copyright.PropertyChanged, AddressOf CopyrightChanged
+            _Copyright = value
+            If value IsNot Nothing Then AddHandler value.PropertyChanged, AddressOf CopyrightChanged
+        End Set
+    End Property
 
     Private _Notes As ObservableCollection(Of MediaNote)
     ''' <summary>

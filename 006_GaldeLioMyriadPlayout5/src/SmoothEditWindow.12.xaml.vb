@@ -6,6 +6,4 @@ Partial Public Class SmoothEditWindow
     Inherits DevComponents.WpfRibbon.RibbonWindow
     Implements INotifyPropertyChanged
 
-    Private _contentLoaded As Boolean
-
 End Class

@@ -17,7 +17,7 @@ Partial Public Class SmoothEditWindow
 
 #Region "Media Properties"
 
-    Private Async Sub PromoterComboBox_DropDownOpened(sender As Object, e As EventArgs)
+    Private Async Sub PromoterComboBox_DropDownOpened(sender As Object, e As EventArgs) Handles PromoterComboBox.DropDownOpened
         If _MediaItem Is Nothing Then Exit Sub
         If _MyriadDatabase?.Media Is Nothing Then Exit Sub
 
@@ -26,7 +26,7 @@ Partial Public Class SmoothEditWindow
         PromoterComboBox.Tag = _MediaItem.Copyright.Promoter
     End Sub
 
-    Private Async Sub AddressComboBox_DropDownOpened(sender As Object, e As EventArgs)
+    Private Async Sub AddressComboBox_DropDownOpened(sender As Object, e As EventArgs) Handles AddressComboBox.DropDownOpened
         If _MediaItem Is Nothing Then Exit Sub
         If _MyriadDatabase?.Media Is Nothing Then Exit Sub
 
@@ -35,7 +35,7 @@ Partial Public Class SmoothEditWindow
         AddressComboBox.Tag = _MediaItem.Copyright.Address
     End Sub
 
-    Private Async Sub PRSComboBox_DropDownOpened(sender As Object, e As EventArgs)
+    Private Async Sub PRSComboBox_DropDownOpened(sender As Object, e As EventArgs) Handles PRSComboBox.DropDownOpened
         If _MediaItem Is Nothing Then Exit Sub
         If _MyriadDatabase?.Media Is Nothing Then Exit Sub
 
@@ -44,7 +44,7 @@ Partial Public Class SmoothEditWindow
         PRSComboBox.Tag = _MediaItem.Copyright.PRS
     End Sub
 
-    Private Async Sub CopyrightCustom1ComboBox_DropDownOpened(sender As Object, e As EventArgs)
+    Private Async Sub CopyrightCustom1ComboBox_DropDownOpened(sender As Object, e As EventArgs) Handles CopyrightCustom1ComboBox.DropDownOpened
         If _MediaItem Is Nothing Then Exit Sub
         If _MyriadDatabase?.Media Is Nothing Then Exit Sub
 
@@ -53,7 +53,7 @@ Partial Public Class SmoothEditWindow
         CopyrightCustom1ComboBox.Tag = _MediaItem.Copyright.Custom1
     End Sub
 
-    Private Async Sub CopyrightCustom2ComboBox_DropDownOpened(sender As Object, e As EventArgs)
+    Private Async Sub CopyrightCustom2ComboBox_DropDownOpened(sender As Object, e As EventArgs) Handles CopyrightCustom2ComboBox.DropDownOpened
         If _MediaItem Is Nothing Then Exit Sub
         If _MyriadDatabase?.Media Is Nothing Then Exit Sub
 
@@ -62,7 +62,7 @@ Partial Public Class SmoothEditWindow
         CopyrightCustom2ComboBox.Tag = _MediaItem.Copyright.Custom2
     End Sub
 
-    Private Async Sub CopyrightCustom3ComboBox_DropDownOpened(sender As Object, e As EventArgs)
+    Private Async Sub CopyrightCustom3ComboBox_DropDownOpened(sender As Object, e As EventArgs) Handles CopyrightCustom3ComboBox.DropDownOpened
         If _MediaItem Is Nothing Then Exit Sub
         If _MyriadDatabase?.Media Is Nothing Then Exit Sub
 
@@ -71,7 +71,7 @@ Partial Public Class SmoothEditWindow
         CopyrightCustom3ComboBox.Tag = _MediaItem.Copyright.Custom3
     End Sub
 
-    Private Async Sub CopyrightCustom4ComboBox_DropDownOpened(sender As Object, e As EventArgs)
+    Private Async Sub CopyrightCustom4ComboBox_DropDownOpened(sender As Object, e As EventArgs) Handles CopyrightCustom4ComboBox.DropDownOpened
         If _MediaItem Is Nothing Then Exit Sub
         If _MyriadDatabase?.Media Is Nothing Then Exit Sub
 

@@ -23,9 +23,14 @@ Partial Public Class SmoothEditWindow
 
     Public Sub New()
         InitializeComponent()
+        _CategoriesByItemType = New Dictionary(Of MediaItemTypes, Collections.ObjectModel.ObservableCollection(Of StationAttribute))
+        ShowKeyboardShortcutsCommand = New DelegateCommand(AddressOf ShowKeyboardShortcuts)
+        _ApplyHourRestrictionsPresetCommand = New DelegateCommand(AddressOf ExecuteApplyHourRestrictionsPreset, AddressOf CanExecuteApplyHourRestrictionsPreset)
+        _DeleteHourRestrictionsPresetCommand = New DelegateCommand(AddressOf ExecuteDeleteHourRestrictionsPreset, AddressOf CanExecuteDeleteHourRestrictionsPreset)
+        _SaveHourRestrictionsPresetCommand = New DelegateCommand(AddressOf ExecuteSaveHourRestrictionsPreset)
     End Sub
 
-    Protected Friend Sub NotifyPropertyChanged(propName As String)
+    Protected Friend Sub NotifyPropertyChanged(<Runtime.CompilerServices.CallerMemberName> Optional propName As String = "")
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
     End Sub
 

@@ -350,7 +350,7 @@ Partial Public Class SmoothEditWindow
     ''' ignored for them. SongSweeper, Imaging and Other leave every timing untouched and skip
     ''' CheckTimings too.
     ''' </summary>
-    Private Sub CheckAndUpdateTimes(updateMarkers As Boolean)
+    Private Sub CheckAndUpdateTimes(Optional updateMarkers As Boolean = True)
         With _MediaItem
             Select Case .ContentType
                 Case ContentTypesEnum.Hook,
@@ -429,7 +429,7 @@ Partial Public Class SmoothEditWindow
                     InhibitUpdatingMarkers = False
 
                     ' Runs only after the inhibit flag is cleared.
-                    If updateMarkers Then UpdateMarkers()
+                    If updateMarkers Then Me.UpdateMarkers()
             End Select
         End With
     End Sub

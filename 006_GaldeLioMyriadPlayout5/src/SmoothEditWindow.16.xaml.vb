@@ -9,6 +9,7 @@ Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.MyriadPlayoutCore5
 Imports GaldeLio.MyriadAXWrappers5
+Imports GaldeLio.Multimedia5
 Imports DevComponents.WpfRibbon
 Imports Microsoft.Win32
 Imports Prism.Commands

@@ -91,8 +91,13 @@ Public Class MediaLibraryViewModel
     ''' A music item whose length is more than 10 ms from its audio file's (that can be read).
     ''' </summary>
     Public Shared Function HasTimingDiscrepancy(item As MediaItem) As Boolean
-        If item.ContentType <> MediaItem.ContentTypesEnum.MusicTrak Then Return False
-        Dim fileLength = Multimedia5Shared.ReadAudioFileLength(item.MediaLocation)
+        If item.ContentType <> MediaItem.ContentTypesEnum.MusicTrak OrElse Not IO.File.Exists(item.MediaLocation) Then Return False
+        Dim fileLength As TimeSpan
+        Try
+            fileLength = Multimedia5Shared.ReadAudioFileLength(item.MediaLocation)
+        Catch ex As Exception
+            Return False
+        End Try
         Return fileLength >= TimeSpan.Zero AndAlso Not IsTimeNear(fileLength, item.TotalLength, 0.01)
     End Function
 

@@ -11,8 +11,11 @@ Public Class MediaLibraryViewModelTests
 
     <Fact>
     Public Sub SearchFindsTitlesInTheRangeAndTimingDiscrepancies()
-        Using db As New StationTestDatabase
-            Dim database = db.Open("Studio")
+        ' An ambient transaction scope other tests leave on the thread (completed) fails Mono's SqlConnection.Open.
+        Using noTransaction As New System.Transactions.TransactionScope(System.Transactions.TransactionScopeOption.Suppress), server As New StandInServer
+            Assert.True(Databases.CreateDatabase(server.ConnectionString(), "Library", DatabaseDescription.DatabaseTypeEnum.Myriad, True))
+            Dim database As New MyriadDatabase(Nothing, New SharedSettings.FileLocationsClass)
+            Assert.True(database.OpenDatabase("Library", server.ConnectionString(), True, True))
             Dim wav As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".wav")
             WriteSilentWav(wav, 44100)
             Try

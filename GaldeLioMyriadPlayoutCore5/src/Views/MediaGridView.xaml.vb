@@ -7,13 +7,13 @@ Partial Public Class MediaGridView
 
     ''' <summary>
     ''' Asks for Item (a MediaItemViewModel) to be edited or recorded into; EditType: the kind of
-    ''' edit (Nothing: the editor).
+    ''' edit.
     ''' </summary>
     Public Class EditMediaItemEventArgs
         Inherits IViewTileEditable.RecordItemEventArgs
         Public ReadOnly Property Item As Object
-        Public ReadOnly Property EditType As Object
-        Public Sub New(item As Object, editType As Object)
+        Public ReadOnly Property EditType As EditMediaTypeEnum
+        Public Sub New(item As Object, editType As EditMediaTypeEnum)
             _Item = item
             _EditType = editType
         End Sub

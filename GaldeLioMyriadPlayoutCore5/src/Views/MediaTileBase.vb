@@ -123,8 +123,8 @@ Public Class MediaTileBase
         If item Is Nothing Then Return
         Select Case action
             Case 0 : RaiseEvent DisplayItemInfo(Me, New IViewTileSmartInfoSource.DisplayInfoItemEventArgs With {.Item = item.MediaItem, .StationId = StationId})
-            Case 1 : RaiseEvent EditItem(Me, New MediaGridView.EditMediaItemEventArgs(item, Nothing))
-            Case 2 : RaiseEvent RecordItem(Me, New MediaGridView.EditMediaItemEventArgs(item, Nothing))
+            Case 1 : RaiseEvent EditItem(Me, New MediaGridView.EditMediaItemEventArgs(item, EditMediaTypeEnum.Edit))
+            Case 2 : RaiseEvent RecordItem(Me, New MediaGridView.EditMediaItemEventArgs(item, EditMediaTypeEnum.Edit))
         End Select
     End Sub
 

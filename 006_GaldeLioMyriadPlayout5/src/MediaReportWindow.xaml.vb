@@ -11,7 +11,7 @@ Imports Xceed.Wpf.DataGrid
 
 Public Class MediaReportWindow
     Implements INotifyPropertyChanged
-    Public Event PropertyChanged Implements INotifyPropertyChanged.PropertyChanged
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
     Protected Friend Sub NotifyPropertyChanged(ByVal propName As String)
         RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(propName))

@@ -10,6 +10,11 @@ Public Class MyriadNetConnection
 
 	Private _NetworkType As MyriadNetConnectionBase.NetworkTypeEnum
 
+	''' <summary>
+	''' The user logged in to the program.
+	''' </summary>
+	Public Property CurrentUser As MyriadUser
+
 	Public Overrides ReadOnly Property NetworkType As MyriadNetConnectionBase.NetworkTypeEnum
 		Get
 			Return _NetworkType

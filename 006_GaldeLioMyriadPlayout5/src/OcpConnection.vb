@@ -6,6 +6,11 @@ Public Class OcpConnection
 
 #Region "Class Properties"
 
+    ''' <summary>
+    ''' The user logged in to the program.
+    ''' </summary>
+    Public Property CurrentUser As MyriadDatabaseCore5.MyriadUser
+
     Public Overrides ReadOnly Property NetworkType As NetworkTypeEnum
         Get
             Return NetworkTypeEnum.Ocp

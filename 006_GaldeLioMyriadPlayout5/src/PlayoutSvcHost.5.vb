@@ -13,6 +13,8 @@ Imports GaldeLio.MyriadPlayoutCore5
 Imports GaldeLio.MyriadPlayoutCore5.Hardware
 Imports GaldeLio.MyriadPlayoutCore5.QnxtAudioEngine
 Imports GaldeLio.MyriadPlayoutCore5.RemoteMyriadPlayoutService
+Imports DebugMode = GaldeLio.Common5.DebugMode
+Imports MediaItem = GaldeLio.MyriadMediaEngineCore5.MediaItem
 
 Partial Public Class PlayoutSvcHost
   Implements INotifyPropertyChanged
@@ -192,7 +194,7 @@ Partial Public Class PlayoutSvcHost
   Private Function IPlayoutSimpleSvc_HardwareReadLine(deviceIndex As Integer, lineIndex As Integer) As String Implements IPlayoutSimpleSvc.HardwareReadLine
     ' Collect Metrics for this event
     MetricsWatcher.TrackEvent("HardwareReadLineAsString")
-    Return HardwareReadLine(deviceIndex, lineIndex).ToString
+    Return HardwareReadLineInternal(deviceIndex, lineIndex).ToString
   End Function
 
   ''' <summary>

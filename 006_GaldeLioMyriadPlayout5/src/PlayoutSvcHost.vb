@@ -73,7 +73,7 @@ Partial Public Class PlayoutSvcHost
 
     Public Event LogHistoryItemEvent As LogHistoryItemEventEventHandler
 
-    Private Sub TriggerHistoryItemEvent(ByVal details As String, ByVal requiredLoggingLevel As MediaEngCoreShared.LoggingLevelEnum)
+    Private Sub TriggerHistoryItemEvent(ByVal details As String, Optional ByVal requiredLoggingLevel As MediaEngCoreShared.LoggingLevelEnum = MediaEngCoreShared.LoggingLevelEnum.Minor)
         ' OK, so, if the required logging level is higher than our current level, ignore it. 
         If requiredLoggingLevel > _PlayoutSettings.Connections.ServiceLoggingLevel Then
             ___BRDebug.Append("TriggerHistoryItemEvent : " & details, DebugMode.Normal, DebugIndent.None)
@@ -112,7 +112,7 @@ Partial Public Class PlayoutSvcHost
 
     Private _ShutDownInProgress As Boolean
 
-    Private WithEvents _ServiceSubscribers As ObservableCollection(Of PlayoutSvcSubscriber)
+    Private WithEvents _ServiceSubscribers As New ObservableCollection(Of PlayoutSvcSubscriber)
 
     Private _CurrentUser As MyriadUser
 

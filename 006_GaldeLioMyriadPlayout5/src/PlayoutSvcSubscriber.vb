@@ -25,6 +25,7 @@ Public Class PlayoutSvcSubscriber
         Me.Description = description
         Me.ConnectionReference = connectionReference
         Me.FillFromOperationContext(Of MyriadPlayoutCore5.RemoteMyriadPlayoutService.IPlayoutSvcCallback)(context)
+        ReadClientEndpoint(context)
         ' Callback only exposes SubscriberCallback, which the line above fills in, so the
         ' change is raised here under the Callback name.
         Me.NotifyPropertyChanged("Callback")

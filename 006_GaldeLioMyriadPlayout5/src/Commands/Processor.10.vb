@@ -100,7 +100,7 @@ Partial Public Class Processor
 
                 End If
 
-                Dim oStationInfo As StationInfo = Nothing
+                Dim oStationInfo As MyriadDatabaseCore5.StationInfo = Nothing
                 If Not app.MyriadDatabase.Stations.TryGetValue(stationId, oStationInfo) Then
                     ExitMethod2(DebugMode.Normal, "failed, invalid stationId: " & stationId)
                     Return New PerformResult(PerformResult.ResultEnum.FailedMissingParameters, "Invalid stationId, valid values are : " & GetValidStationIdsString())
@@ -108,7 +108,7 @@ Partial Public Class Processor
 
                 ' Dispatcher.Invoke runs CreateStation on the WPF UI thread and blocks until it
                 ' returns its Boolean.
-                Dim performActionResult As Boolean = app.Dispatcher.Invoke(Function() app.CreateStation(oStationInfo, Nothing, StationUsageEnum.Live))
+                Dim performActionResult As Boolean = app.Dispatcher.Invoke(Function() app.OpenStation(oStationInfo, Nothing))
                 ExitMethod2(DebugMode.Normal, "result: " & performActionResult.ToString())
                 Return New PerformResult(If(performActionResult, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Error))
 
@@ -134,7 +134,7 @@ Partial Public Class Processor
                     ' The result is True if at least one station was destroyed. Error is returned
                     ' only when every DestroyStation call returned False.
                     For Each xStationControl As ActiveStationInfo In app.ActiveStations.Values
-                        If app.Dispatcher.Invoke(Function() app.DestroyStation(xStationControl, StationUsageEnum.Live)) Then
+                        If app.Dispatcher.Invoke(Function() app.CloseStation(xStationControl, Application.CloseStationReasonEnum.Command, False)) Then
                             result = True
                         End If
                     Next
@@ -149,7 +149,7 @@ Partial Public Class Processor
                     Return New PerformResult(PerformResult.ResultEnum.Success, "Station is not open")
                 End If
 
-                Dim performActionResult As Boolean = app.Dispatcher.Invoke(Function() app.DestroyStation(stationId, StationUsageEnum.Live))
+                Dim performActionResult As Boolean = app.Dispatcher.Invoke(Function() app.CloseStation(app.ActiveStations(stationId), Application.CloseStationReasonEnum.Command, False))
                 ExitMethod2(DebugMode.Normal, "result: " & performActionResult.ToString())
                 Return New PerformResult(If(performActionResult, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Error))
 

@@ -282,7 +282,7 @@ Namespace Commands
 
   Private Shared Function GetValidRecorderStartModeString() As String
    ' Joins every StartModeEnum name with "/". Three members give the form "A/B/C".
-   Dim l = (From a In [Enum].GetValues(GetType(SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum)).Cast(Of Object) Select startMode = DirectCast(a, SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum) Select startMode.ToString).ToList
+   Dim l = (From a In [Enum].GetValues(GetType(SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum)).Cast(Of Object) Select startMode = DirectCast(a, SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum) Select s = startMode.ToString).ToList
    Return String.Join("/", l)
   End Function
 

@@ -407,7 +407,7 @@ Partial Public Class Processor
       Sub()
         ' activate the new command
         .Executioner.DoCommand(False, .CommandText,
-                               CommandSource, CommandSourceReference)
+                               .Source, .SourceReference)
       End Sub)
 
       ___BRDebug.ExitMethod2(DebugMode.Maximum, "",

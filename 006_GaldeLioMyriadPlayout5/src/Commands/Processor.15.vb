@@ -234,7 +234,7 @@ Partial Public Class Processor
     Private Shared Function GetValidLogItemChainTypesString() As String
         Dim valuesList As List(Of String) = (From c In [Enum].GetValues(GetType(LogItemChainTypeEnum))
                                              Let a = CType(c, LogItemChainTypeEnum)
-                                             Select a.ToString).ToList
+                                             Select s = a.ToString).ToList
         Return String.Join("/", valuesList)
     End Function
     ''' <summary>
@@ -243,7 +243,7 @@ Partial Public Class Processor
     Private Shared Function GetValidDumpModeString() As String
         Dim valuesList As List(Of String) = (From c In [Enum].GetValues(GetType(QaeBase.DumpTypeEnum))
                                              Let a = CType(c, QaeBase.DumpTypeEnum)
-                                             Select a.ToString).ToList
+                                             Select s = a.ToString).ToList
         Return String.Join("/", valuesList)
     End Function
 

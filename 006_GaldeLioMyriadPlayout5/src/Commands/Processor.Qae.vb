@@ -21,7 +21,7 @@ Namespace Commands
                       Where _
                         mode <> QaeModeEnum.Unknown _
                         AndAlso mode <> QaeModeEnum.AwaitingInstruction _
-                      Select mode.ToString()).ToList()
+                      Select s = mode.ToString()).ToList()
       ' If every member were filtered out, this would return an empty string and ChangeMode's
       ' parameters would read "stationId,".
       Return String.Join("/", modes)

@@ -13,7 +13,8 @@ Partial Public Class PlayoutSvcSubscriber
     End Property
 
     ''' <summary>
-    ''' The client's address and port, as its subscribing call came in ("" and 0 when unknown).
+    ''' The client's address and port, as its subscribing call came in. Where the transport tells
+    ''' none (Mono's net.tcp) they are the session's id and 0, which still tell connections apart.
     ''' </summary>
     Public ReadOnly Property CallbackIPAddress As String = ""
     Public ReadOnly Property CallbackPort As Integer
@@ -26,7 +27,11 @@ Partial Public Class PlayoutSvcSubscriber
 
     Private Sub ReadClientEndpoint(context As OperationContext)
         Dim value As Object = Nothing
-        If context Is Nothing OrElse Not context.IncomingMessageProperties.TryGetValue(RemoteEndpointMessageProperty.Name, value) Then Return
+        If context Is Nothing Then Return
+        If Not context.IncomingMessageProperties.TryGetValue(RemoteEndpointMessageProperty.Name, value) Then
+            _CallbackIPAddress = If(context.SessionId, "")
+            Return
+        End If
         Dim endpoint As RemoteEndpointMessageProperty = DirectCast(value, RemoteEndpointMessageProperty)
         _CallbackIPAddress = endpoint.Address
         _CallbackPort = endpoint.Port

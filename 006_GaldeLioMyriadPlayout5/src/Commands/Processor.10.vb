@@ -133,7 +133,7 @@ Partial Public Class Processor
                     Dim result As Boolean = False
                     ' The result is True if at least one station was destroyed. Error is returned
                     ' only when every DestroyStation call returned False.
-                    For Each xStationControl As ActiveStationInfo In app.ActiveStations.Values
+                    For Each xStationControl As ActiveStationInfo In app.ActiveStations.Values.ToList()
                         If app.Dispatcher.Invoke(Function() app.CloseStation(xStationControl, Application.CloseStationReasonEnum.Command, False)) Then
                             result = True
                         End If

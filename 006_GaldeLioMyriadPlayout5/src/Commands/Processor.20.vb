@@ -102,6 +102,7 @@ Partial Public Class Processor
             Case LogViewCommandTypeEnum.JumpToTime, LogViewCommandTypeEnum.JumpToNearestHour
                 If commandType = LogViewCommandTypeEnum.JumpToTime AndAlso parameter = "" Then Return New PerformResult(PerformResult.ResultEnum.FailedMissingParameters, "parameters required: (stationId,time)")
                 Dim time As Date = If(parameter > "", ParseDate(parameter), Date.Now)
+                If time = Date.MinValue Then Return New PerformResult(PerformResult.ResultEnum.FailedInvalidParameters, "Invalid time: " & parameter)
                 If commandType = LogViewCommandTypeEnum.JumpToNearestHour Then time = time.Date.AddHours(Math.Floor(time.TimeOfDay.TotalHours + 0.5))
                 view.JumpToAsync(time.ToUniversalTime())
             Case LogViewCommandTypeEnum.PreviousHour : view.JumpToPreviousHourStartCommand.Execute()

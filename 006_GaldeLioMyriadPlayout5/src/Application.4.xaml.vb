@@ -355,7 +355,7 @@ Partial Public Class Application
             Dim allTiles As List(Of IViewTile) = GetAllViewTilesOfType(Of T)()
             If allTiles Is Nothing Or allTiles.Count = 0 Then Return Nothing
             Return (From p In allTiles
-                    Where p.StationId = stationId).FirstOrDefault
+                    Where TryCast(p, IViewTileStation)?.StationId = stationId).FirstOrDefault
         End If
 
     End Function

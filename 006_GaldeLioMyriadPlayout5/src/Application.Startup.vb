@@ -20,7 +20,7 @@ Partial Public Class Application
         DesktopAppShared.ProfileName = If(profileName > "", profileName, "Profile1")
         DesktopAppShared.ProfileDescription = New ProfileDescription With {.ProfileName = DesktopAppShared.ProfileName}
 
-        MainSplash = New SplashScreen(SplashScreen.SplashInfoClass.GetFromVbAssembly(My.Application.Info))
+        MainSplash = New Common5.SplashScreen(Common5.SplashScreen.SplashInfoClass.GetFromVbAssembly(My.Application.Info))
         MainSplash.ShowMyriadSplash()
         MainSplash.TopMost = SplashIsTopMost
 

@@ -227,7 +227,7 @@ Public Class ImportInfoFromPlayout4Window : Implements INotifyPropertyChanged
 
         ' Bindings then format dates and numbers in the current culture instead of the WPF
         ' default language.
-        Language = Windows.Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         HelperWpf.RemoveWindowControlBoxes(Me)
 
     End Sub

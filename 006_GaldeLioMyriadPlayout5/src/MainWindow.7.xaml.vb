@@ -49,7 +49,7 @@ Partial Class MainWindow
     ''' </summary>
     Private Async Sub TestSmartInfoButton_Checked(sender As Object, e As RoutedEventArgs) Handles TestSmartInfoButton.Checked
 
-        Dim CurrentMediaGrid = My.Application.GetFirstViewTileOfType(Of MediaGridView)()
+        Dim CurrentMediaGrid As MediaGridView = My.Application.GetFirstViewTileOfType(Of MediaGridView)()
         ' With no media grid tile open, the test does not start.
         If CurrentMediaGrid Is Nothing Then Exit Sub
 
@@ -123,7 +123,7 @@ Partial Class MainWindow
         If TypeOf e?.Item?.Reference Is LogItemSequence Then
             Dim ThisLogItemSequence = CType(e.Item.Reference, LogItemSequence)
 
-            Dim CurrentLogView = My.Application.GetFirstViewTileOfType(Of LogView)()
+            Dim CurrentLogView As LogView = My.Application.GetFirstViewTileOfType(Of LogView)()
             If CurrentLogView Is Nothing Then Exit Sub
 
             Await CurrentLogView.JumpToAsync(ThisLogItemSequence, 0)
@@ -132,7 +132,7 @@ Partial Class MainWindow
         End If
 
         If TypeOf e?.Item?.Reference Is Date Then
-            Dim CurrentLogView = My.Application.GetFirstViewTileOfType(Of LogView)()
+            Dim CurrentLogView As LogView = My.Application.GetFirstViewTileOfType(Of LogView)()
             If CurrentLogView Is Nothing Then Exit Sub
             ' The reference arrives boxed as Object; DirectCast unboxes it to Date.
             Await CurrentLogView.JumpToAsync(DirectCast(e.Item.Reference, Date))

@@ -100,11 +100,42 @@ Partial Class MainWindow
 
 #End Region
 
+    ''' <summary>
+    ''' Adds the opened station's tab at the end of ActiveStations, so it becomes the current one.
+    ''' </summary>
+    Private Sub InsertStationIntoWindowCascade(station As ActiveStationInfo)
+        ActiveStations.Add(New MainWindowActiveStation With {.ActiveStationInfo = station, .Owner = Me,
+                           .EditClockAssignmentsCommand = EditClockAssignmentsCommand, .ReloadStationSettingsCommand = ReloadStationSettingsCommand})
+        NotifyStationTabsChanged()
+    End Sub
+
+    ''' <summary>
+    ''' The station tabs open, copied so that one can close while they are walked.
+    ''' </summary>
+    Private ReadOnly Property ActiveStationViews As List(Of MainWindowActiveStation)
+        Get
+            Return ActiveStations.ToList
+        End Get
+    End Property
+
+    Friend Sub NotifyStationTabsChanged()
+        NotifyPropertyChanged(NameOf(HasActiveStation))
+        NotifyPropertyChanged(NameOf(FirstActiveStation))
+    End Sub
 
 End Class
 
 #Region "Other windows"
 Public Class MainWindowActiveStation
+
+    Friend Owner As MainWindow
+
+    ''' <summary>
+    ''' Closes this station's tab: takes it out of its window's ActiveStations.
+    ''' </summary>
+    Public Sub ForceClose()
+        If Owner IsNot Nothing AndAlso Owner.ActiveStations.Remove(Me) Then Owner.NotifyStationTabsChanged()
+    End Sub
 
     Public Sub New()
         RecalculateTimingCommand = New Prism.Commands.DelegateCommand(AddressOf ExecuteUpdateTiming, AddressOf CanExecuteUpdateTiming)

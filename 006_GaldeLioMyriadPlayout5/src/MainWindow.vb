@@ -262,7 +262,7 @@ Partial Friend Class MainWindow
 									' Reload the list of Layouts
 									.LoadLayoutsCommand.Execute()
 									' Find the layout file just added and select it
-									Dim LayoutInfo = .AllLocalLayoutInfos.Where(Function(l) l.LayoutFilename = DestPath).FirstOrDefault
+									Dim LayoutInfo = .AllLocalLayoutInfos.Where(Function(l) l.Filename = DestPath).FirstOrDefault
 									If LayoutInfo IsNot Nothing Then .SelectLayout(LayoutInfo)
 								End Using
 							Catch ex As Exception

@@ -167,7 +167,7 @@ Partial Class MainWindow
                 ' SingleOrDefault throws if two views share this StationId, so there must be at
                 ' most one view per station.
                 Dim visualWindow = ActiveStationViews _
-                    .Where(Function(w) w.ActiveStation.StationInfo.StationId = stationId) _
+                    .Where(Function(w) w.ActiveStationInfo.StationInfo.StationId = stationId) _
                     .SingleOrDefault()
                 ' When no view matches the id, the null-conditional call skips ForceClose.
                 visualWindow?.ForceClose()

@@ -11,7 +11,7 @@ Imports Xceed.Wpf.DataGrid
 
 Public Class MediaReportWindow
     Implements INotifyPropertyChanged
-    Public Event PropertyChanged Implements INotifyPropertyChanged.PropertyChanged
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
     Protected Friend Sub NotifyPropertyChanged(ByVal propName As String)
         RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(propName))
@@ -735,7 +735,7 @@ Public Class MediaReportWindow
             .FilterIndex = CType(IIf(lastSaveFileLocationIndex = -1, 1, lastSaveFileLocationIndex), Integer)
 
             If lastSaveFileLocation > "" Then
-                If CheckDirectoryIsValid(lastSaveFileLocation, True) = DirStatusCode.Success Then .InitialDirectory = lastSaveFileLocation
+                If CheckDirectoryIsValid(lastSaveFileLocation, True) = CheckDirectoryResultsEnum.Valid Then .InitialDirectory = lastSaveFileLocation
             End If
 
             .Title = "Which file do you want to export the results to?"

@@ -138,7 +138,7 @@ Public Class PlayLogsReportWindow
             ' FilterIndex is 1-based; -1 falls back to the first filter.
             .FilterIndex = IIf(_SaveCSVFileInitialDirectoryIndex = -1, 1, _SaveCSVFileInitialDirectoryIndex)
 
-            If _SaveCSVFileInitialDirectory > "" AndAlso CheckDirectoryIsValid(_SaveCSVFileInitialDirectory, True) = Result.RESULT_SUCCESS Then
+            If _SaveCSVFileInitialDirectory > "" AndAlso CheckDirectoryIsValid(_SaveCSVFileInitialDirectory, True) = CheckDirectoryResultsEnum.Valid Then
                 .InitialDirectory = _SaveCSVFileInitialDirectory
             End If
 

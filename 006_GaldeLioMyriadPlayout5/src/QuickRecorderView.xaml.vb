@@ -495,7 +495,7 @@ Public Class QuickRecorderView
     Private Sub QuickRecorderView_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' FrameworkElement.Language defaults to en-US, so without this, bound dates and numbers
         ' would ignore the user's culture.
-        Language = XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
 
         'Create editor and add to form
         If _EditorHost Is Nothing Then

@@ -238,6 +238,18 @@ Public Module ModGeneral
         Return items IsNot Nothing AndAlso items.Any()
     End Function
 
+    ''' <summary>
+    ''' Adds the items at the end, in order (an ObservableCollection has no AddRange of its own);
+    ''' no items (Nothing) adds none.
+    ''' </summary>
+    <Extension>
+    Public Sub AddRange(Of T)(collection As ObjectModel.Collection(Of T), items As IEnumerable(Of T))
+        If items Is Nothing Then Return
+        For Each item In items
+            collection.Add(item)
+        Next
+    End Sub
+
     Public Enum MediaTypeEnum
         Unknown
         Audio

@@ -166,11 +166,6 @@ Namespace Layouts
 		End Enum
 		Public Property Header As String = ""
 		Public Property Filename As String = ""
-		Public ReadOnly Property LayoutFilename As String
-			Get
-				Return Filename
-			End Get
-		End Property
 		Public Property LayoutType As LayoutTypeEnum
 		Public Property SuggestedAspectRatio As PlayoutCoreShared.ScreenAspectRatioEnum
 

@@ -218,7 +218,7 @@ Namespace Layouts
 			' together.
 			Dim FileNamePath As String = Path.Combine(prefsBaseDirectory, String.Format("TilePreferences.{0}.xml", layoutFileTitle))
 			Append(String.Format("filename: '{0}'", FileNamePath))
-			Dim result = ReadUserTilePreferences(FileNamePath)
+			Dim result = DesktopAppShared.ReadUserTilePreferences(FileNamePath)
 
 			ExitMethod2(DebugMode.Normal, "", methodName)
 			Return result
@@ -954,7 +954,7 @@ Namespace Layouts
 															' falls back to ResetPreferences.
 															Dim allSameType = (From p In My.Application.ActiveTiles Where p.GetType Is t2 Select p).ToList
 															Dim indexWithinAllActiveTiles As Integer = allSameType.IndexOf(newView)
-															Dim x As PreferencesBase = Nothing
+															Dim x As TilePreferencesBase = Nothing
 															Dim strKey As String
 															If indexWithinAllActiveTiles >= 0 Then
 																Try
@@ -1131,7 +1131,7 @@ Namespace Layouts
 
 			' The screen count is at least 1 and cannot run past the last monitor. For example,
 			' with 4 monitors and first screen 3, at most 4 - 3 + 1 = 2 screens are used.
-			Dim ns As Integer = Math.Min(Max(numberScreens, 1), System.Windows.Forms.Screen.AllScreens.Count - f + 1)
+			Dim ns As Integer = Math.Min(Math.Max(numberScreens, 1), System.Windows.Forms.Screen.AllScreens.Count - f + 1)
 			If n.IndexOf("/MaxScreens", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
 				ns = Val(GetStringSection2(Environment.CommandLine, "/MaxScreens", "=", False, " ", True))
 			Else

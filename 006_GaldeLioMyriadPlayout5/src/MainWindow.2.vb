@@ -94,14 +94,14 @@ Partial Friend Class MainWindow
                                     Dim item As MediaItem = Me.MyriadDatabase.Media.ReadItem(mediaControl.MediaId)
                                     If item Is Nothing Then Exit Select
 
-                                    Await My.Application.QuickPlayMediaItemAsync(item, New QuickPlayParams(item))
+                                    Await My.Application.QuickPlayMediaItemAsync(item, New MyriadPlayoutCore5.QuickPlayParams(item))
 
                                 Case MediaItemControl.ActionEnum.ReCue
 
                                     Dim item As MediaItem = Me.MyriadDatabase.Media.ReadItem(mediaControl.MediaId)
                                     If item Is Nothing Then Exit Select
 
-                                    Await My.Application.QuickCueMediaItemAsync(item, New QuickPlayParams(item))
+                                    Await My.Application.QuickCueMediaItemAsync(item, New MyriadPlayoutCore5.QuickPlayParams(item))
 
                             End Select
 
@@ -154,19 +154,19 @@ Partial Friend Class MainWindow
                                             ' This action only starts or resumes. A recording
                                             ' already in progress is left running.
                                             If .Status = MediaRecorderAudio.StatusEnum.Closed Then
-                                                .RequestRecordItem()
+                                                .RequestRecordItem(New MediaRecorderAudio.RequestRecordItemParams(), MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.User)
                                             ElseIf .Status = MediaRecorderAudio.StatusEnum.Paused Or .Status = MediaRecorderAudio.StatusEnum.Suspended Then
-                                                .ResumeRecording()
+                                                .ResumeRecording(MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.User)
                                             End If
-                                        Case RecorderControl.ActionEnum.PauseStartRecord : .PauseRecording()
-                                        Case RecorderControl.ActionEnum.ResumeRecording : .ResumeRecording()
-                                        Case RecorderControl.ActionEnum.DeleteRecording : .AbandonRecording()
+                                        Case RecorderControl.ActionEnum.PauseStartRecord : .PauseRecording(MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.User)
+                                        Case RecorderControl.ActionEnum.ResumeRecording : .ResumeRecording(MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.User)
+                                        Case RecorderControl.ActionEnum.DeleteRecording : .AbandonRecording(MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.User)
                                         Case RecorderControl.ActionEnum.SaveRecording
                                             'To Save to Report Cart, call RequestSaveRecording
                                             If .RecordedTimeActual > TimeSpan.Zero Then
-                                                .CloseAndSaveRecording()
+                                                .CloseAndSaveRecording(MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.User)
                                             Else
-                                                .AbandonRecording()
+                                                .AbandonRecording(MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.User)
                                             End If
                                     End Select
 

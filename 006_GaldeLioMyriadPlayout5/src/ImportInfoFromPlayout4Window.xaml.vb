@@ -656,7 +656,7 @@ Public Class ImportInfoFromPlayout4Window : Implements INotifyPropertyChanged
                                                     ' Days 1 to 7 map to the columns HourRestrictions1
                                                     ' to HourRestrictions7 and to the same keys in
                                                     ' DayHourRestrictions.
-                                                    For day = 1 To 7
+                                                    For day As Integer = 1 To 7
                                                         Dim DaysTimeSlots As String = reader.SafeItem("HourRestrictions" & day.ToInvariantString, "")
 
                                                         Dim currentValue As Integer

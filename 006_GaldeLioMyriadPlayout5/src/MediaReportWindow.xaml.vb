@@ -116,7 +116,7 @@ Public Class MediaReportWindow
                 ' SkipCheckTimingInfo so the database layer does not check them a second time. Do
                 ' not reorder these two steps.
                 mediaItemViewModel.MediaItem.CheckTimings()
-                Dim dbResult = MediaLibraryControl.MyriadDatabase.Media.WriteItem(mediaItemViewModel.MediaItem, , MyriadDatabase.MyriadMedia.WriteMediaItemFlags.SkipCheckTimingInfo)
+                Dim dbResult = MediaLibraryControl.MyriadDatabase.Media.WriteItem(mediaItemViewModel.MediaItem, , MyriadMedia.WriteMediaItemFlags.SkipCheckTimingInfo)
 
                 fixedCount += If(dbResult, 1, 0)
                 ' After a failed write the user is asked only when items remain. For example, a
@@ -459,7 +459,7 @@ Public Class MediaReportWindow
                 ' through If(nullable, "") returning Object.
                 Dim releaseYear? As Short = .MediaItem?.FirstReleaseYear
                 FirstReleaseYear = If(releaseYear, "")
-                Ending = .Ending
+                Ending = .Ending.ToString
                 ' Dates are turned into text with the current culture's default format, so the CSV
                 ' date layout depends on the user's regional settings.
                 Dim createdDateTime? As Date = .MediaItem.CreatedDateTime

@@ -55,4 +55,15 @@ Public Class GeneralTests
         Assert.IsNotType(Of TrulyObservableCollection(Of ProgressItem).NotifyCollectionItemPropertyChangedEventArgs)(collectionChanges.Last())
     End Sub
 
+    <Fact>
+    Public Sub AddRangeAddsToAnObservableCollectionInOrder()
+        Dim items As New ObjectModel.ObservableCollection(Of Integer) From {1}
+        Dim changes As Integer = 0
+        AddHandler items.CollectionChanged, Sub(s, e) changes += 1
+        items.AddRange({2, 3})
+        items.AddRange(Nothing)
+        Assert.Equal({1, 2, 3}, items)
+        Assert.Equal(2, changes)
+    End Sub
+
 End Class

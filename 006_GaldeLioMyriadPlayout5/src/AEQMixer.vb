@@ -212,7 +212,7 @@ Public Class AEQMixer
 
         'Stop and dispose the TCP connection
         If _TcpConnection IsNot Nothing Then
-            If _TcpConnection.Status <> TCPConnection.ClientStatus.Disconnected Then
+            If _TcpConnection.Status <> TCPConnection.StatusEnum.Disconnected Then
                 _TcpConnection.StopConnection()
             End If
             _TcpConnection = Nothing
@@ -401,7 +401,7 @@ Public Class AEQMixer
         If Not Me.disposedValue Then
             If disposing Then
                 If _TcpConnection IsNot Nothing Then
-                    If _TcpConnection.Status <> TCPConnection.ClientStatus.Disconnected Then
+                    If _TcpConnection.Status <> TCPConnection.StatusEnum.Disconnected Then
                         Try
                             _TcpConnection.StopConnection()
                         Catch ex As Exception

@@ -94,14 +94,14 @@ Partial Friend Class MainWindow
                                     Dim item As MediaItem = Me.MyriadDatabase.Media.ReadItem(mediaControl.MediaId)
                                     If item Is Nothing Then Exit Select
 
-                                    Await My.Application.QuickPlayMediaItemAsync(item, New QuickPlayParams(item))
+                                    Await My.Application.QuickPlayMediaItemAsync(item, New MyriadPlayoutCore5.QuickPlayParams(item))
 
                                 Case MediaItemControl.ActionEnum.ReCue
 
                                     Dim item As MediaItem = Me.MyriadDatabase.Media.ReadItem(mediaControl.MediaId)
                                     If item Is Nothing Then Exit Select
 
-                                    Await My.Application.QuickCueMediaItemAsync(item, New QuickPlayParams(item))
+                                    Await My.Application.QuickCueMediaItemAsync(item, New MyriadPlayoutCore5.QuickPlayParams(item))
 
                             End Select
 

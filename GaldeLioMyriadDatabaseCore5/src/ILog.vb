@@ -82,11 +82,13 @@ Public Interface ILog
 End Interface
 
 ''' <summary>
-''' What a station's audio engine (QAE) is doing: whether it runs the log, in which mode, and the
-''' hour of the log it is playing.
+''' What a station's audio engine (QAE) is doing: whether it runs the log, in which mode, the
+''' hour of the log it is playing and the show of that hour (as the OnAir command last set it).
 ''' </summary>
 Public Class QaeStateInfo
     Public Property IsRunning As Boolean
     Public Property Mode As DbCoreShared.QaeModeEnum
     Public Property CurrentHourDateTimeUtc As Date
+    Public Property CurrentHourShowReference As String = ""
+    Public Property CurrentHourShowTitle As String = ""
 End Class

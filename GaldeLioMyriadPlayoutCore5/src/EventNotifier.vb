@@ -114,3 +114,26 @@ Public Class EventSubscriber
     End Sub
 
 End Class
+
+''' <summary>
+''' A notification message: a recording was saved as the media item.
+''' </summary>
+Public Class RecordingSavedNotificationMessage
+    Public Sub New(mediaId As Integer)
+        Me.MediaId = mediaId
+    End Sub
+
+    Public ReadOnly Property MediaId As Integer
+End Class
+
+''' <summary>
+''' A notification message: files were imported into the media library at once (a Media Pack);
+''' each tells its media id and whether it was imported.
+''' </summary>
+Public Class BulkItemsImportedNotificationMessage
+    Public Sub New(items As IEnumerable(Of ImportFileDetailsClass))
+        Me.Items = items.ToList()
+    End Sub
+
+    Public ReadOnly Property Items As List(Of ImportFileDetailsClass)
+End Class

@@ -5,7 +5,7 @@ Imports GaldeLio.MyriadMediaEngineCore5
 ''' <summary>
 ''' A profile's playout settings, kept in PlayoutSettings.xml in the profile's folder. This class
 ''' reads and writes its own sections (startup, multiStation, connections, keyboard, logging,
-''' onAirControl) under the root element; the program's settings class adds its sections through
+''' onAirControl, audioEditor) under the root element; the program's settings class adds its sections through
 ''' LoadSettingsFromXML and StoreSettingsIntoXML. A profile without the file is imported from the
 ''' legacy registry profile (LoadLegacyProfile).
 ''' </summary>
@@ -166,6 +166,20 @@ Public MustInherit Class PlayoutSettingsCore
 
     Public ReadOnly Property OnAirControl As New OnAirControlSettings
 
+    ''' <summary>
+    ''' The external audio editor the media editor opens items in, at which process priority, and
+    ''' the folder for temporary audio files (else the system's).
+    ''' </summary>
+    Public Class AudioEditorSettings
+        Public Property IsEnabled As Boolean
+        Public Property EditorFilename As String = ""
+        Public Property PriorityClass As ProcessPriorityClass = ProcessPriorityClass.Normal
+        Public Property UseTemporaryFilesPath As Boolean
+        Public Property TemporaryFilesPath As String = ""
+    End Class
+
+    Public ReadOnly Property AudioEditor As New AudioEditorSettings
+
 #End Region
 
 #Region "Load and save"
@@ -224,6 +238,13 @@ Public MustInherit Class PlayoutSettingsCore
             .LockLevel = XmlFn.ReadSettingFromXml(xDoc, "./onAirControl/lockLevel", .LockLevel)
             .TakeAtLogStart = XmlFn.ReadSettingFromXml(xDoc, "./onAirControl/takeAtLogStart", .TakeAtLogStart)
         End With
+        With AudioEditor
+            .IsEnabled = XmlFn.ReadSettingFromXml(xDoc, "./audioEditor/isEnabled", .IsEnabled)
+            .EditorFilename = XmlFn.ReadSettingFromXml(xDoc, "./audioEditor/editorFilename", .EditorFilename)
+            .PriorityClass = XmlFn.ReadSettingFromXml(xDoc, "./audioEditor/priorityClass", .PriorityClass)
+            .UseTemporaryFilesPath = XmlFn.ReadSettingFromXml(xDoc, "./audioEditor/useTemporaryFilesPath", .UseTemporaryFilesPath)
+            .TemporaryFilesPath = XmlFn.ReadSettingFromXml(xDoc, "./audioEditor/temporaryFilesPath", .TemporaryFilesPath)
+        End With
 
         Dim loaded = LoadSettingsFromXML(xDoc)
         ExitMethod2(DebugMode.Normal, $"loaded {loaded}")
@@ -255,7 +276,13 @@ Public MustInherit Class PlayoutSettingsCore
                                  New XElement("onAirControl",
                                               XmlFn.ToXElement(OnAirControl.ControlMode, "controlMode"),
                                               XmlFn.ToXElement(OnAirControl.LockLevel, "lockLevel"),
-                                              XmlFn.ToXElement(OnAirControl.TakeAtLogStart, "takeAtLogStart")))
+                                              XmlFn.ToXElement(OnAirControl.TakeAtLogStart, "takeAtLogStart")),
+                                 New XElement("audioEditor",
+                                              XmlFn.ToXElement(AudioEditor.IsEnabled, "isEnabled"),
+                                              XmlFn.ToXElement(AudioEditor.EditorFilename, "editorFilename"),
+                                              XmlFn.ToXElement(AudioEditor.PriorityClass, "priorityClass"),
+                                              XmlFn.ToXElement(AudioEditor.UseTemporaryFilesPath, "useTemporaryFilesPath"),
+                                              XmlFn.ToXElement(AudioEditor.TemporaryFilesPath, "temporaryFilesPath")))
         If Not StoreSettingsIntoXML(root) Then
             ExitMethod2(DebugMode.Normal, "not stored")
             Return False

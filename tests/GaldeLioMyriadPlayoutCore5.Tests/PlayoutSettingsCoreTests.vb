@@ -42,6 +42,9 @@ Public Class PlayoutSettingsCoreTests
                 .Connections.XKeysButtonSafetyMode = PlayoutSettingsCore.ButtonsSafetyModeEnum.AllSafetyOff
                 .Keyboard.UseLegacyPlayerShortcuts = True
                 .Logging.LogGoPressesInDirectory = True
+                .AudioEditor.EditorFilename = "C:\Editors\editor.exe"
+                .AudioEditor.PriorityClass = ProcessPriorityClass.AboveNormal
+                .AudioEditor.UseTemporaryFilesPath = True
             End With
             Assert.True(saved.SaveProfile())
             PlayoutSettingsCore.LastQaeWasRunning = True
@@ -63,6 +66,10 @@ Public Class PlayoutSettingsCoreTests
                 Assert.Equal(PlayoutSettingsCore.ButtonsSafetyModeEnum.AllSafetyOff, .Connections.XKeysButtonSafetyMode)
                 Assert.True(.Keyboard.UseLegacyPlayerShortcuts)
                 Assert.True(.Logging.LogGoPressesInDirectory)
+                Assert.Equal("C:\Editors\editor.exe", .AudioEditor.EditorFilename)
+                Assert.Equal(ProcessPriorityClass.AboveNormal, .AudioEditor.PriorityClass)
+                Assert.True(.AudioEditor.UseTemporaryFilesPath)
+                Assert.False(.AudioEditor.IsEnabled)
             End With
             Assert.True(PlayoutSettingsCore.LastQaeWasRunning)
         Finally

@@ -49,15 +49,14 @@ Public Class QaeTests
     End Function
 
     ''' <summary>
-    ''' Runs on a thread of its own: the hardware manager's tests (WCF under mono) leave a
+    ''' Runs the test on a thread of its own: the hardware manager's tests (WCF under mono) leave a
     ''' completed transaction scope on pool threads, where SqlConnection.Open then fails.
     ''' </summary>
-    <Fact>
-    Public Sub TheLogsItemsPlayInTurnWithoutGo()
+    Private Shared Sub RunOnOwnThread(test As Action)
         Dim failure As Runtime.ExceptionServices.ExceptionDispatchInfo = Nothing
         Dim worker As New Thread(Sub()
                                      Try
-                                         PlayTwoLogItems()
+                                         test()
                                      Catch ex As Exception
                                          failure = Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(ex)
                                      End Try
@@ -67,26 +66,37 @@ Public Class QaeTests
         failure?.Throw()
     End Sub
 
-    Private Sub PlayTwoLogItems()
+    <Fact>
+    Public Sub TheLogsItemsPlayInTurnWithoutGo()
+        RunOnOwnThread(AddressOf PlayTwoLogItems)
+    End Sub
+
+    ''' <summary>
+    ''' An engine in Auto for station 1, whose log holds Song One (oneLength long), an advert break
+    ''' with no media yet, and Song Two.
+    ''' </summary>
+    Private Function NewQae(oneLength As TimeSpan) As QnxtAudioEngine
         _Radio = New StationTestDatabase
         Dim nine As New Date(2030, 1, 1, 9, 0, 0, DateTimeKind.Utc)
         Dim database As MyriadDatabase = _Radio.Open("Studio A")
-        Dim tone As String = NewWaveFile(TimeSpan.FromSeconds(0.5))
-        Assert.True(database.Media.WriteItem(New MediaItem(1, "One", TimeSpan.FromSeconds(0.5)) With {.MediaLocation = tone}))
-        Assert.True(database.Media.WriteItem(New MediaItem(2, "Two", TimeSpan.FromSeconds(0.5)) With {.MediaLocation = tone}))
-        ' Song One, an advert break with no media yet, Song Two.
+        Assert.True(database.Media.WriteItem(New MediaItem(1, "One", oneLength) With {.MediaLocation = NewWaveFile(oneLength)}))
+        Assert.True(database.Media.WriteItem(New MediaItem(2, "Two", TimeSpan.FromSeconds(0.5)) With {.MediaLocation = NewWaveFile(TimeSpan.FromSeconds(0.5))}))
         _Radio.Execute("INSERT INTO [LogHours] ([StationId], [HourStartDateTimeUtc], [AdvertsMerged]) VALUES (1, @p0, 0)", nine)
         _Radio.Execute("INSERT INTO [LogItems] ([StationId], [ItemSequence], [ItemType], [ItemStatus], [MediaId], [ItemTitle], [ReferenceDateTimeUtc]) VALUES " &
                        "(1, @p1, 0, 0, 1, 'One', @p0), (1, @p2, 1, 1, 0, 'Break', @p0), (1, @p3, 0, 0, 2, 'Two', @p0)",
                        nine, New LogItemSequence(nine, 0).Value, New LogItemSequence(nine, 1).Value, New LogItemSequence(nine, 2).Value)
         Assert.True(_Engine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.EngineHost, NewProfile(), "", True) AndAlso _Engine.CreatePlayers(MediaEngine.PlayerTypeEnum.EngineHost, True))
-
         Dim qae As New QnxtAudioEngine(database, _Engine, Nothing, Nothing, Nothing, Nothing) With {.StationId = 1}
+        Assert.True(qae.ChangeMode(New LogItemSequence(nine, 0), DbCoreShared.QaeModeEnum.Auto, IQae.ChangeModeReasonEnum.User, False, False, True))
+        Return qae
+    End Function
+
+    Private Sub PlayTwoLogItems()
+        Dim qae = NewQae(TimeSpan.FromSeconds(0.5))
         Dim started As New BlockingCollection(Of Integer)
         Dim completed As New BlockingCollection(Of String)
         AddHandler _Engine.ActionEvent, Sub(s, player, e) If e.Action = PlayerEventArgs.ActionEnum.Started Then started.Add(e.MediaItem.MediaId)
         AddHandler qae.ItemCompletedEvent, Sub(s, e) completed.Add(e.Item.LogItem.ItemTitle)
-        Assert.True(qae.ChangeMode(New LogItemSequence(nine, 0), DbCoreShared.QaeModeEnum.Auto, IQae.ChangeModeReasonEnum.User, False, False, True))
         Assert.Equal({"One", "Two"}, qae.ActiveItems.GetAllItems().Select(Function(i) i.LogItem.ItemTitle))
         Assert.True(qae.QaeState.IsRunning)
 
@@ -101,6 +111,38 @@ Public Class QaeTests
         Assert.True(completed.TryTake(title, TimeSpan.FromSeconds(10)))
         Assert.Equal("One", title)
         qae.TerminateQae()
+    End Sub
+
+    ''' <summary>
+    ''' The item playing pauses and plays on; the one waiting is taken afresh from the log, then
+    ''' dumped; recalculating needs the engine running.
+    ''' </summary>
+    <Fact>
+    Public Sub TheActiveItemsPauseRecalculateAndDump()
+        RunOnOwnThread(Sub()
+                           Dim qae = NewQae(TimeSpan.FromSeconds(30))
+                           Assert.True(qae.GoPressed(QnxtAudioEngine.QaeGoReasonEnum.Hardware_GO_line))
+                           Dim one = qae.ActiveItems.GetItem(0)
+                           Assert.True(one.IsPausable)
+                           Assert.False(qae.ActiveItems.GetItem(1).IsPausable)
+                           Assert.Null(qae.ActiveItems.GetItem(2))
+                           Assert.True(one.TogglePlayPause())
+                           Assert.Equal(MediaPlayerState.StatusEnum.Paused, DirectCast(one, QaeMediaItem).Player.State.Status)
+                           Assert.True(one.IsPausable)
+
+                           _Radio.Execute("UPDATE [LogItems] SET [ItemTitle] = @p0 WHERE [MediaId] = @p1", "Two (edited)", 2)
+                           Assert.True(qae.RecalculateTimingCommand.CanExecute())
+                           Assert.True(qae.RecalculateTiming())
+                           Assert.Equal({"One", "Two (edited)"}, qae.ActiveItems.GetAllItems().Select(Function(i) i.LogItem.ItemTitle))
+                           Assert.Same(one, qae.ActiveItems.GetItem(0))
+
+                           qae.DumpItemCommand.Execute(qae.ActiveItems.GetItem(1))
+                           Assert.True(SpinWait.SpinUntil(Function() qae.ActiveItems.ItemsCount = 1, TimeSpan.FromSeconds(10)))
+                           qae.ChangeToStandbyMode(IQae.ChangeModeReasonEnum.User, True)
+                           Assert.False(qae.RecalculateTimingCommand.CanExecute())
+                           Assert.False(qae.RecalculateTiming())
+                           qae.TerminateQae()
+                       End Sub)
     End Sub
 
     <Fact>

@@ -12,6 +12,16 @@ Namespace Commands
         ''' </summary>
         Public Property Parameters As String = ""
         Public Property Notes As String = ""
+
+        ''' <summary>
+        ''' The command as written in a script: "Area.Verb(Parameters)", or "Area.Verb" without
+        ''' parameters.
+        ''' </summary>
+        Public ReadOnly Property Format As String
+            Get
+                Return If(Parameters > "", $"{Area}.{Verb}({Parameters})", $"{Area}.{Verb}")
+            End Get
+        End Property
     End Class
 
 End Namespace

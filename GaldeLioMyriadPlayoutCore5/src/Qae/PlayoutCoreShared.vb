@@ -186,4 +186,14 @@ Partial Public NotInheritable Class PlayoutCoreShared
 
 #End Region
 
+    ''' <summary>
+    ''' A row of a Media Pack's contents.csv (by its header names): an audio file of the pack and
+    ''' the item type (and sweeper) whose first free media id it is imported to.
+    ''' </summary>
+    Public Class MediaPackContentsItem
+        Public Property Filename As String = ""
+        Public Property ItemType As Integer
+        Public Property IsSweeper As Boolean
+    End Class
+
 End Class

@@ -98,6 +98,17 @@ Public MustInherit Class QaeBaseItem
     Public MustOverride ReadOnly Property CurrentSection As MediaPlayerState.CurrentSectionEnum
 
     ''' <summary>
+    ''' The item has started (it plays or is paused), so TogglePlayPause can pause or resume it.
+    ''' </summary>
+    Public MustOverride ReadOnly Property IsPausable As Boolean
+
+    ''' <summary>
+    ''' Pauses the item when it plays, plays it on when paused. False when it isn't pausable or
+    ''' its player refuses.
+    ''' </summary>
+    Public MustOverride Function TogglePlayPause() As Boolean
+
+    ''' <summary>
     ''' The item's place in the engine's active items; -1 when it is not there.
     ''' </summary>
     Public Function GetIndex(qae As QnxtAudioEngine) As Integer

@@ -37,6 +37,15 @@ Public Class QaeItems
         End SyncLock
     End Function
 
+    ''' <summary>
+    ''' The item at the index; Nothing when there is none there.
+    ''' </summary>
+    Public Function GetItem(index As Integer) As QaeBaseItem
+        SyncLock QaeItems
+            Return QaeItems.ElementAtOrDefault(index)
+        End SyncLock
+    End Function
+
     Public Sub Add(item As QaeBaseItem)
         SyncLock QaeItems
             QaeItems.Add(item)

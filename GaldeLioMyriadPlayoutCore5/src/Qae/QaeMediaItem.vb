@@ -46,6 +46,16 @@ Public Class QaeMediaItem
         End Get
     End Property
 
+    Public Overrides ReadOnly Property IsPausable As Boolean
+        Get
+            Return _Player IsNot Nothing AndAlso (_Player.State.Status And MediaPlayerState.StatusEnum.Running) <> 0
+        End Get
+    End Property
+
+    Public Overrides Function TogglePlayPause() As Boolean
+        Return IsPausable AndAlso _Player.PlayPause(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.ApplicationCode)
+    End Function
+
     Private Sub _Player_PositionChangedEvent(sender As MediaPlayerBase, state As MediaPlayerState) Handles _Player.PositionChangedEvent
         RaiseStateChange(New StateChangePositionEventArgs(state))
     End Sub

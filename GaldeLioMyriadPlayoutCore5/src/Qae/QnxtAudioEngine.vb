@@ -17,6 +17,7 @@ Public Class QnxtAudioEngine
         LegacyCommand
         Command
         BoothController
+        Hardware_GO_line
     End Enum
 
     ''' <summary>
@@ -100,6 +101,9 @@ Public Class QnxtAudioEngine
         ToggleCurrentItemChainTypeCommand = New Prism.Commands.DelegateCommand(Sub()
                                                                                    If CurrentItem IsNot Nothing Then ToggleItemChainTypeAsync(CurrentItem)
                                                                                End Sub)
+        ChangeModeCommand = New Prism.Commands.DelegateCommand(Of DbCoreShared.QaeModeEnum)(Sub(mode) ChangeModeAsync(LastHighlightedLogItemSequence, mode, ChangeModeReasonEnum.User, False, False, True))
+        DumpItemCommand = New Prism.Commands.DelegateCommand(Of QaeBaseItem)(Sub(item) If item IsNot Nothing Then DumpItemAsync(item.GetIndex(Me), DumpTypeEnum.Standalone, True))
+        RecalculateTimingCommand = New Prism.Commands.DelegateCommand(Sub() RecalculateTiming(), Function() QaeState.IsRunning)
     End Sub
 
 #Region "properties"
@@ -124,6 +128,15 @@ Public Class QnxtAudioEngine
     ''' The log item the log view last highlighted; where a mode change by command starts.
     ''' </summary>
     Public Property LastHighlightedLogItemSequence As LogItemSequence
+
+    ''' <summary>
+    ''' The station's on-air control (its log's); Nothing while the log isn't open.
+    ''' </summary>
+    Public ReadOnly Property OnAirControl As OnAirControl
+        Get
+            Return FullLog?.OnAirControl
+        End Get
+    End Property
 
     Public ReadOnly Property FullLog As MyriadLog
         Get
@@ -202,6 +215,12 @@ Public Class QnxtAudioEngine
         ExitMethod2(DebugMode.Normal)
         Return True
     End Function
+
+    ''' <summary>
+    ''' ChangeModeAsync to the mode given as the parameter, from the log item last highlighted,
+    ''' silently (for keys and hardware lines).
+    ''' </summary>
+    Public ReadOnly Property ChangeModeCommand As Prism.Commands.DelegateCommand(Of DbCoreShared.QaeModeEnum)
 
     Public Function ChangeToStandbyMode(reason As ChangeModeReasonEnum, silentMode As Boolean) As Boolean
         Return ChangeMode(New LogItemSequence, DbCoreShared.QaeModeEnum.Standby, reason, False, False, silentMode)
@@ -359,6 +378,37 @@ Public Class QnxtAudioEngine
                             ExitMethod2(DebugMode.Normal)
                             Return True
                         End Function)
+    End Function
+
+    ''' <summary>
+    ''' DumpItemAsync (standalone, silent) for the active item given as the parameter.
+    ''' </summary>
+    Public ReadOnly Property DumpItemCommand As Prism.Commands.DelegateCommand(Of QaeBaseItem)
+
+    ''' <summary>
+    ''' RecalculateTiming; it can run while the engine runs.
+    ''' </summary>
+    Public ReadOnly Property RecalculateTimingCommand As Prism.Commands.DelegateCommand
+
+    ''' <summary>
+    ''' Takes the items not started afresh from the log and the media library (their timings as
+    ''' they now are) and cues them again. False when the engine is in Standby, or there is no such
+    ''' item or nothing in the log from there.
+    ''' </summary>
+    Public Function RecalculateTiming() As Boolean
+        EnterMethod2(DebugMode.Normal)
+        Dim result As Boolean
+        SyncLock _Lock
+            Dim waiting = _ActiveItems.GetAllItems().OfType(Of QaeMediaItem)().Where(Function(i) Not i.IsPausable).ToList()
+            Dim log As MyriadLog = FullLog
+            If QaeState.IsRunning AndAlso waiting.Count > 0 AndAlso log IsNot Nothing Then
+                waiting.ForEach(AddressOf DropItem)
+                result = LoadItems(log, waiting(0).LogItem.ItemSequence) > 0
+                CheckEnoughMediaItemsFullyCued(True)
+            End If
+        End SyncLock
+        ExitMethod2(DebugMode.Normal, result.ToString())
+        Return result
     End Function
 
     ''' <summary>

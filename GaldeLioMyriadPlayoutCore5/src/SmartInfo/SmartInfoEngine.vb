@@ -16,6 +16,15 @@ Namespace SmartInfo
     End Class
 
     ''' <summary>
+    ''' Whether an engine fetches more about its items even when no tile shows them
+    ''' (ItemInfoEnabled), and whether what it fetches is kept with the items (StoreItemInfo).
+    ''' </summary>
+    Public Class SmartInfoDownloadManager
+        Public Property ItemInfoEnabled As Boolean
+        Public Property StoreItemInfo As Boolean
+    End Class
+
+    ''' <summary>
     ''' Finds the information about the items it is given to show, and reports it by its events.
     ''' </summary>
     Public Class SmartInfoEngine
@@ -69,6 +78,7 @@ Namespace SmartInfo
 #Region "Properties"
 
         Public ReadOnly Property EngineIndex As Integer
+        Public ReadOnly Property DownloadManager As New SmartInfoDownloadManager
         Public Property StationId As Integer
 
         Public ReadOnly Property SmartInfo As SmartInfoItem

@@ -32,7 +32,7 @@ Public Class AEQMixer
         With player
             Dim myriadIndex = FirstMyriadChannel + (player.Reference - 1)
             If Not IsInRange(myriadIndex, 0, NumberChannels - 1) Then Return
-            If e.Action = MediaPlayerState.PlayerEventArgs.ActionEnum.Stopped And .State.ClosingInProgress Then
+            If e.Action = MediaPlayerState.PlayerEventArgs.ActionEnum.Paused And .State.ClosingInProgress Then
                 SetLEDColor(myriadIndex, LedColorEnum.Black)
             Else
 
@@ -41,17 +41,17 @@ Public Class AEQMixer
                     Case MediaPlayerState.PlayerEventArgs.ActionEnum.Closed
                         SetLEDColor(myriadIndex, LedColorEnum.Black)
 
-                    Case MediaPlayerState.PlayerEventArgs.ActionEnum.Loaded, MediaPlayerState.PlayerEventArgs.ActionEnum.Loading
+                    Case MediaPlayerState.PlayerEventArgs.ActionEnum.Cued
                         SetLEDColor(myriadIndex, LedColorEnum.Yellow)
 
-                    Case MediaPlayerState.PlayerEventArgs.ActionEnum.Started, MediaPlayerState.PlayerEventArgs.ActionEnum.Stopped
+                    Case MediaPlayerState.PlayerEventArgs.ActionEnum.Started, MediaPlayerState.PlayerEventArgs.ActionEnum.Paused
                         If .State.IsPlaying Then
                             Select Case .State.CurrentSection
-                                Case MediaPlayerState.CurrentSectionEnum.Cue
+                                Case MediaPlayerState.CurrentSectionEnum.PreIntro
                                     'Nothing to do;
-                                Case MediaPlayerState.CurrentSectionEnum.Outro
+                                Case MediaPlayerState.CurrentSectionEnum.Extro
                                     SetLEDColor(myriadIndex, LedColorEnum.Orange)
-                                Case MediaPlayerState.CurrentSectionEnum.Mid
+                                Case MediaPlayerState.CurrentSectionEnum.PostIntro
                                     SetLEDColor(myriadIndex, LedColorEnum.Purple)
                                 Case MediaPlayerState.CurrentSectionEnum.Intro
                                     SetLEDColor(myriadIndex, LedColorEnum.Cyan)

@@ -259,7 +259,7 @@ Public Class ActiveStationInfo
                     ' The crossfade light is steady in End or Segue, off in SegueDucking, and
                     ' HasAction in every other section.
                     Select Case _LastQaeItemCurrentSection
-                        Case MediaPlayerState.CurrentSectionEnum.End, MediaPlayerState.CurrentSectionEnum.Segue
+                        Case MediaPlayerState.CurrentSectionEnum.Extro
                             HardwareLineState = HardwareLineStateEnum.IsOn
                         Case MediaPlayerState.CurrentSectionEnum.SegueDucking
                             HardwareLineState = HardwareLineStateEnum.Off

@@ -140,12 +140,12 @@ Partial Public Class Application
 
     With e
       Select Case .Action
-        Case MediaPlayerState.PlayerEventArgs.ActionEnum.eReady
+        Case MediaPlayerState.PlayerEventArgs.ActionEnum.Cued
           If .MediaItem IsNot Nothing AndAlso .MediaItem.ContentType = ContentTypeEnum.list Then
             With .MediaItem
 
               'set next media to play & update category row (CUE/CLOCK)
-              Dim index As Integer = .RelatedMediaItems.IndexOf(player.MediaId)
+              Dim index As Integer = .RelatedMediaItems.FindIndex(Function(m) m.MediaId = player.MediaId)
               ' IndexOf gives -1 when the player's media is not in the list, so the next index
               ' becomes 0. With 3 related items and the player on index 2, the next index is 3 and
               ' wraps to 0.
@@ -164,7 +164,7 @@ Partial Public Class Application
             End With
           End If
 
-        Case MediaPlayerState.PlayerEventArgs.ActionEnum.ePositionNotification
+        Case MediaPlayerState.PlayerEventArgs.ActionEnum.PositionNotification
           ' NewValue2 is read as a media id. Zero or negative values are ignored, and so is an id
           ' that finds no item.
           If e.NewValue2 > 0 Then
@@ -253,21 +253,21 @@ Partial Public Class Application
   Private Sub MediaPlayerPlayPauseToggle(player As MediaPlayerBase)
     ' Toggling is refused while the player is not ready or is still loading, and for items without
     ' a length.
-    If player Is Nothing OrElse player.State Is Nothing OrElse player.State.MediaItem Is Nothing OrElse Not player.State.MediaItem.HasLength OrElse player.State.Status = MediaPlayerState.StatusEnum.eNotReady OrElse player.State.Status = MediaPlayerState.StatusEnum.eLoading Then Return
-    player.PlayPause(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eManual)
+    If player Is Nothing OrElse player.State Is Nothing OrElse player.State.MediaItem Is Nothing OrElse Not player.State.MediaItem.HasLength OrElse player.State.Status = MediaPlayerState.StatusEnum.NotReady OrElse player.State.Status = MediaPlayerState.StatusEnum.Loading Then Return
+    player.PlayPause(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User)
   End Sub
 
   Private Sub MediaPlayerPlay(player As MediaPlayerBase)
     ' Play has the same guards as the toggle. It also does nothing when the player is already
     ' running.
-    If player Is Nothing OrElse player.State Is Nothing OrElse player.State.MediaItem Is Nothing OrElse Not player.State.MediaItem.HasLength OrElse player.State.Status = MediaPlayerState.StatusEnum.eNotReady OrElse player.State.Status = MediaPlayerState.StatusEnum.eLoading OrElse player.State.Status = MediaPlayerState.StatusEnum.eRunning Then Return
-    player.Play(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eManual)
+    If player Is Nothing OrElse player.State Is Nothing OrElse player.State.MediaItem Is Nothing OrElse Not player.State.MediaItem.HasLength OrElse player.State.Status = MediaPlayerState.StatusEnum.NotReady OrElse player.State.Status = MediaPlayerState.StatusEnum.Loading OrElse player.State.Status = MediaPlayerState.StatusEnum.Playing Then Return
+    player.Play(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User)
   End Sub
 
   Private Sub MediaPlayerPause(player As MediaPlayerBase)
     ' Pause acts only on a running player.
-    If player Is Nothing OrElse player.State Is Nothing OrElse player.State.MediaItem Is Nothing OrElse Not player.State.MediaItem.HasLength OrElse player.State.Status = MediaPlayerState.StatusEnum.eNotReady OrElse player.State.Status <> MediaPlayerState.StatusEnum.eRunning Then Return
-    player.Pause(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eManual)
+    If player Is Nothing OrElse player.State Is Nothing OrElse player.State.MediaItem Is Nothing OrElse Not player.State.MediaItem.HasLength OrElse player.State.Status = MediaPlayerState.StatusEnum.NotReady OrElse player.State.Status <> MediaPlayerState.StatusEnum.Playing Then Return
+    player.Pause(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User)
   End Sub
 
   Private Sub MediaPlayerReCue(player As MediaPlayerBase)
@@ -275,19 +275,19 @@ Partial Public Class Application
 
     With player
       ' A player that is already eReady is not re-cued.
-      If .State.MediaItem Is Nothing OrElse Not .State.MediaItem.HasLength OrElse .State.Status = MediaPlayerState.StatusEnum.eNotReady OrElse .State.Status = MediaPlayerState.StatusEnum.eReady Then Return
-      .ReCue(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eManual)
+      If .State.MediaItem Is Nothing OrElse Not .State.MediaItem.HasLength OrElse .State.Status = MediaPlayerState.StatusEnum.NotReady OrElse .State.Status = MediaPlayerState.StatusEnum.Cued Then Return
+      .ReCue(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User)
     End With
   End Sub
   Private Sub MediaPlayerClose(player As MediaPlayerBase)
     If player Is Nothing OrElse player.State Is Nothing OrElse player.State.MediaItem Is Nothing OrElse Not player.State.MediaItem.HasLength Then Return
 
     With player
-      If .State.MediaItem Is Nothing OrElse Not .State.MediaItem.HasLength OrElse .State.Status = MediaPlayerState.StatusEnum.eNotReady OrElse .State.Status = MediaPlayerState.StatusEnum.eLoading Then Return
+      If .State.MediaItem Is Nothing OrElse Not .State.MediaItem.HasLength OrElse .State.Status = MediaPlayerState.StatusEnum.NotReady OrElse .State.Status = MediaPlayerState.StatusEnum.Loading Then Return
       ' Running media can be closed unless the current user's preference forbids it. With no
       ' current user there is no such restriction.
-      If CurrentUser IsNot Nothing AndAlso (.State.Status = MediaPlayerState.StatusEnum.eRunning And CurrentUser.Preferences.Players.PreventRunningMediaBeingClosed) Then Return
-      .Close(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eManual)
+      If CurrentUser IsNot Nothing AndAlso (.State.Status = MediaPlayerState.StatusEnum.Playing And CurrentUser.Preferences.Players.PreventRunningMediaBeingClosed) Then Return
+      .Close(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User)
     End With
   End Sub
 
@@ -321,7 +321,7 @@ Partial Public Class Application
     Dim freeId As Integer = MyriadDatabase.Media.FindFirstAvailablePersonalMediaId(_CurrentUser, False)
     ' Zero or below means no free personal slot, so nothing is recorded.
     If freeId <= 0 Then Exit Sub
-    Dim params As New DesktopAppShared.RecordMediaItemParams With {.ActionSource = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eManual}
+    Dim params As New DesktopAppShared.RecordMediaItemParams With {.ActionSource = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User}
     DesktopAppShared.RecordMediaItem(freeId, params)
   End Sub
 

@@ -48,7 +48,7 @@ Partial Public Class Application
         ' extro, so playback resumes from the track furthest from ending.
         Dim autoStartMediaEngine As MediaPlayerBase = (From p In _MediaEngine.MediaPlayers.Players.Values
                                                        Order By p.State.RemainingTimeToExtro Descending
-                                                       Where p.State.Status = MediaPlayerState.PlayerStatusEnum.Paused And p.LogReference <> 0
+                                                       Where p.State.Status = MediaPlayerState.StatusEnum.Paused And p.LogReference <> 0
                                                        Select p).FirstOrDefault
 
         Dim continueFlag As Boolean = False

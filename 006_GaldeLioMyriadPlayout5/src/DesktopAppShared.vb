@@ -239,7 +239,7 @@ Partial Friend Class DesktopAppShared
         Public ContentType As MediaItem.ContentTypesEnum = MediaItem.ContentTypesEnum.Music
         Public CheckPermissions As Boolean = True
         Public RecorderDevice As MediaDeviceBase = Nothing
-        Public ActionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.UserAction
+        Public ActionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum = MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User
         Public ForceStartMode As AudioRecorderBase.RecordFileParams.StartModeEnum?
     End Class
 

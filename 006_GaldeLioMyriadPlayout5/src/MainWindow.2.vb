@@ -74,8 +74,8 @@ Partial Friend Class MainWindow
                                     ' Seeks by 5 seconds from the actual played time, so 12 s
                                     ' becomes 17 s. Nothing is clamped here, so SkipBack at 3 s
                                     ' asks for -2 s.
-                                    Case MediaItemControl.ActionEnum.SkipForward : .SeekPosition(.State.PlayedTimeActual + TimeSpan.FromSeconds(5))
-                                    Case MediaItemControl.ActionEnum.SkipBack : .SeekPosition(.State.PlayedTimeActual - TimeSpan.FromSeconds(5))
+                                    Case MediaItemControl.ActionEnum.SkipForward : .SeekActualPosition(.State.PlayedTimeActual + TimeSpan.FromSeconds(5))
+                                    Case MediaItemControl.ActionEnum.SkipBack : .SeekActualPosition(.State.PlayedTimeActual - TimeSpan.FromSeconds(5))
                                     ' Preview follows the line: on while it is active, and off on
                                     ' release only when a clear action exists.
                                     Case MediaItemControl.ActionEnum.PreviewMode : .PreviewMode = isOn
@@ -124,8 +124,8 @@ Partial Friend Class MainWindow
                                             .Close() 'Not above 
 
                                         Case PlayerControl.ActionEnum.ReCue : .ReCue()
-                                        Case PlayerControl.ActionEnum.SkipForward : .SeekPosition(.State.PlayedTimeActual + TimeSpan.FromSeconds(5))
-                                        Case PlayerControl.ActionEnum.SkipBack : .SeekPosition(.State.PlayedTimeActual - TimeSpan.FromSeconds(5))
+                                        Case PlayerControl.ActionEnum.SkipForward : .SeekActualPosition(.State.PlayedTimeActual + TimeSpan.FromSeconds(5))
+                                        Case PlayerControl.ActionEnum.SkipBack : .SeekActualPosition(.State.PlayedTimeActual - TimeSpan.FromSeconds(5))
                                         Case PlayerControl.ActionEnum.PauseResume : .Pause()
                                         Case PlayerControl.ActionEnum.PlayStop : .Play()
                                         Case PlayerControl.ActionEnum.PlayPause : .PlayPause()
@@ -153,9 +153,9 @@ Partial Friend Class MainWindow
                                         Case RecorderControl.ActionEnum.StopStartRecord
                                             ' This action only starts or resumes. A recording
                                             ' already in progress is left running.
-                                            If .Status = MediaRecorderAudio.StatusEnum.Closed Then
+                                            If .Status = MediaRecorderAudio.StatusEnum.Idle Then
                                                 .RequestRecordItem()
-                                            ElseIf .Status = MediaRecorderAudio.StatusEnum.Paused Or .Status = MediaRecorderAudio.StatusEnum.Suspended Then
+                                            ElseIf .Status = MediaRecorderAudio.StatusEnum.Paused Or .Status = MediaRecorderAudio.StatusEnum.Paused Then
                                                 .ResumeRecording()
                                             End If
                                         Case RecorderControl.ActionEnum.PauseStartRecord : .PauseRecording()

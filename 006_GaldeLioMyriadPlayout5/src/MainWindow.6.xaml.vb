@@ -62,7 +62,7 @@ Partial Class MainWindow
             With My.Application.MediaEngine
                 ' Example: 4 players with 3 reported available gives a RunningCount of 1, which
                 ' adds the extra confirmation.
-                Dim RunningCount = .MediaPlayers.NumberPlayers - .MediaPlayers.GetAvailablePlayerCount((MediaPlayerState.StatusEnum.Playing + MediaPlayerState.StatusEnum.PlayingBackground))
+                Dim RunningCount = .MediaPlayers.NumberPlayers - .MediaPlayers.GetAvailablePlayerCount(MediaPlayerState.StatusEnum.Playing)
                 ConfirmationMetricMeasures.Add("runningMediaItemsCount", RunningCount)
                 If RunningCount > 0 Then
                     ConfirmationMetricProperties.Add("warningReasonPlaying", "atLeastOneRunningItem")

@@ -29,13 +29,13 @@ Partial Public Class SRMMixer
 
             ' Player Reference is 1-based, so Reference 1 maps to channel 4 and Reference 4 to
             ' channel 7; Reference 6 gives 9 and is dropped by the range check below.
-            Dim VirtualChannel As Integer = FirstMyriadChannel + DirectCast(Channel, MediaDeviceBase).Reference - 1
+            Dim VirtualChannel As Integer = FirstMyriadChannel + Channel.Reference - 1
 
             If ModGeneral.IsInRange(VirtualChannel, 0, NumberChannels - 1) Then
 
                 ' A player starting while it is still closing turns its lamp off instead of
                 ' lighting it.
-                If e.Action = MediaPlayerState.PlayerEventArgs.ActionEnum.Starting And Channel.State.ClosingInProgress = True Then
+                If e.Action = MediaPlayerState.PlayerEventArgs.ActionEnum.Started And Channel.State.ClosingInProgress = True Then
 
                     SetLEDColor(VirtualChannel, MixerInterface.ChannelState.LedColorEnum.LED_OFF)
 
@@ -43,19 +43,19 @@ Partial Public Class SRMMixer
                     'Set the LED state
                     Select Case e.Action
 
-                        Case MediaPlayerState.PlayerEventArgs.ActionEnum.PlayStateChange
+                        Case MediaPlayerState.PlayerEventArgs.ActionEnum.Closed
 
                             'SRM needs no change for the playlist opening or hardware error but is recorded as flashing
                             SetLEDColor(VirtualChannel, MixerInterface.ChannelState.LedColorEnum.LED_OFF)
 
-                        Case MediaPlayerState.PlayerEventArgs.ActionEnum.HasFocus, MediaPlayerState.PlayerEventArgs.ActionEnum.Unknown48
+                        Case MediaPlayerState.PlayerEventArgs.ActionEnum.Cued
 
                             'NOTE- and StopState.Completed seems to be being caught by the PlayStateChange event
                             SetLEDColor(VirtualChannel, MixerInterface.ChannelState.LedColorEnum.LED_YELLOW)
 
                         ' A player that is not playing keeps its current lamp, and a Cart section
                         ' leaves it untouched.
-                        Case MediaPlayerState.PlayerEventArgs.ActionEnum.Unknown4096, MediaPlayerState.PlayerEventArgs.ActionEnum.Starting
+                        Case MediaPlayerState.PlayerEventArgs.ActionEnum.Started, MediaPlayerState.PlayerEventArgs.ActionEnum.Paused
 
                             'Otherwise it comes down to on or off
                             If Channel.State.IsPlaying = True Then

@@ -306,7 +306,7 @@ Partial Public Class SmoothEditWindow
                 _OpenEditorMode = EditMediaTypeEnum.None
 
 
-                If _Player.State.Status <> MediaPlayerState.StatusEnum.IdleNoMedia Then _Player.Close()
+                If _Player.State.Status <> MediaPlayerState.StatusEnum.Idle Then _Player.Close()
 
                 ' A known location skips the database lookup of the item's filename.
                 If Not String.IsNullOrWhiteSpace(_MediaItem.MediaLocation) Then GoTo RunProcess

@@ -70,7 +70,7 @@ Partial Public Class SmoothEditWindow
         ' The mode is set again after the editor is closed, so the window ends in waveform mode.
         OpenEditorMode = EditMediaTypeEnum.WaveForm
 
-        If _Player IsNot Nothing AndAlso _Player.State.Status <> MediaPlayerState.StatusEnum.Closed Then
+        If _Player IsNot Nothing AndAlso _Player.State.Status <> MediaPlayerState.StatusEnum.Idle Then
             _Player.Close()
         End If
 
@@ -243,7 +243,7 @@ Partial Public Class SmoothEditWindow
 
                 ' Without existing content nothing is cued or drawn, but the mode, zoom buttons
                 ' and markers are still updated.
-                If _MediaItem.ContentExists = MediaItem.ContentExistsEnum.True Then
+                If _MediaItem.ContentExists = MediaItem.ContentExistsEnum.Yes Then
                     ' start at beginning and add original (MAYBE) times
                     Dim tempMediaItem As MediaItem = _MediaItem.DeepCopy
 

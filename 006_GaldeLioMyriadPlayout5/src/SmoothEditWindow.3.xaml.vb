@@ -137,7 +137,7 @@ Partial Public Class SmoothEditWindow
                 With ._Player
                     ' With the player closed, all three times keep their default of TimeSpan.Zero,
                     ' clamped below to the overall start where one is known.
-                    If .State.Status <> MediaPlayerState.StatusEnum.Closed Then
+                    If .State.Status <> MediaPlayerState.StatusEnum.Idle Then
                         ' Here start and end come from the waveform highlight; for status 4096,
                         ' start, end and current all take the actual played time instead.
                         If _OpenEditorMode = EditMediaTypeEnum.Translatable And Not CInt(.State.Status) = 4096 Then
@@ -582,7 +582,7 @@ Partial Public Class SmoothEditWindow
     Public Property FirstCategoryNumber As Integer
         Get
 
-            If _MediaItem?.ItemAttributes Is Nothing OrElse _MediaItem.ItemAttributes.Count = 0 Then
+            If _MediaItem?.Attributes Is Nothing OrElse _MediaItem.Attributes.Count = 0 Then
                 ' An item with no attributes reads as category 0.
                 Return 0
             End If

@@ -25,7 +25,7 @@ Partial Public Class SmoothEditWindow
 
         ' The display's highlight moves the player only once playback has started; while stopped
         ' at the start, a click just moves the highlight.
-        If Me.Player.State.Status <> MediaPlayerState.StatusEnum.StoppedAtStart Then
+        If Me.Player.State.Status <> MediaPlayerState.StatusEnum.Cued Then
             'file has to be actually playing
             If WaveFormDisplay.PeakFile IsNot Nothing Then
                 With WaveFormDisplay
@@ -87,7 +87,7 @@ Partial Public Class SmoothEditWindow
         If _EditorDoingAction Then Return False
 
         If _MediaItem Is Nothing OrElse
-                _MediaItem.ContentExists = MediaStatusEnum.NotFound Then Return False
+                _MediaItem.ContentExists = MediaItem.ContentExistsEnum.NotFound Then Return False
 
         ' No peak file yet means the waveform was never scanned, so a first scan is allowed.
         If _PeakFile Is Nothing Then Return True
@@ -107,7 +107,7 @@ Partial Public Class SmoothEditWindow
         If e.LeftButton <> Windows.Input.MouseButtonState.Released Or e.RightButton <> Windows.Input.MouseButtonState.Released Then
             If Player Is Nothing Then Exit Sub
 
-            If Player.State.Status = MyriadMediaEngineCore5.MediaPlayerState.StatusEnum.StoppedAtStart Then Exit Sub
+            If Player.State.Status = MyriadMediaEngineCore5.MediaPlayerState.StatusEnum.Cued Then Exit Sub
             Dim sndr As ProgressBar = TryCast(sender, ProgressBar)
 
             If sndr IsNot Nothing Then
@@ -140,7 +140,7 @@ Partial Public Class SmoothEditWindow
 
     Private Sub _Player_CurrentLevelsChanged(sender As MediaPlayerBase, levels As LevelsStructure) Handles _Player.CurrentLevelsChanged
         ' Levels are shown only in directory-player status; in any other status they are cleared.
-        If Player.State.Status = MediaPlayerState.StatusEnum.DirectoryPlayer Then
+        If Player.State.Status = MediaPlayerState.StatusEnum.Playing Then
             Me.CurrentLevels = levels
         Else
             Me.CurrentLevels = Nothing
@@ -173,7 +173,7 @@ Partial Public Class SmoothEditWindow
             Case Else
                 Select Case Player.State.Status
 
-                    Case MyriadMediaEngineCore5.MediaPlayerState.StatusEnum.StoppedAtStart
+                    Case MyriadMediaEngineCore5.MediaPlayerState.StatusEnum.Cued
                     Case MyriadMediaEngineCore5.MediaPlayerState.StatusEnum.Paused
                         If Player.State.PlayedTimeActual = TimeSpan.Zero Then
 

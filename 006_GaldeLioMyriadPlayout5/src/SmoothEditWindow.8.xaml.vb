@@ -604,7 +604,7 @@ Partial Public Class SmoothEditWindow
                     ' here still holds the file.
                     Me._AxEditor.Editor.Close()
                     Me.OpenEditorMode = EditMediaTypeEnum.SoundFile
-                    If Me._Player.State.Status <> MediaPlayerState.StatusEnum.closed Then Me._Player.Close(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Unknown)
+                    If Me._Player.State.Status <> MediaPlayerState.StatusEnum.Idle Then Me._Player.Close(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Unknown)
                     Me._CopyAudioFile = New CopyAudioFile With {.CopyDescription = "RMS Normalising to " & defaultPercentage.ToString & "%..."}
                     With Me._CopyAudioFile
                         .NormalisationMode = CopyAudioFile.NormaliseModeEnum.RMSNormalise

@@ -515,6 +515,76 @@ Public Class MediaItem
 
 #End Region
 
+    ''' <summary>
+    ''' The title and artist shown in place of ItemTitle and ArtistNames, when not empty.
+    ''' </summary>
+    <DataMember> Public Property DisplayAs As String = ""
+    <DataMember> Public Property DisplayBy As String = ""
+    <DataMember> Public Property ItemSubTitle As String = ""
+
+    ''' <summary>
+    ''' The command a Command item carries out.
+    ''' </summary>
+    <DataMember> Public Property CommandText As String = ""
+
+    <DataMember> Public Property IngestCategoryName As String = ""
+
+    ''' <summary>
+    ''' Set once the item has been written to (or read from) the database.
+    ''' </summary>
+    <DataMember> Public Property SavedInDatabase As Boolean
+
+    Public Enum ContentExistsEnum
+        Unknown = 0
+        NotFound = 1
+        Yes = 2
+    End Enum
+
+    Private _ContentExists As ContentExistsEnum
+    ''' <summary>
+    ''' Whether the item's audio exists: as set, else whether MediaLocation is a file.
+    ''' </summary>
+    Public Property ContentExists As ContentExistsEnum
+        Get
+            If _ContentExists <> ContentExistsEnum.Unknown Then Return _ContentExists
+            Return If(File.Exists(MediaLocation), ContentExistsEnum.Yes, ContentExistsEnum.NotFound)
+        End Get
+        Set(value As ContentExistsEnum)
+            _ContentExists = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The items a list (or an item made from others) plays, and the one it plays next (-1: none).
+    ''' </summary>
+    <DataMember> Public Property RelatedMediaItems As New List(Of MediaItem)
+    <DataMember> Public Property SelectedRelatedMediaItemIndex As Integer = -1
+
+    ''' <summary>
+    ''' Takes the length and timings of the selected related item.
+    ''' </summary>
+    Public Sub UpdateTimingFromRelated()
+        If SelectedRelatedMediaItemIndex < 0 OrElse SelectedRelatedMediaItemIndex >= RelatedMediaItems.Count Then Return
+        Dim related = RelatedMediaItems(SelectedRelatedMediaItemIndex).DeepCopy()
+        TotalLength = related.TotalLength
+        MediaLength = related.MediaLength
+        Intro = related.Intro
+        Hook = related.Hook
+        Extro = related.Extro
+    End Sub
+
+    ''' <summary>
+    ''' The text with the item's tags ({MediaId}, {Title}, {Artist}, {Album}, {ISRC}) replaced by
+    ''' its values, escaped for a web address.
+    ''' </summary>
+    Public Function ProcessTags(text As String) As String
+        Dim tags = {"{MediaId}", MediaId.ToString(), "{Title}", ItemTitle, "{Artist}", ArtistNames, "{Album}", AlbumTitle, "{ISRC}", Copyright?.ISRC}
+        For i = 0 To tags.Length - 1 Step 2
+            text = text.Replace(tags(i), Uri.EscapeDataString(If(tags(i + 1), "")))
+        Next
+        Return text
+    End Function
+
 #Region "Files"
 
     ''' <summary>

@@ -13,6 +13,21 @@ Public Class MediaLoopTiming
     ''' </summary>
     <DataMember> Public Property Caption As String = ""
 
+    ''' <summary>
+    ''' An Optional loop may overlap other loops; the editor refuses overlapping Normal loops.
+    ''' </summary>
+    Public Enum ModeEnum
+        Normal = 0
+        [Optional] = 1
+    End Enum
+
+    <DataMember> Public Property Mode As ModeEnum
+
+    ''' <summary>
+    ''' Completing the loop jumps straight to its end rather than playing on to it.
+    ''' </summary>
+    <DataMember> Public Property JumpToEnd As Boolean
+
     Public Sub New()
     End Sub
 

@@ -205,6 +205,7 @@ Public Class MediaPlayerLocal
             Dim played = If(_Segment, If(entry.MediaLength IsNot Nothing AndAlso entry.MediaLength.HasLength, entry.MediaLength, Nothing))
             _Played = TimeSpan.Zero
             _PlayedFrom = If(played Is Nothing, TimeSpan.Zero, played.Start)
+            State.Status = MediaPlayerState.StatusEnum.Loading
             _Smx.OpenAsync(entry.MediaLocation, SmxTypes.AudioSourceTypeEnum.AudioFile, If(PreviewMode, _PreviewDevice, _Device), _Channels, Smx.OpenTimeout).Wait()
             _Smx.CueAsync().Wait()
             If played IsNot Nothing Then
@@ -222,6 +223,7 @@ Public Class MediaPlayerLocal
             UpdatePosition()
             Return True
         Catch ex As Exception
+            State.Status = MediaPlayerState.StatusEnum.Idle
             RaisePlayerError($"cueing '{entry}' on player {Reference}", If(TypeOf ex Is AggregateException, ex.InnerException, ex))
             Return False
         End Try
@@ -271,6 +273,7 @@ Public Class MediaPlayerLocal
     ''' Closes the audio and empties the player; the Closed action carries the item it held.
     ''' </summary>
     Private Sub CloseEntries(actionSource As PlayerEventArgs.ActionSourceEnum)
+        State.ClosingInProgress = True
         _PositionTimer.Stop()
         LogPlayedEntry()
         Try
@@ -290,6 +293,7 @@ Public Class MediaPlayerLocal
         State.OverallPercentPlayedActual = 0
         RaiseMediaItemChanged(Nothing)
         RaiseAction(e)
+        State.ClosingInProgress = False
     End Sub
 
     Private Sub LogPlayedEntry()

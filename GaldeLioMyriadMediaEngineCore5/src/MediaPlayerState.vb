@@ -17,6 +17,10 @@ Public Class MediaPlayerState
         Playing = 4
         Paused = 8
         NotReady = 16
+        ''' <summary>
+        ''' Opening the item's audio, before it is cued.
+        ''' </summary>
+        Loading = 32
         Stopped = Idle Or Cued
         Running = Playing Or Paused
     End Enum
@@ -52,6 +56,11 @@ Public Class MediaPlayerState
     ''' The item cued; for a list, the list as one item (MediaList.SummaryMediaItem).
     ''' </summary>
     <DataMember> Public Property MediaItem As MediaItem
+
+    ''' <summary>
+    ''' Set while the player closes its item, until the Closed action has been raised.
+    ''' </summary>
+    <DataMember> Public Property ClosingInProgress As Boolean
 
     <DataMember> Public Property SegmentType As SegmentTypeEnum
 

@@ -86,7 +86,7 @@ Partial Public Class Processor
                     '>>>*LogWrite>>>
                     WBDebug.ExitMethod("success")
                     '<<<*LogWrite<<<
-                    Return New PerformResult(PerformResult.ResultEnum.Success, "", .MediaPlayers.GetAvailablePlayerCount(MediaPlayerState.StatusEnum.Ready))
+                    Return New PerformResult(PerformResult.ResultEnum.Success, "", .MediaPlayers.GetAvailablePlayerCount(MediaPlayerState.StatusEnum.Idle))
 
                 ' The query is deferred and only runs when SerializeObject enumerates it. The
                 ' result is a JSON array string with one entry per player. stationId is passed as
@@ -411,7 +411,7 @@ Partial Public Class Processor
                             ' if the player is Ready and not already previewing. Both sides of And
                             ' are evaluated.
                             previewPlayer.RequestPreviewMode = True
-                            If previewPlayer.State.Status = MediaPlayerState.StatusEnum.Ready _
+                            If previewPlayer.State.Status = MediaPlayerState.StatusEnum.Idle _
                             And Not previewPlayer.PreviewMode Then previewPlayer.PreviewMode = True
                             '>>>*LogWrite>>>
                             WBDebug.ExitMethod("success")
@@ -471,10 +471,10 @@ Partial Public Class Processor
 
                     'wait for Extro or start of next Item, (loop fixes "unable to exit for loop"
                     Do Until player.MediaId <> requiredMediaId _
-                    Or player.State.Status = MediaPlayerState.StatusEnum.Ready
+                    Or player.State.Status = MediaPlayerState.StatusEnum.Idle
                         ' Relies on the SectionsEnum order: every section at or after ExtroStart
                         ' compares greater than or equal to it.
-                        If commandVerb = PlayersCommandTypeEnum.PlayToExtro AndAlso player.State.CurrentSection >= MediaPlayerState.SectionsEnum.ExtroStart Then Exit Do
+                        If commandVerb = PlayersCommandTypeEnum.PlayToExtro AndAlso player.State.CurrentSection >= MediaPlayerState.CurrentSectionEnum.Extro Then Exit Do
 
                         ' 50 ms between polls.
                         Threading.Thread.Sleep(50)
@@ -652,8 +652,8 @@ Partial Public Class Processor
 
                     'wait for Extro or start of next Item, (loop fixes "unable to exit for loop"
                     Do Until mediaDetails.MediaId <> requiredPlayerMediaId _
-                    Or mediaDetails.State.Status = MediaPlayerState.StatusEnum.Ready
-                        If commandVerb = PlayersCommandTypeEnum.PlayItemToExtro AndAlso mediaDetails.State.CurrentSection >= MediaPlayerState.SectionsEnum.ExtroStart Then Exit Do
+                    Or mediaDetails.State.Status = MediaPlayerState.StatusEnum.Idle
+                        If commandVerb = PlayersCommandTypeEnum.PlayItemToExtro AndAlso mediaDetails.State.CurrentSection >= MediaPlayerState.CurrentSectionEnum.Extro Then Exit Do
                         Threading.Thread.Sleep(50)
                     Loop
 

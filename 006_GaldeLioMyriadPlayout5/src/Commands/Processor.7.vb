@@ -344,7 +344,7 @@ SkipLiveCommands:
                 ' CLOSE and EJECT perform the same action.
                 If params.StartsWith("CLOSE ", StringComparison.InvariantCultureIgnoreCase) _
                     Or params.StartsWith("EJECT ", StringComparison.InvariantCultureIgnoreCase) Then
-                    If Player.Close(GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.PlayerEventArgs.ActionSourceEnum.ApplicationCommand) Then
+                    If Player.Close(GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.PlayerEventArgs.ActionSourceEnum.ApplicationCode) Then
                         ___BRDebug.ExitMethod2(DebugMode.Normal, "success", "HandleLegacyCommand", "D:\Developer\Repos\MyriadPlayout5\MyriadPlayout5\ExternalConnections\Commands\LegacyCommands.vb", 312)
                         Return New PerformResult(PerformResult.ResultEnum.Success)
                     Else
@@ -409,7 +409,7 @@ SkipLiveCommands:
                 ' passed, params always has a space right after the subcommand, so the trailing
                 ' space is always present.
                 If params.StartsWith("PLAY ", StringComparison.InvariantCultureIgnoreCase) Then
-                    If Player.Play(GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.PlayerEventArgs.ActionSourceEnum.ApplicationCommand) Then
+                    If Player.Play(GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.PlayerEventArgs.ActionSourceEnum.ApplicationCode) Then
                         ___BRDebug.ExitMethod2(DebugMode.Normal, "success", "HandleLegacyCommand", "D:\Developer\Repos\MyriadPlayout5\MyriadPlayout5\ExternalConnections\Commands\LegacyCommands.vb", 368)
                         Return New PerformResult(PerformResult.ResultEnum.Success)
                     Else
@@ -421,7 +421,7 @@ SkipLiveCommands:
                 If params.StartsWith("CUE ", StringComparison.InvariantCultureIgnoreCase) _
                     Or params.StartsWith("RECUE ", StringComparison.InvariantCultureIgnoreCase) Then
                     ' CUE and RECUE both recue the player.
-                    If Player.ReCue(GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.PlayerEventArgs.ActionSourceEnum.ApplicationCommand) Then
+                    If Player.ReCue(GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.PlayerEventArgs.ActionSourceEnum.ApplicationCode) Then
                         ___BRDebug.ExitMethod2(DebugMode.Normal, "success", "HandleLegacyCommand", "D:\Developer\Repos\MyriadPlayout5\MyriadPlayout5\ExternalConnections\Commands\LegacyCommands.vb", 377)
                         Return New PerformResult(PerformResult.ResultEnum.Success)
                     Else
@@ -431,7 +431,7 @@ SkipLiveCommands:
                 End If
 
                 If params.StartsWith("PAUSE ", StringComparison.InvariantCultureIgnoreCase) Then
-                    If Player.Pause(GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.PlayerEventArgs.ActionSourceEnum.ApplicationCommand) Then
+                    If Player.Pause(GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.PlayerEventArgs.ActionSourceEnum.ApplicationCode) Then
                         ___BRDebug.ExitMethod2(DebugMode.Normal, "success", "HandleLegacyCommand", "D:\Developer\Repos\MyriadPlayout5\MyriadPlayout5\ExternalConnections\Commands\LegacyCommands.vb", 387)
                         Return New PerformResult(PerformResult.ResultEnum.Success)
                     Else
@@ -441,7 +441,7 @@ SkipLiveCommands:
                 End If
 
                 If params.StartsWith("TOGGLEPLAYPAUSE ", StringComparison.InvariantCultureIgnoreCase) Then
-                    If Player.PlayPause(GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.PlayerEventArgs.ActionSourceEnum.ApplicationCommand) Then
+                    If Player.PlayPause(GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.PlayerEventArgs.ActionSourceEnum.ApplicationCode) Then
                         ___BRDebug.ExitMethod2(DebugMode.Normal, "success", "HandleLegacyCommand", "D:\Developer\Repos\MyriadPlayout5\MyriadPlayout5\ExternalConnections\Commands\LegacyCommands.vb", 396)
                         Return New PerformResult(PerformResult.ResultEnum.Success)
                     Else

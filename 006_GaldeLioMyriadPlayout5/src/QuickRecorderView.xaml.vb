@@ -1029,7 +1029,7 @@ Public Class QuickRecorderView
                             oMp3Format.Frequency = oMediaItem.AudioFormat.SampleRate
                             _AxEditor.Editor.FileFormat.SetFormatMP3Ex(oMp3Format)
                             _AxEditor.Editor.Save(oMediaItem.MediaLocation, False, FormatTypeConstants.MP3)
-                        Case AudioFormat.FormatTypeEnum.Mp2
+                        Case AudioFormat.FormatTypeEnum.TWOLAME
                             _AxEditor.Editor.FileFormat.SetFormatMP2(oMediaItem.AudioFormat.SampleRate, oMediaItem.AudioFormat.BitRate, oMediaItem.AudioFormat.Channels)
                             _AxEditor.Editor.Save(oMediaItem.MediaLocation, False, FormatTypeConstants.MP2)
                         Case AudioFormat.FormatTypeEnum.Ogg
@@ -1113,7 +1113,7 @@ Public Class QuickRecorderView
                         Dim x = .AutoFindExtro(oMediaItem.MediaLocation, oMediaItem.MediaLength.End, fTemp, tsExtro)
                         ' The found extro is used only if the search succeeded and returned a time
                         ' above zero.
-                        If x = CopyAudioFile.CopyResultEnum.OK AndAlso tsExtro > TimeSpan.Zero Then
+                        If x = CopyAudioFile.CopyResultEnum.Success AndAlso tsExtro > TimeSpan.Zero Then
                             Dim oNewExtro = oMediaItem.Extro
                             oNewExtro.SetStartAndEnd(tsExtro, oMediaItem.MediaLength.End)
 

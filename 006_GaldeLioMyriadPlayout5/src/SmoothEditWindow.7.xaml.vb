@@ -311,7 +311,7 @@ Partial Public Class SmoothEditWindow
                                             _AxEditor.Editor.FileFormat.SetFormatMP3Ex(mp3Format)
                                             _AxEditor.Editor.Save(.MediaLocation, , PSqAUDIOEDITOR2Lib.FormatTypeConstants.qFormatMP3)
 
-                                        Case AudioFormat.FormatTypeEnum.MP2
+                                        Case AudioFormat.FormatTypeEnum.TWOLAME
 
                                             _AxEditor.Editor.FileFormat.SetFormatMP2(.AudioFormat.SampleRate, .AudioFormat.BitRate, .AudioFormat.Channels)
                                             _AxEditor.Editor.Save(.MediaLocation, , PSqAUDIOEDITOR2Lib.FormatTypeConstants.qFormatMP2)

@@ -8,6 +8,7 @@ Public Structure AppLogItemStruct
         ApplicationAction = 1
         ApplicationError = 2
         MediaEngine = 3
+        MyriadPlayoutCoreService = 4
     End Enum
 
     Public ReadOnly Property ItemDateTime As DateTime

@@ -246,7 +246,7 @@ Namespace Commands
       recorder = DirectCast(.MediaRecorders.Devices(recorderId), MediaRecorderAudio)
 
       If recorderCommand = RecorderCommandTypeEnum.RecordItem Then
-       Dim recorderStartMode As SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum = SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum.LevelTrigger
+       Dim recorderStartMode As SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum = SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum.WhenLevelTriggered
        ' The start mode is matched ignoring case. An unknown name is rejected with the list of
        ' valid names.
        If Not [Enum].TryParse(Of SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum)(parametersArray(3), True, recorderStartMode) Then

@@ -237,7 +237,7 @@ Partial Public Class Processor
                         ' would play. mediaItem stays the playlist, and the playlist is what gets
                         ' passed to the Quick* and PerformMediaItem calls.
                         Select Case contentType
-                            Case MediaItem.ContentTypesEnum.PlaylistSingle, MediaItem.ContentTypesEnum.PlaylistRotating, MediaItem.ContentTypesEnum.PlaylistRandom
+                            Case MediaItem.ContentTypesEnum.Group
                                 Dim resolvedToPlay As MediaEngCoreShared.ResolveActualMediaToPlayResults = MediaEngCoreShared.ResolveActualMediaToPlay(mediaItem)
                                 If resolvedToPlay.ItemToPlay Is Nothing Then
                                     '>>>*LogWrite>>>

@@ -167,7 +167,7 @@ Partial Public Class SmoothEditWindow
     Private Sub AddMediaListItem()
         If Me._MediaItem Is Nothing Then Return
         '' Now add something to the list!
-        Dim SelectedItem As MediaItem = DbCoreShared.BrowseForMediaItem(Me.MyriadDatabase, StationId, Me.CurrentUser, Me, 0, MyriadMediaEngineCore5.MediaItem.ContentTypesEnum.Song)
+        Dim SelectedItem As MediaItem = DbCoreShared.BrowseForMediaItem(Me.MyriadDatabase, StationId, Me.CurrentUser, Me, 0, MyriadMediaEngineCore5.MediaItem.ContentTypesEnum.Music)
         If SelectedItem Is Nothing Then Exit Sub
 
         '' Make sure that the media item being dragged onto the control 

@@ -79,7 +79,7 @@ Partial Public Class SmoothEditWindow
             Case SmoothEditAudioEditorActionEnum.InsertMediaFileBefore, SmoothEditAudioEditorActionEnum.InsertMediaFileAfter
                 ' The browser opens at the item the user last browsed, and a cancelled browse
                 ' returns Nothing.
-                Dim newMediaItem As MediaItem = DbCoreShared.BrowseForMediaItem(Me._MyriadDatabase, Me._StationId, Me.CurrentUser, Me, Me._CurrentUser.Preferences.MediaItems.LastBrowsedMediaId, MediaItem.ContentTypesEnum.SoundItem)
+                Dim newMediaItem As MediaItem = DbCoreShared.BrowseForMediaItem(Me._MyriadDatabase, Me._StationId, Me.CurrentUser, Me, Me._CurrentUser.Preferences.MediaItems.LastBrowsedMediaId, MediaItem.ContentTypesEnum.Audio)
 
                 If newMediaItem Is Nothing Then Exit Sub
                 ' The browsed id is remembered before the item is checked. An item rejected on the
@@ -88,7 +88,7 @@ Partial Public Class SmoothEditWindow
 
                 ' Items without a length and items that are not sound items are skipped without
                 ' any message.
-                If Not newMediaItem.HasLength OrElse newMediaItem.ContentType <> MediaItem.ContentTypesEnum.SoundItem Then Exit Sub
+                If Not newMediaItem.HasLength OrElse newMediaItem.ContentType <> MediaItem.ContentTypesEnum.Audio Then Exit Sub
                 Call AudioInsertFile(action = SmoothEditAudioEditorActionEnum.InsertMediaFileAfter, newMediaItem.MediaLocation)
 
             Case SmoothEditAudioEditorActionEnum.TrimToSelection

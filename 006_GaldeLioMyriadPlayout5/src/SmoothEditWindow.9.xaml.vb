@@ -21,7 +21,7 @@ Partial Public Class SmoothEditWindow
     Public ReadOnly Property IsPlayableContentType() As Boolean
         Get
             Return _MediaItem IsNot Nothing _
-                AndAlso _MediaItem.ContentType = MediaItem.ContentTypesEnum.MainAudio
+                AndAlso _MediaItem.ContentType = MediaItem.ContentTypesEnum.Audio
         End Get
     End Property
 

@@ -354,7 +354,7 @@ Partial Public Class SmoothEditWindow
         With _MediaItem
             Select Case .ContentType
                 Case ContentTypesEnum.Hook,
-                     ContentTypesEnum.Song,
+                     ContentTypesEnum.Music,
                      ContentTypesEnum.NonSmartHook
 
                     .UpdateTimingFromRelated()

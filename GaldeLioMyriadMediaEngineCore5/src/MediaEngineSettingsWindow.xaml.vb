@@ -7,24 +7,29 @@ Imports System.Windows
 Partial Public Class MediaEngineSettingsWindow
 
     ''' <summary>
-    ''' Limits and lists an application hands to the window; none are needed by the engine host.
+    ''' Limits an application hands to the window; the engine host gives none.
     ''' </summary>
     Public Class SettingsWindowParams
+        Public Property MinimumNumberPlayers As Integer = 1
+        Public Property MaximumNumberPlayers As Integer = Integer.MaxValue
     End Class
+
+    Private ReadOnly _Params As SettingsWindowParams
 
     Private ReadOnly _Settings As New MediaEngineSettings
 
     Public Sub New(appType As MediaEngineSettings.LoadProfileAppTypeEnum, params As SettingsWindowParams, profileName As String, settingsSuffix As String)
         InitializeComponent()
-        _Settings.LoadProfile(profileName, settingsSuffix)
+        _Params = If(params, New SettingsWindowParams)
+        _Settings.LoadProfile(profileName, settingsSuffix, Math.Max(MediaEngineSettings.DefaultNumberPlayers, _Params.MinimumNumberPlayers), _Params.MaximumNumberPlayers)
         NumberPlayersTextBox.Text = _Settings.NumberPlayers.ToInvariantString()
         DataContext = _Settings
     End Sub
 
     Private Sub SaveButton_Click(sender As Object, e As RoutedEventArgs) Handles SaveButton.Click
         Dim numberPlayers As Integer
-        If Not Integer.TryParse(NumberPlayersTextBox.Text, numberPlayers) OrElse numberPlayers < 1 Then
-            MessageBox.Show("The number of players must be a whole number from 1.", Title, MessageBoxButton.OK, MessageBoxImage.Exclamation)
+        If Not Integer.TryParse(NumberPlayersTextBox.Text, numberPlayers) OrElse numberPlayers < _Params.MinimumNumberPlayers OrElse numberPlayers > _Params.MaximumNumberPlayers Then
+            MessageBox.Show($"The number of players must be a whole number from {_Params.MinimumNumberPlayers} to {_Params.MaximumNumberPlayers}.", Title, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Return
         End If
         PlayersGrid.CommitEdit()

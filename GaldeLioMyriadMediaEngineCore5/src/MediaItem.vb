@@ -48,6 +48,22 @@ Public Class MediaItem
         ''' A MusicTrak music bed, exported in that format.
         ''' </summary>
         MusicTrak = 7
+        ''' <summary>
+        ''' Adverts: a spot and its live, referral and promotion kinds, and a recorded insert.
+        ''' </summary>
+        Spot = 8
+        LiveSpot = 9
+        ReferralSpot = 10
+        PromoSpot = 11
+        RecordedInsert = 12
+        ''' <summary>
+        ''' A song's hook, timed from its related song (a NonSmartHook likewise, but cut by hand).
+        ''' </summary>
+        Hook = 13
+        NonSmartHook = 14
+        SongSweeper = 15
+        Imaging = 16
+        Other = 17
     End Enum
 
     ''' <summary>

@@ -148,6 +148,19 @@ Public Class MediaEngineTests
     End Sub
 
     <Fact>
+    Public Sub AClosingPlayerSaysSoUntilItsClosedActionHasBeenRaised()
+        Assert.True(CreateEngine(Nothing))
+        Dim p = Player(1)
+        Dim closingWhenClosed As Boolean
+        AddHandler p.ActionEvent, Sub(s, e) If e.Action = PlayerEventArgs.ActionEnum.Closed Then closingWhenClosed = p.State.ClosingInProgress
+        Assert.True(p.CueItem(Item(5, TimeSpan.FromSeconds(1)), Nothing))
+        Assert.False(p.State.ClosingInProgress)
+        Assert.True(p.Close(PlayerEventArgs.ActionSourceEnum.User))
+        Assert.True(closingWhenClosed)
+        Assert.False(p.State.ClosingInProgress)
+    End Sub
+
+    <Fact>
     Public Sub AnActionTakenOverInItsPreviewIsNotCarriedOut()
         Assert.True(CreateEngine(Nothing))
         Dim p = Player(1)

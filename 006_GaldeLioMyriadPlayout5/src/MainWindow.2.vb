@@ -155,7 +155,7 @@ Partial Friend Class MainWindow
                                             ' already in progress is left running.
                                             If .Status = MediaRecorderAudio.StatusEnum.Idle Then
                                                 .RequestRecordItem()
-                                            ElseIf .Status = MediaRecorderAudio.StatusEnum.Paused Or .Status = MediaRecorderAudio.StatusEnum.Paused Then
+                                            ElseIf .Status = MediaRecorderAudio.StatusEnum.Paused Then
                                                 .ResumeRecording()
                                             End If
                                         Case RecorderControl.ActionEnum.PauseStartRecord : .PauseRecording()

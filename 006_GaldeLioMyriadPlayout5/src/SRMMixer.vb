@@ -62,16 +62,16 @@ Partial Public Class SRMMixer
 
                                 Select Case Channel.State.CurrentSection
 
-                                    Case MediaPlayerState.CurrentSectionEnum.Cart
+                                    Case MediaPlayerState.CurrentSectionEnum.PreIntro
                                         'Do nothing as it will be set to whatever the Myriad Playout state is
 
-                                    Case MediaPlayerState.CurrentSectionEnum.Live
+                                    Case MediaPlayerState.CurrentSectionEnum.PostIntro
                                         SetLEDColor(VirtualChannel, MixerInterface.ChannelState.LedColorEnum.LED_PURPLE_FLASH)
 
-                                    Case MediaPlayerState.CurrentSectionEnum.Auto
+                                    Case MediaPlayerState.CurrentSectionEnum.Intro
                                         SetLEDColor(VirtualChannel, MixerInterface.ChannelState.LedColorEnum.LED_GREEN_IN_BREAK)
 
-                                    Case MediaPlayerState.CurrentSectionEnum.Break
+                                    Case MediaPlayerState.CurrentSectionEnum.Extro
                                         SetLEDColor(VirtualChannel, MixerInterface.ChannelState.LedColorEnum.LED_ORANGE_IN_BREAK)
 
                                     Case Else

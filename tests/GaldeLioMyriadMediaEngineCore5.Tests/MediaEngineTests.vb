@@ -161,6 +161,15 @@ Public Class MediaEngineTests
     End Sub
 
     <Fact>
+    Public Sub APlayerThatFailsToLoadAnItemIsLeftEmpty()
+        Assert.True(CreateEngine(Nothing))
+        Dim p = Player(1)
+        Assert.False(p.CueItem(New MediaItem With {.MediaId = 6, .MediaLocation = IO.Path.Combine(IO.Path.GetTempPath(), $"none-{Guid.NewGuid():N}.wav")}, Nothing))
+        Assert.Equal(MediaPlayerState.StatusEnum.Idle, p.State.Status)
+        Assert.Same(p, _Engine.MediaPlayers.GetAvailablePlayer(MediaItem.ContentTypesEnum.Audio))
+    End Sub
+
+    <Fact>
     Public Sub AnActionTakenOverInItsPreviewIsNotCarriedOut()
         Assert.True(CreateEngine(Nothing))
         Dim p = Player(1)

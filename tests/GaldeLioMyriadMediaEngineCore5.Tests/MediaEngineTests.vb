@@ -148,6 +148,28 @@ Public Class MediaEngineTests
     End Sub
 
     <Fact>
+    Public Sub AClosingPlayerSaysSoUntilItsClosedActionHasBeenRaised()
+        Assert.True(CreateEngine(Nothing))
+        Dim p = Player(1)
+        Dim closingWhenClosed As Boolean
+        AddHandler p.ActionEvent, Sub(s, e) If e.Action = PlayerEventArgs.ActionEnum.Closed Then closingWhenClosed = p.State.ClosingInProgress
+        Assert.True(p.CueItem(Item(5, TimeSpan.FromSeconds(1)), Nothing))
+        Assert.False(p.State.ClosingInProgress)
+        Assert.True(p.Close(PlayerEventArgs.ActionSourceEnum.User))
+        Assert.True(closingWhenClosed)
+        Assert.False(p.State.ClosingInProgress)
+    End Sub
+
+    <Fact>
+    Public Sub APlayerThatFailsToLoadAnItemIsLeftEmpty()
+        Assert.True(CreateEngine(Nothing))
+        Dim p = Player(1)
+        Assert.False(p.CueItem(New MediaItem With {.MediaId = 6, .MediaLocation = IO.Path.Combine(IO.Path.GetTempPath(), $"none-{Guid.NewGuid():N}.wav")}, Nothing))
+        Assert.Equal(MediaPlayerState.StatusEnum.Idle, p.State.Status)
+        Assert.Same(p, _Engine.MediaPlayers.GetAvailablePlayer(MediaItem.ContentTypesEnum.Audio))
+    End Sub
+
+    <Fact>
     Public Sub AnActionTakenOverInItsPreviewIsNotCarriedOut()
         Assert.True(CreateEngine(Nothing))
         Dim p = Player(1)

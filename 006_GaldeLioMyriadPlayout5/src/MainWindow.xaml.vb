@@ -480,50 +480,5 @@ Partial Class MainWindow
 
 #End Region
 
-    Friend WithEvents ThisWindow As MainWindow
-    Friend WithEvents FileMenu As MenuItem
-    Friend WithEvents ImportMediaPackMenuItem As MenuItem
-    Friend WithEvents LoginMenuItem As MenuItem
-    Friend WithEvents LogoutMenu As MenuItem
-    Friend WithEvents OpenStationMenuItem As MenuItem
-    Friend WithEvents CloseStationMenu As MenuItem
-    Friend WithEvents FileExitMenu As MenuItem
-    Friend WithEvents DisplayMediaBrowserMenu As MenuItem
-    Friend WithEvents ViewFullScreenMenu As MenuItem
-    Friend WithEvents LayoutMenuItem As MenuItem
-    Friend WithEvents InstallLayoutFileMenuItem As MenuItem
-    Friend WithEvents MoreLayoutsMenuItem As MenuItem
-    Friend WithEvents RefreshLayoutsMenuItem As MenuItem
-    Friend WithEvents LiveReadScriptsMenu As MenuItem
-    Friend WithEvents OpenLiveReadScriptsFolderMenuItem As MenuItem
-    Friend WithEvents UserHistoryMenuItem As MenuItem
-    Friend WithEvents StationsMenuItem As MenuItem
-    Friend WithEvents StationMenuItem As MenuItem
-    Friend WithEvents SettingsMenu As MenuItem
-    Friend WithEvents MediaEngineSettingsMenu As MenuItem
-    Friend WithEvents HardwareSettingsMenu As MenuItem
-    Friend WithEvents DatabaseSettingsMenu As MenuItem
-    Friend WithEvents StationAttributesMenu As MenuItem
-    Friend WithEvents OpenRecycleBinFolderMenuItem As MenuItem
-    Friend WithEvents UserManagementMenuItem As MenuItem
-    Friend WithEvents DirectorySettingsMenuItem As MenuItem
-    Friend WithEvents LicenseDetailsMenu As MenuItem
-    Friend WithEvents StatusMenu As MenuItem
-    Friend WithEvents DebugStatusMenu As MenuItem
-    Friend WithEvents KeyboardShortcutsMenuItem As MenuItem
-    Friend WithEvents CommandProcessorCommandsMenuItem As MenuItem
-    Friend WithEvents RestCommandsMenuItem As MenuItem
-    Friend WithEvents VersionHistoryMenuItem As MenuItem
-    Friend WithEvents AboutMenu As MenuItem
-    Friend WithEvents ColorTestButton As Button
-    Friend WithEvents ResetXKeysButton As Button
-    Friend WithEvents TestSegEditButton As ToggleButton
-    Friend WithEvents TestLoginOutButton As ToggleButton
-    Friend WithEvents TestChangeLayoutButton As ToggleButton
-    Friend WithEvents TestSmartInfoButton As ToggleButton
-    Friend WithEvents TestRibbonLeakButton As ToggleButton
-    Friend WithEvents LoggedOutGrid As Grid
-    Friend WithEvents LoginButton As Button
-    Friend WithEvents MainGrid As Grid
 
 End Class

@@ -332,7 +332,7 @@ Public Class SimpleMixerView : Implements IViewTileMixer
                     .TextValue = "(Not configured)"
                     ' FindResource throws if the key is missing from the merged Images.xaml or
                     ' Colors.xaml.
-                    .Image = CType(FindResource("MicrophoneCross512Image"), System.Windows.Media.Imaging.BitmapImage)
+                    .Image = CType(FindResource("MicrophoneCross512Image"), ImageSource)
                     .BackgroundColor = CType(FindResource("MainWindowTabBackgroundColor"), System.Windows.Media.Color?)
                 End With
             End Sub)
@@ -372,7 +372,7 @@ Public Class SimpleMixerView : Implements IViewTileMixer
                     If _ImageLocationOn > "" Then
                         .ImageLocation = FullImageLocationOn
                     Else
-                        .Image = CType(FindResource("Microphone512Image"), System.Windows.Media.Imaging.BitmapImage)
+                        .Image = CType(FindResource("Microphone512Image"), ImageSource)
                     End If
                     ' The on colour is applied even when Nothing, whereas the off state falls back
                     ' to the theme colour.
@@ -382,7 +382,7 @@ Public Class SimpleMixerView : Implements IViewTileMixer
                     If _ImageLocationOff > "" Then
                         .ImageLocation = FullImageLocationOff
                     Else
-                        .Image = CType(FindResource("MicrophoneCross512Image"), System.Windows.Media.Imaging.BitmapImage)
+                        .Image = CType(FindResource("MicrophoneCross512Image"), ImageSource)
                     End If
                     If _BackgroundColorOff.HasValue Then
                         .BackgroundColor = _BackgroundColorOff

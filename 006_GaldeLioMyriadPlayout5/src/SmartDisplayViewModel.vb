@@ -464,12 +464,12 @@ Public Class SmartDisplayViewModel : Implements INotifyPropertyChanged
         End Get
     End Property
 
-    Private _Image As BitmapImage
-    Public Property Image As BitmapImage
+    Private _Image As ImageSource
+    Public Property Image As ImageSource
         Get
             Return _Image
         End Get
-        Set(value As BitmapImage)
+        Set(value As ImageSource)
             If _Image Is Nothing OrElse Not _Image.Equals(value) Then
                 _Image = value
 

@@ -9,6 +9,7 @@ Imports GaldeLio.MyriadPlayoutCore5
 Imports GaldeLio.MyriadPlayoutCore5.RemoteMyriadPlayoutService
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.Common5
+Imports DebugMode = GaldeLio.Common5.DebugMode
 
 Partial Public Class PlayoutSvcHost
 

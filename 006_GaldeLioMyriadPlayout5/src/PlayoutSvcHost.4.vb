@@ -104,7 +104,7 @@ Partial Public Class PlayoutSvcHost
 					' Only subscribers whose callback channel is Opened are called. Others are
 					' skipped but kept, so they are not treated as faulted.
 					If .CallbackIComm.State = CommunicationState.Opened Then
-						If DebugMode = DebugMode.Maximum Then
+						If ___BRDebug.DebugMode = DebugMode.Maximum Then
 							Dim xMessage = $"Sending CurrentUser to '{ .Description}'"
 							Append(xMessage)
 						End If

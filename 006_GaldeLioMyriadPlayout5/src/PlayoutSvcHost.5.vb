@@ -13,6 +13,7 @@ Imports GaldeLio.MyriadPlayoutCore5
 Imports GaldeLio.MyriadPlayoutCore5.Hardware
 Imports GaldeLio.MyriadPlayoutCore5.QnxtAudioEngine
 Imports GaldeLio.MyriadPlayoutCore5.RemoteMyriadPlayoutService
+Imports DebugMode = GaldeLio.Common5.DebugMode
 
 Partial Public Class PlayoutSvcHost
   Implements INotifyPropertyChanged

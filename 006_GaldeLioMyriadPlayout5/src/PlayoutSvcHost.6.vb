@@ -23,6 +23,7 @@ Imports System.ServiceModel.ServiceConstants
 Imports GaldeLio.MyriadPlayoutCore5.Utilities
 Imports System.Runtime.CompilerServices
 Imports Newtonsoft.Json
+Imports DebugMode = GaldeLio.Common5.DebugMode
 
 Partial Public Class PlayoutSvcHost
     Implements INotifyPropertyChanged

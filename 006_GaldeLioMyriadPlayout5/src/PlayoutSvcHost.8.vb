@@ -121,8 +121,8 @@ Partial Public Class PlayoutSvcHost
                         ' Channels that are not Opened are skipped but not added to
                         ' faultedSubscribers, so they stay subscribed.
                         If .CallbackIComm.State = ServiceModel.CommunicationState.Opened Then
-                            If ___BRDebug.DebugMode = Global.DebugMode.Maximum Then
-                                ___BRDebug.Append($"Sending QaeItemsUpdate to '{.Description}'", Global.DebugMode.Normal, DebugIndent.None)
+                            If ___BRDebug.DebugMode = DebugMode.Maximum Then
+                                ___BRDebug.Append($"Sending QaeItemsUpdate to '{.Description}'", DebugMode.Normal, DebugIndent.None)
                             End If
                             .Callback.QaeItemsUpdate(items)
                             ' Called only after the callback returned without throwing.
@@ -177,8 +177,8 @@ Partial Public Class PlayoutSvcHost
                 With subscriber
                     Try
                         If .CallbackIComm.State = ServiceModel.CommunicationState.Opened Then
-                            If ___BRDebug.DebugMode = Global.DebugMode.Maximum Then
-                                ___BRDebug.Append($"Sending CurrentPos to '{.Description}'", Global.DebugMode.Normal, DebugIndent.None)
+                            If ___BRDebug.DebugMode = DebugMode.Maximum Then
+                                ___BRDebug.Append($"Sending CurrentPos to '{.Description}'", DebugMode.Normal, DebugIndent.None)
                             End If
                             .Callback.QaeItemPositionUpdate(qaeItem.LogItem.Reference, e)
                             .HasCommunicated()
@@ -217,8 +217,8 @@ Partial Public Class PlayoutSvcHost
                 With subscriber
                     Try
                         If .CallbackIComm.State = ServiceModel.CommunicationState.Opened Then
-                            If ___BRDebug.DebugMode = Global.DebugMode.Maximum Then
-                                ___BRDebug.Append($"Sending QaeCallback to '{.Description}'", Global.DebugMode.Normal, DebugIndent.None)
+                            If ___BRDebug.DebugMode = DebugMode.Maximum Then
+                                ___BRDebug.Append($"Sending QaeCallback to '{.Description}'", DebugMode.Normal, DebugIndent.None)
                             End If
                             .Callback.QaeEventCallback(params)
                             .HasCommunicated()
@@ -277,8 +277,8 @@ Partial Public Class PlayoutSvcHost
                 With subscriber
                     Try
                         If .CallbackIComm.State = ServiceModel.CommunicationState.Opened Then
-                            If ___BRDebug.DebugMode = Global.DebugMode.Maximum Then
-                                ___BRDebug.Append($"Sending StationClosed to '{.Description}'", Global.DebugMode.Normal, DebugIndent.None)
+                            If ___BRDebug.DebugMode = DebugMode.Maximum Then
+                                ___BRDebug.Append($"Sending StationClosed to '{.Description}'", DebugMode.Normal, DebugIndent.None)
                             End If
                             .Callback.StationClosedCallback(stationId)
                             .HasCommunicated()
@@ -313,8 +313,8 @@ Partial Public Class PlayoutSvcHost
                 With subscriber
                     Try
                         If .CallbackIComm.State = ServiceModel.CommunicationState.Opened Then
-                            If ___BRDebug.DebugMode = Global.DebugMode.Maximum Then
-                                ___BRDebug.Append($"Sending StationClosed to '{.Description}'", Global.DebugMode.Normal, DebugIndent.None)
+                            If ___BRDebug.DebugMode = DebugMode.Maximum Then
+                                ___BRDebug.Append($"Sending StationClosed to '{.Description}'", DebugMode.Normal, DebugIndent.None)
                             End If
                             .Callback.StationOpenedCallback(stationInfo)
                             .HasCommunicated()

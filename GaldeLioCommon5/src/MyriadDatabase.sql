@@ -144,6 +144,9 @@ GO
 -- timings, custom fields and scheduling; '' for an item written with its title alone.
 ALTER TABLE [Media] ADD [ItemData] NVARCHAR(MAX) NOT NULL DEFAULT ''
 GO
+-- Which item of a media list plays next, 0 based (MyriadMedia.WriteMediaListItemNextToPlay).
+ALTER TABLE [Media] ADD [NextToPlayIndex] INT NOT NULL DEFAULT 0
+GO
 -- Media ids held for items being made (MyriadMedia.ReserveItem) until they are written or
 -- released. ItemStatus: MediaItem.ItemStatusFlags.
 CREATE TABLE [ReservedMedia] (

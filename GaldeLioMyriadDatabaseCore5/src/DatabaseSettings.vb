@@ -67,6 +67,83 @@ Partial Public Class DatabaseSettings
             End Get
         End Property
 
+        Private Function Flag(name As String, defaultValue As Boolean) As Boolean
+            Return Boolean.Parse(_Settings.Setting("Media." & name, defaultValue.ToString()))
+        End Function
+
+        ''' <summary>
+        ''' Items have peak files for their waveforms ("Media.PeakFilesEnabled", True when it is not set).
+        ''' </summary>
+        Public ReadOnly Property PeakFilesEnabled As Boolean
+            Get
+                Return Flag("PeakFilesEnabled", True)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Imported audio has its silent start found ("Media.ImportAudioAutoTop", False when it is not set).
+        ''' </summary>
+        Public ReadOnly Property ImportAudioAutoTop As Boolean
+            Get
+                Return Flag("ImportAudioAutoTop", False)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Searching the web for images first warns of copyright ("Media.ImageSearchDisplayWarning", True when it is not set).
+        ''' </summary>
+        Public ReadOnly Property ImageSearchDisplayWarning As Boolean
+            Get
+                Return Flag("ImageSearchDisplayWarning", True)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' New items may be scheduled ("Media.SetNewItemsToAllowedToSchedule", True when it is not set).
+        ''' </summary>
+        Public ReadOnly Property SetNewItemsToAllowedToSchedule As Boolean
+            Get
+                Return Flag("SetNewItemsToAllowedToSchedule", True)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The extension, without the dot, of images saved with items ("Media.DefaultImageFileExtension", JPG when it is not set).
+        ''' </summary>
+        Public ReadOnly Property DefaultImageFileExtension As String
+            Get
+                Return _Settings.Setting("Media.DefaultImageFileExtension", "JPG")
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The web search of the kind ("Media.SearchUrls.{kind}", no address when it is not set).
+        ''' </summary>
+        Public ReadOnly Property SearchUrls(kind As MediaWallSettings.SearchUrlsEnum) As MediaWallSettings.SearchUrl
+            Get
+                Return New MediaWallSettings.SearchUrl With {.Url = _Settings.Setting($"Media.SearchUrls.{kind}", "")}
+            End Get
+        End Property
+
+    End Class
+
+    ''' <summary>
+    ''' The web searches items' tags can be filled into.
+    ''' </summary>
+    Public NotInheritable Class MediaWallSettings
+
+        Public Enum SearchUrlsEnum
+            Isrc
+            SmoothEditImages
+        End Enum
+
+        ''' <summary>
+        ''' A web search's address, with the item's tags still to be filled in.
+        ''' </summary>
+        Public Class SearchUrl
+            Public Property Url As String
+        End Class
+
     End Class
 
     Private ReadOnly _Metrics As New Metrics.ObjectWatcher(Me)

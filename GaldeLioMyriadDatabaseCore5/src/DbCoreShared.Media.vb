@@ -25,6 +25,13 @@ Partial Public NotInheritable Class DbCoreShared
     End Function
 
     ''' <summary>
+    ''' Lets the user browse the database's media (BrowseForMediaId), with the item picked unused.
+    ''' </summary>
+    Public Shared Sub ShowSharedMediaBrowser(database As MyriadDatabase, stationId As Integer, user As MyriadUser, owner As Window, startMediaId As Integer, contentType As MediaItem.ContentTypesEnum)
+        BrowseForMediaId(database, stationId, user, owner, startMediaId, contentType)
+    End Sub
+
+    ''' <summary>
     ''' The item the user picks (BrowseForMediaId) as the database reads it; Nothing when the user
     ''' cancels.
     ''' </summary>

@@ -6,14 +6,18 @@ Partial Public NotInheritable Class DbCoreShared
     ''' <summary>
     ''' The modes of a station's audio engine (QAE): Standby, not playing the log; Auto, playing
     ''' it from the item it was started at; Go, playing on from the item cued; Pause, stopped at
-    ''' the end of an item; PauseWaiting, about to pause at the end of the item playing.
+    ''' the end of an item; PauseWaiting, about to pause at the end of the item playing; Seg_Ed,
+    ''' editing the segues; AwaitingInstruction, stopped until told what to do; Unknown, not known.
     ''' </summary>
     Public Enum QaeModeEnum
+        Unknown = -1
         Standby = 0
         Auto
         Go
         Pause
         PauseWaiting
+        Seg_Ed
+        AwaitingInstruction
     End Enum
 
     ''' <summary>

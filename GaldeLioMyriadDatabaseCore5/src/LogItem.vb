@@ -133,6 +133,10 @@ Public Class LogItem
     ''' </summary>
     Public Property ActualLength As TimeSpan
     Public Property ItemFlags As LogItemFlagsEnum
+    ''' <summary>
+    ''' The media item the log item was made from, or holds for its timings; Nothing when none.
+    ''' </summary>
+    Public Property MediaItem As MediaItem
 
 #End Region
 

@@ -24,16 +24,18 @@ Partial Public Class MyriadDatabase
     Public Event LogActionEvent(sender As MyriadDatabase, logItem As EventItem)
 
     ''' <summary>
-    ''' mediaEngineSettings are those of the media engine that plays the media; the database
-    ''' code reads none of them, so Nothing will do.
+    ''' mediaEngineSettings are those of the media engine that plays the media (MediaEngineSettings);
+    ''' the database code reads none of them, so Nothing will do.
     ''' </summary>
-    Public Sub New(mediaEngineSettings As Object, fileLocations As SharedSettings.FileLocationsClass)
+    Public Sub New(mediaEngineSettings As MediaEngineSettings, fileLocations As SharedSettings.FileLocationsClass)
         MyBase.New(fileLocations)
+        Me.MediaEngineSettings = mediaEngineSettings
         Media = New MyriadMedia(Me)
         DatabaseSettings = New DatabaseSettings(Me)
     End Sub
 
     Public ReadOnly Property Media As MyriadMedia
+    Public ReadOnly Property MediaEngineSettings As MediaEngineSettings
     Public ReadOnly Property DatabaseSettings As DatabaseSettings
 
     ''' <summary>

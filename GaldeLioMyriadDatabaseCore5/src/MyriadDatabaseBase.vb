@@ -42,6 +42,15 @@ Partial Public Class MyriadDatabaseBase
     Public ReadOnly Property Stations As New Dictionary(Of Integer, StationInfo)
 
     ''' <summary>
+    ''' The database's media (MyriadDatabase.Media), for callers that hold the base class.
+    ''' </summary>
+    Public ReadOnly Property MediaBasic As MyriadMedia
+        Get
+            Return TryCast(Me, MyriadDatabase)?.Media
+        End Get
+    End Property
+
+    ''' <summary>
     ''' The name of the open database; Nothing while none is open.
     ''' </summary>
     Public ReadOnly Property DatabaseName As String

@@ -282,7 +282,7 @@ Public Class MyriadLog
     End Function
 
     Public Function GetNewLogItemFromMediaItem(mediaItem As MyriadMediaEngineCore5.MediaItem) As LogItem Implements ILog.GetNewLogItemFromMediaItem
-        Return New LogItem With {.ItemType = MyriadItemTypes.Music, .ItemStatus = LogItemStatusEnum.Ok, .MediaId = mediaItem.MediaId, .ItemTitle = mediaItem.ItemTitle}
+        Return New LogItem With {.ItemType = MyriadItemTypes.Music, .ItemStatus = LogItemStatusEnum.Ok, .MediaId = mediaItem.MediaId, .ItemTitle = mediaItem.ItemTitle, .MediaItem = mediaItem}
     End Function
 
     Public Function ReadItemSequence(reference As Long) As LogItemSequence Implements ILog.ReadItemSequence

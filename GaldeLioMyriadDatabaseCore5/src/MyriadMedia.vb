@@ -520,6 +520,24 @@ Public Class MyriadMedia
     End Function
 
     ''' <summary>
+    ''' Keeps which of the list's items ([NextToPlayIndex], 0 based) plays next; False when there
+    ''' is no list at the id or it can't be written.
+    ''' </summary>
+    Public Function WriteMediaListItemNextToPlay(mediaId As Integer, index As Integer, Optional silent As Boolean = True) As Boolean
+        Try
+            Using connection As SqlConnection = _Database.GetNewDbConnection(),
+                  command As New SqlCommand("UPDATE [Media] SET [NextToPlayIndex] = @Index WHERE [MediaId] = @MediaId", connection)
+                command.Parameters.AddWithValue("@MediaId", mediaId)
+                command.Parameters.AddWithValue("@Index", index)
+                Return command.ExecuteNonQuery() > 0
+            End Using
+        Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+            ReportError($"writing the next item of media list {mediaId}", ex, silent)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Sets when the item last changed ([LastModifiedDateUtc]) to lastUpdatedUtc, leaving the
     ''' rest of it; False when it can't be written.
     ''' </summary>

@@ -2,6 +2,7 @@ Imports Newtonsoft.Json.Linq
 Imports GaldeLio.MyriadPlayoutCore5.Commands
 Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.Common5
+Imports DebugMode = GaldeLio.Common5.___BRDebug
 
 Namespace Commands
 Partial Public Class Processor

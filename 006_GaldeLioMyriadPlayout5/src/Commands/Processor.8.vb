@@ -1,6 +1,7 @@
 Imports GaldeLio.MyriadPlayoutCore5
 Imports GaldeLio.MyriadPlayoutCore5.Commands
-Imports GaldeLio.Common.ModGeneral
+Imports GaldeLio.Common5.ModGeneral
+Imports Debug = GaldeLio.Common5.___BRDebug
 
 Namespace Commands
 Partial Public Class Processor
@@ -78,7 +79,7 @@ Partial Public Class Processor
 				
 				' Favourites are numbered from 1 and checked against the size of the current set,
 				' not against the 400 quoted in the command notes.
-				If Not Common.ModGeneral.IsInRange(favouriteIndex, 1, favourites.CurrentSet.FavouritesList.Count) Then 
+				If Not Common5.ModGeneral.IsInRange(favouriteIndex, 1, favourites.CurrentSet.FavouritesList.Count) Then 
 					Debug.ExitMethod("failed, invalid favouriteIndex:" & favouriteIndex.ToString)
 					Return New PerformResult(PerformResult.ResultEnum.specified_playerIndex_not_in_range, _
 					"invalid playerIndex:" & favouriteIndex.ToString)

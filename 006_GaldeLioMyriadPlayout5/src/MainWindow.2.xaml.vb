@@ -343,7 +343,7 @@ Partial Class MainWindow
     End Function
 
     Private Sub DisplayLicenseManager()
-        Dim lw = New LicenseDetailsWindow(My.Application.LicenseManager, My.Application.LicensedAppDetails)
+        Dim lw = New Licensing5.WPF.LicenseDetailsWindow(My.Application.LicenseManager, My.Application.LicensedAppDetails)
         lw.Owner = Me
         lw.ShowDialog()
         ' The licence check is skipped if no licence manager exists after the dialog.

@@ -21,7 +21,7 @@ Imports GaldeLio.MyriadAXWrappers5
 Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.MyriadDatabaseCore5.MyriadMainShared
 Imports GaldeLio.MyriadDatabaseCore5.MyriadMediaClasses
-Imports GaldeLio.MyriadDatabaseCore5.SecurityLogging
+Imports GaldeLio.Directory5.SecurityLogging
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.MyriadPlayout5.References
 Imports GaldeLio.MyriadPlayoutCore5

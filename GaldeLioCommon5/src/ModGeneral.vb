@@ -44,6 +44,11 @@ Public Module ModGeneral
         Return Math.Min(Math.Max(value, min), max)
     End Function
 
+    <Extension>
+    Public Function ToRange(value As Integer, min As Integer, max As Integer) As Integer
+        Return Math.Min(Math.Max(value, min), max)
+    End Function
+
     Public Function Max(value1 As TimeSpan, value2 As TimeSpan) As TimeSpan
         Return If(value1 >= value2, value1, value2)
     End Function

@@ -78,6 +78,11 @@ Public Class ProgressClass
         CurrentActionProgress = 100
     End Sub
 
+    ''' <summary>
+    ''' Set to ask the work shown to stop; the work reads it as it goes.
+    ''' </summary>
+    Public Property Cancel As Boolean
+
     Private _MultiLine As Boolean
     ''' <summary>
     ''' The display shows a line for each action, under MultiLineCaption, rather than the

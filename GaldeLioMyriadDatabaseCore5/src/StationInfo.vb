@@ -1,4 +1,11 @@
 ''' <summary>
+''' What a station is opened for: Live, playing out its log.
+''' </summary>
+Public Enum StationUsageEnum
+    Live
+End Enum
+
+''' <summary>
 ''' A station of the database (a row of [Stations]).
 ''' </summary>
 Public Class StationInfo

@@ -1,4 +1,5 @@
 Imports GaldeLio.MyriadPlayoutCore5.Commands
+Imports GaldeLio.MyriadDatabaseCore5
 
 Namespace Commands
 Partial Public Class Processor
@@ -163,6 +164,13 @@ Partial Public Class Processor
 #End Region
 
 #Region "Private Methods"
+
+    ''' <summary>
+    ''' Builds the "/"-separated list of the database's station ids.
+    ''' </summary>
+    Private Shared Function GetValidStationIdsString() As String
+        Return String.Join("/", If(My.Application.MyriadDatabase?.Stations.Keys.ToList(), New List(Of Integer)))
+    End Function
 
     ''' <summary>
     ''' Describes the Station verbs for the command listing. The Verb texts equal the

@@ -954,7 +954,7 @@ Namespace Layouts
 															' falls back to ResetPreferences.
 															Dim allSameType = (From p In My.Application.ActiveTiles Where p.GetType Is t2 Select p).ToList
 															Dim indexWithinAllActiveTiles As Integer = allSameType.IndexOf(newView)
-															Dim x As PreferencesBase = Nothing
+															Dim x As TilePreferencesBase = Nothing
 															Dim strKey As String
 															If indexWithinAllActiveTiles >= 0 Then
 																Try

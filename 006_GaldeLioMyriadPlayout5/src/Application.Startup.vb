@@ -1,6 +1,7 @@
 Imports System.Windows
 Imports GaldeLio.Common5
 Imports GaldeLio.MyriadPlayoutCore5
+Imports SplashScreen = GaldeLio.Common5.SplashScreen
 
 Partial Public Class Application
 

@@ -17,6 +17,13 @@ Public Class GeneralTests
     End Sub
 
     <Fact>
+    Public Sub ToRangeKeepsAnIntegerWithinItsBounds()
+        Assert.Equal(0, (-5).ToRange(0, 10))
+        Assert.Equal(10, 12.ToRange(0, 10))
+        Assert.Equal(7, 7.ToRange(0, 10))
+    End Sub
+
+    <Fact>
     Public Sub ReadSettingFromXmlReadsFromAnElement()
         Dim x As XElement = <smartDisplay><fillWith>Text</fillWith><text><fontSize>20</fontSize></text></smartDisplay>
         Assert.Equal(DayOfWeek.Monday, ReadSettingFromXml(x, "fillWith", DayOfWeek.Monday))

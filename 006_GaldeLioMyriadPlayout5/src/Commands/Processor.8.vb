@@ -191,7 +191,7 @@ Partial Public Class Processor
 
 				End Select
 			
-				Debug.ExitMethod("failed", PerformResult.ResultEnum.failed, "Could not process this command...")
+				Debug.ExitMethod("failed, Could not process this command...")
 				Return New PerformResult(PerformResult.ResultEnum.success)
 			Else
 				Debug.ExitMethod("failed, no MediaItemInfoView available")
@@ -282,7 +282,7 @@ Partial Public Class Processor
 					Return New PerformResult(PerformResult.ResultEnum.specified_playerIndex_not_in_range, ex.Message)
 				End Try
 				
-				Debug.ExitMethod("Returning {0}", total)
+				Debug.ExitMethod($"Returning {total}")
 				Return New PerformResult(PerformResult.ResultEnum.success, "", total)
 				
 			Case NumberCommandTypeEnum.Subtract
@@ -309,7 +309,7 @@ Partial Public Class Processor
 						Select Convert.ToDouble(s)) _
 						.Sum()
 
-					Debug.ExitMethod("Returning {0}", total)
+					Debug.ExitMethod($"Returning {total}")
 					Return New PerformResult(PerformResult.ResultEnum.success, "", total)
 				Catch ex As Exception
 					Debug.ExitMethod("Failed {0}", ex.Message)
@@ -339,7 +339,7 @@ Partial Public Class Processor
 						total *= d
 					Next
 
-					Debug.ExitMethod("Returning {0}", total)
+					Debug.ExitMethod($"Returning {total}")
 					Return New PerformResult(PerformResult.ResultEnum.success, "", total)
 				Catch ex As Exception
 					Debug.ExitMethod("Failed {0}", ex.Message)
@@ -369,7 +369,7 @@ Partial Public Class Processor
 						total /= d
 					Next
 
-					Debug.ExitMethod("Returning {0}", total)
+					Debug.ExitMethod($"Returning {total}")
 					Return New PerformResult(PerformResult.ResultEnum.success, "", total)
 				Catch ex As Exception
 					Debug.ExitMethod("Failed {0}", ex.Message)

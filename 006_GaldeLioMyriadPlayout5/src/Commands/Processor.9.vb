@@ -23,7 +23,7 @@ Namespace Commands
       ' accepts numeric strings, so a verb like "3" selects whichever member has that value.
       [Enum].TryParse(objectVerb, True, commandTypeEnum)
 
-      Dim rg As ResourceGroup = My.Application
+      Dim rg As Application = My.Application
 
 
       Select Case commandTypeEnum

@@ -1,6 +1,7 @@
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.MyriadPlayoutCore5
 Imports GaldeLio.MyriadPlayoutCore5.Commands
+Imports GaldeLio.MyriadDatabaseCore5
 
 Namespace Commands
   Partial Public Class Processor

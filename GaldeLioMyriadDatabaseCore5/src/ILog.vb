@@ -89,4 +89,9 @@ Public Class QaeStateInfo
     Public Property IsRunning As Boolean
     Public Property Mode As DbCoreShared.QaeModeEnum
     Public Property CurrentHourDateTimeUtc As Date
+    ''' <summary>
+    ''' The show of the hour playing, as the Myriad Network last told it: its reference and title.
+    ''' </summary>
+    Public Property CurrentHourShowReference As String = ""
+    Public Property CurrentHourShowTitle As String = ""
 End Class

@@ -1,14 +1,19 @@
-Imports System.Windows
-
 ''' <summary>
-''' First-run dialog: Next gives a True result (the settings are then edited); Cancel closes it
-''' without one.
+''' First run: asks where the SQL Server and the data folder are, and saves them as the profile
+''' (DesktopAppShared.ProfileName). ShowDialog is True once the server answered and the profile was saved.
 ''' </summary>
-Public Class SetupWizard
-	Inherits Window
+Partial Public Class SetupWizard
 
-	Private Sub nextButton_Click(sender As Object, e As RoutedEventArgs) Handles nextButton.Click
-		DialogResult = True
-	End Sub
+    Public Sub New()
+        InitializeComponent()
+        ConnectionStringTextBox.Text = "Data Source=(local);Integrated Security=True"
+    End Sub
+
+    Private Sub OkButton_Click(sender As Object, e As RoutedEventArgs) Handles OkButton.Click
+        Dim settings As New SharedSettings With {.ProfileName = DesktopAppShared.ProfileName}
+        settings.FileLocations.SqlConnectionSettings = New SqlConnectionSettings(ConnectionStringTextBox.Text.Trim())
+        settings.FileLocations.Data = DataFolderTextBox.Text.Trim()
+        If settings.FileLocations.SqlConnectionSettings.TestServerConnection(10, False) AndAlso settings.SaveProfile() Then DialogResult = True
+    End Sub
 
 End Class

@@ -1,6 +1,7 @@
 Imports GaldeLio.MyriadPlayoutCore5
 Imports GaldeLio.MyriadPlayoutCore5.Commands
-Imports GaldeLio.Common.ModGeneral
+Imports GaldeLio.Common5.ModGeneral
+Imports Debug = GaldeLio.Common5.___BRDebug
 
 Namespace Commands
 Partial Public Class Processor
@@ -190,7 +191,7 @@ Partial Public Class Processor
 
 				End Select
 			
-				Debug.ExitMethod("failed", PerformResult.ResultEnum.failed, "Could not process this command...")
+				Debug.ExitMethod("failed, Could not process this command...")
 				Return New PerformResult(PerformResult.ResultEnum.success)
 			Else
 				Debug.ExitMethod("failed, no MediaItemInfoView available")
@@ -281,7 +282,7 @@ Partial Public Class Processor
 					Return New PerformResult(PerformResult.ResultEnum.specified_playerIndex_not_in_range, ex.Message)
 				End Try
 				
-				Debug.ExitMethod("Returning {0}", total)
+				Debug.ExitMethod($"Returning {total}")
 				Return New PerformResult(PerformResult.ResultEnum.success, "", total)
 				
 			Case NumberCommandTypeEnum.Subtract
@@ -308,7 +309,7 @@ Partial Public Class Processor
 						Select Convert.ToDouble(s)) _
 						.Sum()
 
-					Debug.ExitMethod("Returning {0}", total)
+					Debug.ExitMethod($"Returning {total}")
 					Return New PerformResult(PerformResult.ResultEnum.success, "", total)
 				Catch ex As Exception
 					Debug.ExitMethod("Failed {0}", ex.Message)
@@ -338,7 +339,7 @@ Partial Public Class Processor
 						total *= d
 					Next
 
-					Debug.ExitMethod("Returning {0}", total)
+					Debug.ExitMethod($"Returning {total}")
 					Return New PerformResult(PerformResult.ResultEnum.success, "", total)
 				Catch ex As Exception
 					Debug.ExitMethod("Failed {0}", ex.Message)
@@ -368,7 +369,7 @@ Partial Public Class Processor
 						total /= d
 					Next
 
-					Debug.ExitMethod("Returning {0}", total)
+					Debug.ExitMethod($"Returning {total}")
 					Return New PerformResult(PerformResult.ResultEnum.success, "", total)
 				Catch ex As Exception
 					Debug.ExitMethod("Failed {0}", ex.Message)

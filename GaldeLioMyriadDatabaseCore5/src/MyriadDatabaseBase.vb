@@ -60,15 +60,6 @@ Partial Public Class MyriadDatabaseBase
     End Property
 
     ''' <summary>
-    ''' The media of a full database (MyriadDatabase.Media); Nothing for a basic one.
-    ''' </summary>
-    Public ReadOnly Property MediaBasic As MyriadMedia
-        Get
-            Return TryCast(Me, MyriadDatabase)?.Media
-        End Get
-    End Property
-
-    ''' <summary>
     ''' The open database, as its [DatabaseInfo] describes it; Nothing while none is open.
     ''' </summary>
     Public ReadOnly Property DatabaseDescription As DatabaseDescription

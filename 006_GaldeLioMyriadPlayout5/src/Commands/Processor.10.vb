@@ -166,13 +166,6 @@ Partial Public Class Processor
 #Region "Private Methods"
 
     ''' <summary>
-    ''' Builds the "/"-separated list of the database's station ids.
-    ''' </summary>
-    Private Shared Function GetValidStationIdsString() As String
-        Return String.Join("/", If(My.Application.MyriadDatabase?.Stations.Keys.ToList(), New List(Of Integer)))
-    End Function
-
-    ''' <summary>
     ''' Describes the Station verbs for the command listing. The Verb texts equal the
     ''' StationCommandTypeEnum names, which is what TryParse matches, so renaming one side breaks
     ''' the other.

@@ -141,7 +141,7 @@ Partial Public Class Application
     With e
       Select Case .Action
         Case MediaPlayerState.PlayerEventArgs.ActionEnum.Cued
-          If .MediaItem IsNot Nothing AndAlso .MediaItem.ContentType = ContentTypeEnum.list Then
+          If .MediaItem IsNot Nothing AndAlso .MediaItem.ContentType = MediaItem.ContentTypesEnum.Group Then
             With .MediaItem
 
               'set next media to play & update category row (CUE/CLOCK)

@@ -22,10 +22,16 @@ Public Class ProgressItem
     End Sub
 
     Private _Caption As String
-    Public ReadOnly Property Caption As String
+    Public Property Caption As String
         Get
             Return _Caption
         End Get
+        Set(value As String)
+            If _Caption <> value Then
+                _Caption = value
+                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Caption"))
+            End If
+        End Set
     End Property
 
     Private _Progress As Double

@@ -71,6 +71,13 @@ Public Module ___BRGeneral
         IO.File.SetAttributes(fileName, IO.File.GetAttributes(fileName) Or IO.FileAttributes.Temporary)
     End Sub
 
+    ''' <summary>
+    ''' Marks the file as kept again (the reverse of SetTemporaryFileAttribute).
+    ''' </summary>
+    Public Sub ClearTemporaryFileAttribute(fileName As String)
+        IO.File.SetAttributes(fileName, IO.File.GetAttributes(fileName) And Not IO.FileAttributes.Temporary)
+    End Sub
+
     Private _InstanceMutex As Mutex
 
     ''' <summary>

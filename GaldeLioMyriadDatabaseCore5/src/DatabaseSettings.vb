@@ -151,6 +151,20 @@ Partial Public Class DatabaseSettings
     Public ReadOnly Property Media As MediaSettings
 
     ''' <summary>
+    ''' Smart Info: what it fetches about the items is kept with them (the setting
+    ''' "SmartInfo.StoreItemInfo", False when it is not set).
+    ''' </summary>
+    Public ReadOnly Property SmartInfo As SmartInfoSettings
+        Get
+            Return New SmartInfoSettings With {.StoreItemInfo = Boolean.Parse(Setting("SmartInfo.StoreItemInfo", "False"))}
+        End Get
+    End Property
+
+    Public Class SmartInfoSettings
+        Public Property StoreItemInfo As Boolean
+    End Class
+
+    ''' <summary>
     ''' When SendDatabaseSettingsMetrics last ran (the setting "LastSettingsSummarisedUtc");
     ''' Date.MinValue when it never did.
     ''' </summary>

@@ -37,6 +37,11 @@ Public Class MediaEngineSettings
 
     <DataMember> Public Property Players As New List(Of PlayerOutput)
 
+    ''' <summary>
+    ''' The players each content type plays on, in order; a type not listed plays on any free player.
+    ''' </summary>
+    <DataMember> Public Property PlayerOrders As New Dictionary(Of MediaItem.ContentTypesEnum, List(Of Integer))
+
     <DataMember> Public Property NewMedia As New NewMediaSettings
 
     <DataMember> Public Property MediaDevices As New MediaDevicesSettings

@@ -12,6 +12,11 @@ Partial Public Class MediaEngineSettingsWindow
     Public Class SettingsWindowParams
         Public Property MinimumNumberPlayers As Integer = 1
         Public Property MaximumNumberPlayers As Integer = Integer.MaxValue
+        ''' <summary>
+        ''' A remote engine's players and player orders, shown instead of the profile's.
+        ''' </summary>
+        Public Property RemotePlayers As List(Of MediaEngineSettings.PlayerOutput)
+        Public Property RemotePlayerOrders As Dictionary(Of MediaItem.ContentTypesEnum, List(Of Integer))
     End Class
 
     Private ReadOnly _Params As SettingsWindowParams
@@ -22,6 +27,8 @@ Partial Public Class MediaEngineSettingsWindow
         InitializeComponent()
         _Params = If(params, New SettingsWindowParams)
         _Settings.LoadProfile(profileName, settingsSuffix, Math.Max(MediaEngineSettings.DefaultNumberPlayers, _Params.MinimumNumberPlayers), _Params.MaximumNumberPlayers)
+        If _Params.RemotePlayers IsNot Nothing Then _Settings.Players = _Params.RemotePlayers
+        If _Params.RemotePlayerOrders IsNot Nothing Then _Settings.PlayerOrders = _Params.RemotePlayerOrders
         NumberPlayersTextBox.Text = _Settings.NumberPlayers.ToInvariantString()
         DataContext = _Settings
     End Sub

@@ -10,6 +10,18 @@ Public MustInherit Class MediaPlayerBase
     <DataContract>
     Public Class ItemParams
         <DataMember> Public Property ActionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum
+        ''' <summary>
+        ''' Where the request came from (a remote control, the playout service ...).
+        ''' </summary>
+        <DataMember> Public Property PlayMediaSource As MediaEngCoreShared.PlayMediaSourceEnum
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum, playMediaSource As MediaEngCoreShared.PlayMediaSourceEnum)
+            Me.ActionSource = actionSource
+            Me.PlayMediaSource = playMediaSource
+        End Sub
     End Class
 
     Public Event MediaItemChangedEvent(sender As MediaPlayerBase, newMediaItem As MediaItem)
@@ -85,12 +97,9 @@ Public MustInherit Class MediaPlayerBase
     End Function
 
     ''' <summary>
-    ''' Sets PreviewMode; True when it was set.
+    ''' Preview was asked for (by a command); PreviewMode is whether the player plays to preview.
     ''' </summary>
-    Public Function RequestPreviewMode(newPreviewMode As Boolean) As Boolean
-        PreviewMode = newPreviewMode
-        Return PreviewMode = newPreviewMode
-    End Function
+    Public Property RequestPreviewMode As Boolean
 
     Protected Function NewEventArgs(action As MediaPlayerState.PlayerEventArgs.ActionEnum, actionSource As MediaPlayerState.PlayerEventArgs.ActionSourceEnum) As MediaPlayerState.PlayerEventArgs
         Return New MediaPlayerState.PlayerEventArgs With {.PlayerReference = Reference, .Action = action, .ActionSource = actionSource,

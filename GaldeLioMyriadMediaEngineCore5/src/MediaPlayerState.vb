@@ -42,6 +42,10 @@ Public Class MediaPlayerState
         Intro = 2
         PostIntro = 3
         Extro = 4
+        ''' <summary>
+        ''' The item ducked under the next one in a segue; this engine segues without ducking.
+        ''' </summary>
+        SegueDucking = 5
     End Enum
 
     Public Enum VolumeChangeReasonEnum

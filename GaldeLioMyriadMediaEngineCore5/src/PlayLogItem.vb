@@ -27,6 +27,24 @@ Public Class PlayLogItem
     ''' </summary>
     <DataMember> Public Property Reference As Integer
 
+    Public Sub New()
+    End Sub
+
+    Public Sub New(item As MediaItem)
+        MediaItem = item
+        If item IsNot Nothing Then MediaId = item.MediaId
+    End Sub
+
+    ''' <summary>
+    ''' The station log's item that played it (its sequence), 0 when it didn't come from the log.
+    ''' </summary>
+    <DataMember> Public Property LogReference As Long
+
+    ''' <summary>
+    ''' What played: the item's content type, or Command for a command's media item.
+    ''' </summary>
+    <DataMember> Public Property ContentType As MediaItem.ContentTypesEnum
+
     <DataMember> Public Property MediaId As Integer
 
     ''' <summary>

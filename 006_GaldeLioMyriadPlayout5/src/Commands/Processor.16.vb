@@ -543,7 +543,7 @@ Partial Public Class Processor
                     ' A player that is playing gets a timed fade from its current position.
                     ' Otherwise the volume is set immediately and success is reported.
                     If player.State.IsPlaying Then
-                        If player.FadeTo(player.State.PlayedTimeActual, fadeDurationMsec, volumePercentage) Then
+                        If player.FadeTo(player.State.PlayedTimeActual, fadeDurationMsec, volumePercentage, MediaPlayerState.VolumeChangeReasonEnum.FadeTo) Then
                             '>>>*LogWrite>>>
                             WBDebug.ExitMethod("success")
                             '<<<*LogWrite<<<
@@ -755,7 +755,7 @@ Partial Public Class Processor
                     End If
 
                     If player.State.IsPlaying Then
-                        If player.FadeTo(player.State.PlayedTimeActual, fadeDurationMsec, volumePercentage) Then
+                        If player.FadeTo(player.State.PlayedTimeActual, fadeDurationMsec, volumePercentage, MediaPlayerState.VolumeChangeReasonEnum.FadeTo) Then
                             '>>>*LogWrite>>>
                             WBDebug.ExitMethod("success")
                             '<<<*LogWrite<<<

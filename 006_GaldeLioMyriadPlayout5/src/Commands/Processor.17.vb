@@ -14,7 +14,7 @@ Namespace Commands
                                                    As PerformResult
       ___BRDebug.EnterMethod(DebugMode.Debug)
       Dim vw As MediaItemInfoView = My.Application.GetFirstViewTileOfType(Of MediaItemInfoView)()
-      Dim w As MyriadDatabaseCore5.MediaItemInformationWindow = My.Application.Windows.Cast(Of Object)().Where(Function(x) (TypeOf x Is MyriadDatabaseCore5.MediaItemInformationWindow AndAlso CType(x, MyriadDatabaseCore5.MediaItemInformationWindow).InfoViewControl.StationId = stationId)).FirstOrDefault()
+      Dim w As MediaItemInformationWindow = My.Application.Windows.Cast(Of Object)().Where(Function(x) (TypeOf x Is MediaItemInformationWindow AndAlso CType(x, MediaItemInformationWindow).InfoViewControl.StationId = stationId)).FirstOrDefault()
       ' A pop-up information window showing this station takes priority over the first view tile.
       If (Not w Is Nothing) Then
         vw = w.InfoViewControl

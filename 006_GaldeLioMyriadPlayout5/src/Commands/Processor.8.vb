@@ -179,24 +179,7 @@ Partial Public Class Processor
 		'wraps the main handling in a Invoke to dispatch it to the main thread
 		Dim returnValue As PerformResult = My.Application.Dispatcher.Invoke( _
 		Function() As PerformResult
-			' The lambda runs on the UI thread, so reading MainWindow here does not cross threads.
-			Dim mw As MediaItemInfoView = My.Application.MainWindow
-			
-			If mw IsNot Nothing Then
-				'if this Is the Main Window then use that
-				Select Case MediaItemInfoViewCommandType
-				
-				Case MediaItemInfoViewCommandTypeEnum.PlayPause
-					Return New PerformResult(PerformResult.ResultEnum.success)
-
-				End Select
-			
-				Debug.ExitMethod("failed, Could not process this command...")
-				Return New PerformResult(PerformResult.ResultEnum.success)
-			Else
-				Debug.ExitMethod("failed, no MediaItemInfoView available")
-				Return New PerformResult(PerformResult.ResultEnum.failed, "no MediaItemInfoView available")
-			End If		
+			Return HandleMediaItemInfoViewCommand(MediaItemInfoViewCommandType, objectVerb, stationId)
 		End Function)		
 		
 		Debug.ExitMethod("result: " & returnValue.ToString)

@@ -130,6 +130,14 @@ Namespace SmartInfo
         End Function
 
         ''' <summary>
+        ''' After the settings changed (the servers the information comes from): shows the item
+        ''' shown again, re-read.
+        ''' </summary>
+        Public Sub SetupInternetServices(silentMode As Boolean)
+            If _SmartInfo IsNot Nothing Then SetSmartInfo(_SmartInfo, True)
+        End Sub
+
+        ''' <summary>
         ''' Shows nothing.
         ''' </summary>
         Public Sub ClearDisplay()
@@ -160,6 +168,18 @@ Namespace SmartInfo
 
         Public ReadOnly Property Engines As New Dictionary(Of Integer, SmartInfoEngine)
 
+        Private ReadOnly _Settings As DatabaseSettings.SmartInfoSettings
+        Private ReadOnly _DownloadItemInformation As Boolean
+
+        ''' <summary>
+        ''' Engines over the database; downloadItemInformation: each engine fetches more about its
+        ''' items even when no tile shows them.
+        ''' </summary>
+        Public Sub New(database As MyriadDatabase, settings As DatabaseSettings.SmartInfoSettings, downloadItemInformation As Boolean)
+            _Settings = settings
+            _DownloadItemInformation = downloadItemInformation
+        End Sub
+
         ''' <summary>
         ''' The engine with the index, made for the station when there is none yet.
         ''' </summary>
@@ -167,6 +187,8 @@ Namespace SmartInfo
             Dim engine As SmartInfoEngine = Nothing
             If Not Engines.TryGetValue(engineIndex, engine) Then
                 engine = New SmartInfoEngine(engineIndex, stationId)
+                engine.DownloadManager.ItemInfoEnabled = _DownloadItemInformation
+                engine.DownloadManager.StoreItemInfo = _Settings IsNot Nothing AndAlso _Settings.StoreItemInfo
                 Engines.Add(engineIndex, engine)
             End If
             Return engine

@@ -269,7 +269,7 @@ Partial Public Class SmoothEditWindow
             If .EditorFilename <> "" Then
 
                 'Close any media players with this item active in all voices
-                For Each player In My.Application.MediaEngine.MediaPlayers.Players.Values.Where(Function(p) p.MediaId = _MediaItem.MediaId).Select(Function(p) p)
+                For Each player As MediaPlayerBase In My.Application.MediaEngine.MediaPlayers.Players.Values.Where(Function(p) p.MediaId = _MediaItem.MediaId).Select(Function(p) p)
                     player.Close()
                 Next
 

@@ -70,11 +70,11 @@ Partial Public Class SmoothEditWindow
             _PreviousMediaItemCommand = New DelegateCommand(Sub() MoveRelatedMediaItem(-1), Function() CanMoveRelatedMediaItem(-1))
 
             Progress = New ProgressClass
-            _Player = New MediaPlayerLocal
+            _Player = My.Application.MediaEngine.CreatePreviewPlayer()
             _PadMediaListPlayer = My.Application.PadMediaListPlayer
             MyriadDatabase = My.Application.MyriadDatabase
             CurrentUser = My.Application.CurrentUser
-            HourRestrictionsPresets = New ObservableCollection(Of PresetItem)(Presets.ReadPresets(MyriadDatabase, Presets.PresetTypeEnum.HourRestrictionsPreset))
+            HourRestrictionsPresets = New ObservableCollection(Of PresetItem)(Presets.ReadPresets(MyriadDatabase, Presets.PresetTypeEnum.HourRestrictionsPreset, False))
 
             _EditorHost = New System.Windows.Forms.Integration.WindowsFormsHost
             _AxEditor = New PSQAudioEditorAx()
@@ -369,7 +369,7 @@ Partial Public Class SmoothEditWindow
         If _PadMediaListPlayer?.MediaList Is Nothing Then Exit Function
         _PadInsertInsertInProgress = True
         Try
-            For Each padItem As MediaItem In _PadMediaListPlayer.MediaList.ToList
+            For Each padItem As MediaItem In _PadMediaListPlayer.MediaList.Items.ToList
                 Await Dispatcher.InvokeAsync(Sub() AudioInsertFile(after, padItem.MediaLocation))
             Next
         Finally
@@ -450,8 +450,25 @@ Partial Public Class SmoothEditWindow
         If File.Exists(path) Then File.SetAttributes(path, File.GetAttributes(path) Or FileAttributes.Temporary)
     End Sub
 
+    ''' <summary>
+    ''' A files override panel: ReadCheckboxes writes its checkboxes (the files ordering) to their bindings' sources.
+    ''' </summary>
+    Public Class FilesOverridePanel
+        Inherits StackPanel
+        Public Sub ReadCheckboxes()
+            For Each box In Children.OfType(Of Controls.CheckBox)()
+                box.GetBindingExpression(Controls.CheckBox.IsCheckedProperty)?.UpdateSource()
+            Next
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' The window's files override panel, when it has one.
+    ''' </summary>
+    Private _FilesOverride As FilesOverridePanel
+
     Private Async Sub FillNoteTypesFromDatabase()
-        NoteTypes = New ObservableCollection(Of NoteType)(Await _MyriadDatabase.Media.ReadAllNoteTypesAsync())
+        NoteTypes = New ObservableCollection(Of NoteType)(Await Task.Run(AddressOf _MyriadDatabase.DatabaseSettings.ReadNoteTypes))
     End Sub
 
     Public Property CustomFieldsDisplay As TrulyObservableCollection(Of SmoothEditCustomFieldClass)
@@ -473,14 +490,14 @@ Partial Public Class SmoothEditWindow
             Exit Sub
         End If
         CustomFieldsDisplay = New TrulyObservableCollection(Of SmoothEditCustomFieldClass)(
-            From f In _MyriadDatabase.Media.CustomFields
-            Select New SmoothEditCustomFieldClass(f, If(_MediaItem.CustomFields.ContainsKey(f.Id), _MediaItem.CustomFields(f.Id), "")))
+            From f In _MyriadDatabase.DatabaseSettings.ReadCustomFields() Order By f.Key
+            Select New SmoothEditCustomFieldClass With {.FieldId = f.Key, .Caption = f.Value, .Value = If(_MediaItem.CustomFields.ContainsKey(f.Key), _MediaItem.CustomFields(f.Key), "")})
     End Sub
 
     Private Sub _CustomFieldsDisplay_CollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs) Handles _CustomFieldsDisplay.CollectionChanged
         If _MediaItem Is Nothing Then Exit Sub
         For Each f In _CustomFieldsDisplay
-            _MediaItem.CustomFields(f.Field.Id) = f.Value
+            _MediaItem.CustomFields(f.FieldId) = f.Value
         Next
         IsEdited = True
     End Sub

@@ -204,7 +204,7 @@ Partial Public Class SmoothEditWindow
                 End If
 
                 ' Make sure the files ordering checkboxes have been read by the file override panel
-                Dispatcher.Invoke(Sub() ._FilesOverride.ReadCheckboxes())
+                Dispatcher.Invoke(Sub() _FilesOverride?.ReadCheckboxes())
 
                 ' category id no longer used
                 .IngestCategoryName = ""

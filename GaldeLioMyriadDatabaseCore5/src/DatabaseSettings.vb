@@ -184,6 +184,19 @@ Partial Public Class DatabaseSettings
     End Function
 
     ''' <summary>
+    ''' The custom fields items can have: each field's number (its key in MediaItem.CustomFields)
+    ''' and caption, from the settings "CustomFields.{number}".
+    ''' </summary>
+    Public Function ReadCustomFields() As Dictionary(Of Integer, String)
+        Dim fields As New Dictionary(Of Integer, String)
+        Dim id As Integer
+        For Each pair In ReadAll()
+            If pair.Key.StartsWith("CustomFields.") AndAlso Integer.TryParse(pair.Key.Substring(13), id) Then fields(id) = pair.Value
+        Next
+        Return fields
+    End Function
+
+    ''' <summary>
     ''' Every setting kept, by name; none when they can't be read.
     ''' </summary>
     Friend Function ReadAll() As Dictionary(Of String, String)

@@ -199,6 +199,16 @@ Public Class MediaEngine
         End Try
     End Function
 
+    ''' <summary>
+    ''' A player of the caller's own (an editor's), not one of MediaPlayers: on the preview output
+    ''' (the default device when none is set), channels 1-2. The caller disposes of it.
+    ''' </summary>
+    Public Function CreatePreviewPlayer() As MediaPlayerLocal
+        UseSmx()
+        Dim device = FindRenderDevice(SmxDeviceEnumerator.EnumerateDevices(Smx.DeviceTypeEnum.Render).ToList(), Settings?.PreviewDeviceName)
+        Return New MediaPlayerLocal(0, device, device, SmxTypes.SmxChannelsEnum.Channels01x02)
+    End Function
+
     Private Sub AddPlayer(player As MediaPlayerBase)
         AddHandler player.ActionEvent, AddressOf PlayerAction
         MediaPlayers.Players.Add(player.Reference, player)

@@ -41,4 +41,18 @@ Public Class PresetsTests
         Assert.Equal("General", types.Single(Function(t) t.NotesType = NoteType.NotesTypeEnum.General).Description)
     End Sub
 
+    <Fact>
+    Public Sub CustomFieldsAreTheNumberedSettingsWithTheirCaptions()
+        Assert.True(Databases.CreateDatabase(_Server.ConnectionString(), "Fields", DatabaseDescription.DatabaseTypeEnum.Myriad, True))
+        Dim database As New MyriadDatabase(Nothing, New SharedSettings.FileLocationsClass)
+        Assert.True(database.OpenDatabase("Fields", _Server.ConnectionString(), False, True))
+        database.DatabaseSettings.Setting("CustomFields.2", "") = "Label"
+        database.DatabaseSettings.Setting("CustomFields.10", "") = "Mood"
+        database.DatabaseSettings.Setting("CustomFields.x", "") = "Not a field"
+
+        Dim fields = database.DatabaseSettings.ReadCustomFields()
+        Assert.Equal({2, 10}, fields.Keys.OrderBy(Function(k) k))
+        Assert.Equal("Mood", fields(10))
+    End Sub
+
 End Class

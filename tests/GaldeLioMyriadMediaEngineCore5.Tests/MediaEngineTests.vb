@@ -76,6 +76,18 @@ Public Class MediaEngineTests
     End Sub
 
     <Fact>
+    Public Sub AnEditorsPreviewPlayerPlaysOutsideTheEnginesPlayers()
+        Assert.True(_Engine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.EngineHost, NewProfile("<mediaEngineSettings><previewDevice>Stand-in 8 Channel</previewDevice></mediaEngineSettings>"), "", True))
+        Using p = _Engine.CreatePreviewPlayer()
+            AddHandler p.ActionEvent, Sub(sender, e) _Actions.Add(e)
+            Assert.True(p.CueItem(Item(7, TimeSpan.FromSeconds(0.3)), Nothing))
+            Assert.True(p.Play(PlayerEventArgs.ActionSourceEnum.User))
+            Assert.Equal(7, NextAction(PlayerEventArgs.ActionEnum.Closed).MediaItem.MediaId)
+        End Using
+        Assert.Empty(_Engine.MediaPlayers.Players)
+    End Sub
+
+    <Fact>
     Public Sub ThePlayLogHoldsTheTimePlayedNotThePositionReached()
         Assert.True(CreateEngine(Nothing))
         Dim p = Player(1)

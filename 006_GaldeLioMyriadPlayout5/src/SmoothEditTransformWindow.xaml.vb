@@ -92,4 +92,10 @@ Public Class SmoothEditTransformWindow
         Return True
     End Function
 
+    Public Function MixPaste(ByRef originalPercent As Single, ByRef newPercent As Single) As Boolean
+        If Not Ask("Mix Paste", "Original audio level (%)", originalPercent, "New audio level (%)", newPercent) Then Return False
+        originalPercent = CSng(Fields(0).Value) : newPercent = CSng(Fields(1).Value)
+        Return True
+    End Function
+
 End Class

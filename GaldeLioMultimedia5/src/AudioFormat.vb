@@ -13,7 +13,19 @@ Public Class AudioFormat
         TWOLAME
         Ogg
         WMA
+        ''' <summary>Not a file format: a chooser given it starts at the format already set.</summary>
+        MusicTrak = 5
         Unknown = -1
+    End Enum
+
+    ''' <summary>
+    ''' The parts of the format chooser shown: the format type, its quality (bit rate, sample rate, channels), or both.
+    ''' </summary>
+    <Flags>
+    Public Enum FormatChooserSectionEnum
+        FormatType = 1
+        Quality = 2
+        All = 3
     End Enum
 
     ''' <summary>
@@ -23,7 +35,7 @@ Public Class AudioFormat
         PCM = 1
     End Enum
 
-    Private Shared ReadOnly _FileExtensions As New Dictionary(Of String, FormatTypeEnum)(StringComparer.OrdinalIgnoreCase) From {
+    Friend Shared ReadOnly _FileExtensions As New Dictionary(Of String, FormatTypeEnum)(StringComparer.OrdinalIgnoreCase) From {
         {".wav", FormatTypeEnum.WAV}, {".mp3", FormatTypeEnum.MP3}, {".mp2", FormatTypeEnum.TWOLAME}, {".ogg", FormatTypeEnum.Ogg}, {".wma", FormatTypeEnum.WMA}}
 
     Public Property FormatType As FormatTypeEnum
@@ -64,6 +76,18 @@ Public Class AudioFormat
         Channels = source.Channels
         WavFormatTag = source.WavFormatTag
     End Sub
+
+    ''' <summary>
+    ''' Lets the user choose the format (a dialog over owner, a WPF window), starting at initialType when it is a file format.
+    ''' </summary>
+    ''' <returns>False, the format unchanged, when the user cancels.</returns>
+    Public Function ShowFormatChooser(owner As Object, initialType As FormatTypeEnum, sections As FormatChooserSectionEnum) As Boolean
+        Dim chosen = GetCopy()
+        If _FileExtensions.ContainsValue(initialType) Then chosen.FormatType = initialType
+        If Not FormatChooserWindow.Choose(owner, chosen, sections) Then Return False
+        CopyFrom(chosen)
+        Return True
+    End Function
 
     Public Function GetCopy() As AudioFormat
         Dim result As New AudioFormat

@@ -125,6 +125,19 @@ Partial Public Class DatabaseSettings
             End Get
         End Property
 
+        ''' <summary>
+        ''' The file name (without extension) an item is exported to: the pattern, or when empty the setting
+        ''' "Media.ExportFiletitle" ("{MediaId} - {Artist} - {Title}" when not set), with the item's tags filled in.
+        ''' </summary>
+        Public Function GetExportFiletitle(item As MediaItem, pattern As String) As String
+            If String.IsNullOrEmpty(pattern) Then pattern = _Settings.Setting("Media.ExportFiletitle", "{MediaId} - {Artist} - {Title}")
+            Dim tags = {"{MediaId}", item.MediaId.ToString(), "{Title}", item.ItemTitle, "{Artist}", item.ArtistNames, "{Album}", item.AlbumTitle}
+            For i = 0 To tags.Length - 1 Step 2
+                pattern = pattern.Replace(tags(i), If(tags(i + 1), ""))
+            Next
+            Return SanitiseFilename(pattern.Trim(), "_")
+        End Function
+
     End Class
 
     ''' <summary>

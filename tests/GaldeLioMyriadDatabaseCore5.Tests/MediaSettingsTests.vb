@@ -44,4 +44,16 @@ Public Class MediaSettingsTests
         Assert.Same(database.Media, database.MediaBasic)
     End Sub
 
+    <Fact>
+    Public Sub AnExportFiletitleFillsTheItemsTagsIntoTheSetPatternOrTheGivenOne()
+        Dim database = OpenDatabase("ExportFiletitle")
+        Dim item As New MediaItem(42, "Night/Mix", TimeSpan.Zero) With {.AlbumTitle = "Best"}
+        With database.DatabaseSettings
+            Assert.Equal("42 -  - Night_Mix", .Media.GetExportFiletitle(item, ""))
+            .Setting("Media.ExportFiletitle", "") = "{Album}-{MediaId}"
+            Assert.Equal("Best-42", .Media.GetExportFiletitle(item, ""))
+            Assert.Equal("Night_Mix 42", .Media.GetExportFiletitle(item, "{Title} {MediaId}"))
+        End With
+    End Sub
+
 End Class

@@ -72,4 +72,13 @@ Public Class HardwareManagerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TheDevicesOfAServiceAreListedAndAnUnreachableServiceGivesNone()
+        Using service = New TestService().WithConfig({TestService.Vnd(1, tcpListenPort:=TestService.FreePort())}).Start()
+            Dim devices = HardwareManagerBase.ServerConnection.QueryDevices("127.0.0.1", service.Port)
+            Assert.Contains(devices, Function(d) d.DeviceReference = 1)
+        End Using
+        Assert.Null(HardwareManagerBase.ServerConnection.QueryDevices("127.0.0.1", TestService.FreePort()))
+    End Sub
+
 End Class

@@ -114,6 +114,23 @@ Namespace Hardware
                 _Factory?.Abort()
             End Sub
 
+            ''' <summary>
+            ''' The devices the service at the address and port has (QueryHardware); Nothing when it can't be reached.
+            ''' </summary>
+            Public Shared Function QueryDevices(serverAddress As String, serverPort As Integer) As List(Of DeviceBase)
+                Dim connection As New ServerConnection(Nothing, serverAddress, serverPort, "")
+                Try
+                    connection._Factory = New DuplexChannelFactory(Of IHardwareServer)(New InstanceContext(connection), New NetTcpBinding(SecurityMode.None) With {.MaxReceivedMessageSize = Integer.MaxValue, .SendTimeout = TimeSpan.FromSeconds(10)}, New EndpointAddress(connection._Address))
+                    connection._Channel = connection._Factory.CreateChannel()
+                    Return connection._Channel.QueryHardware()?.Devices
+                Catch ex As Exception
+                    ___BRDebug.ReportError($"querying the Hardware Service at {connection._Address}", ex, True)
+                    Return Nothing
+                Finally
+                    connection.Abort()
+                End Try
+            End Function
+
 #Region "Lines"
 
             ''' <summary>

@@ -51,3 +51,11 @@ Namespace System.Windows.Controls
     End Class
 
 End Namespace
+
+Namespace System.Windows.Markup
+
+    Public Interface IStyleConnector
+        Sub Connect(connectionId As Integer, target As Object)
+    End Interface
+
+End Namespace

@@ -18,12 +18,12 @@ Imports GongSolutions.Wpf.DragDrop
 Imports Prism.Commands
 Imports GaldeLio.MyriadDatabaseCore5.MyriadDatabaseBase
 Imports GaldeLio.MyriadPlayoutCore5
+Imports GaldeLio.MyriadPlayout5.DesktopAppShared
 
 Partial Class MainWindow
     Inherits Window
     Implements INotifyPropertyChanged, IDropTarget, IMainWindow
 
-    Private ReadOnly _WindowWatcher As WindowWatcher
 
 #Region "Boilerplate Code"
 
@@ -36,7 +36,6 @@ Partial Class MainWindow
 
 #Region "INotifyPropertyChanged Implementation"
 
-    Private _FinishedLoading As Boolean
 
 #End Region 'INotifyPropertyChanged Implementation
 
@@ -112,11 +111,8 @@ Partial Class MainWindow
 
 #Region "Stations Menu"
 
-    Friend WithEvents _HardwareManager As HardwareManager
 
-    Private _ShowLargeTabHeaders As Boolean
 
-    Private _ReloadStationSettingsCommand As DelegateCommand(Of MainWindowActiveStation)
 
 #End Region
 
@@ -171,7 +167,7 @@ Partial Class MainWindow
                 ' SingleOrDefault throws if two views share this StationId, so there must be at
                 ' most one view per station.
                 Dim visualWindow = ActiveStationViews _
-                    .Where(Function(w) w.ActiveStation.StationInfo.StationId = stationId) _
+                    .Where(Function(w) w.ActiveStationInfo.StationInfo.StationId = stationId) _
                     .SingleOrDefault()
                 ' When no view matches the id, the null-conditional call skips ForceClose.
                 visualWindow?.ForceClose()
@@ -182,9 +178,7 @@ Partial Class MainWindow
 
 #Region "Station Tabs"
 
-    Private _ActiveStations As ObservableCollection(Of MainWindowActiveStation)
 
-    Private _LoggedOutActiveStations As ObservableCollection(Of MainWindowActiveStation)
 
     Public ReadOnly Property ActiveStations As ObservableCollection(Of MainWindowActiveStation)
         Get
@@ -219,7 +213,6 @@ Partial Class MainWindow
 
 #Region "Close Station"
 
-    Private _CloseStationCommand As DelegateCommand(Of ActiveStationInfo)
 
     ''' <summary>
     ''' Command to close the specified station
@@ -307,7 +300,6 @@ Partial Class MainWindow
 
 #Region "Preferences"
 
-    Private _DisplayPreferencesCommand As DelegateCommand
 
     Public ReadOnly Property DisplayPreferencesCommand As DelegateCommand
         Get
@@ -320,7 +312,6 @@ Partial Class MainWindow
         preferencesWindow.ShowDialog()
     End Sub
 
-    Private _ChangePasswordCommand As DelegateCommand
 
     Public ReadOnly Property ChangePasswordCommand As DelegateCommand
         Get
@@ -490,50 +481,5 @@ Partial Class MainWindow
 
 #End Region
 
-    Friend WithEvents ThisWindow As MainWindow
-    Friend WithEvents FileMenu As MenuItem
-    Friend WithEvents ImportMediaPackMenuItem As MenuItem
-    Friend WithEvents LoginMenuItem As MenuItem
-    Friend WithEvents LogoutMenu As MenuItem
-    Friend WithEvents OpenStationMenuItem As MenuItem
-    Friend WithEvents CloseStationMenu As MenuItem
-    Friend WithEvents FileExitMenu As MenuItem
-    Friend WithEvents DisplayMediaBrowserMenu As MenuItem
-    Friend WithEvents ViewFullScreenMenu As MenuItem
-    Friend WithEvents LayoutMenuItem As MenuItem
-    Friend WithEvents InstallLayoutFileMenuItem As MenuItem
-    Friend WithEvents MoreLayoutsMenuItem As MenuItem
-    Friend WithEvents RefreshLayoutsMenuItem As MenuItem
-    Friend WithEvents LiveReadScriptsMenu As MenuItem
-    Friend WithEvents OpenLiveReadScriptsFolderMenuItem As MenuItem
-    Friend WithEvents UserHistoryMenuItem As MenuItem
-    Friend WithEvents StationsMenuItem As MenuItem
-    Friend WithEvents StationMenuItem As MenuItem
-    Friend WithEvents SettingsMenu As MenuItem
-    Friend WithEvents MediaEngineSettingsMenu As MenuItem
-    Friend WithEvents HardwareSettingsMenu As MenuItem
-    Friend WithEvents DatabaseSettingsMenu As MenuItem
-    Friend WithEvents StationAttributesMenu As MenuItem
-    Friend WithEvents OpenRecycleBinFolderMenuItem As MenuItem
-    Friend WithEvents UserManagementMenuItem As MenuItem
-    Friend WithEvents DirectorySettingsMenuItem As MenuItem
-    Friend WithEvents LicenseDetailsMenu As MenuItem
-    Friend WithEvents StatusMenu As MenuItem
-    Friend WithEvents DebugStatusMenu As MenuItem
-    Friend WithEvents KeyboardShortcutsMenuItem As MenuItem
-    Friend WithEvents CommandProcessorCommandsMenuItem As MenuItem
-    Friend WithEvents RestCommandsMenuItem As MenuItem
-    Friend WithEvents VersionHistoryMenuItem As MenuItem
-    Friend WithEvents AboutMenu As MenuItem
-    Friend WithEvents ColorTestButton As Button
-    Friend WithEvents ResetXKeysButton As Button
-    Friend WithEvents TestSegEditButton As ToggleButton
-    Friend WithEvents TestLoginOutButton As ToggleButton
-    Friend WithEvents TestChangeLayoutButton As ToggleButton
-    Friend WithEvents TestSmartInfoButton As ToggleButton
-    Friend WithEvents TestRibbonLeakButton As ToggleButton
-    Friend WithEvents LoggedOutGrid As Grid
-    Friend WithEvents LoginButton As Button
-    Friend WithEvents MainGrid As Grid
 
 End Class

@@ -21,7 +21,7 @@ Imports GaldeLio.MyriadAXWrappers5
 Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.MyriadDatabaseCore5.MyriadMainShared
 Imports GaldeLio.MyriadDatabaseCore5.MyriadMediaClasses
-Imports GaldeLio.MyriadDatabaseCore5.SecurityLogging
+Imports GaldeLio.Directory5.SecurityLogging
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.MyriadPlayout5.References
 Imports GaldeLio.MyriadPlayoutCore5
@@ -204,7 +204,7 @@ Partial Public Class SmoothEditWindow
                 End If
 
                 ' Make sure the files ordering checkboxes have been read by the file override panel
-                Dispatcher.Invoke(Sub() ._FilesOverride.ReadCheckboxes())
+                Dispatcher.Invoke(Sub() _FilesOverride?.ReadCheckboxes())
 
                 ' category id no longer used
                 .IngestCategoryName = ""
@@ -311,7 +311,7 @@ Partial Public Class SmoothEditWindow
                                             _AxEditor.Editor.FileFormat.SetFormatMP3Ex(mp3Format)
                                             _AxEditor.Editor.Save(.MediaLocation, , PSqAUDIOEDITOR2Lib.FormatTypeConstants.qFormatMP3)
 
-                                        Case AudioFormat.FormatTypeEnum.MP2
+                                        Case AudioFormat.FormatTypeEnum.TWOLAME
 
                                             _AxEditor.Editor.FileFormat.SetFormatMP2(.AudioFormat.SampleRate, .AudioFormat.BitRate, .AudioFormat.Channels)
                                             _AxEditor.Editor.Save(.MediaLocation, , PSqAUDIOEDITOR2Lib.FormatTypeConstants.qFormatMP2)

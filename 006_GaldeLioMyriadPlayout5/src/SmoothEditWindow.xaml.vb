@@ -218,15 +218,11 @@ Partial Public Class SmoothEditWindow
 
     Private _PlayMode As PSQAudioEditorAx.PlayModeEnum
     Private _TransportStatus As SmoothEditTransportStatusEnum
-    Private _FindExtroCommand As DelegateCommand
 
 #End Region
 
 #Region " External Editor "
 
-    Private _ExternalEditorActive As Boolean
-    Private _WasOpenBeforeExternalEdit As EditMediaTypeEnum
-    Private _ExternalEditorCommand As DelegateCommand
     ''' <summary>
     ''' Process raises Exited only when EnableRaisingEvents is True. It raises it on a thread pool
     ''' thread unless SynchronizingObject is set, so handlers that touch WPF controls need the
@@ -238,17 +234,6 @@ Partial Public Class SmoothEditWindow
 
 #Region " Information and Rights "
 
-    Private _CopyTitleToDisplayAsCommand As DelegateCommand
-    Private _CopyArtistToDisplayByCommand As DelegateCommand
-    Private _CopyTitleToCopyrightTitleCommand As DelegateCommand
-    Private _CopyArtistToPerformerCommand As DelegateCommand
-    Private _SearchForISRCCommand As DelegateCommand
-    Private _AvailableCopyrightTitles As List(Of String)
-    Private _AvailablePerformers As List(Of String)
-    Private _AvailableRecordingNumbers As List(Of String)
-    Private _AvailableISRCs As List(Of String)
-    Private _AvailableRecordLabels As List(Of String)
-    Private _AvailableLicenses As List(Of String)
     Private _AvailableComposers As List(Of String)
     Private _AvailableLyricists As List(Of String)
     Private _AvailablePublishers As List(Of String)
@@ -286,64 +271,5 @@ Partial Public Class SmoothEditWindow
     ''' </summary>
     Public ReadOnly ShowKeyboardShortcutsCommand As DelegateCommand
 
-#Region " Controls "
-
-    ''' <summary>
-    ''' A field of this window's own type. WithEvents lets Handles SmoothEditForm clauses handle
-    ''' events of whichever instance is assigned to it, and none fire while it is Nothing.
-    ''' </summary>
-    Friend WithEvents SmoothEditForm As SmoothEditWindow
-    Friend WithEvents MediaItemGroup As RibbonBar
-    Friend WithEvents PositionGroup As RibbonBar
-    Friend WithEvents ImagesGroup As RibbonBar
-    Friend WithEvents ImagesListbox As ListBox
-    Friend WithEvents ImportExportGroup As RibbonBar
-    Friend WithEvents InternetSearchTitleButton As ButtonDropDown
-    Friend WithEvents InternetSearchArtistButton As ButtonDropDown
-    Friend WithEvents InternetSearchDescriptionButton As ButtonDropDown
-    Friend WithEvents SwapTitleArtistButton As ButtonDropDown
-    Friend WithEvents SwapArtistDescriptionButton As ButtonDropDown
-    Friend WithEvents ItemTitleTextBox As Xceed.Wpf.Toolkit.AutoSelectTextBox
-    Friend WithEvents SplitArtistNamesSuggestionButton As Button
-    Friend WithEvents VerifyArtistNamesSuggestionButton As Button
-    Friend WithEvents ArtistTextBox As Xceed.Wpf.Toolkit.AutoSelectTextBox
-    Friend WithEvents CategoryComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents ProgressOuterBorder As Border
-    Friend WithEvents ProgressProgressBar As ProgressBar
-    Friend WithEvents EditorTabItem As TabItem
-    Friend WithEvents EditorTabGrid As Grid
-    Friend WithEvents CommandsTree As AdvTree
-    Friend WithEvents CommandTextBox As Xceed.Wpf.Toolkit.WatermarkTextBox
-    Friend WithEvents CommandStringHelpButton As Button
-    Friend WithEvents InsertEncodedCommandStringButton As Button
-    Friend WithEvents LoopsListbox As ListBox
-    Friend WithEvents EditorHostGrid As Grid
-    Friend WithEvents WaveFormGrid As Grid
-    Friend WithEvents SimplePositionProgressBar As ProgressBar
-    Friend WithEvents WaveFormDisplay As WaveformDisplay
-    Friend WithEvents EditorCover As Border
-    Friend WithEvents LoadingCover As Border
-    Friend WithEvents HourRestrictionsGrid As DataGrid
-    Friend WithEvents RightsScrollViewer As ScrollViewer
-    Friend WithEvents CopyrightTitleComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents PerformerComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents RecordingNumberComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents ISRCComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents RecordLabelComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents LicenseComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents ComposerComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents LyricistComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents PublisherComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents PromoterComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents PRSComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents AddressComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents CopyrightCustom1ComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents CopyrightCustom2ComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents CopyrightCustom3ComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents CopyrightCustom4ComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents AlbumTitleComboBox As Xceed.Wpf.Toolkit.WatermarkComboBox
-    Friend WithEvents PlayButtonImage As Image
-
-#End Region
 
 End Class

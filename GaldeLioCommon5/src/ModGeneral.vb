@@ -44,6 +44,11 @@ Public Module ModGeneral
         Return Math.Min(Math.Max(value, min), max)
     End Function
 
+    <Extension>
+    Public Function ToRange(value As Integer, min As Integer, max As Integer) As Integer
+        Return Math.Min(Math.Max(value, min), max)
+    End Function
+
     Public Function Max(value1 As TimeSpan, value2 As TimeSpan) As TimeSpan
         Return If(value1 >= value2, value1, value2)
     End Function
@@ -237,6 +242,18 @@ Public Module ModGeneral
     Public Function HasItems(Of T)(items As IEnumerable(Of T)) As Boolean
         Return items IsNot Nothing AndAlso items.Any()
     End Function
+
+    ''' <summary>
+    ''' Adds the items at the end, in order (an ObservableCollection has no AddRange of its own);
+    ''' no items (Nothing) adds none.
+    ''' </summary>
+    <Extension>
+    Public Sub AddRange(Of T)(collection As ObjectModel.Collection(Of T), items As IEnumerable(Of T))
+        If items Is Nothing Then Return
+        For Each item In items
+            collection.Add(item)
+        Next
+    End Sub
 
     Public Enum MediaTypeEnum
         Unknown

@@ -67,11 +67,115 @@ Partial Public Class DatabaseSettings
             End Get
         End Property
 
+        Private Function Flag(name As String, defaultValue As Boolean) As Boolean
+            Return Boolean.Parse(_Settings.Setting("Media." & name, defaultValue.ToString()))
+        End Function
+
+        ''' <summary>
+        ''' Items have peak files for their waveforms ("Media.PeakFilesEnabled", True when it is not set).
+        ''' </summary>
+        Public ReadOnly Property PeakFilesEnabled As Boolean
+            Get
+                Return Flag("PeakFilesEnabled", True)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Imported audio has its silent start found ("Media.ImportAudioAutoTop", False when it is not set).
+        ''' </summary>
+        Public ReadOnly Property ImportAudioAutoTop As Boolean
+            Get
+                Return Flag("ImportAudioAutoTop", False)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Searching the web for images first warns of copyright ("Media.ImageSearchDisplayWarning", True when it is not set).
+        ''' </summary>
+        Public ReadOnly Property ImageSearchDisplayWarning As Boolean
+            Get
+                Return Flag("ImageSearchDisplayWarning", True)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' New items may be scheduled ("Media.SetNewItemsToAllowedToSchedule", True when it is not set).
+        ''' </summary>
+        Public ReadOnly Property SetNewItemsToAllowedToSchedule As Boolean
+            Get
+                Return Flag("SetNewItemsToAllowedToSchedule", True)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The extension, without the dot, of images saved with items ("Media.DefaultImageFileExtension", JPG when it is not set).
+        ''' </summary>
+        Public ReadOnly Property DefaultImageFileExtension As String
+            Get
+                Return _Settings.Setting("Media.DefaultImageFileExtension", "JPG")
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The web search of the kind ("Media.SearchUrls.{kind}", no address when it is not set).
+        ''' </summary>
+        Public ReadOnly Property SearchUrls(kind As MediaWallSettings.SearchUrlsEnum) As MediaWallSettings.SearchUrl
+            Get
+                Return New MediaWallSettings.SearchUrl With {.Url = _Settings.Setting($"Media.SearchUrls.{kind}", "")}
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The file name (without extension) an item is exported to: the pattern, or when empty the setting
+        ''' "Media.ExportFiletitle" ("{MediaId} - {Artist} - {Title}" when not set), with the item's tags filled in.
+        ''' </summary>
+        Public Function GetExportFiletitle(item As MediaItem, pattern As String) As String
+            If String.IsNullOrEmpty(pattern) Then pattern = _Settings.Setting("Media.ExportFiletitle", "{MediaId} - {Artist} - {Title}")
+            Dim tags = {"{MediaId}", item.MediaId.ToString(), "{Title}", item.ItemTitle, "{Artist}", item.ArtistNames, "{Album}", item.AlbumTitle}
+            For i = 0 To tags.Length - 1 Step 2
+                pattern = pattern.Replace(tags(i), If(tags(i + 1), ""))
+            Next
+            Return SanitiseFilename(pattern.Trim(), "_")
+        End Function
+
+    End Class
+
+    ''' <summary>
+    ''' The web searches items' tags can be filled into.
+    ''' </summary>
+    Public NotInheritable Class MediaWallSettings
+
+        Public Enum SearchUrlsEnum
+            Isrc
+            SmoothEditImages
+        End Enum
+
+        ''' <summary>
+        ''' A web search's address, with the item's tags still to be filled in.
+        ''' </summary>
+        Public Class SearchUrl
+            Public Property Url As String
+        End Class
+
     End Class
 
     Private ReadOnly _Metrics As New Metrics.ObjectWatcher(Me)
 
     Public ReadOnly Property Media As MediaSettings
+
+    ''' <summary>
+    ''' Smart Info: what it fetches about the items is kept with them (the setting
+    ''' "SmartInfo.StoreItemInfo", False when it is not set).
+    ''' </summary>
+    Public ReadOnly Property SmartInfo As SmartInfoSettings
+        Get
+            Return New SmartInfoSettings With {.StoreItemInfo = Boolean.Parse(Setting("SmartInfo.StoreItemInfo", "False"))}
+        End Get
+    End Property
+
+    Public Class SmartInfoSettings
+        Public Property StoreItemInfo As Boolean
+    End Class
 
     ''' <summary>
     ''' When SendDatabaseSettingsMetrics last ran (the setting "LastSettingsSummarisedUtc");
@@ -104,6 +208,19 @@ Partial Public Class DatabaseSettings
         Dim names = ReadAll()
         Return [Enum].GetValues(GetType(NoteType.NotesTypeEnum)).Cast(Of NoteType.NotesTypeEnum)().
             Select(Function(t) New NoteType(t, If(names.ContainsKey($"NoteTypes.{t}"), names($"NoteTypes.{t}"), t.ToString()))).ToList()
+    End Function
+
+    ''' <summary>
+    ''' The custom fields items can have: each field's number (its key in MediaItem.CustomFields)
+    ''' and caption, from the settings "CustomFields.{number}".
+    ''' </summary>
+    Public Function ReadCustomFields() As Dictionary(Of Integer, String)
+        Dim fields As New Dictionary(Of Integer, String)
+        Dim id As Integer
+        For Each pair In ReadAll()
+            If pair.Key.StartsWith("CustomFields.") AndAlso Integer.TryParse(pair.Key.Substring(13), id) Then fields(id) = pair.Value
+        Next
+        Return fields
     End Function
 
     ''' <summary>

@@ -42,20 +42,20 @@ Partial Public Class MyriadDatabaseBase
     Public ReadOnly Property Stations As New Dictionary(Of Integer, StationInfo)
 
     ''' <summary>
+    ''' The database's media (MyriadDatabase.Media), for callers that hold the base class.
+    ''' </summary>
+    Public ReadOnly Property MediaBasic As MyriadMedia
+        Get
+            Return TryCast(Me, MyriadDatabase)?.Media
+        End Get
+    End Property
+
+    ''' <summary>
     ''' The name of the open database; Nothing while none is open.
     ''' </summary>
     Public ReadOnly Property DatabaseName As String
         Get
             Return DatabaseDescription?.DBName
-        End Get
-    End Property
-
-    ''' <summary>
-    ''' The media of a full database (MyriadDatabase.Media); Nothing for a basic one.
-    ''' </summary>
-    Public ReadOnly Property MediaBasic As MyriadMedia
-        Get
-            Return TryCast(Me, MyriadDatabase)?.Media
         End Get
     End Property
 

@@ -17,6 +17,13 @@ Public Class GeneralTests
     End Sub
 
     <Fact>
+    Public Sub ToRangeKeepsAnIntegerWithinItsBounds()
+        Assert.Equal(0, (-5).ToRange(0, 10))
+        Assert.Equal(10, 12.ToRange(0, 10))
+        Assert.Equal(7, 7.ToRange(0, 10))
+    End Sub
+
+    <Fact>
     Public Sub ReadSettingFromXmlReadsFromAnElement()
         Dim x As XElement = <smartDisplay><fillWith>Text</fillWith><text><fontSize>20</fontSize></text></smartDisplay>
         Assert.Equal(DayOfWeek.Monday, ReadSettingFromXml(x, "fillWith", DayOfWeek.Monday))
@@ -53,6 +60,17 @@ Public Class GeneralTests
 
         items.Add(New ProgressItem("c"))
         Assert.IsNotType(Of TrulyObservableCollection(Of ProgressItem).NotifyCollectionItemPropertyChangedEventArgs)(collectionChanges.Last())
+    End Sub
+
+    <Fact>
+    Public Sub AddRangeAddsToAnObservableCollectionInOrder()
+        Dim items As New ObjectModel.ObservableCollection(Of Integer) From {1}
+        Dim changes As Integer = 0
+        AddHandler items.CollectionChanged, Sub(s, e) changes += 1
+        items.AddRange({2, 3})
+        items.AddRange(Nothing)
+        Assert.Equal({1, 2, 3}, items)
+        Assert.Equal(2, changes)
     End Sub
 
 End Class

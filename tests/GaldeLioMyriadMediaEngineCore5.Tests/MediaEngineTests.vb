@@ -76,6 +76,18 @@ Public Class MediaEngineTests
     End Sub
 
     <Fact>
+    Public Sub AnEditorsPreviewPlayerPlaysOutsideTheEnginesPlayers()
+        Assert.True(_Engine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.EngineHost, NewProfile("<mediaEngineSettings><previewDevice>Stand-in 8 Channel</previewDevice></mediaEngineSettings>"), "", True))
+        Using p = _Engine.CreatePreviewPlayer()
+            AddHandler p.ActionEvent, Sub(sender, e) _Actions.Add(e)
+            Assert.True(p.CueItem(Item(7, TimeSpan.FromSeconds(0.3)), Nothing))
+            Assert.True(p.Play(PlayerEventArgs.ActionSourceEnum.User))
+            Assert.Equal(7, NextAction(PlayerEventArgs.ActionEnum.Closed).MediaItem.MediaId)
+        End Using
+        Assert.Empty(_Engine.MediaPlayers.Players)
+    End Sub
+
+    <Fact>
     Public Sub ThePlayLogHoldsTheTimePlayedNotThePositionReached()
         Assert.True(CreateEngine(Nothing))
         Dim p = Player(1)
@@ -145,6 +157,28 @@ Public Class MediaEngineTests
         Assert.InRange(notified.Position.TotalSeconds, 0.3, 0.8)
         NextAction(PlayerEventArgs.ActionEnum.Closed)
         Assert.DoesNotContain(_Actions, Function(e) e.Action = PlayerEventArgs.ActionEnum.PositionNotification)
+    End Sub
+
+    <Fact>
+    Public Sub AClosingPlayerSaysSoUntilItsClosedActionHasBeenRaised()
+        Assert.True(CreateEngine(Nothing))
+        Dim p = Player(1)
+        Dim closingWhenClosed As Boolean
+        AddHandler p.ActionEvent, Sub(s, e) If e.Action = PlayerEventArgs.ActionEnum.Closed Then closingWhenClosed = p.State.ClosingInProgress
+        Assert.True(p.CueItem(Item(5, TimeSpan.FromSeconds(1)), Nothing))
+        Assert.False(p.State.ClosingInProgress)
+        Assert.True(p.Close(PlayerEventArgs.ActionSourceEnum.User))
+        Assert.True(closingWhenClosed)
+        Assert.False(p.State.ClosingInProgress)
+    End Sub
+
+    <Fact>
+    Public Sub APlayerThatFailsToLoadAnItemIsLeftEmpty()
+        Assert.True(CreateEngine(Nothing))
+        Dim p = Player(1)
+        Assert.False(p.CueItem(New MediaItem With {.MediaId = 6, .MediaLocation = IO.Path.Combine(IO.Path.GetTempPath(), $"none-{Guid.NewGuid():N}.wav")}, Nothing))
+        Assert.Equal(MediaPlayerState.StatusEnum.Idle, p.State.Status)
+        Assert.Same(p, _Engine.MediaPlayers.GetAvailablePlayer(MediaItem.ContentTypesEnum.Audio))
     End Sub
 
     <Fact>

@@ -12,7 +12,6 @@ Namespace Commands
 
 #Region "TCP Listener"
 
-  Private Property _TcpListenerHost As TCPListenerHost
 
   Public Function StartTcpListener(listenTCPPort As Integer, connectionTimeout As TimeSpan) As Boolean
    MetricsWatcher.TrackEvent("StartTcpListener", Metrics.GetPropertiesFromPairsArray(New String() {"listenTcpPort", listenTCPPort.ToString}), Nothing)
@@ -247,7 +246,7 @@ Namespace Commands
       recorder = DirectCast(.MediaRecorders.Devices(recorderId), MediaRecorderAudio)
 
       If recorderCommand = RecorderCommandTypeEnum.RecordItem Then
-       Dim recorderStartMode As SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum = SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum.LevelTrigger
+       Dim recorderStartMode As SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum = SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum.WhenLevelTriggered
        ' The start mode is matched ignoring case. An unknown name is rejected with the list of
        ' valid names.
        If Not [Enum].TryParse(Of SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum)(parametersArray(3), True, recorderStartMode) Then
@@ -283,7 +282,7 @@ Namespace Commands
 
   Private Shared Function GetValidRecorderStartModeString() As String
    ' Joins every StartModeEnum name with "/". Three members give the form "A/B/C".
-   Dim l = (From a In [Enum].GetValues(GetType(SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum)).Cast(Of Object) Select startMode = DirectCast(a, SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum) Select startMode.ToString).ToList
+   Dim l = (From a In [Enum].GetValues(GetType(SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum)).Cast(Of Object) Select startMode = DirectCast(a, SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum) Select s = startMode.ToString).ToList
    Return String.Join("/", l)
   End Function
 

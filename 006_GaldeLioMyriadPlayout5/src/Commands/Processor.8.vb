@@ -1,6 +1,7 @@
 Imports GaldeLio.MyriadPlayoutCore5
 Imports GaldeLio.MyriadPlayoutCore5.Commands
-Imports GaldeLio.Common.ModGeneral
+Imports GaldeLio.Common5.ModGeneral
+Imports Debug = GaldeLio.Common5.___BRDebug
 
 Namespace Commands
 Partial Public Class Processor
@@ -78,7 +79,7 @@ Partial Public Class Processor
 				
 				' Favourites are numbered from 1 and checked against the size of the current set,
 				' not against the 400 quoted in the command notes.
-				If Not Common.ModGeneral.IsInRange(favouriteIndex, 1, favourites.CurrentSet.FavouritesList.Count) Then 
+				If Not Common5.ModGeneral.IsInRange(favouriteIndex, 1, favourites.CurrentSet.FavouritesList.Count) Then 
 					Debug.ExitMethod("failed, invalid favouriteIndex:" & favouriteIndex.ToString)
 					Return New PerformResult(PerformResult.ResultEnum.specified_playerIndex_not_in_range, _
 					"invalid playerIndex:" & favouriteIndex.ToString)
@@ -178,24 +179,7 @@ Partial Public Class Processor
 		'wraps the main handling in a Invoke to dispatch it to the main thread
 		Dim returnValue As PerformResult = My.Application.Dispatcher.Invoke( _
 		Function() As PerformResult
-			' The lambda runs on the UI thread, so reading MainWindow here does not cross threads.
-			Dim mw As MediaItemInfoView = My.Application.MainWindow
-			
-			If mw IsNot Nothing Then
-				'if this Is the Main Window then use that
-				Select Case MediaItemInfoViewCommandType
-				
-				Case MediaItemInfoViewCommandTypeEnum.PlayPause
-					Return New PerformResult(PerformResult.ResultEnum.success)
-
-				End Select
-			
-				Debug.ExitMethod("failed", PerformResult.ResultEnum.failed, "Could not process this command...")
-				Return New PerformResult(PerformResult.ResultEnum.success)
-			Else
-				Debug.ExitMethod("failed, no MediaItemInfoView available")
-				Return New PerformResult(PerformResult.ResultEnum.failed, "no MediaItemInfoView available")
-			End If		
+			Return HandleMediaItemInfoViewCommand(MediaItemInfoViewCommandType, objectVerb, stationId)
 		End Function)		
 		
 		Debug.ExitMethod("result: " & returnValue.ToString)
@@ -281,7 +265,7 @@ Partial Public Class Processor
 					Return New PerformResult(PerformResult.ResultEnum.specified_playerIndex_not_in_range, ex.Message)
 				End Try
 				
-				Debug.ExitMethod("Returning {0}", total)
+				Debug.ExitMethod($"Returning {total}")
 				Return New PerformResult(PerformResult.ResultEnum.success, "", total)
 				
 			Case NumberCommandTypeEnum.Subtract
@@ -308,7 +292,7 @@ Partial Public Class Processor
 						Select Convert.ToDouble(s)) _
 						.Sum()
 
-					Debug.ExitMethod("Returning {0}", total)
+					Debug.ExitMethod($"Returning {total}")
 					Return New PerformResult(PerformResult.ResultEnum.success, "", total)
 				Catch ex As Exception
 					Debug.ExitMethod("Failed {0}", ex.Message)
@@ -338,7 +322,7 @@ Partial Public Class Processor
 						total *= d
 					Next
 
-					Debug.ExitMethod("Returning {0}", total)
+					Debug.ExitMethod($"Returning {total}")
 					Return New PerformResult(PerformResult.ResultEnum.success, "", total)
 				Catch ex As Exception
 					Debug.ExitMethod("Failed {0}", ex.Message)
@@ -368,7 +352,7 @@ Partial Public Class Processor
 						total /= d
 					Next
 
-					Debug.ExitMethod("Returning {0}", total)
+					Debug.ExitMethod($"Returning {total}")
 					Return New PerformResult(PerformResult.ResultEnum.success, "", total)
 				Catch ex As Exception
 					Debug.ExitMethod("Failed {0}", ex.Message)

@@ -63,6 +63,23 @@ Public Class CommandProcessorTests
         Assert.Equal(PerformResult.ResultEnum.Command_must_have_parameters, r.Result)
         Assert.Equal(PerformResult.ResultEnum.EngineError, Run("Players.Play(-1,1)").Result)
         Assert.Equal(PerformResult.ResultEnum.EngineError, Run("Hardware.WriteLine(-1,1,SET)").Result)
+        ' With no station open, the areas that work on one refuse.
+        For Each line In {"Log.Go(-1)", "Splits.Select(-1,1)", "OnAir.RequestControl(-1)", "Qae.Go(0)"}
+            Assert.Contains("stationId", Run(line).Message)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ExternalStartsTheProgramItIsGiven()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Assert.Equal(PerformResult.ResultEnum.Success, Run($"External.Open(/bin/touch,{file})").Result)
+        Try
+            Assert.True(Threading.SpinWait.SpinUntil(Function() IO.File.Exists(file), 30000))
+        Finally
+            IO.File.Delete(file)
+        End Try
+        Assert.Equal(PerformResult.ResultEnum.FailedMissingParameters, Run("External.OpenWithStyle(/bin/touch)").Result)
+        Assert.Equal(PerformResult.ResultEnum.FailedInvalidParameters, Run($"External.OpenWithStyle(/bin/touch,Sideways,{file})").Result)
     End Sub
 
     <Fact>

@@ -1,6 +1,6 @@
 ' Stand-in for WPF's Application under Mono: the members 006's Application and its command
 ' processor touch when it is created without a window (Run and resources are not here), and
-' UserControl, the base of the views the processor's fields and handlers name.
+' UserControl and ListBox, the bases of the views the processor's legacy commands name.
 
 Namespace System.Windows
 

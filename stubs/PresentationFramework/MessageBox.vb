@@ -1,0 +1,29 @@
+' Stand-in for WPF's message box under Mono: its enums, and Show, which throws, so that code referring to it loads.
+Namespace System.Windows
+    Public Enum MessageBoxButton
+        OK = 0
+        OKCancel = 1
+        YesNoCancel = 3
+        YesNo = 4
+    End Enum
+    Public Enum MessageBoxImage
+        None = 0
+        Question = 32
+        Exclamation = 48
+        Information = 64
+    End Enum
+    Public Enum MessageBoxResult
+        None = 0
+        OK = 1
+        Cancel = 2
+        Yes = 6
+        No = 7
+    End Enum
+End Namespace
+Namespace System.Windows
+    Public NotInheritable Class MessageBox
+        Public Shared Function Show(text As String, caption As String, button As MessageBoxButton, icon As MessageBoxImage) As MessageBoxResult
+            Throw New PlatformNotSupportedException("WPF message boxes can't be shown under Mono.")
+        End Function
+    End Class
+End Namespace

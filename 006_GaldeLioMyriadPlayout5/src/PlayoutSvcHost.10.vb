@@ -35,4 +35,14 @@ Partial Public Class PlayoutSvcHost
         SendEventCallbackToSubscribersInternal(params)
     End Sub
 
+    ''' <summary>
+    ''' Sets a part of Windows' WCF that Mono's lacks (metadata policy, reliable session); under Mono it is left out.
+    ''' </summary>
+    Private Shared Sub WhereWcfHasIt(part As Action)
+        Try
+            part()
+        Catch ex As MissingMethodException
+        End Try
+    End Sub
+
 End Class

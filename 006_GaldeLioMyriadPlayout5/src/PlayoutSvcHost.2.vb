@@ -53,11 +53,11 @@ Partial Public Class PlayoutSvcHost
           Dim b As ServiceMetadataBehavior = DirectCast(.Description.Behaviors.Find(Of ServiceMetadataBehavior)(), ServiceMetadataBehavior)
           If b Is Nothing Then
             b = New ServiceMetadataBehavior With {.HttpGetEnabled = True}
-            b.MetadataExporter.PolicyVersion = PolicyVersion.Policy15
+            WhereWcfHasIt(Sub() b.MetadataExporter.PolicyVersion = PolicyVersion.Policy15)
             .Description.Behaviors.Add(b)
           Else
             b.HttpGetEnabled = True
-            b.MetadataExporter.PolicyVersion = PolicyVersion.Policy15
+            WhereWcfHasIt(Sub() b.MetadataExporter.PolicyVersion = PolicyVersion.Policy15)
           End If
 
           'Add support for the enable debug mode

@@ -253,10 +253,10 @@ Partial Public Class PlayoutSvcHost
                     Dim SmB As ServiceMetadataBehavior = .Description.Behaviors.Find(Of ServiceMetadataBehavior)()
                     If SmB Is Nothing Then
                         SmB = New ServiceMetadataBehavior
-                        SmB.MetadataExporter.PolicyVersion = PolicyVersion.Policy15
+                        WhereWcfHasIt(Sub() SmB.MetadataExporter.PolicyVersion = PolicyVersion.Policy15)
                         .Description.Behaviors.Add(SmB)
                     Else
-                        SmB.MetadataExporter.PolicyVersion = PolicyVersion.Policy15
+                        WhereWcfHasIt(Sub() SmB.MetadataExporter.PolicyVersion = PolicyVersion.Policy15)
                     End If
 
                     Dim U As ServiceDebugBehavior = .Description.Behaviors.Find(Of ServiceDebugBehavior)()
@@ -266,15 +266,15 @@ Partial Public Class PlayoutSvcHost
                         U.IncludeExceptionDetailInFaults = True
                     End If
 
-                    'Adding MetaData Explorer endpoints
-                    .AddServiceEndpoint("IMetadataExchange", MetadataExchangeBindings.CreateMexTcpBinding, "mex")
+                    'Adding MetaData Explorer endpoints (not under Mono, whose net.tcp can't share the port with it)
+                    If Type.GetType("Mono.Runtime") Is Nothing Then .AddServiceEndpoint("IMetadataExchange", MetadataExchangeBindings.CreateMexTcpBinding, "mex")
 
                     'Add Custom endpoint for interaction with our Service'
                     Dim TcpBind As New NetTcpBinding(SecurityMode.None, True)
                     Dim SpecialSessionBind As New ReliableSessionBindingElement() With {.MaxPendingChannels = 1024}
                     Dim SessionDetails As OptionalReliableSession
                     SessionDetails = New OptionalReliableSession(SpecialSessionBind) With {.Enabled = True, .InactivityTimeout = System.TimeSpan.FromMinutes(10)}
-                    TcpBind.ReliableSession = SessionDetails
+                    WhereWcfHasIt(Sub() TcpBind.ReliableSession = SessionDetails)
                     TcpBind.MaxBufferSize = 5242880
                     TcpBind.MaxReceivedMessageSize = TcpBind.MaxBufferSize
                     TcpBind.SendTimeout = _PlayoutSettings.Connections.ServerMessageTimeout

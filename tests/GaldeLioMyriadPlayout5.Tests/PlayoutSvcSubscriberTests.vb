@@ -27,11 +27,19 @@ Public Class PlayoutSvcSubscriberTests
         End Function
     End Class
 
+    ''' <summary>
+    ''' A client's callback; it keeps the QAE events it is sent, and is told when the service ends.
+    ''' </summary>
+    <CallbackBehavior(UseSynchronizationContext:=False, ConcurrencyMode:=ConcurrencyMode.Multiple)>
     Public Class Client
         Implements IPlayoutSvcCallback
+        Public ReadOnly QaeEvents As New Concurrent.BlockingCollection(Of IPlayoutSvcCallback.QaeCallbackParams)
+        Public ReadOnly Terminating As New Threading.ManualResetEventSlim
         Public Sub ServerTerminating() Implements IPlayoutSvcCallback.ServerTerminating
+            Terminating.Set()
         End Sub
         Public Sub QaeEventCallback(params As IPlayoutSvcCallback.QaeCallbackParams) Implements IPlayoutSvcCallback.QaeEventCallback
+            QaeEvents.Add(params)
         End Sub
         Public Sub StationClosedCallback(stationId As Integer) Implements IPlayoutSvcCallback.StationClosedCallback
         End Sub

@@ -9,12 +9,16 @@ Public Class StationTestDatabase
     Public ReadOnly Property Server As New StandInServer
 
     Public Sub New()
-        Assert.True(Databases.CreateDatabase(Server.ConnectionString(), "Radio", DatabaseDescription.DatabaseTypeEnum.Myriad, True))
-        Execute("INSERT INTO [Stations] ([StationId], [StationName]) VALUES (1, 'North')")
-        For hour As Integer = 0 To 23
-            Execute("INSERT INTO [ScheduleItems] ([StationId], [HourOfDay], [Position], [ItemType], [MediaId], [ItemTitle], [Minute]) VALUES (1, @p0, 0, 0, @p1, @p2, 0), (1, @p0, 1, 1, 0, 'Break', 30)",
-                    hour, 1000 + hour, $"Song {hour:00}")
-        Next
+        ' Mono's net.tcp channels leave an ambient transaction on the threads that opened them, which fails
+        ' SqlConnection.Open there: the set-up runs with it suppressed, and the connections don't enlist.
+        Using New Transactions.TransactionScope(Transactions.TransactionScopeOption.Suppress)
+            Assert.True(Databases.CreateDatabase(Server.ConnectionString(), "Radio", DatabaseDescription.DatabaseTypeEnum.Myriad, True))
+            Execute("INSERT INTO [Stations] ([StationId], [StationName]) VALUES (1, 'North')")
+            For hour As Integer = 0 To 23
+                Execute("INSERT INTO [ScheduleItems] ([StationId], [HourOfDay], [Position], [ItemType], [MediaId], [ItemTitle], [Minute]) VALUES (1, @p0, 0, 0, @p1, @p2, 0), (1, @p0, 1, 1, 0, 'Break', 30)",
+                        hour, 1000 + hour, $"Song {hour:00}")
+            Next
+        End Using
     End Sub
 
     ''' <summary>
@@ -23,14 +27,16 @@ Public Class StationTestDatabase
     ''' </summary>
     Public Function Open(computerName As String) As MyriadDatabase
         Dim database As New MyriadDatabase(Nothing, New SharedSettings.FileLocationsClass)
-        Assert.True(database.OpenDatabase("Radio", Server.ConnectionString(), True, True))
-        database.LocationId = database.GetLocationId(computerName, "Test", True)
+        Using New Transactions.TransactionScope(Transactions.TransactionScopeOption.Suppress)
+            Assert.True(database.OpenDatabase("Radio", Server.ConnectionString() & ";Enlist=false", True, True))
+            database.LocationId = database.GetLocationId(computerName, "Test", True)
+        End Using
         Assert.NotEqual(0, database.LocationId)
         Return database
     End Function
 
     Public Sub Execute(sql As String, ParamArray values As Object())
-        Using connection As New SqlConnection(Server.ConnectionString("Radio")), command As New SqlCommand(sql, connection)
+        Using connection As New SqlConnection(Server.ConnectionString("Radio") & ";Enlist=false"), command As New SqlCommand(sql, connection)
             connection.Open()
             For i As Integer = 0 To values.Length - 1
                 command.Parameters.AddWithValue($"@p{i}", values(i))

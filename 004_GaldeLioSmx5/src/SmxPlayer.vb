@@ -854,6 +854,9 @@ Public NotInheritable Class SmxPlayer
         Dim buffer As AudioBuffer = Nothing
 
         Try
+            ' Held until the buffer is written and dequeued, so a seek can't clear the queue and
+            ' reset the device between the two (the old buffer would play after the seek).
+            SyncLock _AudioBuffers
 
             buffers_GetFront(buffer)
 
@@ -894,6 +897,7 @@ Public NotInheritable Class SmxPlayer
                 _lastBufferDuration = buffer.Duration
 
             End If
+            End SyncLock
 
         Catch ex As Exception
             ' Exceptions become the returned HRESULT, so an invalidated device shows up in the
@@ -1075,7 +1079,9 @@ Public NotInheritable Class SmxPlayer
                 Dim currentPosition As TimeSpan = Position
 
                 ' Stop and Reset empty the device buffer and restart its clock at zero.
-                ' _ClockOffset is cleared to match.
+                ' _ClockOffset is cleared to match. The queue is held until it is cleared, while
+                ' no buffer is being rendered.
+                SyncLock _AudioBuffers
                 Hr = _AudioClient.Stop()
                 Hr = _AudioClient.Reset
 
@@ -1095,6 +1101,7 @@ Public NotInheritable Class SmxPlayer
                 End If
 
                 buffers_Clear()
+                End SyncLock
 
                 seekPosition = TimeSpan.FromTicks(AlignDownLong(seekPosition.Ticks, _ticksPerSample))
                 If seekPosition < TimeSpan.Zero Then

@@ -1,5 +1,4 @@
 Imports System.Windows
-Imports GaldeLio.Common5.Metrics
 Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports ActionSourceEnum = GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.PlayerEventArgs.ActionSourceEnum
@@ -14,7 +13,6 @@ Public Class MediaPlayersView
 
     Public Sub New()
         InitializeComponent()
-        _MetricsWatcher = New ViewWatcher(Me)
         DataContext = Model
     End Sub
 
@@ -38,36 +36,19 @@ Public Class MediaPlayersView
     End Property
 
     Public Property PadMediaList As MediaList Implements IViewTileEngine.PadMediaList
-    Public Property CurrentUser As MyriadUser Implements IViewTile.CurrentUser
-    Public ReadOnly Property HasRibbon As Boolean Implements IViewTile.HasRibbon
-    Public Property IsRibbonMinimised As Boolean Implements IViewTile.IsRibbonMinimised
-    Public Property LayoutEditingActive As Boolean Implements IViewTile.LayoutEditingActive
-    Public ReadOnly Property TileTitle As String = "Media Players" Implements IViewTile.TileTitle
-    Public Property SharedSettings As SharedSettings Implements IViewTile.SharedSettings
-    Public ReadOnly Property MetricsWatcher As ViewWatcher Implements IViewTile.MetricsWatcher
+    Public Overrides ReadOnly Property TileTitle As String
+        Get
+            Return "Media Players"
+        End Get
+    End Property
 
-    Public Sub ProcessUserLoggingOut() Implements IViewTile.ProcessUserLoggingOut
-    End Sub
-
-    Public Sub StartTile() Implements IViewTile.StartTile
+    Public Overrides Sub StartTile()
         Model.Refresh()
     End Sub
 
-    Public Sub RestartTile() Implements IViewTile.RestartTile
-        Model.Refresh()
-    End Sub
-
-    Public Sub StopTile(unloading As Boolean) Implements IViewTile.StopTile
+    Public Overrides Sub StopTile(unloading As Boolean)
         Model.Clear()
     End Sub
-
-    Public Function SetXml(x As XElement, layoutBasePath As String) As Boolean Implements IXMLStorable.SetXml
-        Return True
-    End Function
-
-    Public Function GetXml() As XElement Implements IXMLStorable.GetXml
-        Return New XElement("mediaPlayersSettings")
-    End Function
 
 #End Region
 

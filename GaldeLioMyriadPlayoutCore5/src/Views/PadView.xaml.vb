@@ -1,7 +1,6 @@
 Imports System.Collections.Specialized
 Imports System.Windows
 Imports System.Windows.Input
-Imports GaldeLio.Common5.Metrics
 Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports PlayerEventArgs = GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.PlayerEventArgs
@@ -18,7 +17,6 @@ Public Class PadView
 
     Public Sub New(player As MediaListPlayer)
         InitializeComponent()
-        _MetricsWatcher = New ViewWatcher(Me)
         _Player = player
     End Sub
 
@@ -98,36 +96,19 @@ Public Class PadView
         End Set
     End Property
 
-    Public Property CurrentUser As MyriadUser Implements IViewTile.CurrentUser
-    Public ReadOnly Property HasRibbon As Boolean Implements IViewTile.HasRibbon
-    Public Property IsRibbonMinimised As Boolean Implements IViewTile.IsRibbonMinimised
-    Public Property LayoutEditingActive As Boolean Implements IViewTile.LayoutEditingActive
-    Public ReadOnly Property TileTitle As String = "Pad" Implements IViewTile.TileTitle
-    Public Property SharedSettings As SharedSettings Implements IViewTile.SharedSettings
-    Public ReadOnly Property MetricsWatcher As ViewWatcher Implements IViewTile.MetricsWatcher
+    Public Overrides ReadOnly Property TileTitle As String
+        Get
+            Return "Pad"
+        End Get
+    End Property
 
-    Public Sub ProcessUserLoggingOut() Implements IViewTile.ProcessUserLoggingOut
-    End Sub
-
-    Public Sub StartTile() Implements IViewTile.StartTile
+    Public Overrides Sub StartTile()
         ShowList()
     End Sub
 
-    Public Sub RestartTile() Implements IViewTile.RestartTile
-        ShowList()
-    End Sub
-
-    Public Sub StopTile(unloading As Boolean) Implements IViewTile.StopTile
+    Public Overrides Sub StopTile(unloading As Boolean)
         If unloading Then _Player = Nothing : _Engine = Nothing
     End Sub
-
-    Public Function SetXml(x As XElement, layoutBasePath As String) As Boolean Implements IXMLStorable.SetXml
-        Return True
-    End Function
-
-    Public Function GetXml() As XElement Implements IXMLStorable.GetXml
-        Return New XElement("padSettings")
-    End Function
 
 #End Region
 

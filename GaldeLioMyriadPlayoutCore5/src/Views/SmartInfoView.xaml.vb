@@ -1,4 +1,3 @@
-Imports GaldeLio.Common5.Metrics
 Imports GaldeLio.MyriadDatabaseCore5
 Imports GaldeLio.MyriadPlayoutCore5.SmartInfo
 
@@ -14,7 +13,6 @@ Public Class SmartInfoView
 
     Public Sub New(engines As SmartInfoEngines)
         InitializeComponent()
-        _MetricsWatcher = New ViewWatcher(Me)
         _Engines = engines
     End Sub
 
@@ -43,37 +41,28 @@ Public Class SmartInfoView
 
     Public Property StationId As Integer = -1 Implements IViewTileStation.StationId
     Public Property LockToStationId As Integer = -1 Implements IViewTileStation.LockToStationId
-    Public Property CurrentUser As MyriadUser Implements IViewTile.CurrentUser
-    Public ReadOnly Property HasRibbon As Boolean Implements IViewTile.HasRibbon
-    Public Property IsRibbonMinimised As Boolean Implements IViewTile.IsRibbonMinimised
-    Public Property LayoutEditingActive As Boolean Implements IViewTile.LayoutEditingActive
-    Public ReadOnly Property TileTitle As String = "Smart Info" Implements IViewTile.TileTitle
-    Public Property SharedSettings As SharedSettings Implements IViewTile.SharedSettings
-    Public ReadOnly Property MetricsWatcher As ViewWatcher Implements IViewTile.MetricsWatcher
+    Public Overrides ReadOnly Property TileTitle As String
+        Get
+            Return "Smart Info"
+        End Get
+    End Property
 
-    Public Sub ProcessUserLoggingOut() Implements IViewTile.ProcessUserLoggingOut
-    End Sub
-
-    Public Sub StartTile() Implements IViewTile.StartTile
+    Public Overrides Sub StartTile()
         _Engine = If(EngineIndex < 0, Nothing, _Engines?.GetEngine(EngineIndex, EngineIndex, True))
         ShowInfo()
     End Sub
 
-    Public Sub RestartTile() Implements IViewTile.RestartTile
-        StartTile()
-    End Sub
-
-    Public Sub StopTile(unloading As Boolean) Implements IViewTile.StopTile
+    Public Overrides Sub StopTile(unloading As Boolean)
         _Engine = Nothing
     End Sub
 
-    Public Function SetXml(x As XElement, layoutBasePath As String) As Boolean Implements IXMLStorable.SetXml
+    Public Overrides Function SetXml(x As XElement, layoutBasePath As String) As Boolean
         Dim id As Integer
         LockToStationId = If(Integer.TryParse(x?.Element("lockToStationId")?.Value, id), id, -1)
         Return True
     End Function
 
-    Public Function GetXml() As XElement Implements IXMLStorable.GetXml
+    Public Overrides Function GetXml() As XElement
         Return New XElement("smartInfoSettings", New XElement("lockToStationId", LockToStationId))
     End Function
 

@@ -2,10 +2,6 @@ Imports System.IO.Compression
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Reflection
-Imports System.ServiceModel
-Imports System.ServiceModel.Channels
-Imports System.ServiceModel.Description
-Imports System.ServiceModel.Dispatcher
 Imports GaldeLio.HardwareServiceCore5
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.MyriadPlayout5.Commands
@@ -147,7 +143,7 @@ Public Class MediaCommandTests
             New XElement("device", New XElement("deviceType", CInt(HardwareDeviceTypeEnum.VirtualNetwork)), New XElement("deviceHandle", 0), New XElement("deviceReference", 1), New XElement("availability", CInt(AvailabilityEnum.Enabled)),
                          New XElement("additionalParameters", New XElement("tcpListenEnabled", True), New XElement("tcpListenPort", vndPort)))), New XElement("patchBay")).Save(config)
         Using service As New HardwareServer
-            Assert.True(service.StartServer(profile, New CallerAddress))
+            Assert.True(service.StartServer(profile, New GaldeLio.HardwareService5.RemoteEndpointBehavior))
             Try
                 Dim settings As PlayoutSettings = _App.PlayoutSettings
                 settings.HardwareDeviceConnections.Add(0, New HardwareManagerBase.DeviceConnection With {.ServerAddress = "127.0.0.1", .ServerPort = servicePort, .DeviceReference = 1})
@@ -180,34 +176,5 @@ Public Class MediaCommandTests
             End Try
         End Using
     End Sub
-
-    ''' <summary>
-    ''' Gives the service's calls the caller's address, which Mono's net.tcp leaves out (the service's
-    ''' host adds it the same way: GaldeLioHardwareService5's RemoteEndpointBehavior).
-    ''' </summary>
-    Private Class CallerAddress
-        Implements IServiceBehavior, IDispatchMessageInspector
-
-        Public Sub ApplyDispatchBehavior(description As ServiceDescription, host As ServiceHostBase) Implements IServiceBehavior.ApplyDispatchBehavior
-            For Each endpoint In host.ChannelDispatchers.OfType(Of ChannelDispatcher)().SelectMany(Function(d) d.Endpoints)
-                endpoint.DispatchRuntime.MessageInspectors.Add(Me)
-            Next
-        End Sub
-
-        Public Function AfterReceiveRequest(ByRef request As Message, channel As IClientChannel, context As InstanceContext) As Object Implements IDispatchMessageInspector.AfterReceiveRequest
-            If Not request.Properties.ContainsKey(RemoteEndpointMessageProperty.Name) Then request.Properties.Add(RemoteEndpointMessageProperty.Name, New RemoteEndpointMessageProperty(channel.RemoteAddress.Uri.Host, channel.RemoteAddress.Uri.Port))
-            Return Nothing
-        End Function
-
-        Public Sub BeforeSendReply(ByRef reply As Message, correlationState As Object) Implements IDispatchMessageInspector.BeforeSendReply
-        End Sub
-
-        Public Sub Validate(description As ServiceDescription, host As ServiceHostBase) Implements IServiceBehavior.Validate
-        End Sub
-
-        Public Sub AddBindingParameters(description As ServiceDescription, host As ServiceHostBase, endpoints As ObjectModel.Collection(Of ServiceEndpoint), parameters As BindingParameterCollection) Implements IServiceBehavior.AddBindingParameters
-        End Sub
-
-    End Class
 
 End Class

@@ -4,14 +4,14 @@
 Public MustInherit Class MediaDeviceBase
 
     ''' <summary>
-    ''' NotEnabled is a device that can't be used (its audio device is missing).
+    ''' NotEnabled is the name 006's recorder commands give an idle (empty) device.
     ''' </summary>
     Public Enum StatusBaseEnum
         Idle = 0
         Recording = 1
         Paused = 2
         WaitingForLevel = 3
-        NotEnabled = 4
+        NotEnabled = Idle
     End Enum
 
     ''' <summary>
@@ -22,7 +22,6 @@ Public MustInherit Class MediaDeviceBase
         Recording = StatusBaseEnum.Recording
         Paused = StatusBaseEnum.Paused
         WaitingForLevel = StatusBaseEnum.WaitingForLevel
-        NotEnabled = StatusBaseEnum.NotEnabled
     End Enum
 
     Protected Sub New(reference As Integer)

@@ -116,6 +116,7 @@ Public Class MediaCommandTests
             Assert.True(recorder.RecordItem(New MediaItem(50, "Recording", TimeSpan.Zero),
                                             New SmoothStream5.AudioRecorderBase.RecordFileParams With {.Filename = Path.Combine(_Folder, "00050.wav"), .StartMode = SmoothStream5.AudioRecorderBase.RecordFileParams.StartModeEnum.Immediately},
                                             MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.Auto))
+            Assert.Equal(count - 1, Run("Recorders.GetEmptyCount(-1)").ReturnValue)
             Assert.Equal(PerformResult.ResultEnum.Success, Run("Recorders.Pause(-1,1)").Result)
             Assert.Equal(MediaDeviceBase.StatusBaseEnum.Paused, recorder.Status)
             Assert.Contains("""MediaId"":50", CStr(Run("Recorders.GetStatus(-1)").ReturnValue))

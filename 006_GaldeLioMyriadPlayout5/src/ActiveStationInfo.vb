@@ -149,7 +149,7 @@ Public Class ActiveStationInfo
         End Set
     End Property
 
-    Private _LastQaeItemReference As Integer
+    Private _LastQaeItemReference As Long
     Private _LastQaeItemCurrentSection As MediaPlayerState.CurrentSectionEnum
 
     Private Sub _Qae_ModeChangedEvent(sender As QnxtAudioEngine, e As QnxtAudioEngine.ModeChangedEventArgs) Handles _Qae.ModeChangedEvent

@@ -31,6 +31,10 @@ Namespace System.Windows
 
     Public NotInheritable Class WindowCollection
         Inherits Collections.ObjectModel.Collection(Of Window)
+        ' WPF's is non-generic: 006's For Each calls this one.
+        Public Shadows Function GetEnumerator() As Collections.IEnumerator
+            Return MyBase.GetEnumerator()
+        End Function
     End Class
 
     Public Class StartupEventArgs

@@ -24,6 +24,10 @@ Namespace System.Windows
             Throw NoWpf()
         End Function
 
+        Public Sub Close()
+            Throw NoWpf()
+        End Sub
+
         Public Shared Function GetWindow(dependencyObject As DependencyObject) As Window
             Throw NoWpf()
         End Function

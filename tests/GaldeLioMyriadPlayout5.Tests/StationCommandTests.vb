@@ -135,8 +135,10 @@ Public Class StationCommandTests
                       Assert.Equal("Standby", Run("Qae.GetMode(1)").ReturnValue)
                       Assert.Equal(PerformResult.ResultEnum.CommandCompleted, Run("Qae.ChangeMode(1,Pause)").Result)
                       Assert.Equal("Pause", Run("Qae.GetMode(1)").ReturnValue)
+                      Assert.Equal(PerformResult.ResultEnum.MandatoryParameterMissing, Run("Qae.ChangeMode(1,Sideways)").Result)
                       Assert.Equal(PerformResult.ResultEnum.CommandCompleted, Run("Qae.Go(1)").Result)
                       Assert.Equal("Go", Run("Qae.GetMode(1)").ReturnValue)
+                      Assert.Equal(New LogItemSequence(_NextHour, 0).Value, station.Qae.CurrentItem.LogItem.Reference)
                       Assert.Equal(MediaPlayerState.StatusEnum.Playing, Player(2002)?.State.Status)
                   End Sub)
     End Sub
@@ -199,11 +201,12 @@ Public Class StationCommandTests
     Public Sub AnAdvertBreakPlaysOnTheMyriadNetwork()
         Dim server As New TcpListener(IPAddress.Loopback, 0)
         server.Start()
-        For Each setting In {"IsEnabled=True", "ComputerAddress=127.0.0.1", $"ComputerPort={CType(server.LocalEndpoint, IPEndPoint).Port}"}
-            _Radio.Execute("INSERT INTO [StationSettings] ([StationId], [Name], [Value]) VALUES (1, @p0, @p1)", "Split." & setting.Split("="c)(0), setting.Split("="c)(1))
+        For Each setting In {"IsEnabled=True", "ComputerAddress=127.0.0.1", $"ComputerPort={CType(server.LocalEndpoint, IPEndPoint).Port}"}.Select(Function(s) s.Split("="c))
+            _Radio.Execute("INSERT INTO [StationSettings] ([StationId], [Name], [Value]) VALUES (1, @p0, @p1)", "Split." & setting(0), setting(1))
         Next
         Try
             OnStation(Sub(station)
+                          Assert.Contains("does not have control", Run("Splits.PlaySplitGroup(1,3)").Message)
                           Assert.Equal(PerformResult.ResultEnum.Success, Run("OnAir.RequestControl(1)").Result)
                           ' As the main window does for an opened station: the link connects while this location has control.
                           With station.Network
@@ -235,6 +238,8 @@ Public Class StationCommandTests
                                   message = receive()
                               Loop While message.StartsWith("GET ")
                               Assert.Equal("LOG PLAY 2030-01-01T09:30:00Z", message)
+                              Assert.Equal(PerformResult.ResultEnum.Success, Run("Splits.PlaySplitGroup(1,3)").Result)
+                              Assert.Equal("CG PLAY 3", receive())
                           End Using
                       End Sub)
         Finally
@@ -263,10 +268,15 @@ Public Class StationCommandTests
         OnStation(Sub(station)
                       Assert.Equal(PerformResult.ResultEnum.Success, Run("OnAir.RequestControl(1)").Result)
                       Assert.Equal(PerformResult.ResultEnum.Success, Run("Players.PlayItem(1,0,2001)").Result)
-                      Assert.True(Threading.SpinWait.SpinUntil(
-                                  Function() Count("SELECT COUNT(*) FROM [PlayLogs] WHERE [MediaId] = 2001 AND [StationId] = 1 AND [PlayedLocationId] = @p0 AND [MyriadLoginName] = 'anna' AND [OnAirMode] = @p1",
-                                                   _Database.LocationId, CInt(PlayLogItem.OnAirModeFlags.Controller)) = 1, TimeSpan.FromSeconds(60)), "no play log")
+                      Dim deadline = Date.UtcNow.AddMinutes(1)
+                      Do Until Count("SELECT COUNT(*) FROM [PlayLogs] WHERE [MediaId] = 2001 AND [StationId] = 1 AND [PlayedLocationId] = @p0 AND [MyriadLoginName] = 'anna' AND [OnAirMode] = @p1",
+                                     _Database.LocationId, CInt(PlayLogItem.OnAirModeFlags.Controller)) = 1
+                          Assert.True(Date.UtcNow < deadline, "no play log")
+                          Threading.Thread.Sleep(200)
+                      Loop
                   End Sub)
+        ' Closing the station gave up its control.
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM [OnAirControl] WHERE [ControllerLocationId] = @p0", _Database.LocationId))
     End Sub
 
 End Class

@@ -363,7 +363,7 @@ End Sub
 
 #Region " Properties "
 
-Private _LastQaeActiveItemReference As Int32 = 0
+Private _LastQaeActiveItemReference As Long = 0
 Private _LastQaeActiveItemPosition As TimeSpan = TimeSpan.FromSeconds(-1)
 Private _LastQaeActiveItemSecondaryPosition As TimeSpan = TimeSpan.FromSeconds(-1)
 

@@ -36,6 +36,7 @@ Namespace Commands
           End If
           Dim textToShow As String = parametersArray(0)
           DispatchService.InvokeAsync(Sub()
+                                        Windows.MessageBox.Show(Application.Current.MainWindow, textToShow, GetApplicationTitle(), MessageBoxButton.OK)
                                       End Sub)
           quickDebug(methodName, "showing " & textToShow)
           Return New PerformResult(PerformResult.ResultEnum.Success)

@@ -27,11 +27,23 @@ Friend NotInheritable Class TestService
         End Get
     End Property
 
+    Private Shared ReadOnly _Ports As New Random(Guid.NewGuid().GetHashCode())
+
+    ''' <summary>
+    ''' A free port below the ephemeral range (32768 up), so that no outgoing connection of another
+    ''' test run takes it before the server listens on it.
+    ''' </summary>
     Public Shared Function FreePort(Optional type As SocketType = SocketType.Stream) As Integer
-        Using socket As New Socket(AddressFamily.InterNetwork, type, If(type = SocketType.Stream, ProtocolType.Tcp, ProtocolType.Udp))
-            socket.Bind(New IPEndPoint(IPAddress.Loopback, 0))
-            Return DirectCast(socket.LocalEndPoint, IPEndPoint).Port
-        End Using
+        Do
+            Using socket As New Socket(AddressFamily.InterNetwork, type, If(type = SocketType.Stream, ProtocolType.Tcp, ProtocolType.Udp))
+                Dim port As Integer = 20000 + _Ports.Next(12000)
+                Try
+                    socket.Bind(New IPEndPoint(IPAddress.Loopback, port))
+                    Return port
+                Catch ex As SocketException
+                End Try
+            End Using
+        Loop
     End Function
 
     ''' <summary>

@@ -7,7 +7,6 @@ Imports GaldeLio.MyriadPlayoutCore5.Commands
 ''' 006's command processor runs scripts through its executioner, with 006's Application (on the WPF
 ''' stand-in) as My.Application; it lists its commands and answers on its TCP port.
 ''' </summary>
-<Collection("Application")>
 Public Class CommandProcessorTests
 
     Private Shared ReadOnly App As Object

@@ -14,7 +14,6 @@ Imports GaldeLio.MyriadPlayoutCore5.Hardware
 ''' prepared as StartApplicationAsync prepares it: shared and playout settings, the Myriad database
 ''' on the SQL Server stand-in, the media engine on the Windows-audio stand-in, the hardware manager.
 ''' </summary>
-<Collection("Application")>
 Public Class MediaCommandTests
     Implements IDisposable
 

@@ -11,7 +11,6 @@ Imports GaldeLio.MyriadPlayoutCore5.Commands
 ''' StartApplicationAsync does (on the SQL Server and Windows-audio stand-ins, local players),
 ''' station "North" opened with OpenStation, and scripts run through the executioner.
 ''' </summary>
-<Collection("Application")>
 Public Class StationCommandTests
     Implements IDisposable
 

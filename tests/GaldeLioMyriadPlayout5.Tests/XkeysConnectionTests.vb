@@ -6,7 +6,6 @@ Imports PIEHid32Net
 ''' 006's X-keys connection on the PIEHid32Net stand-in's keypad, made and started as its
 ''' Application's LoadXKeysHandlerAsync does.
 ''' </summary>
-<Collection("Application")>
 Public Class XkeysConnectionTests
 
     Shared Sub New()

@@ -33,13 +33,6 @@ Public Class PlayoutSvcHostTests
         Directory.Delete(_ProgramData, True)
     End Sub
 
-    Private Shared Function FreePort() As Integer
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        FreePort = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-    End Function
-
     ''' <summary>
     ''' The profile's settings, with both listeners on free ports.
     ''' </summary>

@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Net.Sockets
 Imports System.ServiceModel
 Imports GaldeLio.MyriadMediaEngineCore5
 Imports GaldeLio.MyriadPlayoutCore5

@@ -77,17 +77,9 @@ Public Class CommandPortTests
         End Sub
     End Class
 
-    Private Shared Function FreePort() As Integer
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port = DirectCast(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        Return port
-    End Function
-
     <Fact>
     Public Sub CommandsReachTheProcessorAndTheTcpAnswerComesBack()
-        Dim connections As New PlayoutSettingsCore.ConnectionSettings With {.CmdProcessorTcpListenerPort = FreePort(), .CmdProcessorUdpListenerPort = FreePort()}
+        Dim connections As New PlayoutSettingsCore.ConnectionSettings With {.CmdProcessorTcpListenerPort = TestService.FreePort(), .CmdProcessorUdpListenerPort = TestService.FreePort(SocketType.Dgram)}
         Dim processor As New PortProcessor
         processor.Start(connections)
         Try

@@ -60,6 +60,9 @@ Public Class MixerTests
                     Assert.True(seen.TryTake(item, Wait), $"no '{expected}'")
                     Assert.Equal(expected, item)
                 Next
+                ' Stopped while the desk still holds the line: once the desk hangs up, the mixer's connection
+                ' reconnects and is Disconnected between attempts, which AEQMixer.StopConnection leaves running.
+                mixer.StopConnection()
             End Using
         Finally
             mixer.StopConnection()

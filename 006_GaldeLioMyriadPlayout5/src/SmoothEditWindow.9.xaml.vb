@@ -119,7 +119,7 @@ Partial Public Class SmoothEditWindow
             End Try
         Else
             Select Case _Player.State.Status
-                Case MediaPlayerState.StatusEnum.Paused, MediaPlayerState.StatusEnum.Stopped
+                Case MediaPlayerState.StatusEnum.Paused, MediaPlayerState.StatusEnum.Idle, MediaPlayerState.StatusEnum.Cued
                     _Player.Play()
                 Case MediaPlayerState.StatusEnum.Playing
                     _Player.Pause()
@@ -213,7 +213,7 @@ Partial Public Class SmoothEditWindow
                 End Try
             Else
                 ' A stopped player is not moved. Only the selection changes.
-                If _Player.State.Status <> MediaPlayerState.StatusEnum.Stopped Then
+                If (_Player.State.Status And MediaPlayerState.StatusEnum.Stopped) = 0 Then
                     _Player.SeekActualPosition(position)
                 End If
             End If
@@ -240,7 +240,7 @@ Partial Public Class SmoothEditWindow
             Catch ex As Exception
             End Try
         Else
-            If _Player.State.Status <> MediaPlayerState.StatusEnum.Stopped Then
+            If (_Player.State.Status And MediaPlayerState.StatusEnum.Stopped) = 0 Then
                 _Player.SeekActualPosition(TimeSpan.Zero)
             End If
         End If
@@ -263,7 +263,7 @@ Partial Public Class SmoothEditWindow
             Catch ex As Exception
             End Try
         Else
-            If _Player.State.Status <> MediaPlayerState.StatusEnum.Stopped Then
+            If (_Player.State.Status And MediaPlayerState.StatusEnum.Stopped) = 0 Then
                 _Player.SeekActualPosition(_Player.State.MediaItem.MediaLength.End)
             End If
         End If
@@ -316,7 +316,7 @@ Partial Public Class SmoothEditWindow
             Catch ex As Exception
             End Try
         Else
-            If _Player.State.Status <> MediaPlayerState.StatusEnum.Stopped Then
+            If (_Player.State.Status And MediaPlayerState.StatusEnum.Stopped) = 0 Then
                 ' The local player is paused and rewound to SelectedStartTime rather than stopped.
                 ' Seeks only act on a player that is not Stopped.
                 _Player.Pause()
@@ -376,7 +376,7 @@ Partial Public Class SmoothEditWindow
             End With
 
         Else
-            If _Player.State.Status <> MediaPlayerState.StatusEnum.Stopped Then
+            If (_Player.State.Status And MediaPlayerState.StatusEnum.Stopped) = 0 Then
                 With _Player
                     ' The new position comes from the played time and is clamped to the range 0 to
                     ' MediaLength.End.
@@ -424,7 +424,7 @@ Partial Public Class SmoothEditWindow
                 End If
             End With
         Else
-            If _Player.State.Status <> MediaPlayerState.StatusEnum.Stopped Then
+            If (_Player.State.Status And MediaPlayerState.StatusEnum.Stopped) = 0 Then
                 With _Player
                     ' The position is clamped at zero and at MediaLength.End.
                     Dim Pos As TimeSpan = .State.PlayedTimeActual - seekAmount

@@ -258,6 +258,10 @@ Public Class StationCommandTests
                       Assert.Equal(MediaPlayerState.StatusEnum.Paused, playing.State.Status)
                       Assert.Equal(PerformResult.ResultEnum.Success, Run($"PLAYER PLAY {playing.Reference}").Result)
                       Assert.Equal(MediaPlayerState.StatusEnum.Playing, playing.State.Status)
+                      ' A request on a stopped (idle) player starts its preview at once.
+                      Dim idle = CType(_App.MediaEngine, MediaEngine).MediaPlayers.Players.Values.First(Function(p) p.State.Status = MediaPlayerState.StatusEnum.Idle)
+                      Assert.Equal(PerformResult.ResultEnum.Success, Run($"PLAYER PREVIEWMODE {idle.Reference},REQUEST").Result)
+                      Assert.True(idle.PreviewMode)
                   End Sub)
     End Sub
 

@@ -381,7 +381,7 @@ SkipLiveCommands:
                         Case PlayerPreviewMode.Request
                             Player.RequestPreviewMode = True
                             'so player starts REQUEST and STARTED at the same time
-                            If Player.State.Status = GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.StatusEnum.Stopped And Not Player.PreviewMode Then
+                            If (Player.State.Status And GaldeLio.MyriadMediaEngineCore5.MediaPlayerState.StatusEnum.Stopped) <> 0 And Not Player.PreviewMode Then
                                 Player.PreviewMode = True
                             End If
                             ___BRDebug.ExitMethod2(DebugMode.Normal, "success", "HandleLegacyCommand", "D:\Developer\Repos\MyriadPlayout5\MyriadPlayout5\ExternalConnections\Commands\LegacyCommands.vb", 347)

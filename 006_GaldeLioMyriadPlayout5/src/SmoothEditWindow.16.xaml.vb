@@ -81,6 +81,8 @@ Partial Public Class SmoothEditWindow
             _AxEditor.Editor.MarkerMouseEventEnabled = False
             _EditorHost.Child = _AxEditor
             EditorHostGrid.Children.Add(_EditorHost)
+            ' The bindings read the commands before they were made here: they read them again.
+            NotifyPropertyChanged(String.Empty)
         End If
         LoadSettings()
         HelperWpf.RaiseAllDelegateCommandCanExecutes(Me)
@@ -400,10 +402,30 @@ Partial Public Class SmoothEditWindow
     End Sub
 
     ''' <summary>
-    ''' Opens the current item in the full audio editor.
+    ''' Opens the current item's audio in the full audio editor, as the Quick Recorder opens a file: a
+    ''' new document in the item's format with the file pasted in. The preview player is closed, the
+    ''' editor plays from now on. An editor already open keeps its edits. False when the file can't be
+    ''' read.
     ''' </summary>
     Private Function FEOK() As Boolean
-        Return OpenMedia(_MediaItem.MediaId, EditMediaTypeEnum.FullEditor, False)
+        If _OpenEditorMode = EditMediaTypeEnum.FullEdit Then Return True
+        Dim format As AudioFormat = If(_MediaItem.AudioFormat, _MyriadDatabase.DatabaseSettings.Media.NewAudioFormat)
+        If _Player IsNot Nothing AndAlso _Player.State.Status <> MediaPlayerState.StatusEnum.Idle Then _Player.Close()
+        OpenEditorMode = EditMediaTypeEnum.FullEdit
+        Try
+            With _AxEditor.Editor
+                .[New](format.SampleRate, format.Channels)
+                If _MediaItem.TotalLength > TimeSpan.Zero Then .PasteFromFile(_MediaItem.MediaLocation)
+                .ZoomFull()
+            End With
+        Catch ex As Exception
+            ___BRDebug.ReportError($"opening '{_MediaItem.MediaLocation}' in the audio editor", ex, True)
+            Return False
+        End Try
+        UpdateMarkers()
+        UpdateCaption()
+        UpdateButtons()
+        Return True
     End Function
 
 #End Region

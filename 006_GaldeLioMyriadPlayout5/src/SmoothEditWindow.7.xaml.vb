@@ -357,12 +357,12 @@ Partial Public Class SmoothEditWindow
                                 End Try
 
                                 ' Save Intro/Mid/Extro Markers
-                                _AxEditor.Editor.Markers.Insert(0, 0, "Intro", ToInvariantString(MediaItemTimingPointsEnum.Intro))
-                                _AxEditor.Editor.Markers.Insert(0, 0, "IntroMid", ToInvariantString(MediaItemTimingPointsEnum.IntroMid))
-                                _AxEditor.Editor.Markers.Insert(0, 0, "Extro", ToInvariantString(MediaItemTimingPointsEnum.Extro))
+                                _AxEditor.Editor.Markers.Insert(0, 0, "Intro", ToInvariantString(CInt(MediaItemTimingPointsEnum.Intro)))
+                                _AxEditor.Editor.Markers.Insert(0, 0, "IntroMid", ToInvariantString(CInt(MediaItemTimingPointsEnum.IntroMid)))
+                                _AxEditor.Editor.Markers.Insert(0, 0, "Extro", ToInvariantString(CInt(MediaItemTimingPointsEnum.Extro)))
                                 ' A Hook marker is added only when the hook has a length.
                                 If .Hook.HasLength Then
-                                    _AxEditor.Editor.Markers.Insert(0, 0, "Hook", ToInvariantString(MediaItemTimingPointsEnum.Hook))
+                                    _AxEditor.Editor.Markers.Insert(0, 0, "Hook", ToInvariantString(CInt(MediaItemTimingPointsEnum.Hook)))
                                 End If
 
                                 ' This time includes stopping, marker removal, the file write and

@@ -42,23 +42,51 @@ Public Class PSQAudioEditorAxTests
         editor.Editor.Position.EndSelect = editor.GetSamplesFromTime(Seconds(finish))
     End Sub
 
+    ''' <summary>
+    ''' The media editor's full edit, in the calls its window (SmoothEditWindow, which can't be made under
+    ''' Mono: its fields are of WPF types) makes: FEOK opens the item's file in a new document,
+    ''' UpdateMarkers puts the intro's marker, the selection is cut (AudioCut) and all faded out
+    ''' (FadeOut), the marker the user moves is read as _AxEditor_ChangeMarker reads it, and
+    ''' SaveMediaItem takes the markers off and saves the item's PCM format.
+    ''' </summary>
     <Fact>
-    Public Sub CutThenFadeOutAndSaveWritesAShorterFadedFile()
-        Dim saved As String = TempPath(".wav")
-        Using editor As PSQAudioEditorAx = OpenTone(2)
-            SelectTimes(editor, 0.5, 1)
+    Public Sub TheMediaEditorsFullEditCutsFadesMarksAndSaves()
+        Dim saved As String = TempPath(".wav"), tone As String = WriteTone(2)
+        Using editor As New PSQAudioEditorAx()
             With editor.Editor
+                .TempDirectory = _Folder & "\"
+                .[New](Rate, 2)
+                .PasteFromFile(tone)
+                .ZoomFull()
+                ' 2: the intro's timing point
+                If editor.SetToMarker(2) = 0 Then editor.AddMarker("Intro", 2, 0)
+                editor.SetCurrentMarkerTo(Seconds(0.25), Seconds(0.5))
+                SelectTimes(editor, 0.5, 1)
                 .CopyToClipboard()
                 .DeleteSelect()
                 editor.SelectAll()
                 .Transform.SmoothEnabled = False
                 .Transform.Fade(100, 0)
                 .Transform.SmoothEnabled = True
-                .FileFormat.SetFormatPCM(.FileInfo.Frequency, .FileInfo.Channels, BitsPerSampleConstants.bps16)
-                .Save(saved, False, FormatTypeConstants.WAV)
+
+                Dim moved As Integer
+                AddHandler editor.ChangeMarker, Sub(sender, e) moved = e.num
+                editor.SetToMarker(2)
+                .Markers.Position = editor.GetSamplesFromTime(Seconds(0.1))
+                .Markers.Num = moved
+                Assert.Equal("2 00:00:00.1000000 00:00:00.5000000", $"{Val(.Markers.Note)} {editor.GetTimeFromSamples(.Markers.Position)} {editor.GetTimeFromSamples(.Markers.Length)}")
+
+                For i = .Markers.Count To 1 Step -1
+                    .Markers.Num = i
+                    .Markers.Delete()
+                Next
+                .FileInfo.SaveExtraInfoEnabled = False
+                .FileFormat.SetFormatPCM(Rate, 2)
+                .Save(saved, , FormatTypeConstants.qFormatWAV)
             End With
             Assert.Equal(Seconds(1.5), editor.GetTotalLength())
         End Using
+        File.Delete(tone)
 
         Dim samples As Short() = ReadLeft(saved)
         File.Delete(saved)

@@ -515,8 +515,9 @@ Partial Public Class SmoothEditWindow
         Next
 
         ' Clearing leaves no highlighted cells, so the next gesture starts with an empty
-        ' selection.
+        ' selection. The hours' list tells no one of changes: the grid reads it again.
         HourRestrictionsGrid.SelectedCells.Clear()
+        HourRestrictionsGrid.Items.Refresh()
 
     End Sub
 
@@ -576,6 +577,7 @@ Partial Public Class SmoothEditWindow
                         End If
                     Next
                     IsEdited = True
+                    HourRestrictionsGrid.Items.Refresh()
                 End If
             Catch ex As Exception
             End Try

@@ -351,6 +351,7 @@ Partial Public Class SmoothEditWindow
                         End If
                     Next
                 End Using
+                ImagesListbox.Items.Refresh()
 
                 ' The last-updated time is written even when no selected file was imported.
                 _MyriadDatabase.Media.WriteItemLastUpdatedAsync(_MediaItem.MediaId, DateTime.UtcNow)
@@ -415,8 +416,9 @@ Partial Public Class SmoothEditWindow
                     Next
                 Next
 
-                ' and update the database
+                ' and update the database; the new list is shown
                 _MediaItem.SetImageLocations (_MyriadDatabase.Media.ReadItemImages(_MediaItem.MediaId))
+                NotifyPropertyChanged(NameOf(MediaItem))
                 _MyriadDatabase.Media.WriteItemLastUpdatedAsync(_MediaItem.MediaId, DateTime.UtcNow)
             End If
         End If

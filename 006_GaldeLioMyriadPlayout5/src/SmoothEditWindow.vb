@@ -43,7 +43,12 @@ Partial Public Class SmoothEditWindow
         End Get
     End Property
 
+    ''' <summary>
+    ''' The media engine's settings (the players' outputs and the preview device this window plays
+    ''' to), shown as the main window shows them.
+    ''' </summary>
     Private Sub ShowAudioSettings()
+        TryCast(Application.Current.MainWindow, MainWindow)?.MediaEngineSettingsCommand.Execute(Nothing)
     End Sub
 
 #End Region

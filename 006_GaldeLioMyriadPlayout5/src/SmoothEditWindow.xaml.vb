@@ -266,10 +266,9 @@ Partial Public Class SmoothEditWindow
 #End Region
 
     ''' <summary>
-    ''' ReadOnly, so it can be assigned only here or in a constructor. It is a public field rather
-    ''' than a property, and WPF binding paths resolve properties, not fields.
+    ''' ReadOnly, so it can be assigned only here or in a constructor.
     ''' </summary>
-    Public ReadOnly ShowKeyboardShortcutsCommand As DelegateCommand
+    Public ReadOnly Property ShowKeyboardShortcutsCommand As DelegateCommand
 
 
 End Class

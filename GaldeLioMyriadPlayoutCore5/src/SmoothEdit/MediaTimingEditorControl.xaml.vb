@@ -34,7 +34,8 @@ Partial Public Class MediaTimingEditorControl
     End Property
 
     ''' <summary>
-    ''' Binds the text box to the editor's value named by TimingParam (Start, Middle, End, Length).
+    ''' Binds the text box to the editor's value named by TimingParam (Start, Middle, End, Length:
+    ''' binding paths are matched with their case).
     ''' </summary>
     Private Shared Sub BindingChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim control = DirectCast(d, MediaTimingEditorControl)
@@ -43,7 +44,7 @@ Partial Public Class MediaTimingEditorControl
                 BindingOperations.ClearBinding(.TimeTextBox, TextBox.TextProperty)
                 .IsEnabled = False
             Else
-                .TimeTextBox.SetBinding(TextBox.TextProperty, New Binding(.TimingParam.ToString) With {.Source = control.MediaTiming, .Mode = BindingMode.TwoWay, .UpdateSourceTrigger = UpdateSourceTrigger.LostFocus})
+                .TimeTextBox.SetBinding(TextBox.TextProperty, New Binding(StrConv(.TimingParam.ToString, VbStrConv.ProperCase)) With {.Source = control.MediaTiming, .Mode = BindingMode.TwoWay, .UpdateSourceTrigger = UpdateSourceTrigger.LostFocus})
                 .IsEnabled = True
             End If
         End With

@@ -75,7 +75,16 @@ Public Class HardwareSettingsWindow
 
         DeviceConnections = New ObservableCollection(Of DeviceConnection)
         LineAssignments = New ObservableCollection(Of LineAssignment)
+        AddHandler _LineAssignments.CollectionChanged, AddressOf LineAssignments_CollectionChanged
 
+    End Sub
+
+    Private Sub LineAssignments_CollectionChanged(sender As Object, e As Specialized.NotifyCollectionChangedEventArgs)
+        ' The list shows each line's device: the connection at the place its ConnectionReference
+        ' names.
+        For Each line As LineAssignment In If(e.NewItems, New ArrayList)
+            line.DeviceConnection = _DeviceConnections.ElementAtOrDefault(line.Address.ConnectionReference)
+        Next
     End Sub
 
     Private Sub HardwareSettingsWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles MyClass.Loaded

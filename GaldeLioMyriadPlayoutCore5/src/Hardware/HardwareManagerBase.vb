@@ -104,6 +104,12 @@ Namespace Hardware
             Public Property State As HardwareLineStateEnum
 
             ''' <summary>
+            ''' The device connection the line is on, as the hardware settings list it (they keep
+            ''' only Address.ConnectionReference); Nothing until that list sets it.
+            ''' </summary>
+            Public Property DeviceConnection As DeviceConnection
+
+            ''' <summary>
             ''' Whether an action or a display has been chosen for the line.
             ''' </summary>
             Public ReadOnly Property IsValid As Boolean

@@ -40,6 +40,15 @@ Public Class QaeMediaItem
         End Get
     End Property
 
+    ''' <summary>
+    ''' The time left to play on its player, as the player last reported it; zero until it is cued.
+    ''' </summary>
+    Public ReadOnly Property RemainingTimeActual As TimeSpan
+        Get
+            Return If(_Player?.State.RemainingTimeActual, TimeSpan.Zero)
+        End Get
+    End Property
+
     Public Overrides ReadOnly Property CurrentSection As MediaPlayerState.CurrentSectionEnum
         Get
             Return If(_Player?.State.CurrentSection, MediaPlayerState.CurrentSectionEnum.None)

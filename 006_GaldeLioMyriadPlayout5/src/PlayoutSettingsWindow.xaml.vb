@@ -141,6 +141,7 @@ Partial Class PlayoutSettingsWindow
         Dim NewSettings As New PlayoutSettings
         NewSettings.LoadProfile(profileName, True)
         PlayoutSettings = NewSettings
+        NotifyPropertyChanged(NameOf(HttpServiceHelpUrl))
 
         Dim NewSharedSettings As New SharedSettings
         NewSharedSettings.LoadProfile(profileName, True, SharedSettings.LoadProfileReportingLevelFlags.Errors)
@@ -167,6 +168,9 @@ Partial Class PlayoutSettingsWindow
         ReadStations()
 
         MultiProfilesEnabledCheckbox.IsChecked = GaldeLio.Common5.Profiles.IsMultiProfilesEnabled
+        ' On-air control is kept in the database in every mode but Off.
+        OnAirUseDatabaseRadioOption.IsChecked = (_PlayoutSettings.OnAirControl.ControlMode <> OnAirControl.ControlModeEnum.Off)
+        OnAirOffRadioOption.IsChecked = Not OnAirUseDatabaseRadioOption.IsChecked
 
         If _PlayoutSettings.Mixer.MixerType = PlayoutSettings.MixerTypeEnum.DR Then
             Dim DRConnectionSettings As DRAirLite.DRAirLiteMixer.DRConnectionSettings = Nothing
@@ -296,6 +300,13 @@ Partial Class PlayoutSettingsWindow
         ' The multi-profiles flag is written here, before the profile saves, whatever their
         ' outcome.
         GaldeLio.Common5.Profiles.IsMultiProfilesEnabled = MultiProfilesEnabledCheckbox.IsChecked
+
+        ' Choosing the database turns an Off mode On; a mode that already uses it is kept.
+        If OnAirOffRadioOption.IsChecked Then
+            pThis.OnAirControl.ControlMode = OnAirControl.ControlModeEnum.Off
+        ElseIf pThis.OnAirControl.ControlMode = OnAirControl.ControlModeEnum.Off Then
+            pThis.OnAirControl.ControlMode = OnAirControl.ControlModeEnum.On
+        End If
 
         With pThis.Mixer
             ' The DR connection is written back as JSON only for the DR mixer type, matching how
@@ -489,6 +500,16 @@ Partial Class PlayoutSettingsWindow
     Private Sub OpenFirewallInfo()
         PlayoutCoreShared.DisplayHttpServiceInformation(_PlayoutSettings.Connections.ServiceHostHttpPort)
     End Sub
+
+    ''' <summary>
+    ''' The help page of the HTTP playout service on this computer, at the port and path of these
+    ''' settings (as PlayoutSvcHost listens): it lists the service's calls.
+    ''' </summary>
+    ReadOnly Property HttpServiceHelpUrl As String
+        Get
+            Return $"http://localhost:{_PlayoutSettings?.Connections.ServiceHostHttpPort}{_PlayoutSettings?.Connections.ServiceBasePath}/help"
+        End Get
+    End Property
 
     ReadOnly Property OpenUrlCommand As New DelegateCommand(Of Object)(AddressOf OpenUrl, AddressOf CanOpenUrl)
 

@@ -22,15 +22,16 @@ Public Class MediaMassChangerWindow
     End Sub
 
     ''' <summary>
-    ''' Reads the items whole and lists their custom fields, with the value when all items share it.
+    ''' Reads the items whole and lists the database's custom fields with their captions (as the
+    ''' media editor does), with the value when all items share it.
     ''' </summary>
     Public Async Function InitialiseAsync() As Task
         Using New WaitCursor
             _Items = Await Task.Run(Function() _Selected.Select(Function(s) If(_Database.Media.ReadItem(s.MediaId), s.MediaItem)).ToList())
         End Using
-        For Each id In _Items.SelectMany(Function(i) i.CustomFields.Keys).Distinct().OrderBy(Function(i) i)
-            Dim values = _Items.Select(Function(i) If(i.CustomFields.ContainsKey(id), i.CustomFields(id), "")).Distinct().ToList()
-            Fields.Add(New MassChangeCustomFieldClass With {.Item = New SmoothEditCustomFieldClass With {.FieldId = id, .Caption = $"Custom field {id}", .Value = If(values.Count = 1, values(0), "")}})
+        For Each field In _Database.DatabaseSettings.ReadCustomFields().OrderBy(Function(f) f.Key)
+            Dim values = _Items.Select(Function(i) If(i.CustomFields.ContainsKey(field.Key), i.CustomFields(field.Key), "")).Distinct().ToList()
+            Fields.Add(New MassChangeCustomFieldClass With {.Item = New SmoothEditCustomFieldClass With {.FieldId = field.Key, .Caption = field.Value, .Value = If(values.Count = 1, values(0), "")}})
         Next
     End Function
 

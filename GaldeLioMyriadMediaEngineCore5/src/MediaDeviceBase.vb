@@ -42,7 +42,7 @@ Public MustInherit Class MediaDeviceBase
     ''' <summary>
     ''' The content type of the items the device makes.
     ''' </summary>
-    Public Property DeviceContentType As MediaItem.ContentTypesEnum = MediaItem.ContentTypesEnum.Speech
+    Public Property DeviceContentType As MediaItem.ContentTypesEnum = MediaItem.ContentTypesEnum.MusicTrak
 
     ''' <summary>
     ''' The id of the item the device is working on, 0 for none.

@@ -45,9 +45,9 @@ Public Class MediaItem
         Group = 5
         Command = 6
         ''' <summary>
-        ''' A MusicTrak music bed, exported in that format.
+        ''' The audio content type (Audio) under the name the media reports use.
         ''' </summary>
-        MusicTrak = 7
+        MusicTrak = Audio
         ''' <summary>
         ''' Adverts: a spot and its live, referral and promotion kinds, and a recorded insert.
         ''' </summary>

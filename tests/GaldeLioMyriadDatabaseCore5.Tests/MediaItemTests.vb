@@ -42,4 +42,24 @@ Public Class MediaItemTests
         Assert.Equal(SecurityLogging.MediaWallEventIdsEnum.CreateNewAudio, CType(history.Single().EventSubType, SecurityLogging.MediaWallEventIdsEnum))
     End Sub
 
+    <Fact>
+    Public Sub AnImportedItemIsOfTheAudioContentTypeTheMediaReportExports()
+        Assert.True(Databases.CreateDatabase(_Server.ConnectionString(), "Import", DatabaseDescription.DatabaseTypeEnum.Myriad, True))
+        Dim database As New MyriadDatabase(Nothing, New SharedSettings.FileLocationsClass With {.Media = Path.Combine(_Server.DataFolder, "ImportMedia")})
+        Assert.True(database.OpenDatabase("Import", _Server.ConnectionString(), False, True))
+        Dim wav As String = Path.Combine(_Server.DataFolder, "Jingle.wav")
+        Using w As New BinaryWriter(File.Create(wav))
+            w.Write(Text.Encoding.ASCII.GetBytes("RIFF")) : w.Write(36 + 200) : w.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            w.Write(16) : w.Write(CShort(1)) : w.Write(CShort(1)) : w.Write(44100) : w.Write(88200) : w.Write(CShort(2)) : w.Write(CShort(16))
+            w.Write(Text.Encoding.ASCII.GetBytes("data")) : w.Write(200) : w.Write(New Byte(199) {})
+        End Using
+        Assert.True(database.Media.ImportMediaFileAsync(50, wav, New MyriadMedia.ImportMediaFileParams, True).Result.Success)
+
+        ' As imported, and again once written whole (as the media editor writes it).
+        Dim imported As MediaItem = database.Media.ReadItem(50, MediaItem.AdditionalInfoEnum.All, False, True)
+        Assert.Equal(MediaItem.ContentTypesEnum.MusicTrak, imported.ContentType)
+        Assert.True(database.Media.WriteItem(imported, MediaItem.AdditionalInfoEnum.All, MyriadMedia.WriteMediaItemFlags.None))
+        Assert.Equal(MediaItem.ContentTypesEnum.MusicTrak, database.Media.ReadItem(50, MediaItem.AdditionalInfoEnum.All, False, True).ContentType)
+    End Sub
+
 End Class

@@ -28,6 +28,7 @@ Public Class MediaRecorderAudioTests
 
             Assert.Equal(MediaDeviceBase.StatusBaseEnum.Idle, recorder.Status)
             Assert.Equal(12, recorded.MediaItem.MediaId)
+            Assert.Equal(MediaItem.ContentTypesEnum.MusicTrak, recorded.MediaItem.ContentType)
             Assert.InRange(recorded.MediaItem.TotalLength.TotalSeconds, 1.8, 2.3)
             Assert.Equal(recorded.MediaItem.TotalLength, Multimedia5.ReadAudioFileLength(fileName))
         Finally

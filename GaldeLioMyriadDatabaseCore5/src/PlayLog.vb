@@ -31,7 +31,8 @@ Public Interface IPlayLog
 
     ''' <summary>
     ''' The play logs that the parameters select, in the order they started, with the names of
-    ''' their station and location; Nothing when they can't be read.
+    ''' their station and location, their item as the database keeps it (with the title and content
+    ''' type it was played with) and its first artist; Nothing when they can't be read.
     ''' </summary>
     Function ReadDisplayItemsAsync(p As ReadDisplayItemsParams, silent As Boolean) As Task(Of List(Of PlayLogItemViewModel))
 
@@ -89,9 +90,10 @@ Friend Class MyriadPlayLog
                 Dim result As New List(Of PlayLogItemViewModel)
                 Try
                     Using connection As SqlConnection = _Database.GetNewDbConnection(),
-                          command As New SqlCommand("SELECT [PlayLogs].[MediaId], [ItemTitle], [ContentType], [PlayerNumber], [StartDateTimeUtc], [PlayedDuration], [PreviewMode], [PlayLogs].[StationId], " &
-                                                    "[PlayedLocationId], [MyriadLoginName], [HardwareState], [OnAirMode], [StationName], [LocationName], [ComputerName], [Reference], [PlayMode], [ExtSchedulerReference] FROM [PlayLogs] " &
+                          command As New SqlCommand("SELECT [PlayLogs].[MediaId], [PlayLogs].[ItemTitle], [ContentType], [PlayerNumber], [StartDateTimeUtc], [PlayedDuration], [PreviewMode], [PlayLogs].[StationId], " &
+                                                    "[PlayedLocationId], [MyriadLoginName], [HardwareState], [OnAirMode], [StationName], [LocationName], [ComputerName], [Reference], [PlayMode], [ExtSchedulerReference], [ItemData] FROM [PlayLogs] " &
                                                     "LEFT JOIN [Stations] ON [Stations].[StationId] = [PlayLogs].[StationId] LEFT JOIN [Locations] ON [Locations].[LocationId] = [PlayLogs].[PlayedLocationId] " &
+                                                    "LEFT JOIN [Media] ON [Media].[MediaId] = [PlayLogs].[MediaId] " &
                                                     "WHERE [StartDateTimeUtc] BETWEEN @Start AND @End AND [PlayLogs].[MediaId] <= @EndMediaId " &
                                                     "AND (@StationId = -1 OR [PlayLogs].[StationId] = @StationId) AND (@LocationId = -1 OR [PlayedLocationId] = @LocationId) " &
                                                     "AND (@OnAirOnly = 0 OR ([OnAirMode] & 1) <> 0) AND (@IncludePreviews = 1 OR [PreviewMode] = 0) " &
@@ -108,10 +110,21 @@ Friend Class MyriadPlayLog
                             .AddWithValue("@ItemType", CInt(p.ItemType))
                         End With
                         Using reader As SqlDataReader = command.ExecuteReader()
+                            Dim serializer As New DataContractSerializer(GetType(MediaItem))
                             While reader.Read()
+                                ' The item as it is kept now (its copyright, artists and length for the
+                                ' reports), with the title and content type it was played with.
+                                Dim item As New MediaItem(reader.GetInt32(0))
+                                If Not reader.IsDBNull(18) AndAlso reader.GetString(18) > "" Then
+                                    Using stream As New IO.StringReader(reader.GetString(18)), xml As System.Xml.XmlReader = System.Xml.XmlReader.Create(stream)
+                                        item = DirectCast(serializer.ReadObject(xml), MediaItem)
+                                    End Using
+                                End If
+                                item.ItemTitle = reader.GetString(1)
+                                item.ContentType = CType(reader.GetInt32(2), MediaItem.ContentTypesEnum)
                                 Dim log As New PlayLogItem With {
                                     .MediaId = reader.GetInt32(0),
-                                    .MediaItem = New MediaItem(reader.GetInt32(0)) With {.ItemTitle = reader.GetString(1), .ContentType = CType(reader.GetInt32(2), MediaItem.ContentTypesEnum)},
+                                    .MediaItem = item,
                                     .PlayerNumber = reader.GetInt32(3),
                                     .StartDateTimeUtc = Date.SpecifyKind(reader.GetDateTime(4), DateTimeKind.Utc),
                                     .PlayedDuration = TimeSpan.FromTicks(reader.GetInt64(5)),
@@ -125,13 +138,14 @@ Friend Class MyriadPlayLog
                                     .PlayMode = CType(reader.GetInt32(16), PlayLogItem.PlayModeEnum),
                                     .ExtSchedulerReference = reader.GetString(17)}
                                 result.Add(New PlayLogItemViewModel(log) With {
+                                    .FirstArtistName = If(item.Artists.FirstOrDefault()?.ArtistName, ""),
                                     .StationName = If(reader.IsDBNull(12), "", reader.GetString(12)),
                                     .LocationName = If(reader.IsDBNull(13), "", reader.GetString(13)),
                                     .LocationNetworkName = If(reader.IsDBNull(14), "", reader.GetString(14))})
                             End While
                         End Using
                     End Using
-                Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException
+                Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is SerializationException OrElse TypeOf ex Is Xml.XmlException
                     ReportError("reading the play logs", ex, silent)
                     ExitMethod2(DbCoreShared.DebugMode, "failed")
                     Return Nothing

@@ -17,6 +17,11 @@ Public Class PlayLogTests
     Public Async Function APlayLogIsWrittenAndReadBackByTheReport() As Task
         Dim database As MyriadDatabase = _Radio.Open("Studio A")
         Dim started As New Date(2030, 1, 1, 9, 0, 5, DateTimeKind.Utc)
+        Dim song As New MediaItem(1009, "Song 09 (edit)", TimeSpan.FromMinutes(3))
+        song.Copyright.Composer = "A. Writer"
+        song.AddArtist(7, "The Band")
+        song.AddArtist(8, "A. Singer")
+        Assert.True(database.Media.WriteItem(song))
         For Each preview As Boolean In {False, True}
             Assert.True(Await database.PlayLog.AddPlayLogAsync(New PlayLogItem With {
                 .MediaId = 1009, .MediaItem = New MediaItem(1009, "Song 09", TimeSpan.FromMinutes(3)), .PlayerNumber = 2, .StartDateTimeUtc = started,
@@ -30,6 +35,8 @@ Public Class PlayLogTests
         Dim played As PlayLogItemViewModel = Assert.Single(results)
         Assert.Equal("Song 09|North|Studio A (Test)|2|anna|175.5|Controller", $"{played.ItemTitle}|{played.StationName}|{played.LocationName}|{played.PlayLog.PlayerNumber}|{played.PlayLog.MyriadLoginName}|{played.PlayLog.PlayedDuration.TotalSeconds}|{played.OnAirCaption}")
         Assert.Equal(started, played.PlayLog.StartDateTimeUtc)
+        ' The copyright report and the play-log export read the item's data from the play log.
+        Assert.Equal("A. Writer|The Band / A. Singer|180|The Band", $"{played.PlayLog.MediaItem.Copyright.Composer}|{played.PlayLog.MediaItem.ArtistNames}|{played.PlayLog.MediaItem.MediaLength.Length.TotalSeconds}|{played.FirstArtistName}")
         Assert.Equal($"Automatic S-42 {played.PlayLog.Reference}", $"{played.PlayLog.PlayMode} {played.PlayLog.ExtSchedulerReference} {played.PlayLog.Reference}")
         Assert.NotEqual(0, played.PlayLog.Reference)
         search.IncludePreviews = True

@@ -301,7 +301,7 @@ Partial Public Class Application : Inherits Windows.Application : Implements IAp
 		' thread has created the ProgressClass and then receives it.
 		Return My.Application.Dispatcher.Invoke(Function() As ProgressClass
 
-			Return New ProgressClass(42)
+			Return New ProgressClass With {.MultiLine = (style = IAppCallback.RequestProgressBarStyleEnum.MultiLine)}
 
 		End Function)
 
@@ -310,8 +310,11 @@ Partial Public Class Application : Inherits Windows.Application : Implements IAp
 	Public Sub DisplayDockedProgressBar(ByVal sender As Object, ByVal progress As Common5.ProgressClass) Implements IAppCallback.DisplayDockedProgressBar
 		If progress Is Nothing Then Exit Sub
 
+		' Shown at the foot of the main window, a line for each of its actions; the work may add
+		' actions from other threads.
 		MainPlayoutWindow.Dispatcher.Invoke(Sub()
-
+			BindingOperations.EnableCollectionSynchronization(progress.Actions, progress.Actions)
+			MainPlayoutWindow.DockedProgressBarsHost.Items.Add(progress)
 		End Sub)
 
 	End Sub
@@ -320,7 +323,7 @@ Partial Public Class Application : Inherits Windows.Application : Implements IAp
 		If progress Is Nothing Then Exit Sub
 
 		MainPlayoutWindow.Dispatcher.Invoke(Sub()
-
+			MainPlayoutWindow.DockedProgressBarsHost.Items.Remove(progress)
 		End Sub)
 
 	End Sub

@@ -4,8 +4,8 @@ Imports Prism.Commands
 
 ''' <summary>
 ''' A tile showing the library's media items (ViewModel.FilteredDisplayItems) of its station:
-''' shows, edits and records the item selected; files dropped on it are imported from the first
-''' free id on from the selected item's.
+''' shows, edits, records and publishes the item selected; files dropped on it are imported from
+''' the first free id on from the selected item's.
 ''' </summary>
 Public Class MediaTileBase
     Inherits TileControlBase
@@ -32,6 +32,7 @@ Public Class MediaTileBase
     Public ReadOnly Property DisplayItemInfoCommand As New DelegateCommand(Sub() RaiseItemEvent(0))
     Public ReadOnly Property EditItemCommand As New DelegateCommand(Sub() RaiseItemEvent(1))
     Public ReadOnly Property RecordItemCommand As New DelegateCommand(Sub() RaiseItemEvent(2))
+    Public ReadOnly Property PublishItemCommand As New DelegateCommand(Sub() RaiseItemEvent(3))
 
     Public Property MyriadDatabase As MyriadDatabase Implements IViewTileDatabase.MyriadDatabase
         Get
@@ -116,7 +117,7 @@ Public Class MediaTileBase
     End Function
 
     ''' <summary>
-    ''' 0: show the item's information, 1: edit it, 2: record into it.
+    ''' 0: show the item's information, 1: edit it, 2: record into it, 3: publish it.
     ''' </summary>
     Private Sub RaiseItemEvent(action As Integer)
         Dim item = SelectedItem
@@ -125,6 +126,7 @@ Public Class MediaTileBase
             Case 0 : RaiseEvent DisplayItemInfo(Me, New IViewTileSmartInfoSource.DisplayInfoItemEventArgs With {.Item = item.MediaItem, .StationId = StationId})
             Case 1 : RaiseEvent EditItem(Me, New MediaGridView.EditMediaItemEventArgs(item, EditMediaTypeEnum.Edit))
             Case 2 : RaiseEvent RecordItem(Me, New MediaGridView.EditMediaItemEventArgs(item, EditMediaTypeEnum.Edit))
+            Case 3 : RaiseEvent PublishItem(Me, New IViewTileEditable.PublishItemEventArgs With {.Item = item})
         End Select
     End Sub
 

@@ -9,7 +9,8 @@ Partial Public Class Application
     ''' The program's start. /Profile=name (Profile1 when absent) picks the profile and /silent
     ''' turns off message boxes. The licence is checked first; StartApplicationAsync then loads the
     ''' settings, engine and database, and the program shuts down with its exit code when it fails.
-    ''' Then the main window is shown, a user logs in and a station opens.
+    ''' Then the main window is shown, a user logs in and a station opens; when the QAE was running
+    ''' as the program last stopped, the station carries on after a countdown.
     ''' </summary>
     Private Async Sub Application_Startup(sender As Object, e As StartupEventArgs) Handles Me.Startup
         ___BRDebug.InitDebug("", Environment.GetCommandLineArgs.ToList)
@@ -57,8 +58,19 @@ Partial Public Class Application
         DesktopAppShared.InitialiseApplicationWideKeyHandler()
         MainSplash.LoadComplete()
 
+        ' Read before a station opens: its QAE writes it again as its mode changes.
+        Dim qaeWasRunning As Boolean = PlayoutSettingsCore.LastQaeWasRunning
         If Await PromptForLoginAsync(LoginReasonEnum.Startup, "", CmdLineSilent) Then
-            Await PromptOpenStationAsync(LoginReasonEnum.Startup, CmdLineSilent)
+            If Await PromptOpenStationAsync(LoginReasonEnum.Startup, CmdLineSilent) AndAlso qaeWasRunning Then
+                ' The QAE was running when the program stopped: unless the countdown is cancelled,
+                ' the stations opened carry on in auto (DoAutoRestartAsync).
+                Dim countdown As New AutoRestartWindow(TimeSpan.FromSeconds(10)) With {.Owner = window}
+                If countdown.ShowDialog() Then
+                    For Each station As ActiveStationInfo In ActiveStations.Values.ToList()
+                        Await DoAutoRestartAsync(station)
+                    Next
+                End If
+            End If
         End If
         IsStarting = False
         ExitMethod()

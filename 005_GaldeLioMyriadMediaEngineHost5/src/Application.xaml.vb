@@ -80,6 +80,9 @@ Partial Public Class Application
         If CmdLineSilent = True Then
             SuppressApplicationMessageBoxes = True
         End If
+        ' Errors not reported silently are shown while message boxes aren't suppressed; they may
+        ' come from any thread.
+        ___BRDebug.ShowError = Sub(text) If Not SuppressApplicationMessageBoxes Then MessageBox.Show(text, ___BRGeneral.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Error, MessageBoxResult.OK, MessageBoxOptions.DefaultDesktopOnly)
 
         ' A second copy exits here, before metrics, the splash or an engine are created.
         If ___BRGeneral.IsApplicationAlreadyRunning(CmdLineSilent) = True Then

@@ -18,6 +18,9 @@ Partial Public Class Application
 
         CmdLineSilent = Environment.CommandLine.IndexOf("/silent", StringComparison.InvariantCultureIgnoreCase) >= 0
         If CmdLineSilent Then SuppressApplicationMessageBoxes = True
+        ' Errors not reported silently are shown, above the splash too, while message boxes aren't
+        ' suppressed; they may come from any thread.
+        ___BRDebug.ShowError = Sub(text) If Not SuppressApplicationMessageBoxes Then MessageBox.Show(text, GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Error, MessageBoxResult.OK, MessageBoxOptions.DefaultDesktopOnly)
         Dim profileName As String = GetStringSection2(Environment.CommandLine, "/Profile")
         DesktopAppShared.ProfileName = If(profileName > "", profileName, "Profile1")
         DesktopAppShared.ProfileDescription = New ProfileDescription With {.ProfileName = DesktopAppShared.ProfileName}

@@ -51,9 +51,15 @@ Public Module ___BRDebug
     End Sub
 
     ''' <summary>
+    ''' Shows the user an error that is not reported silently: a windowed program sets it (to a
+    ''' message box, unless its message boxes are suppressed); elsewhere it stays Nothing.
+    ''' </summary>
+    Public Property ShowError As Action(Of String)
+
+    ''' <summary>
     ''' Writes the error to the log whatever the debug level; unless silentMode is set it is
-    ''' also written to the standard error stream for the user. ex is the exception, or the text
-    ''' of the error when there is none.
+    ''' also written to the standard error stream and shown by ShowError for the user. ex is the
+    ''' exception, or the text of the error when there is none.
     ''' </summary>
     Public Function ReportError(action As String, Optional ex As Object = Nothing, Optional silentMode As Boolean = False) As String
         Dim exception As Exception = TryCast(ex, Exception)
@@ -61,6 +67,7 @@ Public Module ___BRDebug
         WriteLine(text & If(exception Is Nothing, "", vbCrLf & exception.ToString()))
         If Not silentMode Then
             Console.Error.WriteLine(text)
+            ShowError?.Invoke(text)
         End If
         Return text
     End Function

@@ -8,6 +8,25 @@ Imports System.Security.Cryptography
 Public Class GeneralTests
 
     <Fact>
+    Public Async Function AnUnreachableSqlServerIsShownToTheUserUnlessSilent() As Task
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim server As String = $"127.0.0.1,{CType(listener.LocalEndpoint, Net.IPEndPoint).Port}"
+        listener.Stop()
+        Dim shown As New Concurrent.ConcurrentQueue(Of String)
+        ___BRDebug.ShowError = Sub(text) shown.Enqueue(text)
+        Try
+            Dim sql As New SqlConnectionSettings($"Data Source={server};User ID=sa;Password=x")
+            Assert.False(Await sql.TestServerConnectionAsync(2, True))
+            Assert.DoesNotContain(shown, Function(text) text.Contains(server))
+            Assert.False(Await sql.TestServerConnectionAsync(2, False))
+            Assert.StartsWith($"Error connecting to the SQL Server '{server}': ", Assert.Single(shown, Function(text) text.Contains(server)))
+        Finally
+            ___BRDebug.ShowError = Nothing
+        End Try
+    End Function
+
+    <Fact>
     Public Sub ParseDateReadsIsoAndRelativeForms()
         Assert.Equal(New Date(2018, 1, 30, 10, 0, 0), ParseDate("2018-01-30T10:00:00"))
         Assert.Equal(Date.Today.AddDays(1), ParseDate("nowday+1"))

@@ -108,7 +108,7 @@ Partial Public Class Application
         ' is pressed.
         If Await activeStation.Qae.ChangeModeAsync(changeModeParams) = False Then
 
-            Await DirectoryDatabase.AddEventAsync(New EventItem(EventItem.EventTypeEnum.Operator, EventItem.EventSubTypeEnum.StationStartStop, "Failed to start", EventItem.DirectoryEventStatusEnum.Information))
+            AddEventToDirectoryAsync(New EventItem(EventItem.EventTypeEnum.Operator, EventItem.EventSubTypeEnum.StationStartStop, "Failed to start", EventItem.DirectoryEventStatusEnum.Information))
 
             Return False
 
@@ -134,7 +134,7 @@ Partial Public Class Application
 
         End If
 
-        Await DirectoryDatabase.AddEventAsync(New EventItem(EventItem.EventTypeEnum.Operator, EventItem.EventSubTypeEnum.StationStartStop, "", EventItem.DirectoryEventStatusEnum.OK))
+        AddEventToDirectoryAsync(New EventItem(EventItem.EventTypeEnum.Operator, EventItem.EventSubTypeEnum.StationStartStop, "", EventItem.DirectoryEventStatusEnum.OK))
 
         Return True
 

@@ -1,7 +1,8 @@
 ' Stand-in for the joystick functions of the Windows multimedia library (winmm.dll), which the
 ' Hardware Service calls to find joysticks and read them. It has only those calls, in managed code.
-' It simulates one game pad at rest: 10 buttons (none pressed), a point-of-view hat (centred) and
-' the X, Y, R and U axes (centred).
+' It simulates one game pad: 10 buttons, a point-of-view hat and the X, Y, R and U axes, at rest
+' (no button pressed, the hat and axes centred) until SetButton presses a button or SetPosition
+' moves the hat or an axis, as a person would.
 
 Imports System.Runtime.InteropServices
 
@@ -46,6 +47,34 @@ Public NotInheritable Class NativeMethods
     Private Const BadParameter As Integer = 165
     Private Const Centre As Integer = 32767
 
+    ''' <summary>
+    ''' The pad's position as a person has left it.
+    ''' </summary>
+    Private Shared _Position As New JOYINFOEX With {.dwXpos = Centre, .dwYpos = Centre, .dwRpos = Centre, .dwUpos = Centre, .dwPOV = &HFFFF}
+
+    ''' <summary>
+    ''' Presses or releases the button (1 to 10).
+    ''' </summary>
+    Public Shared Sub SetButton(button As Integer, pressed As Boolean)
+        If pressed Then
+            _Position.dwButtons = _Position.dwButtons Or (1 << (button - 1))
+        Else
+            _Position.dwButtons = _Position.dwButtons And Not (1 << (button - 1))
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Moves the hat and axes: x, y, r and u 0 to 65535 (32767 centred), pov in hundredths of a
+    ''' degree (65535 centred).
+    ''' </summary>
+    Public Shared Sub SetPosition(Optional x As Integer = Centre, Optional y As Integer = Centre, Optional r As Integer = Centre, Optional u As Integer = Centre, Optional pov As Integer = &HFFFF)
+        _Position.dwXpos = x
+        _Position.dwYpos = y
+        _Position.dwRpos = r
+        _Position.dwUpos = u
+        _Position.dwPOV = pov
+    End Sub
+
     Public Shared Function joyGetNumDevs() As Integer
         Return 1
     End Function
@@ -60,12 +89,12 @@ Public NotInheritable Class NativeMethods
 
     Public Shared Function joyGetPosEx(uJoyID As Integer, ByRef info As JOYINFOEX) As Integer
         If uJoyID <> 0 Then Return BadParameter
-        info.dwXpos = Centre
-        info.dwYpos = Centre
-        info.dwRpos = Centre
-        info.dwUpos = Centre
-        info.dwButtons = 0
-        info.dwPOV = &HFFFF
+        info.dwXpos = _Position.dwXpos
+        info.dwYpos = _Position.dwYpos
+        info.dwRpos = _Position.dwRpos
+        info.dwUpos = _Position.dwUpos
+        info.dwButtons = _Position.dwButtons
+        info.dwPOV = _Position.dwPOV
         Return NoError
     End Function
 

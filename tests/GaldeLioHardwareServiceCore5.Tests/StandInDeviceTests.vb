@@ -39,6 +39,17 @@ Public Class StandInDeviceTests
 
             ' The stand-in joystick is at rest: every button, hat and axis line reads Clear.
             Assert.True(TestService.WaitUntil(Function() Enumerable.Range(1, 22).All(Function(i) client.LineState(100, i) = HardwareLineStateEnum.Clear)))
+            ' A button pressed and the X axis pushed to its low end reach the client as their lines going on.
+            Try
+                Winmm.NativeMethods.SetButton(2, True)
+                Winmm.NativeMethods.SetPosition(x:=0)
+                Assert.NotNull(client.NextEvent(100, 2, isOn:=True))
+                Assert.NotNull(client.NextEvent(100, 21, isOn:=True))
+                Assert.Equal(HardwareLineStateEnum.Clear, client.LineState(100, 22))
+            Finally
+                Winmm.NativeMethods.SetButton(2, False)
+                Winmm.NativeMethods.SetPosition()
+            End Try
         End Using
     End Sub
 

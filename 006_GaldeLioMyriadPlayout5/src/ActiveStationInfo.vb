@@ -151,6 +151,7 @@ Public Class ActiveStationInfo
 
     Private _LastQaeItemReference As Long
     Private _LastQaeItemCurrentSection As MediaPlayerState.CurrentSectionEnum
+    Private _LastQaeItemPlus10 As Boolean
 
     Private Sub _Qae_ModeChangedEvent(sender As QnxtAudioEngine, e As QnxtAudioEngine.ModeChangedEventArgs) Handles _Qae.ModeChangedEvent
         ' Records after every mode change whether the engine is running.
@@ -173,13 +174,17 @@ Public Class ActiveStationInfo
             SetQaeHardwareLineStates(lines, otherLines, Hardware.QaeStatus.DisplayEnum.Status, If(e.NewMode = DbCoreShared.QaeModeEnum.Standby, HardwareLineStateEnum.Off, HardwareLineStateEnum.HasAction))
             SetQaeHardwareLineStates(lines, otherLines, Hardware.QaeStatus.DisplayEnum.Play, If(e.NewMode = DbCoreShared.QaeModeEnum.Go, HardwareLineStateEnum.HasAction, HardwareLineStateEnum.Off))
             SetQaeHardwareLineStates(lines, otherLines, Hardware.QaeStatus.DisplayEnum.Pause, If(e.NewMode = DbCoreShared.QaeModeEnum.Pause Or e.NewMode = DbCoreShared.QaeModeEnum.PauseWaiting, HardwareLineStateEnum.HasAction, HardwareLineStateEnum.Off))
+            SetQaeHardwareLineStates(lines, otherLines, Hardware.QaeStatus.DisplayEnum.Learn, If(e.NewMode = DbCoreShared.QaeModeEnum.Seg_Ed, HardwareLineStateEnum.HasAction, HardwareLineStateEnum.Off))
 
-            ' Standby turns off the item and crossfade lights. Any other mode redraws them from
-            ' the first active item, forced so the dedupe in UpdateQaeCurrentItemStatus does not
-            ' skip the redraw.
+            ' Standby turns off the item, crossfade and current item lights. Any other mode redraws
+            ' them from the first active item, forced so the dedupe in UpdateQaeCurrentItemStatus
+            ' does not skip the redraw.
             If e.NewMode = DbCoreShared.QaeModeEnum.Standby Then
                 SetQaeHardwareLineStates(lines, otherLines, Hardware.QaeStatus.DisplayEnum.Item, HardwareLineStateEnum.Off)
                 SetQaeHardwareLineStates(lines, otherLines, Hardware.QaeStatus.DisplayEnum.CrossFade, HardwareLineStateEnum.Off)
+                For Each display In {Hardware.QaeStatus.DisplayEnum.Cue, Hardware.QaeStatus.DisplayEnum.CipOverride, Hardware.QaeStatus.DisplayEnum.Plus10}
+                    SetQaeHardwareLineStates(lines, otherLines, display, HardwareLineStateEnum.Off)
+                Next
             Else
                 UpdateQaeCurrentItemStatus(sender, sender.ActiveItems?.QaeItems?.FirstOrDefault(), True)
             End If
@@ -188,9 +193,12 @@ Public Class ActiveStationInfo
 
     Private Sub _Qae_CurrentItemPositionChanged(sender As QaeBaseItem, e As QnxtAudioEngine.QaeItemPositionUpdate) Handles _Qae.CurrentItemPositionChanged
         ' Position updates arrive often, so they go through unforced and redraw lights only when
-        ' the item or its section has changed.
+        ' the item or its section has changed, or the ten seconds to the next item have begun.
         If sender?.LogItem IsNot Nothing Then
-            UpdateQaeCurrentItemStatus(_Qae, sender, False)
+            Dim plus10 As Boolean = e.RemainingToNextTs > TimeSpan.FromSeconds(10)
+            Dim plus10Changed As Boolean = plus10 <> _LastQaeItemPlus10
+            _LastQaeItemPlus10 = plus10
+            UpdateQaeCurrentItemStatus(_Qae, sender, plus10Changed)
         End If
     End Sub
 
@@ -241,6 +249,13 @@ Public Class ActiveStationInfo
                                             Where l.Assignment.AssignmentType = Hardware.HardwareManagerBase.LineAssignmentTypeEnum.QAEStatus
                                             Select l).ToList)
                 Next
+
+                ' The item waits for Go (Cue), or it plays (CipOverride, and Plus10 while more than
+                ' ten seconds are left to the next item).
+                Dim isPlaying As Boolean = Not qaeItem.IsCompleted AndAlso qaeItem.IsPausable
+                SetQaeHardwareLineStates(lines, otherLines, Hardware.QaeStatus.DisplayEnum.Cue, If(qaeItem.IsCompleted OrElse isPlaying, HardwareLineStateEnum.Off, HardwareLineStateEnum.HasAction))
+                SetQaeHardwareLineStates(lines, otherLines, Hardware.QaeStatus.DisplayEnum.CipOverride, If(isPlaying, HardwareLineStateEnum.HasAction, HardwareLineStateEnum.Off))
+                SetQaeHardwareLineStates(lines, otherLines, Hardware.QaeStatus.DisplayEnum.Plus10, If(isPlaying AndAlso _LastQaeItemPlus10, HardwareLineStateEnum.HasAction, HardwareLineStateEnum.Off))
 
                 ' A completed item shows HasAction on the item light and turns crossfade off.
                 If qaeItem.IsCompleted Then
@@ -611,6 +626,10 @@ Public Class ActiveStationInfo
                                     If lv IsNot Nothing Then
                                         lv.SoftDeleteRestoreItemCommand.Execute(lv.VisibleLogViewItems.HighlitItem)
                                     End If
+                                Case Hardware.LogControl.ActionEnum.Start
+                                    currentQae.ChangeModeCommand.Execute(DbCoreShared.QaeModeEnum.Auto)
+                                Case Hardware.LogControl.ActionEnum.Stop
+                                    currentQae.ChangeModeCommand.Execute(DbCoreShared.QaeModeEnum.Standby)
                             End Select
 
                         End With

@@ -184,10 +184,9 @@ Partial Friend Class MainWindow
 
                                 ' Text that is Nothing or empty runs no command on the on edge.
                                 If .CommandText > "" Then
-                                    ' sourceReference must hold an integer. CInt throws on text
-                                    ' that is empty or not numeric, so a bad reference ends the
-                                    ' command before it runs.
-                                    Await My.Application.CommandProcessor.PerformCommandAsync(.CommandText, sourceReference:=CInt(sourceReference))
+                                    ' A service line's reference is its line number; another
+                                    ' device's (such as "XKeys(8,4)") gives 0.
+                                    Await My.Application.CommandProcessor.PerformCommandAsync(.CommandText, sourceReference:=CInt(Val(sourceReference)))
                                 End If
 
                             Else 'cleared
@@ -195,7 +194,7 @@ Partial Friend Class MainWindow
                                 ' The release edge runs its own command text, separate from the on
                                 ' edge.
                                 If .ClearedCommandText > "" Then
-                                    Await My.Application.CommandProcessor.PerformCommandAsync(.ClearedCommandText, sourceReference:=CInt(sourceReference))
+                                    Await My.Application.CommandProcessor.PerformCommandAsync(.ClearedCommandText, sourceReference:=CInt(Val(sourceReference)))
                                 End If
 
                             End If

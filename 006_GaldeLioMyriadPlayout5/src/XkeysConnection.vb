@@ -405,6 +405,9 @@ Public Class XkeysConnection
                         If IsPressed <> clickedButton.IsPressed Then
                             'status has changed
                             Dim debugMessage = String.Format("XKey Change: col:{0},row:{1},pressed:{2}", col, row, IsPressed)
+                            ' The key's name is taken now: the delayed action runs after the loop
+                            ' has moved on.
+                            Dim source As String = String.Format("XKeys({0},{1})", col, row)
                             ___BRDebug.Append(debugMessage)
                             clickedButton.IsPressed = IsPressed
                             'These Buttons all handle multiple colours and potetially related lights 
@@ -436,9 +439,9 @@ Public Class XkeysConnection
                                                                  ___BRDebug.Append(delayedMessage)
                                                                  Try
                                                                      ' This runs on a thread-pool task, not the HID
-                                                                     ' thread. IsPressed, col and row are the values from
+                                                                     ' thread. IsPressed and source are the values from
                                                                      ' the press that started the delay.
-                                                                     TriggerItemEvent(buttonActions.PressActionAssignment, IsPressed, String.Format("XKeys({0},{1}", col, row))
+                                                                     TriggerItemEvent(buttonActions.PressActionAssignment, IsPressed, source)
                                                                  Catch ex As Exception
                                                                      ___BRDebug.ReportError("delay triggering the PressActionAssignment event", ex)
                                                                  End Try
@@ -453,7 +456,7 @@ Public Class XkeysConnection
                                             debugMessage = $"PressActionAssignment '{buttonActions.PressActionAssignment.ToString}'"
                                             ___BRDebug.Append(debugMessage)
                                             Try
-                                                TriggerItemEvent(buttonActions.PressActionAssignment, IsPressed, String.Format("XKeys({0},{1}", col, row))
+                                                TriggerItemEvent(buttonActions.PressActionAssignment, IsPressed, source)
                                             Catch ex As Exception
                                                 ___BRDebug.ReportError("triggering the PressActionAssignment event", ex)
                                             End Try
@@ -477,7 +480,7 @@ Public Class XkeysConnection
                                         debugMessage = $"ReleaseActionAssignment '{buttonActions.PressActionAssignment.ToString}'"
                                         ___BRDebug.Append(debugMessage)
                                         Try
-                                            TriggerItemEvent(buttonActions.ReleaseActionAssignment, IsPressed, String.Format("XKeys({0},{1}", col, row))
+                                            TriggerItemEvent(buttonActions.ReleaseActionAssignment, IsPressed, source)
                                         Catch ex As Exception
                                             ___BRDebug.ReportError("triggering the ReleaseActionAssignment event", ex)
                                         End Try
@@ -658,11 +661,11 @@ Public Class XkeysConnection
                                 ledStateData(1) = 181
                                 ledStateData(2) = displayOffset
                                 ' States not listed here leave byte 3 at 0, the same as Off.
-                                ' Error_Flash is shown steady on.
+                                ' Error_Flash, HasAction and IsOn are shown steady on.
                                 Select Case newState
                                     Case HardwareLineStateEnum.Off
                                         ledStateData(3) = 0 'Off
-                                    Case HardwareLineStateEnum.Error_Flash, HardwareLineStateEnum.On
+                                    Case HardwareLineStateEnum.Error_Flash, HardwareLineStateEnum.On, HardwareLineStateEnum.HasAction, HardwareLineStateEnum.IsOn
                                         ledStateData(3) = 1 'On
                                     Case HardwareLineStateEnum.Flash
                                         ledStateData(3) = 2 ' Flash

@@ -1,7 +1,7 @@
 ' Stand-in for PIEHid32Net, the library of PI Engineering's X-keys USB keypads, through which the
 ' playout (006's XkeysConnection) reads the keys and lights their lamps. It has only the calls the
 ' playout makes. It simulates one XK-80 keypad, 10 columns of 8 keys; SetKey presses and releases
-' its keys, as a person would.
+' its keys, as a person would, and Lamp reads a key's lamp as the playout's output reports left it.
 
 ''' <summary>
 ''' Takes a keypad's input reports.
@@ -25,6 +25,7 @@ Public Class PIEDevice
     Private Shared ReadOnly _Keypad As New PIEDevice
 
     Private ReadOnly _Columns(9) As Byte
+    Private ReadOnly _Lamps(159) As Byte
     Private _DataHandler As PIEDataHandler
     Private _IsOpen As Boolean
     Private _LastReport As Byte()
@@ -74,10 +75,26 @@ Public Class PIEDevice
     End Sub
 
     ''' <summary>
-    ''' Writes an output report (the lamps); 0 when the keypad is open.
+    ''' Writes an output report (the lamps); 0 when the keypad is open. Report 181 sets the lamp
+    ''' data(2) (column * 8 + row, plus 80 for the second layer) to data(3) (0 off, 1 on, 2
+    ''' flashing); report 182 sets the rows of every column of layer data(2) to the bits of data(3).
     ''' </summary>
     Public Function WriteData(data As Byte()) As Integer
-        Return If(_IsOpen, 0, 1)
+        If Not _IsOpen Then Return 1
+        If data(1) = 181 AndAlso data(2) < 160 Then _Lamps(data(2)) = data(3)
+        If data(1) = 182 AndAlso data(2) < 2 Then
+            For key As Integer = 0 To 79
+                _Lamps(data(2) * 80 + key) = CByte((data(3) >> (key Mod 8)) And 1)
+            Next
+        End If
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' The lamp of the key at the column and row, in the layer (0 or 1): 0 off, 1 on, 2 flashing.
+    ''' </summary>
+    Public Function Lamp(column As Integer, row As Integer, layer As Integer) As Integer
+        Return _Lamps(layer * 80 + column * 8 + row)
     End Function
 
     ''' <summary>

@@ -180,6 +180,61 @@ Public Class StationCommandTests
                   End Sub)
     End Sub
 
+    ''' <summary>
+    ''' The X-keys keypad (its stand-in) as 006 loads it at start: its keys act on the open station
+    ''' and the favourites, and its lamps follow them and the media engine.
+    ''' </summary>
+    <Fact>
+    Public Sub KeypadKeysActAndTheirLampsLight()
+        Dim connections = CType(Member("PlayoutSettings"), PlayoutSettings).Connections
+        connections.XKeysSupportEnabled = True
+        connections.XKeysShowEmptyFavourites = True
+        Dim loaded As Task(Of Boolean) = CallMember("LoadXKeysHandlerAsync")
+        Assert.True(loaded.Wait(MixerTests.Wait) AndAlso loaded.Result)
+        Dim keypad As PIEHid32Net.PIEDevice = PIEHid32Net.PIEDevice.EnumeratePIE()(0)
+        Dim press = Sub(column As Integer, row As Integer)
+                        keypad.SetKey(column, row, True)
+                        keypad.SetKey(column, row, False)
+                    End Sub
+        Dim sources As New Concurrent.ConcurrentQueue(Of String)
+        AddHandler CType(Member("HardwareManager"), Hardware.HardwareManager).OtherDeviceLineEvent, Sub(s, e) sources.Enqueue(e.SourceReference)
+        Dim studio As New FavouritesSet(DbCoreShared.FavouritesTypeEnum.SharedType, _Database, 1) With {.Title = "Studio"}
+        studio.FavouritesList.Add(New FavouriteItemViewModel With {.Index = 1, .MediaId = 2001, .Caption = "Jingle"})
+        Assert.True(studio.SaveToFile(Path.Combine(_Folder, "Favourites", "studio.xml")))
+        CType(_App.Favourites, FavouritesModel).LoadAllSets()
+        WriteLogHour(_NextHour, 2002, 2002, 2002)
+        Try
+            OnStation(Sub(station)
+                          Dim until = Sub(condition As Func(Of Boolean)) Assert.True(Threading.SpinWait.SpinUntil(condition, MixerTests.Wait))
+                          ' Favourite 1 is assigned, favourite 2 empty; the recorder is stopped.
+                          Assert.Equal({1, 0, 1, 1}, {keypad.Lamp(3, 3, 0), keypad.Lamp(3, 4, 0), keypad.Lamp(3, 4, 1), keypad.Lamp(9, 0, 0)})
+                          ' Log Start: the QAE runs the log, its first item waiting for Go (Next's Cue lamp).
+                          press(0, 3)
+                          until(Function() station.Qae.GetState() = DbCoreShared.QaeModeEnum.Auto AndAlso keypad.Lamp(9, 7, 0) = 1)
+                          ' Next: the item plays (Next's CipOverride lamp, its player's Play lamp), the next is cued.
+                          press(8, 6)
+                          Dim playing = Player(2002)
+                          Assert.NotNull(playing)
+                          until(Function() keypad.Lamp(8, 6, 1) = 1 AndAlso keypad.Lamp(8, 6, 0) = 0 AndAlso keypad.Lamp((playing.Reference - 1) * 2 + 1, 0, 1) = 1)
+                          Dim cued = CType(_App.MediaEngine, MediaEngine).MediaPlayers.GetPlayerByMediaId(2002, playing.Reference, MediaPlayerState.StatusEnum.Cued)
+                          until(Function() keypad.Lamp((cued.Reference - 1) * 2, 0, 0) = 1)
+                          ' Favourite 1 plays its jingle.
+                          press(3, 3)
+                          Assert.Equal(MediaPlayerState.StatusEnum.Playing, Player(2001)?.State.Status)
+                          ' Back: the QAE's first item goes.
+                          press(8, 5)
+                          until(Function() playing.State.Status <> MediaPlayerState.StatusEnum.Playing)
+                          ' Stop, held until it acts: the QAE stops; the held key told its own name.
+                          keypad.SetKey(8, 4, True)
+                          until(Function() station.Qae.GetState() = DbCoreShared.QaeModeEnum.Standby)
+                          keypad.SetKey(8, 4, False)
+                          Assert.Equal("XKeys(8,4)", sources.Last())
+                      End Sub)
+        Finally
+            CType(Member("XKeysHandler"), XkeysConnection).Shutdown()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub LogHoursAreCopiedAndDeleted()
         Dim nine As New Date(2030, 1, 1, 9, 0, 0, DateTimeKind.Utc)

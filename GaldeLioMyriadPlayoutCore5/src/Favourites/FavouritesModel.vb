@@ -55,7 +55,19 @@ Public Class FavouritesModel
     Public Property AppCallback As IAppCallback
     Public Property SharedSettings As SharedSettings
     Public Property MediaEngine As MediaEngine
+    Private WithEvents _HardwareManager As Hardware.HardwareManager
+    ''' <summary>
+    ''' Its favourite lines play the current set's favourites, and its favourite status lines show them.
+    ''' </summary>
     Public Property HardwareManager As Hardware.HardwareManager
+        Get
+            Return _HardwareManager
+        End Get
+        Set(value As Hardware.HardwareManager)
+            _HardwareManager = value
+            ShowFavourites()
+        End Set
+    End Property
     Public Property CurrentUser As MyriadUser
     Public Property StationId As Integer
     Public Property MyriadNetworkConnection As MyriadNetConnectionBase
@@ -79,6 +91,7 @@ Public Class FavouritesModel
         Set(value As FavouritesSet)
             If _CurrentSet Is value Then Return
             _CurrentSet = value
+            ShowFavourites()
             RaiseEvent CurrentSetChanged(Me, New CurrentSetChangedEventArgs(value))
         End Set
     End Property
@@ -115,6 +128,38 @@ Public Class FavouritesModel
             CurrentSet = If(newSet.LoadFromFile(first.Filename), newSet, Nothing)
         End If
         ExitMethod2(DebugMode.Normal, $"{PersonalSets.Items.Count} personal, {SharedSets.Items.Count} shared")
+    End Sub
+
+#End Region
+
+#Region "Hardware"
+
+    Private Sub _HardwareManager_LineEvent(sender As Hardware.HardwareManager, lineAssignment As Hardware.HardwareManagerBase.LineAssignment, ev As HardwareEvent) Handles _HardwareManager.LineEvent
+        FireFavouriteLine(lineAssignment.Assignment, ev.IsOn)
+    End Sub
+
+    Private Sub _HardwareManager_OtherDeviceLineEvent(sender As Hardware.HardwareManagerBase, e As Hardware.HardwareManager.OtherDeviceLineEventArgs) Handles _HardwareManager.OtherDeviceLineEvent
+        FireFavouriteLine(e.Assignment, e.IsOn)
+    End Sub
+
+    ''' <summary>
+    ''' A favourite line going on plays the current set's favourite of its index.
+    ''' </summary>
+    Private Sub FireFavouriteLine(assignment As Hardware.LineAssignmentBase, isOn As Boolean)
+        Dim favourite = TryCast(assignment, Hardware.FavouriteControl)
+        If favourite IsNot Nothing AndAlso isOn Then FireFavouriteByIndex(favourite.FavouriteIndex)
+    End Sub
+
+    ''' <summary>
+    ''' Sets the favourite status lines as the current set is (see FavouriteStatus).
+    ''' </summary>
+    Private Sub ShowFavourites()
+        _HardwareManager?.SetStatusLines(Function(assignment) As HardwareLineStateEnum?
+                                             Dim status = TryCast(assignment, Hardware.FavouriteStatus)
+                                             If status Is Nothing Then Return Nothing
+                                             Dim assigned As Boolean = If(CurrentSet?.FavouritesList.Any(Function(f) f.Index = status.FavouriteIndex), False)
+                                             Return If(assigned = (status.Display = Hardware.FavouriteStatus.DisplayEnum.Assignment), HardwareLineStateEnum.HasAction, HardwareLineStateEnum.Off)
+                                         End Function, "Favourites")
     End Sub
 
 #End Region

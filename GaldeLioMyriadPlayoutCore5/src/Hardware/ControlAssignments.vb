@@ -15,8 +15,14 @@ Namespace Hardware
             SkipBack
             RemoveFromDisplay
             PreviewMode
-            Play
-            Eject
+            ''' <summary>
+            ''' The X-keys keypad's name for PlayStop.
+            ''' </summary>
+            Play = PlayStop
+            ''' <summary>
+            ''' The X-keys keypad's name for RemoveFromDisplay.
+            ''' </summary>
+            Eject = RemoveFromDisplay
         End Enum
 
         Public Sub New()
@@ -55,8 +61,14 @@ Namespace Hardware
             ResumeRecording
             DeleteRecording
             SaveRecording
-            Play
-            Rec
+            ''' <summary>
+            ''' The X-keys keypad's recorder stop key (its lamp shows Stop): SaveRecording.
+            ''' </summary>
+            Play = SaveRecording
+            ''' <summary>
+            ''' The X-keys keypad's name for StopStartRecord.
+            ''' </summary>
+            Rec = StopStartRecord
         End Enum
 
         Public Sub New()
@@ -152,7 +164,13 @@ Namespace Hardware
         Public Enum ActionEnum
             JumpToNow
             SoftDeleteRestore
+            ''' <summary>
+            ''' The station's QAE plays the log (Auto mode).
+            ''' </summary>
             Start
+            ''' <summary>
+            ''' The station's QAE stops playing the log (Standby mode).
+            ''' </summary>
             [Stop]
         End Enum
 
@@ -179,8 +197,15 @@ Namespace Hardware
             EditorStart
             EditorToggle
             SegueEdit
-            Toggle
-            Clear
+            ''' <summary>
+            ''' The X-keys keypad's name for EditorToggle.
+            ''' </summary>
+            Toggle = EditorToggle
+            ''' <summary>
+            ''' The X-keys keypad's preview key: SegueEdit (the editor's primary action, which
+            ''' plays the segue or stops it).
+            ''' </summary>
+            Clear = SegueEdit
         End Enum
 
         Public Sub New()
@@ -225,9 +250,18 @@ Namespace Hardware
             ModeSegEd
             SkipTalk
             ModeStop
-            [Stop]
-            Delete
-            [Next]
+            ''' <summary>
+            ''' The X-keys keypad's name for ModeOff.
+            ''' </summary>
+            [Stop] = ModeOff
+            ''' <summary>
+            ''' The X-keys keypad's name for Dump (of the first item).
+            ''' </summary>
+            Delete = Dump
+            ''' <summary>
+            ''' The X-keys keypad's name for ButtonGo (the next item plays).
+            ''' </summary>
+            [Next] = ButtonGo
         End Enum
 
         Public Sub New()
@@ -280,7 +314,10 @@ Namespace Hardware
 
         Public Enum ActionEnum
             ToggleSmartInfo
-            Rec
+            ''' <summary>
+            ''' The X-keys keypad's name for ToggleSmartInfo.
+            ''' </summary>
+            Rec = ToggleSmartInfo
         End Enum
 
         Public Sub New()

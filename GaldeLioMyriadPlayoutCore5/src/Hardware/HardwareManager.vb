@@ -42,7 +42,20 @@ Namespace Hardware
 
         Private Shared ReadOnly _Metrics As New Metrics
 
+        Private WithEvents _MediaEngine As MediaEngine
+        ''' <summary>
+        ''' The engine whose players and first recorder the Player and Recorder status lines follow.
+        ''' </summary>
         Public Property MediaEngine As MediaEngine
+            Get
+                Return _MediaEngine
+            End Get
+            Set(value As MediaEngine)
+                _MediaEngine = value
+                ShowMediaEngine()
+            End Set
+        End Property
+
         Public ReadOnly Property OtherDevices As New List(Of OtherDeviceBase)
 
         Protected Overrides Sub OnLineEvent(lineAssignment As LineAssignment, ev As HardwareEvent)
@@ -53,16 +66,25 @@ Namespace Hardware
 
         Public Sub AddOtherDevice(device As OtherDeviceBase)
             AddHandler device.ItemEvent, AddressOf OtherDevice_ItemEvent
+            AddHandler device.PropertyChanged, AddressOf OtherDevice_PropertyChanged
             OtherDevices.Add(device)
         End Sub
 
         Public Sub RemoveOtherDevice(device As OtherDeviceBase)
             RemoveHandler device.ItemEvent, AddressOf OtherDevice_ItemEvent
+            RemoveHandler device.PropertyChanged, AddressOf OtherDevice_PropertyChanged
             OtherDevices.Remove(device)
         End Sub
 
         Private Sub OtherDevice_ItemEvent(sender As OtherDeviceBase, e As OtherDeviceLineEventArgs)
             RaiseEvent OtherDeviceLineEvent(Me, e)
+        End Sub
+
+        ''' <summary>
+        ''' A device that has started (IsRunning) shows the media engine's state.
+        ''' </summary>
+        Private Sub OtherDevice_PropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs)
+            ShowMediaEngine()
         End Sub
 
         ''' <summary>
@@ -73,6 +95,70 @@ Namespace Hardware
             For Each device In OtherDevices.ToList()
                 RemoveOtherDevice(device)
             Next
+        End Sub
+
+#End Region
+
+#Region "Status lines"
+
+        ''' <summary>
+        ''' Sets the status lines, the services' and the other devices', for which stateOf gives a
+        ''' state (Nothing: the line is not its), where they show another.
+        ''' </summary>
+        Public Sub SetStatusLines(stateOf As Func(Of LineAssignmentBase, HardwareLineStateEnum?), reason As String)
+            For Each line In LineAssignments.ToList()
+                Dim state As HardwareLineStateEnum? = If(line.Assignment Is Nothing, Nothing, stateOf(line.Assignment))
+                If state.HasValue AndAlso line.State <> state.Value Then
+                    SetHardwareLine(line.Address, state.Value, TimeSpan.FromSeconds(1), reason)
+                    line.State = state.Value
+                End If
+            Next
+            For Each device In OtherDevices.ToList()
+                For Each line In device.StatusDisplayLines.ToList()
+                    Dim state As HardwareLineStateEnum? = stateOf(line.Assignment)
+                    If state.HasValue AndAlso line.DeviceLine.GetState(line.DisplayReference) <> state.Value Then line.SetState(state.Value, TimeSpan.FromSeconds(1), reason)
+                Next
+            Next
+        End Sub
+
+        Private Sub _MediaEngine_ActionEvent(sender As MediaEngine, player As MediaPlayerBase, e As MediaPlayerState.PlayerEventArgs) Handles _MediaEngine.ActionEvent
+            Select Case e.Action
+                Case MediaPlayerState.PlayerEventArgs.ActionEnum.Cued, MediaPlayerState.PlayerEventArgs.ActionEnum.Started,
+                     MediaPlayerState.PlayerEventArgs.ActionEnum.Paused, MediaPlayerState.PlayerEventArgs.ActionEnum.Closed
+                    ShowMediaEngine()
+            End Select
+        End Sub
+
+        Private Sub _MediaEngine_RecorderActionEvent(sender As MediaEngine, recorderDevice As MediaDeviceBase, e As MediaRecorderAudio.RecorderEventArgs) Handles _MediaEngine.RecorderActionEvent
+            ShowMediaEngine()
+        End Sub
+
+        ''' <summary>
+        ''' Sets the Player and Recorder status lines as the engine's players and first recorder are
+        ''' (see PlayerStatus and RecorderStatus).
+        ''' </summary>
+        Private Sub ShowMediaEngine()
+            Dim engine As MediaEngine = _MediaEngine
+            If engine Is Nothing Then Return
+            SetStatusLines(Function(assignment) As HardwareLineStateEnum?
+                               Dim lit As Boolean
+                               Dim player = TryCast(assignment, PlayerStatus), recorder = TryCast(assignment, RecorderStatus)
+                               If player IsNot Nothing Then
+                                   Dim mediaPlayer As MediaPlayerBase = Nothing
+                                   engine.MediaPlayers.Players.TryGetValue(player.PlayerIndex, mediaPlayer)
+                                   Dim status As MediaPlayerState.StatusEnum = If(mediaPlayer?.State.Status, MediaPlayerState.StatusEnum.Idle)
+                                   lit = (player.Display = PlayerStatus.DisplayEnum.Play AndAlso status = MediaPlayerState.StatusEnum.Playing) OrElse
+                                         (player.Display = PlayerStatus.DisplayEnum.Cue AndAlso status = MediaPlayerState.StatusEnum.Cued)
+                               ElseIf recorder IsNot Nothing Then
+                                   Dim device As MediaDeviceBase = Nothing
+                                   If engine.MediaRecorders.Devices.TryGetValue(1, device) Then
+                                       lit = If(recorder.Display = RecorderStatus.DisplayEnum.Rec, device.Status = MediaDeviceBase.StatusBaseEnum.Recording, device.Status = MediaDeviceBase.StatusBaseEnum.Idle)
+                                   End If
+                               Else
+                                   Return Nothing
+                               End If
+                               Return If(lit, HardwareLineStateEnum.HasAction, HardwareLineStateEnum.Off)
+                           End Function, "MediaEngine")
         End Sub
 
 #End Region

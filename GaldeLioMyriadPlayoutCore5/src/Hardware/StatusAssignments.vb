@@ -6,6 +6,10 @@ Namespace Hardware
     Public Class PlayerStatus
         Inherits LineAssignmentBase
 
+        ''' <summary>
+        ''' Lit while the player plays (Play), while it holds its item cued (Cue), while it records
+        ''' (Rec: the media engine's players only play, so never).
+        ''' </summary>
         Public Enum DisplayEnum
             Play
             Cue
@@ -33,6 +37,9 @@ Namespace Hardware
     Public Class RecorderStatus
         Inherits LineAssignmentBase
 
+        ''' <summary>
+        ''' Lit while the media engine's first recorder is idle (Stop), while it records (Rec).
+        ''' </summary>
         Public Enum DisplayEnum
             [Stop]
             Rec
@@ -50,9 +57,12 @@ Namespace Hardware
     Public Class SegEditorStatus
         Inherits LineAssignmentBase
 
+        ''' <summary>
+        ''' Lit while a segue editor window is open: the X-keys keypad's name for it is Active.
+        ''' </summary>
         Public Enum DisplayEnum
             Active
-            Interlinks
+            Interlinks = Active
         End Enum
 
         Public Sub New()
@@ -74,6 +84,10 @@ Namespace Hardware
     Public Class FavouriteStatus
         Inherits LineAssignmentBase
 
+        ''' <summary>
+        ''' Lit while the current favourites set has a favourite at the index (Assignment), while
+        ''' it has none there (Empty).
+        ''' </summary>
         Public Enum DisplayEnum
             Assignment
             Empty
@@ -106,9 +120,21 @@ Namespace Hardware
             Pause
             Item
             CrossFade
+            ''' <summary>
+            ''' Lit while the QAE learns segues (Seg_Ed mode).
+            ''' </summary>
             Learn
+            ''' <summary>
+            ''' Lit while the current item plays with more than ten seconds to go to the next one.
+            ''' </summary>
             Plus10
+            ''' <summary>
+            ''' Lit while the current item waits for Go.
+            ''' </summary>
             Cue
+            ''' <summary>
+            ''' Lit while the current item plays: Next (Go) overrides it.
+            ''' </summary>
             CipOverride
         End Enum
 

@@ -101,12 +101,15 @@ Partial Class MainWindow
 #End Region
 
     ''' <summary>
-    ''' Adds the opened station's tab at the end of ActiveStations, so it becomes the current one.
+    ''' Adds the opened station's tab at the end of ActiveStations, so it becomes the current one,
+    ''' and loads its settings: its OCP and Myriad Network links connect.
     ''' </summary>
     Private Sub InsertStationIntoWindowCascade(station As ActiveStationInfo)
-        ActiveStations.Add(New MainWindowActiveStation With {.ActiveStationInfo = station, .Owner = Me,
-                           .EditClockAssignmentsCommand = EditClockAssignmentsCommand, .ReloadStationSettingsCommand = ReloadStationSettingsCommand})
+        Dim stationTab As New MainWindowActiveStation With {.ActiveStationInfo = station, .Owner = Me,
+                           .EditClockAssignmentsCommand = EditClockAssignmentsCommand, .ReloadStationSettingsCommand = ReloadStationSettingsCommand}
+        ActiveStations.Add(stationTab)
         NotifyStationTabsChanged()
+        LoadStationSettings(stationTab)
     End Sub
 
     ''' <summary>

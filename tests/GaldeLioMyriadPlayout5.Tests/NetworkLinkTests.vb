@@ -13,7 +13,7 @@ Public Class NetworkLinkTests
     ''' <summary>
     ''' The server's end of one connection: messages are ended by a null character.
     ''' </summary>
-    Private NotInheritable Class Peer
+    Friend NotInheritable Class Peer
         Implements IDisposable
 
         Private ReadOnly _Client As TcpClient

@@ -301,6 +301,43 @@ Public Class StationCommandTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A station that takes on-air control when it opens (Exclusive): its OCP and Myriad Network
+    ''' links connect to their peers, which are told the current and next items as the QAE plays on.
+    ''' </summary>
+    <Fact>
+    Public Sub TheLinksOfAStationInControlFollowItsQae()
+        CType(Member("PlayoutSettings"), PlayoutSettings).OnAirControl.ControlMode = OnAirControl.ControlModeEnum.Exclusive
+        Dim servers = {New TcpListener(IPAddress.Loopback, 0), New TcpListener(IPAddress.Loopback, 0)}
+        For i = 0 To 1
+            servers(i).Start()
+            For Each setting In {"IsEnabled=True", "ComputerAddress=127.0.0.1", $"ComputerPort={CType(servers(i).LocalEndpoint, IPEndPoint).Port}"}.Select(Function(s) s.Split("="c))
+                _Radio.Execute("INSERT INTO [StationSettings] ([StationId], [Name], [Value]) VALUES (1, @p0, @p1)", {"Split.", "Ocp."}(i) & setting(0), setting(1))
+            Next
+        Next
+        WriteLogHour(_NextHour, 2002, 2001, 2002)
+        Try
+            OnStation(Sub(station)
+                          ' As the main window does when it adds the opened station's tab (LoadStationSettings).
+                          For Each link As MyriadNetConnectionBase In {station.Network, station.Ocp}
+                              link.ReleaseConnection()
+                              If link.Settings.EffectiveEnabled And link.OnAirControl.IsController Then link.RequestConnection(False)
+                          Next
+                          Using network As New NetworkLinkTests.Peer(servers(0)), ocp As New NetworkLinkTests.Peer(servers(1))
+                              Assert.Equal("GET CGR INS/GET CG INS,INUSE", network.Confirm(1))
+                              Assert.Equal("GET CGR INS/GET CG INS,INUSE", ocp.Confirm(1))
+                              Assert.Equal(PerformResult.ResultEnum.CommandCompleted, Run("Qae.ChangeMode(1,Pause)").Result)
+                              Assert.Equal(PerformResult.ResultEnum.CommandCompleted, Run("Qae.Go(1)").Result)
+                              Assert.Equal(PerformResult.ResultEnum.CommandCompleted, Run("Qae.Go(1)").Result)
+                              Assert.Equal("SET LOG CURRENTITEMS,2001|Item,2002|Item", network.Receive())
+                              Assert.Equal("SET LOG CURRENTITEMS,2001|Item,2002|Item", ocp.Receive())
+                          End Using
+                      End Sub)
+        Finally
+            Array.ForEach(servers, Sub(server) server.Stop())
+        End Try
+    End Sub
+
     <Fact>
     Public Sub LegacyOneLinersGoTheLogAndPauseAPlayer()
         WriteLogHour(_NextHour, 2002, 2002)

@@ -90,13 +90,13 @@ Public MustInherit Class MyriadNetConnectionBase
     End Function
 
     ''' <summary>
-    ''' Makes the engine's station's CurrentOcpLogItems its current item's log item and the
-    ''' SendNextItemsCount log items with media after it, within NumberHoursToCheck hours; empty
-    ''' when the engine has no current item.
+    ''' Makes the engine's station's CurrentOcpLogItems its current item's log item (its first
+    ''' active item not completed) and the SendNextItemsCount log items with media after it, within
+    ''' NumberHoursToCheck hours; empty when the engine has no current item.
     ''' </summary>
     Public Shared Sub UpdateCurrentAndNextLogItems(qae As QnxtAudioEngine)
         EnterMethod2(DebugMode.Normal, $"station {qae.StationId}")
-        Dim current As LogItem = qae.CurrentItem?.LogItem
+        Dim current As LogItem = qae.ActiveItems.GetAllItems().FirstOrDefault(Function(i) Not i.IsCompleted)?.LogItem
         Dim log As MyriadLog = If(current Is Nothing, Nothing, qae.FullLog)
         Dim found As New List(Of LogItem)
         If log IsNot Nothing Then

@@ -458,11 +458,12 @@ Public Class QnxtAudioEngine
 
     ''' <summary>
     ''' Takes the item out of the active items as completed, and tops them up from the log.
+    ''' ItemCompletedEvent is raised while the item is still among them.
     ''' </summary>
     Private Sub CompleteItem(item As QaeMediaItem)
         item.IsCompleted = True
-        _ActiveItems.Remove(item)
         RaiseEvent ItemCompletedEvent(Me, New QaeItemEventArgs(item))
+        _ActiveItems.Remove(item)
         Dim last As QaeBaseItem = _ActiveItems.GetAllItems().LastOrDefault()
         If _ActiveItems.ItemsCount <= NumberItemsToCue Then
             Dim log As MyriadLog = FullLog

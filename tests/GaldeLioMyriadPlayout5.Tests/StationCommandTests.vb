@@ -180,6 +180,61 @@ Public Class StationCommandTests
                   End Sub)
     End Sub
 
+    ''' <summary>
+    ''' The X-keys keypad (its stand-in) as 006 loads it at start: its keys act on the open station
+    ''' and the favourites, and its lamps follow them and the media engine.
+    ''' </summary>
+    <Fact>
+    Public Sub KeypadKeysActAndTheirLampsLight()
+        Dim connections = CType(Member("PlayoutSettings"), PlayoutSettings).Connections
+        connections.XKeysSupportEnabled = True
+        connections.XKeysShowEmptyFavourites = True
+        Dim loaded As Task(Of Boolean) = CallMember("LoadXKeysHandlerAsync")
+        Assert.True(loaded.Wait(MixerTests.Wait) AndAlso loaded.Result)
+        Dim keypad As PIEHid32Net.PIEDevice = PIEHid32Net.PIEDevice.EnumeratePIE()(0)
+        Dim press = Sub(column As Integer, row As Integer)
+                        keypad.SetKey(column, row, True)
+                        keypad.SetKey(column, row, False)
+                    End Sub
+        Dim sources As New Concurrent.ConcurrentQueue(Of String)
+        AddHandler CType(Member("HardwareManager"), Hardware.HardwareManager).OtherDeviceLineEvent, Sub(s, e) sources.Enqueue(e.SourceReference)
+        Dim studio As New FavouritesSet(DbCoreShared.FavouritesTypeEnum.SharedType, _Database, 1) With {.Title = "Studio"}
+        studio.FavouritesList.Add(New FavouriteItemViewModel With {.Index = 1, .MediaId = 2001, .Caption = "Jingle"})
+        Assert.True(studio.SaveToFile(Path.Combine(_Folder, "Favourites", "studio.xml")))
+        CType(_App.Favourites, FavouritesModel).LoadAllSets()
+        WriteLogHour(_NextHour, 2002, 2002, 2002)
+        Try
+            OnStation(Sub(station)
+                          Dim until = Sub(condition As Func(Of Boolean)) Assert.True(Threading.SpinWait.SpinUntil(condition, MixerTests.Wait))
+                          ' Favourite 1 is assigned, favourite 2 empty; the recorder is stopped.
+                          Assert.Equal({1, 0, 1, 1}, {keypad.Lamp(3, 3, 0), keypad.Lamp(3, 4, 0), keypad.Lamp(3, 4, 1), keypad.Lamp(9, 0, 0)})
+                          ' Log Start: the QAE runs the log, its first item waiting for Go (Next's Cue lamp).
+                          press(0, 3)
+                          until(Function() station.Qae.GetState() = DbCoreShared.QaeModeEnum.Auto AndAlso keypad.Lamp(9, 7, 0) = 1)
+                          ' Next: the item plays (Next's CipOverride lamp, its player's Play lamp), the next is cued.
+                          press(8, 6)
+                          Dim playing = Player(2002)
+                          Assert.NotNull(playing)
+                          until(Function() keypad.Lamp(8, 6, 1) = 1 AndAlso keypad.Lamp(8, 6, 0) = 0 AndAlso keypad.Lamp((playing.Reference - 1) * 2 + 1, 0, 1) = 1)
+                          Dim cued = CType(_App.MediaEngine, MediaEngine).MediaPlayers.GetPlayerByMediaId(2002, playing.Reference, MediaPlayerState.StatusEnum.Cued)
+                          until(Function() keypad.Lamp((cued.Reference - 1) * 2, 0, 0) = 1)
+                          ' Favourite 1 plays its jingle.
+                          press(3, 3)
+                          Assert.Equal(MediaPlayerState.StatusEnum.Playing, Player(2001)?.State.Status)
+                          ' Back: the QAE's first item goes.
+                          press(8, 5)
+                          until(Function() playing.State.Status <> MediaPlayerState.StatusEnum.Playing)
+                          ' Stop, held until it acts: the QAE stops; the held key told its own name.
+                          keypad.SetKey(8, 4, True)
+                          until(Function() station.Qae.GetState() = DbCoreShared.QaeModeEnum.Standby)
+                          keypad.SetKey(8, 4, False)
+                          Assert.Equal("XKeys(8,4)", sources.Last())
+                      End Sub)
+        Finally
+            CType(Member("XKeysHandler"), XkeysConnection).Shutdown()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub LogHoursAreCopiedAndDeleted()
         Dim nine As New Date(2030, 1, 1, 9, 0, 0, DateTimeKind.Utc)
@@ -243,6 +298,43 @@ Public Class StationCommandTests
                       End Sub)
         Finally
             server.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A station that takes on-air control when it opens (Exclusive): its OCP and Myriad Network
+    ''' links connect to their peers, which are told the current and next items as the QAE plays on.
+    ''' </summary>
+    <Fact>
+    Public Sub TheLinksOfAStationInControlFollowItsQae()
+        CType(Member("PlayoutSettings"), PlayoutSettings).OnAirControl.ControlMode = OnAirControl.ControlModeEnum.Exclusive
+        Dim servers = {New TcpListener(IPAddress.Loopback, 0), New TcpListener(IPAddress.Loopback, 0)}
+        For i = 0 To 1
+            servers(i).Start()
+            For Each setting In {"IsEnabled=True", "ComputerAddress=127.0.0.1", $"ComputerPort={CType(servers(i).LocalEndpoint, IPEndPoint).Port}"}.Select(Function(s) s.Split("="c))
+                _Radio.Execute("INSERT INTO [StationSettings] ([StationId], [Name], [Value]) VALUES (1, @p0, @p1)", {"Split.", "Ocp."}(i) & setting(0), setting(1))
+            Next
+        Next
+        WriteLogHour(_NextHour, 2002, 2001, 2002)
+        Try
+            OnStation(Sub(station)
+                          ' As the main window does when it adds the opened station's tab (LoadStationSettings).
+                          For Each link As MyriadNetConnectionBase In {station.Network, station.Ocp}
+                              link.ReleaseConnection()
+                              If link.Settings.EffectiveEnabled And link.OnAirControl.IsController Then link.RequestConnection(False)
+                          Next
+                          Using network As New NetworkLinkTests.Peer(servers(0)), ocp As New NetworkLinkTests.Peer(servers(1))
+                              Assert.Equal("GET CGR INS/GET CG INS,INUSE", network.Confirm(1))
+                              Assert.Equal("GET CGR INS/GET CG INS,INUSE", ocp.Confirm(1))
+                              Assert.Equal(PerformResult.ResultEnum.CommandCompleted, Run("Qae.ChangeMode(1,Pause)").Result)
+                              Assert.Equal(PerformResult.ResultEnum.CommandCompleted, Run("Qae.Go(1)").Result)
+                              Assert.Equal(PerformResult.ResultEnum.CommandCompleted, Run("Qae.Go(1)").Result)
+                              Assert.Equal("SET LOG CURRENTITEMS,2001|Item,2002|Item", network.Receive())
+                              Assert.Equal("SET LOG CURRENTITEMS,2001|Item,2002|Item", ocp.Receive())
+                          End Using
+                      End Sub)
+        Finally
+            Array.ForEach(servers, Sub(server) server.Stop())
         End Try
     End Sub
 

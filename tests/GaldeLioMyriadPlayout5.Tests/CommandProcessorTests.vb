@@ -70,6 +70,22 @@ Public Class CommandProcessorTests
     End Sub
 
     <Fact>
+    Public Sub ACommandThatFailsInsideEndsWithAFailedResult()
+        ' A handler that throws (a port beyond the Integer range), and scripts with no line left to run.
+        Dim throwing = "Remote.SendTCPMessage(127.0.0.1,99999999999,x)"
+        For Each c In {(throwing, PerformResult.ResultEnum.Failed), ("REM nothing but a remark", PerformResult.ResultEnum.CommandEmpty),
+                       ("#IF {1=2}" & vbCr & "Commands.Return(x)" & vbCr & "#END", PerformResult.ResultEnum.CommandEmpty)}
+            ' As the processor runs a command: PerformCommandAsync waits for Completed.
+            Dim executioner As New Executioner(New Processor())
+            executioner.DoCommand(False, c.Item1, ProcessorBase.CommandSourceEnum.TCPPort, 0)
+            Assert.Equal(ExecutionerBase.StatusEnum.Completed, executioner.Status)
+            Assert.Equal(c.Item2, executioner.Result.Result)
+        Next
+        ' IgnoreFails passes a line that throws as it passes one that fails.
+        Assert.Equal("reached", Run("Commands.IgnoreFails" & vbCr & throwing & vbCr & "Commands.Return(reached)").ReturnValue)
+    End Sub
+
+    <Fact>
     Public Sub ExternalStartsTheProgramItIsGiven()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         Assert.Equal(PerformResult.ResultEnum.Success, Run($"External.Open(/bin/touch,{file})").Result)

@@ -180,19 +180,42 @@ Public Class StationCommandTests
                   End Sub)
     End Sub
 
+    ''' <summary>
+    ''' Runs the test with the program's local time zone set to this one (as TZ sets it), then
+    ''' sets the zone back.
+    ''' </summary>
+    Private Shared Sub InZone(zone As String, test As Action)
+        Dim before = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", zone)
+        TimeZoneInfo.ClearCachedData()
+        Try
+            Assert.Equal(zone, TimeZoneInfo.Local.Id)
+            test()
+        Finally
+            Environment.SetEnvironmentVariable("TZ", before)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub LogHoursAreCopiedAndDeleted()
         Dim nine As New Date(2030, 1, 1, 9, 0, 0, DateTimeKind.Utc)
         WriteLogHour(nine, 2001, 2002)
-        Dim itemsAtTen = Function() Count("SELECT COUNT(*) FROM [LogItems] WHERE [StationId] = 1 AND [ItemSequence] BETWEEN @p0 AND @p1",
-                                          New LogItemSequence(nine.AddHours(1), 0).Value, New LogItemSequence(nine.AddHours(2), 0).Value - 1)
+        WriteLogHour(nine.AddHours(-2), 2001, 2002)
+        WriteLogHour(nine.AddHours(-1), 2001)
+        Dim itemsAt = Function(hour As Date) Count("SELECT COUNT(*) FROM [LogItems] WHERE [StationId] = 1 AND [ItemSequence] BETWEEN @p0 AND @p1",
+                                                   New LogItemSequence(hour, 0).Value, New LogItemSequence(hour.AddHours(1), 0).Value - 1)
         OnStation(Sub(station)
                       Assert.Equal(PerformResult.ResultEnum.Ok, Run("Log.CopyHour(1,2030-01-01T09:00:00Z,1,2030-01-01T10:00:00Z)").Result)
-                      Assert.Equal(2, itemsAtTen())
+                      Assert.Equal(2, itemsAt(nine.AddHours(1)))
                       Assert.Contains("already exist", Run("Log.CopyHour(1,2030-01-01T09:00:00Z,1,2030-01-01T10:00:00Z)").Message)
                       Assert.Equal(PerformResult.ResultEnum.Ok, Run("Log.DeleteHour(1,2030-01-01T10:00:00Z)").Result)
-                      Assert.Equal(0, itemsAtTen())
+                      Assert.Equal(0, itemsAt(nine.AddHours(1)))
                       Assert.Equal(PerformResult.ResultEnum.InvalidParameters, Run("Log.DeleteHour(1,soon)").Result)
+                      ' Hours given in local time: in Berlin 08:00 is 07:00 UTC, whose two items
+                      ' alone go to 13:00 (12:00 UTC).
+                      InZone("Europe/Berlin", Sub() Assert.Equal(PerformResult.ResultEnum.Ok, Run("Log.CopyHour(1,2030-01-01T08:00:00,1,2030-01-01T13:00:00)").Result))
+                      Assert.Equal(2, itemsAt(nine.AddHours(3)))
                   End Sub)
     End Sub
 

@@ -75,7 +75,7 @@ Namespace Commands
 						' first.
 						If existingHour IsNot Nothing Then Return New PerformResult(PerformResult.ResultEnum.Err, String.Format("Hour already exist in the destination station  '{0}'", existingHour.ToString))
 
-						Dim items As LogItems = playoutLog.ReadItems(MyriadLog.GetSequenceWithHourStartIndex(sourceHour.ToUniversalTime), MyriadLog.GetSequenceWithLastIndex(sourceHour), LogItem.AdditionalInfoEnum.All, "", True)
+						Dim items As LogItems = playoutLog.ReadItems(MyriadLog.GetSequenceWithHourStartIndex(sourceHour.ToUniversalTime), MyriadLog.GetSequenceWithLastIndex(sourceHour.ToUniversalTime), LogItem.AdditionalInfoEnum.All, "", True)
 
 						If items Is Nothing OrElse items.Count = 0 Then Return New PerformResult(PerformResult.ResultEnum.Err, String.Format("Source Hour is empty for {0}", sourceHour.ToString))
 

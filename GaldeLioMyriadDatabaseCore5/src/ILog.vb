@@ -60,7 +60,7 @@ Public Interface ILog
     Function ReadItemSequence(reference As Long) As LogItemSequence
 
     ''' <summary>
-    ''' A new log item (not yet in the log) that plays the media item.
+    ''' A new log item (not yet in the log) that plays the media item; Nothing without one.
     ''' </summary>
     Function GetNewLogItemFromMediaItem(mediaItem As MyriadMediaEngineCore5.MediaItem) As LogItem
 

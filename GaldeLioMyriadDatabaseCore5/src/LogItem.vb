@@ -1,5 +1,6 @@
 ''' <summary>
-''' What a log item is.
+''' What a log item is. Song and Link name it by its media's type (MediaItemTypes), as the
+''' now-playing commands' JSON does.
 ''' </summary>
 Public Enum MyriadItemTypes
     Music = 0
@@ -8,6 +9,8 @@ Public Enum MyriadItemTypes
     SegueOut = 3
     TimeMarker = 4
     Variamax = 5
+    Song = 6
+    Link = 7
 End Enum
 
 ''' <summary>

@@ -282,6 +282,7 @@ Public Class MyriadLog
     End Function
 
     Public Function GetNewLogItemFromMediaItem(mediaItem As MyriadMediaEngineCore5.MediaItem) As LogItem Implements ILog.GetNewLogItemFromMediaItem
+        If mediaItem Is Nothing Then Return Nothing
         Return New LogItem With {.ItemType = MyriadItemTypes.Music, .ItemStatus = LogItemStatusEnum.Ok, .MediaId = mediaItem.MediaId, .ItemTitle = mediaItem.ItemTitle, .MediaItem = mediaItem}
     End Function
 

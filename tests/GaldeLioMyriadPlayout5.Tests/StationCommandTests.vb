@@ -135,7 +135,8 @@ Public Class StationCommandTests
                       Assert.Equal(PerformResult.ResultEnum.CommandCompleted, Run("Qae.ChangeMode(1,Pause)").Result)
                       Assert.Equal("Pause", Run("Qae.GetMode(1)").ReturnValue)
                       Assert.Equal(PerformResult.ResultEnum.MandatoryParameterMissing, Run("Qae.ChangeMode(1,Sideways)").Result)
-                      Assert.Equal(PerformResult.ResultEnum.CommandCompleted, Run("Qae.Go(1)").Result)
+                      ' As the help's example: station 0 is the open one.
+                      Assert.Equal(PerformResult.ResultEnum.CommandCompleted, Run("Qae.Go(0)").Result)
                       Assert.Equal("Go", Run("Qae.GetMode(1)").ReturnValue)
                       Assert.Equal(New LogItemSequence(_NextHour, 0).Value, station.Qae.CurrentItem.LogItem.Reference)
                       Assert.Equal(MediaPlayerState.StatusEnum.Playing, Player(2002)?.State.Status)
@@ -151,6 +152,18 @@ Public Class StationCommandTests
                       Dim status = Newtonsoft.Json.Linq.JArray.Parse(Run("Players.GetStatus(1)").ReturnValue).Single(Function(p) CInt(p("PlayerIndex")) = playing.Reference)
                       Assert.Equal("2002 Playing", $"{status("MediaId")} {status("Status")}")
                       Assert.Equal(PerformResult.ResultEnum.Failed, Run("Players.PlayItem(1,0,2999)").Result)
+                  End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub TheNowPlayingOfTheHelpsExampleIsSet()
+        Dim example = "[{""ItemTitle"": ""Currently Playing Song"",""Artists"": [""My First Artist""],""MediaId"": 1234,""ItemType"": ""Song""},{""ItemTitle"": ""Coming up next Link"",""Artists"": [""My Production Company""],""MediaId"": 5678,""ItemType"": ""Link""}]"
+        Assert.Contains($"Json Example: ""{example}""", Processor.GetAvailableCommandsText())
+        OnStation(Sub(station)
+                      Dim r = Run($"OnAir.SetNowPlayingSimple(1,""{example}"")")
+                      Assert.True(r.Result = PerformResult.ResultEnum.Success, r.Message)
+                      Dim items = Newtonsoft.Json.Linq.JArray.Parse(Run("OnAir.GetNowPlayingSimple(1)").ReturnValue)
+                      Assert.Equal({"Currently Playing Song Song", "Coming up next Link Link"}, items.Select(Function(i) $"{i("ItemTitle")} {i("ItemType")}"))
                   End Sub)
     End Sub
 

@@ -13,7 +13,9 @@ Public Class ParserTests
     Public Sub BranchesFollowTheirComparisons()
         Assert.Equal({"a", "big", "z"}, Run("a", "#IF {Players.GetCount(0)>=4}", "big", "#ELSE", "small", "#END", "z"))
         Assert.Equal({"small"}, Run("#if {Players.GetCount(0) > 4}", "big", "#else", "small", "#end"))
-        Assert.Equal({"eq", "ne", "lt", "le", "gt"}, Run("#IF {10=10.0}", "eq", "#END", "#IF {abc<>abd}", "ne", "#END",
+        ' The help's own example, with != for not equal.
+        Assert.Equal({"Commands.Return"}, Run("#IF {System.GetComputerName()!=""STUDIO1-PC""}", "Commands.Return", "#END"))
+        Assert.Equal({"eq", "ne", "lt", "le", "gt"}, Run("#IF {10=10.0}", "eq", "#END", "#IF {abc<>abd}", "ne", "#END", "#IF {abc!=abc}", "same", "#END",
                                                         "#IF {9<10}", "lt", "#END", "#IF {b<=b}", "le", "#END",
                                                         "#IF {""STUDIO1-PC""=studio1-pc}", "#IF {2>10}", "no", "#ELSE", "gt", "#END", "#END"))
 

@@ -256,7 +256,7 @@ Commands.Return<br>&nbsp;#END<br>&nbsp;REM Ok, to have got this far, we MUST be 
 
 
     ''' <summary>
-    ''' Returns the station number from the parameter. When that is -1, it returns the first open
+    ''' Returns the station number from the parameter. When that is -1 or 0, it returns the first open
     ''' station instead.
     ''' </summary>
     Public Function GetStationId(parameterValue As String) As Integer
@@ -275,9 +275,10 @@ Commands.Return<br>&nbsp;#END<br>&nbsp;REM Ok, to have got this far, we MUST be 
 
         End Try
 
-        ' An explicit -1 also takes this fallback. Any other number is returned without checking
-        ' that such a station is open. With no stations open, the result stays -1.
-        If stationId = -1 Then
+        ' An explicit -1 or 0 (as in the help's "Qae.Go(0)") also takes this fallback. Any other
+        ' number is returned without checking that such a station is open. With no stations open,
+        ' the result stays as given.
+        If stationId = -1 OrElse stationId = 0 Then
             If My.Application.ActiveStations.Count > 0 Then
                 ' "First" means the first entry in ActiveStations' enumeration order.
                 stationId = My.Application.ActiveStations.FirstOrDefault.Key

@@ -12,14 +12,14 @@ Namespace Commands
     '''   Players.PlayItemToExtro(-1,1,2)
     ''' #END
     ''' </code>
-    ''' A condition compares two items with = &lt;&gt; &lt; &lt;= &gt; or &gt;=: as numbers when both
+    ''' A condition compares two items with = &lt;&gt; (or !=) &lt; &lt;= &gt; or &gt;=: as numbers when both
     ''' are, otherwise as text ignoring case, one pair of quotes removed. Each item is first given to
     ''' GetValueCallback, whose answer stands for it; a callback that cancels ends the script there
     ''' (Result keeps the lines before). #IF blocks may nest.
     ''' </summary>
     Public Class Parser
 
-        Private Shared ReadOnly _Operators As String() = {"<=", ">=", "<>", "=", "<", ">"}
+        Private Shared ReadOnly _Operators As String() = {"<=", ">=", "<>", "!=", "=", "<", ">"}
 
         Public Property GetValueCallback As Func(Of String, CancelEventArgs, Object)
 
@@ -92,7 +92,7 @@ Namespace Commands
             End If
             Select Case op
                 Case "=" : holds = comparison = 0
-                Case "<>" : holds = comparison <> 0
+                Case "<>", "!=" : holds = comparison <> 0
                 Case "<" : holds = comparison < 0
                 Case "<=" : holds = comparison <= 0
                 Case ">" : holds = comparison > 0

@@ -19,14 +19,15 @@ Partial Public Class Application
 
 
     ''' <summary>
-    ''' Writes the command list as text and HTML into the local file directory, then opens the HTML
-    ''' file with its associated program. Write failures are reported; both files are rewritten on
-    ''' every call.
+    ''' Writes the command list as text and HTML into the local file directory, made if missing,
+    ''' then opens the HTML file with its associated program. Write failures are reported; both
+    ''' files are rewritten on every call.
     ''' </summary>
     Public Sub DisplayAvailableMacroCommands()
         Dim textFileName As String = IO.Path.Combine(My.Application.SharedSettings.MyriadLocalFileDirectory, "Myriadv5Commands.txt")
         Dim htmlFileName As String = IO.Path.Combine(My.Application.SharedSettings.MyriadLocalFileDirectory, "Myriadv5Commands.html")
         Try
+            IO.Directory.CreateDirectory(My.Application.SharedSettings.MyriadLocalFileDirectory)
             IO.File.WriteAllText(textFileName, Commands.Processor.GetAvailableCommandsText())
             IO.File.WriteAllText(htmlFileName, Commands.Processor.GetAvailableCommandsHtml())
             ' A failure to launch a viewer is swallowed, so the files stay written and no error is

@@ -41,8 +41,8 @@ Public Class CommandProcessorTests
         Next
         Dim settings As New GaldeLio.Common5.SharedSettings With {.ProfileName = Guid.NewGuid().ToString("N")}
         App.SharedSettings = settings
+        ' The profile's local file folder is new: the list makes it.
         Dim folder = settings.MyriadLocalFileDirectory
-        IO.Directory.CreateDirectory(folder)
         Try
             App.DisplayAvailableMacroCommands()
             Assert.Equal(help, IO.File.ReadAllText(IO.Path.Combine(folder, "Myriadv5Commands.txt")))

@@ -226,8 +226,11 @@ Public Class StationCommandTests
                       Assert.Equal(0, itemsAt(nine.AddHours(1)))
                       Assert.Equal(PerformResult.ResultEnum.InvalidParameters, Run("Log.DeleteHour(1,soon)").Result)
                       ' Hours given in local time: in Berlin 08:00 is 07:00 UTC, whose two items
-                      ' alone go to 13:00 (12:00 UTC).
-                      InZone("Europe/Berlin", Sub() Assert.Equal(PerformResult.ResultEnum.Ok, Run("Log.CopyHour(1,2030-01-01T08:00:00,1,2030-01-01T13:00:00)").Result))
+                      ' alone go to 13:00 (12:00 UTC), which is then taken.
+                      InZone("Europe/Berlin", Sub()
+                                                  Assert.Equal(PerformResult.ResultEnum.Ok, Run("Log.CopyHour(1,2030-01-01T08:00:00,1,2030-01-01T13:00:00)").Result)
+                                                  Assert.Contains("already exist", Run("Log.CopyHour(1,2030-01-01T08:00:00,1,2030-01-01T13:00:00)").Message)
+                                              End Sub)
                       Assert.Equal(2, itemsAt(nine.AddHours(3)))
                   End Sub)
     End Sub

@@ -217,95 +217,95 @@ Friend Class Executioner
                 metricEventMeasurements("commandLineCount") = commandLines.Count
                 ' A handler that throws fails its line, as a handler's own failure does.
                 Try
-                    Select Case processArea
-                        Case AreaEnum.Commands
-                            ''are we going to break on error
-                            Select Case verb.ToLower
-                                ' The flag is local to this call, so it only affects the remaining
-                                ' lines of this script. Nested inline and parser calls start again at
-                                ' True. The line is still passed to HandleCommandsCommand.
-                                Case "StopOnFail".ToLower() : stopOnFail = True
-                                Case "IgnoreFails".ToLower() : stopOnFail = False
-                            End Select
-                            _Processor.MetricsWatcher.TrackEvent("HandleCommandsCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleCommandsCommand(verb, inlineParameters, commandCaption, reason)
+                Select Case processArea
+                    Case AreaEnum.Commands
+                        ''are we going to break on error
+                        Select Case verb.ToLower
+                            ' The flag is local to this call, so it only affects the remaining
+                            ' lines of this script. Nested inline and parser calls start again at
+                            ' True. The line is still passed to HandleCommandsCommand.
+                            Case "StopOnFail".ToLower() : stopOnFail = True
+                            Case "IgnoreFails".ToLower() : stopOnFail = False
+                        End Select
+                        _Processor.MetricsWatcher.TrackEvent("HandleCommandsCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleCommandsCommand(verb, inlineParameters, commandCaption, reason)
 
-                        Case AreaEnum.External
-                            _Processor.MetricsWatcher.TrackEvent("HandleExternalCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleExternalCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.External
+                        _Processor.MetricsWatcher.TrackEvent("HandleExternalCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleExternalCommand(verb, inlineParameters, commandCaption, reason)
 
-                        Case AreaEnum.Remote
-                            _Processor.MetricsWatcher.TrackEvent("HandleRemoteCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleRemoteCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.Remote
+                        _Processor.MetricsWatcher.TrackEvent("HandleRemoteCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleRemoteCommand(verb, inlineParameters, commandCaption, reason)
 
-                        Case AreaEnum.System
-                            _Processor.MetricsWatcher.TrackEvent("HandleSystemCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleSystemCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.System
+                        _Processor.MetricsWatcher.TrackEvent("HandleSystemCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleSystemCommand(verb, inlineParameters, commandCaption, reason)
 
-                        Case AreaEnum.Number
-                            _Processor.MetricsWatcher.TrackEvent("HandleNumberCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleNumberCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.Number
+                        _Processor.MetricsWatcher.TrackEvent("HandleNumberCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleNumberCommand(verb, inlineParameters, commandCaption, reason)
 
-                        Case AreaEnum.Favourite
-                            _Processor.MetricsWatcher.TrackEvent("HandleFavouritesCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleFavouritesCommand(verb, inlineParameters, commandCaption, reason)
-                        Case AreaEnum.Station
-                            _Processor.MetricsWatcher.TrackEvent("HandleStationCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleStationCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.Favourite
+                        _Processor.MetricsWatcher.TrackEvent("HandleFavouritesCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleFavouritesCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.Station
+                        _Processor.MetricsWatcher.TrackEvent("HandleStationCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleStationCommand(verb, inlineParameters, commandCaption, reason)
 
-                        Case AreaEnum.Media
-                            _Processor.MetricsWatcher.TrackEvent("HandleMediaCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleMediaCommand(verb, inlineParameters, commandCaption, reason)
-                        Case AreaEnum.Log
-                            _Processor.MetricsWatcher.TrackEvent("HandleLogCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleLogCommand(verb, inlineParameters, commandCaption, reason)
-                        Case AreaEnum.LogView
-                            _Processor.MetricsWatcher.TrackEvent("HandleLogViewCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleLogViewCommand(verb, inlineParameters, commandCaption, reason)
-                        Case AreaEnum.SegEdView
-                            _Processor.MetricsWatcher.TrackEvent("HandleSegEditViewCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleSegEditViewCommand(verb, inlineParameters, commandCaption, reason)
-                        Case AreaEnum.MediaItemInfoView
-                            _Processor.MetricsWatcher.TrackEvent("HandleMediaItemInfoViewCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleMediaItemInfoViewCommand(verb, inlineParameters, commandCaption, reason)
-                        Case AreaEnum.Qae
-                            _Processor.MetricsWatcher.TrackEvent("HandleQaeCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleQaeCommand(verb, inlineParameters, commandCaption, reason)
-                        Case AreaEnum.Players
-                            ' Without a MediaEngine the line fails with EngineError and no metric
-                            ' event is sent. Recorders and Hardware follow the same rule.
-                            If My.Application?.MediaEngine Is Nothing Then
-                                r0 = New PerformResult(PerformResult.ResultEnum.EngineError, "No MediaEngine available")
-                            Else
-                                _Processor.MetricsWatcher.TrackEvent("HandlePlayersCommand", metricEventProperties, metricEventMeasurements)
-                                r0 = _Processor.HandlePlayersCommand(verb, inlineParameters, commandCaption, reason)
-                            End If
-                        Case AreaEnum.Recorders
-                            If My.Application?.MediaEngine Is Nothing Then
-                                r0 = New PerformResult(PerformResult.ResultEnum.EngineError, "No MediaEngine available")
-                            Else
-                                _Processor.MetricsWatcher.TrackEvent("HandleRecorderCommand", metricEventProperties, metricEventMeasurements)
-                                r0 = _Processor.HandleRecorderCommand(verb, inlineParameters, commandCaption, reason)
-                            End If
-                        Case AreaEnum.Hardware
-                            If My.Application?.HardwareManager Is Nothing Then
-                                r0 = New PerformResult(PerformResult.ResultEnum.EngineError, "No Hardware Manager available")
-                            Else
-                                _Processor.MetricsWatcher.TrackEvent("HandleHardwareCommand", metricEventProperties, metricEventMeasurements)
-                                r0 = _Processor.HandleHardwareCommand(verb, inlineParameters, commandCaption, reason)
-                            End If
-                        Case AreaEnum.OnAir
-                            _Processor.MetricsWatcher.TrackEvent("HandleOnAirCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleOnAirCommand(verb, inlineParameters, commandCaption, reason)
-                        Case AreaEnum.Splits
-                            _Processor.MetricsWatcher.TrackEvent("HandleSplitsCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleSplitsCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.Media
+                        _Processor.MetricsWatcher.TrackEvent("HandleMediaCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleMediaCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.Log
+                        _Processor.MetricsWatcher.TrackEvent("HandleLogCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleLogCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.LogView
+                        _Processor.MetricsWatcher.TrackEvent("HandleLogViewCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleLogViewCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.SegEdView
+                        _Processor.MetricsWatcher.TrackEvent("HandleSegEditViewCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleSegEditViewCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.MediaItemInfoView
+                        _Processor.MetricsWatcher.TrackEvent("HandleMediaItemInfoViewCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleMediaItemInfoViewCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.Qae
+                        _Processor.MetricsWatcher.TrackEvent("HandleQaeCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleQaeCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.Players
+                        ' Without a MediaEngine the line fails with EngineError and no metric
+                        ' event is sent. Recorders and Hardware follow the same rule.
+                        If My.Application?.MediaEngine Is Nothing Then
+                            r0 = New PerformResult(PerformResult.ResultEnum.EngineError, "No MediaEngine available")
+                        Else
+                            _Processor.MetricsWatcher.TrackEvent("HandlePlayersCommand", metricEventProperties, metricEventMeasurements)
+                            r0 = _Processor.HandlePlayersCommand(verb, inlineParameters, commandCaption, reason)
+                        End If
+                    Case AreaEnum.Recorders
+                        If My.Application?.MediaEngine Is Nothing Then
+                            r0 = New PerformResult(PerformResult.ResultEnum.EngineError, "No MediaEngine available")
+                        Else
+                            _Processor.MetricsWatcher.TrackEvent("HandleRecorderCommand", metricEventProperties, metricEventMeasurements)
+                            r0 = _Processor.HandleRecorderCommand(verb, inlineParameters, commandCaption, reason)
+                        End If
+                    Case AreaEnum.Hardware
+                        If My.Application?.HardwareManager Is Nothing Then
+                            r0 = New PerformResult(PerformResult.ResultEnum.EngineError, "No Hardware Manager available")
+                        Else
+                            _Processor.MetricsWatcher.TrackEvent("HandleHardwareCommand", metricEventProperties, metricEventMeasurements)
+                            r0 = _Processor.HandleHardwareCommand(verb, inlineParameters, commandCaption, reason)
+                        End If
+                    Case AreaEnum.OnAir
+                        _Processor.MetricsWatcher.TrackEvent("HandleOnAirCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleOnAirCommand(verb, inlineParameters, commandCaption, reason)
+                    Case AreaEnum.Splits
+                        _Processor.MetricsWatcher.TrackEvent("HandleSplitsCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleSplitsCommand(verb, inlineParameters, commandCaption, reason)
 
-                        Case Else
-                            ''Legacy one-liner
-                            _Processor.MetricsWatcher.TrackEvent("HandleLegacyCommand", metricEventProperties, metricEventMeasurements)
-                            r0 = _Processor.HandleLegacyCommand(commandLine, commandCaption, reason)
-                    End Select
+                    Case Else
+                        ''Legacy one-liner
+                        _Processor.MetricsWatcher.TrackEvent("HandleLegacyCommand", metricEventProperties, metricEventMeasurements)
+                        r0 = _Processor.HandleLegacyCommand(commandLine, commandCaption, reason)
+                End Select
                 Catch ex As Exception
                     r0 = New PerformResult(PerformResult.ResultEnum.Failed, ex.Message)
                 End Try

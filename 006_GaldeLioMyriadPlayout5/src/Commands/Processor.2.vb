@@ -70,7 +70,7 @@ Namespace Commands
 							Return New PerformResult(PerformResult.ResultEnum.InvalidParameters, "Cannot copy the same hour on top itself " & sourceHour.ToString)
 						End If
 
-						Dim existingHour As ILog.HourStartItem = destLog.ReadHourStartItem(destHour, True)
+						Dim existingHour As ILog.HourStartItem = destLog.ReadHourStartItem(destHour.ToUniversalTime, True)
 						' An existing destination hour is never overwritten. It has to be deleted
 						' first.
 						If existingHour IsNot Nothing Then Return New PerformResult(PerformResult.ResultEnum.Err, String.Format("Hour already exist in the destination station  '{0}'", existingHour.ToString))

@@ -41,8 +41,8 @@ Public Class CommandProcessorTests
         Next
         Dim settings As New GaldeLio.Common5.SharedSettings With {.ProfileName = Guid.NewGuid().ToString("N")}
         App.SharedSettings = settings
+        ' The profile's local file folder is new: the list makes it.
         Dim folder = settings.MyriadLocalFileDirectory
-        IO.Directory.CreateDirectory(folder)
         Try
             App.DisplayAvailableMacroCommands()
             Assert.Equal(help, IO.File.ReadAllText(IO.Path.Combine(folder, "Myriadv5Commands.txt")))
@@ -67,6 +67,22 @@ Public Class CommandProcessorTests
         For Each line In {"Log.Go(-1)", "Splits.Select(-1,1)", "OnAir.RequestControl(-1)", "Qae.Go(0)"}
             Assert.Contains("stationId", Run(line).Message)
         Next
+    End Sub
+
+    <Fact>
+    Public Sub ACommandThatFailsInsideEndsWithAFailedResult()
+        ' A handler that throws (a port beyond the Integer range), and scripts with no line left to run.
+        Dim throwing = "Remote.SendTCPMessage(127.0.0.1,99999999999,x)"
+        For Each c In {(throwing, PerformResult.ResultEnum.Failed), ("REM nothing but a remark", PerformResult.ResultEnum.CommandEmpty),
+                       ("#IF {1=2}" & vbCr & "Commands.Return(x)" & vbCr & "#END", PerformResult.ResultEnum.CommandEmpty)}
+            ' As the processor runs a command: PerformCommandAsync waits for Completed.
+            Dim executioner As New Executioner(New Processor())
+            executioner.DoCommand(False, c.Item1, ProcessorBase.CommandSourceEnum.TCPPort, 0)
+            Assert.Equal(ExecutionerBase.StatusEnum.Completed, executioner.Status)
+            Assert.Equal(c.Item2, executioner.Result.Result)
+        Next
+        ' IgnoreFails passes a line that throws as it passes one that fails.
+        Assert.Equal("reached", Run("Commands.IgnoreFails" & vbCr & throwing & vbCr & "Commands.Return(reached)").ReturnValue)
     End Sub
 
     <Fact>

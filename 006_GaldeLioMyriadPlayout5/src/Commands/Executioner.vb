@@ -215,6 +215,8 @@ Friend Class Executioner
                 ' resolved, so they need not match the script as written.
                 metricEventMeasurements("commandLineNumber") = index + 1
                 metricEventMeasurements("commandLineCount") = commandLines.Count
+                ' A handler that throws fails its line, as a handler's own failure does.
+                Try
                 Select Case processArea
                     Case AreaEnum.Commands
                         ''are we going to break on error
@@ -304,6 +306,9 @@ Friend Class Executioner
                         _Processor.MetricsWatcher.TrackEvent("HandleLegacyCommand", metricEventProperties, metricEventMeasurements)
                         r0 = _Processor.HandleLegacyCommand(commandLine, commandCaption, reason)
                 End Select
+                Catch ex As Exception
+                    r0 = New PerformResult(PerformResult.ResultEnum.Failed, ex.Message)
+                End Try
 
                 ' Ok carries on. EngineError and Failed stop only under StopOnFail. Exit and every
                 ' other result always stop, and r0 keeps that line's result.
@@ -321,6 +326,8 @@ Friend Class Executioner
             End If
         Next
 
+        ' Remarks and false #if sections can leave no line to run: the script was empty.
+        If r0 Is Nothing Then r0 = New PerformResult(PerformResult.ResultEnum.CommandEmpty)
         r0.CommandText = origCommandText
         ' Nested calls pass False, so only the outer call publishes Result and Status here. The
         ' early returns above set them whatever the flag.

@@ -258,6 +258,7 @@ Partial Public Class PlayoutSvcHost
         Application.Current.Dispatcher.Invoke(
           Sub()
             _ServiceSubscribers.Add(newOne)
+            AddHandler newOne.CallbackClosedEvent, AddressOf ServiceSubscriberClosedEventHandler
           End Sub)
       Catch ex As Exception
         Return IPlayoutDuplexSvc.ReturnCodeEnum.InvokeFailure
@@ -351,6 +352,7 @@ Partial Public Class PlayoutSvcHost
       End Try
       'Infinity +11 : Reduce Timeouts and improve flow
       Try
+        RemoveHandler One.CallbackClosedEvent, AddressOf ServiceSubscriberClosedEventHandler
         With One.CallbackIComm
           .Abort()
           .Close()
@@ -358,6 +360,7 @@ Partial Public Class PlayoutSvcHost
       Catch vEx As Exception
 
       End Try
+      _ServiceSubscribers.Remove(One)
     Next
     ExitMethod()
   End Sub

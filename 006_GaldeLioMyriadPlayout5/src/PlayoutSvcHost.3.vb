@@ -99,10 +99,10 @@ Partial Public Class PlayoutSvcHost
     End Function
 
     ''' <summary>
-    ''' This method implements no IPlayoutDuplexSvc member, unlike MediaReadImage. Its failures
-    ''' reach the client as HTTP 409 with ErrorData, while a missing image filename returns Nothing.
+    ''' The HTTP service's MediaReadImage. Its failures reach the client as HTTP 409 with
+    ''' ErrorData, while a missing image filename returns Nothing.
     ''' </summary>
-    Public Function MediaReadImageStream(mediaId As Integer, imageType As MediaImage.ImageTypeEnum) As IO.Stream
+    Public Function MediaReadImageStream(mediaId As Integer, imageType As MediaImage.ImageTypeEnum) As IO.Stream Implements RemoteMyriadPlayoutService.IPlayoutSimpleSvc.MediaReadImage
         Const MethodName As String = "MediaReadImageStream"
         ___BRDebug.EnterMethod2(DebugMode.Normal, $"mediaId: {mediaId}, imageType: {imageType.ToString}", MethodName)
         ' This logs under the same event name as MediaReadImage, so both image calls are counted

@@ -21,7 +21,7 @@ Partial Public Class PlayoutSvcHost
     ''' Removes one queued item from the running engine. The checks run in order, so the state check
     ''' only sees a non-null engine, and each failure reaches the client as HTTP 409 Conflict.
     ''' </summary>
-    Public Async Sub QaeDumpItem(itemIndex As Integer, dumpType As QaeBase.DumpTypeEnum)
+    Public Sub QaeDumpItem(itemIndex As Integer, dumpType As QaeBase.DumpTypeEnum) Implements IPlayoutSvcBase.QaeDumpItem
         ___BRDebug.EnterMethod2(DebugMode.Normal, "", "QaeDumpItem", "D:\Developer\Repos\MyriadPlayout5\MyriadPlayout5\ExternalConnections\ServiceConnection\PlayoutSvcHost.vb", 1587)
         MetricsWatcher.TrackEvent("QaeDumpItem")
 
@@ -43,7 +43,7 @@ Partial Public Class PlayoutSvcHost
             Throw New WebFaultException(Of ErrorData)(New ErrorData("Item not in QAE"), HttpStatusCode.Conflict)
         End If
 
-        Await _Qae.DumpItemAsync(itemIndex, dumpType, True)
+        _Qae.DumpItemAsync(itemIndex, dumpType, True).GetAwaiter.GetResult()
 
         ___BRDebug.ExitMethod2(DebugMode.Normal, "result: assumed Ok", "QaeDumpItem", "D:\Developer\Repos\MyriadPlayout5\MyriadPlayout5\ExternalConnections\ServiceConnection\PlayoutSvcHost.vb", 1617)
     End Sub

@@ -1,9 +1,18 @@
 ''' <summary>
-''' The settings kept in a Myriad database ([Settings]), as texts by name.
+''' The settings kept in a Myriad database ([Settings]), as texts by name. The playout service
+''' sends them all by name as a data contract, read from the database as it is written.
 ''' </summary>
+<DataContract>
 Partial Public Class DatabaseSettings
 
     Private ReadOnly _Database As MyriadDatabase
+
+    <DataMember(Name:="Settings")> Private _SentSettings As Dictionary(Of String, String)
+
+    <OnSerializing>
+    Private Sub ReadAllToSend(context As StreamingContext)
+        _SentSettings = ReadAll()
+    End Sub
 
     Friend Sub New(database As MyriadDatabase)
         _Database = database

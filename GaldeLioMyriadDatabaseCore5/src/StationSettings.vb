@@ -7,8 +7,9 @@ Imports GaldeLio.MyriadPlayoutCore5
 ''' "NowPlaying.SendNextItemsCount", "Scheduling.AutoScheduleHoursAhead" (a name or number of
 ''' AutoScheduleHoursEnum), "Scheduling.AutoScheduleHoursAheadMinsPastHour", "Ocp.IsEnabled",
 ''' "Ocp.ComputerAddress", "Ocp.ComputerPort", the same three of "Split.", and any StringSetting). A value that station 0 holds stands for every
-''' station without one of its own.
+''' station without one of its own. The playout service sends its sections as a data contract.
 ''' </summary>
+<DataContract>
 Public Class StationSettings
 
     Private ReadOnly _Database As MyriadDatabaseBase
@@ -72,21 +73,21 @@ Public Class StationSettings
     ''' <summary>
     ''' The main (music) log, read by MyriadLog.ImportLogAsync.
     ''' </summary>
-    Public Property MainLogs As New LogImportSettings
+    <DataMember> Public Property MainLogs As New LogImportSettings
     ''' <summary>
     ''' The advert log, read by MyriadLog.MergeAdvertLogAsync.
     ''' </summary>
-    Public Property AdvertLogs As New LogImportSettings
-    Public Property NowPlaying As New NowPlayingSettings
-    Public Property Scheduling As New SchedulingSettings
+    <DataMember> Public Property AdvertLogs As New LogImportSettings
+    <DataMember> Public Property NowPlaying As New NowPlayingSettings
+    <DataMember> Public Property Scheduling As New SchedulingSettings
     ''' <summary>
     ''' The link to the OCP (the studio's on-air control panel).
     ''' </summary>
-    Public Property Ocp As New StationConnectionSettings
+    <DataMember> Public Property Ocp As New StationConnectionSettings
     ''' <summary>
     ''' The link to the Myriad network (splits).
     ''' </summary>
-    Public Property Split As New StationConnectionSettings
+    <DataMember> Public Property Split As New StationConnectionSettings
 
     ''' <summary>
     ''' Reads the settings anew: the log files of a station, and the settings by name. False

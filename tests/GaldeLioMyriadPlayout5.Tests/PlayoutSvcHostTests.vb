@@ -131,6 +131,42 @@ Public Class PlayoutSvcHostTests
     End Sub
 
     <Fact>
+    Public Sub TheSettingsAreSentOverNetTcp()
+        Dim settings = NewSettings()
+        StartService(settings)
+        With settings.Connections
+            Dim factory As New DuplexChannelFactory(Of IPlayoutDuplexSvc)(New InstanceContext(New PlayoutSvcSubscriberTests.Client), New NetTcpBinding(SecurityMode.None, True), $"net.tcp://{Dns.GetHostName()}:{ .ServiceHostNetTcpPort}{ .ServiceBasePath}")
+            Dim proxy = factory.CreateChannel()
+            ' Data contracts: the station's settings arrive as read, though no constructor runs on this side.
+            Assert.Equal(2, proxy.SettingsGetStationSettings().NowPlaying.NumberHoursToCheck)
+            Assert.NotNull(proxy.SettingsGetDatabaseSettings())
+            factory.Close()
+        End With
+    End Sub
+
+    <Fact>
+    Public Sub ASubscriberNotHeardFromIsDropped()
+        Dim settings = NewSettings()
+        settings.Connections.SubscriberTimeout = TimeSpan.Zero
+        _Host = New PlayoutSvcHost(settings, Nothing, Nothing, Nothing)
+        Assert.True(_Host.StartupListeners(True))
+        Dim address = $"net.tcp://127.0.0.1:{FreePort()}/probe"
+        Dim probeHost As New ServiceHost(New SubscribeProbe With {.Host = _Host})
+        probeHost.AddServiceEndpoint(GetType(PlayoutSvcSubscriberTests.ISubscribeProbe), New NetTcpBinding(SecurityMode.None), address)
+        probeHost.Open()
+        Try
+            Dim probeFactory As New DuplexChannelFactory(Of PlayoutSvcSubscriberTests.ISubscribeProbe)(New InstanceContext(New PlayoutSvcSubscriberTests.Client), New NetTcpBinding(SecurityMode.None), address)
+            probeFactory.CreateChannel().Subscribe()
+            Assert.Single(_Host.ServiceSubscribers)
+            ' The check timer (every 10 s) drops it: it never pings within the subscriber time-out.
+            Assert.True(Threading.SpinWait.SpinUntil(Function() _Host.ServiceSubscribers.Count = 0, TimeSpan.FromSeconds(30)))
+            probeFactory.Abort()
+        Finally
+            probeHost.Abort()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub NoListenerStartsWhenBothAreOff()
         Dim settings As New PlayoutSettings
         Assert.True(settings.LoadProfile("Studio", False))

@@ -122,6 +122,13 @@ Namespace RemoteMyriadPlayoutService
         <WebGet>
         Function DatabaseGetInformation() As DatabaseDescription
 
+        ''' <summary>
+        ''' The media item's image of that type: its file, with the image's content type.
+        ''' </summary>
+        <OperationContract>
+        <WebGet>
+        Function MediaReadImage(mediaId As Integer, imageType As MediaImage.ImageTypeEnum) As IO.Stream
+
         <OperationContract>
         <WebGet>
         Function CurrentUserGetInfo() As MyriadUser

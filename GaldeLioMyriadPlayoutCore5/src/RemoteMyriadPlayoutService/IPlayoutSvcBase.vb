@@ -36,6 +36,13 @@ Namespace RemoteMyriadPlayoutService
         <WebGet>
         Function SmartInfoGetCurrentWeather() As WeatherReport
 
+        ''' <summary>
+        ''' Takes the QAE's active item at the index out (with its secondary item, as dumpType says).
+        ''' </summary>
+        <OperationContract>
+        <WebInvoke(BodyStyle:=WebMessageBodyStyle.WrappedRequest)>
+        Sub QaeDumpItem(itemIndex As Integer, dumpType As QaeBase.DumpTypeEnum)
+
     End Interface
 
 End Namespace

@@ -752,7 +752,7 @@ Public Class MyriadMedia
 
     ''' <summary>
     ''' writeAudio writes the item's audio to the file it is given and returns the item's title;
-    ''' the audio must then be a WAV file.
+    ''' the audio must then be a WAV file. The item is as long as its audio.
     ''' </summary>
     Private Function ImportItem(mediaId As Integer, fileName As String, progress As ProgressClass, silent As Boolean, writeAudio As Func(Of String, String)) As ImportMediaFileResult
         EnterMethod2(DbCoreShared.DebugMode, $"'{fileName}' into {mediaId}")
@@ -764,6 +764,7 @@ Public Class MyriadMedia
             IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.GetFullPath(audio)))
             Dim title As String = writeAudio(audio)
             If Not IsWavFile(audio) Then Throw New IO.InvalidDataException($"The audio of '{fileName}' is not a WAV file")
+            Dim item As New MediaItem(mediaId, title, ReadAudioFileLength(audio))
             If progress IsNot Nothing Then progress.CurrentActionProgress = 50
             Using connection As SqlConnection = _Database.GetNewDbConnection(),
                   command As New SqlCommand("INSERT INTO [Media] ([MediaId], [ItemTitle], [LastModifiedDateUtc]) VALUES (@MediaId, @ItemTitle, @LastModifiedDateUtc)", connection)
@@ -773,8 +774,10 @@ Public Class MyriadMedia
                 command.ExecuteNonQuery()
                 ReleaseReservedItem(connection, Nothing, mediaId)
             End Using
+            WriteItem(item, , WriteMediaItemFlags.DontLogHistory Or WriteMediaItemFlags.SuppressErrors)
+            item.MediaLocation = audio
             result.Success = True
-            RaiseEvent ActionEvent(Me, New MyriadMediaActionEventArgs With {.Action = MyriadMediaEventArgsBase.ActionFlags.ItemAdded, .MediaId = mediaId, .ParamObject = New MediaItem(mediaId) With {.ItemTitle = title, .MediaLocation = audio}})
+            RaiseEvent ActionEvent(Me, New MyriadMediaActionEventArgs With {.Action = MyriadMediaEventArgsBase.ActionFlags.ItemAdded, .MediaId = mediaId, .ParamObject = item})
         Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException OrElse
                                    TypeOf ex Is IO.InvalidDataException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is NotSupportedException OrElse
                                    TypeOf ex Is Xml.XmlException

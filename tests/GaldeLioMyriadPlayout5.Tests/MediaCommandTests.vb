@@ -72,6 +72,7 @@ Public Class MediaCommandTests
         Dim wav As String = NewWav("Jingle.wav")
         Assert.Equal(PerformResult.ResultEnum.Success, Run($"Media.ImportFile(-1,42,{wav})").Result)
         Assert.Equal("Jingle", _Database.Media.ReadItem(42).ItemTitle)
+        Assert.Equal(TimeSpan.FromMilliseconds(50), _Database.Media.ReadItem(42).TotalLength)
         Assert.Equal(File.ReadAllBytes(wav), File.ReadAllBytes(MediaFile(42)))
         ' A transport zip: the item's data and its audio.
         Dim zip As String = Path.Combine(_Folder, "Promo.zip")

@@ -319,24 +319,30 @@ Public Class ImportInfoFromPlayout4Window : Implements INotifyPropertyChanged
                             ' HDReference=@HDReference".
                             Dim sqlCommandText = "LastEdited,LastEditedDate"
 
-                            ' Title Type Commands
-                            If .ImportTitle Then
-                                If i = 1 Then
+                            ' Title Type Commands: each column is selected when its own box
+                            ' is ticked, as the reading below takes it.
+                            If i = 1 Then
+                                If .ImportTitle Then
                                     sqlCommandText += ",SongTitles.ItemTitle as ItemTitle"
-                                    If .ImportArtists Then
-                                        sqlCommandText += ", Artists_1.ArtistName AS Artist1Name, Artists_2.ArtistName AS Artist2Name,Artists_3.ArtistName AS Artist3Name"
-                                    End If
-                                    If .ImportDisplayAs Then
-                                        sqlCommandText += ",DisplayTitle,DisplayBy"
-                                    End If
-                                    If .ImportAlbum Then
-                                        sqlCommandText += ",Albums.AlbumTitle"
-                                    End If
-                                Else
-                                    sqlCommandText += ",LinkSubType,ItemTitle,OtherInformation"
-                                    If .ImportIsSweeper Then
-                                        sqlCommandText += ", IsSweeper"
-                                    End If
+                                End If
+                                If .ImportArtists Then
+                                    sqlCommandText += ", Artists_1.ArtistName AS Artist1Name, Artists_2.ArtistName AS Artist2Name,Artists_3.ArtistName AS Artist3Name"
+                                End If
+                                If .ImportDisplayAs Then
+                                    sqlCommandText += ",DisplayTitle,DisplayBy"
+                                End If
+                                If .ImportAlbum Then
+                                    sqlCommandText += ",Albums.AlbumTitle"
+                                End If
+                            Else
+                                If .ImportTitle Then
+                                    sqlCommandText += ",LinkSubType,ItemTitle"
+                                End If
+                                If .ImportDescription Then
+                                    sqlCommandText += ",OtherInformation"
+                                End If
+                                If .ImportIsSweeper Then
+                                    sqlCommandText += ", IsSweeper"
                                 End If
                             End If
 
@@ -367,8 +373,11 @@ Public Class ImportInfoFromPlayout4Window : Implements INotifyPropertyChanged
                             If .ImportCRISRC Then
                                 sqlCommandText += ",ISRC"
                             End If
+                            If .ImportCRPerformer Then
+                                sqlCommandText += ",Performer"
+                            End If
                             If .ImportCRRecordingNumber Then
-                                sqlCommandText += ",Performer,RecordingNumber"
+                                sqlCommandText += ",RecordingNumber"
                             End If
                             If .ImportCRRecordLabel Then
                                 sqlCommandText += ",RecordLabel"

@@ -261,6 +261,14 @@ Partial Public Class Application
             oThreadDir.Join()
         End If
 
+        ' The last database and station are kept for the next start, in the profile's file as the
+        ' settings window may have saved it meanwhile.
+        Dim keptSettings As New PlayoutSettings
+        If PlayoutSettings IsNot Nothing AndAlso keptSettings.LoadProfile(PlayoutSettings.ProfileName, True) Then
+            keptSettings.LastDatabase = PlayoutSettings.LastDatabase
+            keptSettings.LastStationId = PlayoutSettings.LastStationId
+            keptSettings.SaveProfile()
+        End If
         PlayoutSettings = Nothing
         CommandProcessor = Nothing
 

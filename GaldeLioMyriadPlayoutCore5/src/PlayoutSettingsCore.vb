@@ -191,9 +191,9 @@ Public MustInherit Class PlayoutSettingsCore
     End Property
 
     ''' <summary>
-    ''' Reads the profile's file; without one, imports the legacy profile of that name. The file is
-    ''' read on every call, so reload has nothing more to do. False when the file can't be read or
-    ''' the import fails.
+    ''' Reads the profile's file; without one, imports the legacy profile of that name and saves
+    ''' it as the file. The file is read on every call, so reload has nothing more to do. False
+    ''' when the file can't be read or the import fails.
     ''' </summary>
     Public Function LoadProfile(profileName As String, reload As Boolean) As Boolean
         EnterMethod2(DebugMode.Normal, profileName)
@@ -201,6 +201,7 @@ Public MustInherit Class PlayoutSettingsCore
         NotifyPropertyChanged("ProfileName")
         If Not File.Exists(SettingsFile) Then
             Dim imported = LoadLegacyProfile(profileName)
+            If imported Then SaveProfile()
             ExitMethod2(DebugMode.Normal, $"no file, legacy import {imported}")
             Return imported
         End If

@@ -91,6 +91,11 @@ Public Class PlayoutSettingsTests
                 Assert.False(.Mixer.Behaviour.RestorePreviewOnFaderClose)
                 Assert.True(.Mixer.Behaviour.RecuePreviewPlayersOnButtonPress)
             End With
+            ' The import is kept in the profile's file: the next load reads it, with the same Guid.
+            Registry.LocalMachine.DeleteSubKeyTree(profileKey & "\MixerInterface")
+            Dim again As New PlayoutSettings
+            Assert.True(again.LoadProfile(settings.ProfileName, False))
+            Assert.Equal({settings.Guid.ToString(), "SRM"}, {again.Guid.ToString(), again.Mixer.MixerType.ToString()})
         Finally
             Registry.LocalMachine.DeleteSubKeyTree(profileKey)
         End Try

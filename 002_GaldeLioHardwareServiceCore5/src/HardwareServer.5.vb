@@ -457,7 +457,7 @@ Partial Public NotInheritable Class HardwareServer
         Return HardwareReturnCodeEnum.NotRegistered
       End If
 
-      ' Devices are looked up by DeviceIndex, not by DeviceReference.
+      ' Devices are looked up by DeviceReference, which the caller passes as DeviceIndex.
       Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = DeviceIndex).FirstOrDefault
 
       If device Is Nothing Then

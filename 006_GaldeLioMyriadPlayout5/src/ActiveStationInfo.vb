@@ -256,7 +256,7 @@ Public Class ActiveStationInfo
                     End Select
 
                     Dim HardwareLineState = HardwareLineStateEnum.Off
-                    ' The crossfade light is steady in End or Segue, off in SegueDucking, and
+                    ' The crossfade light is steady in Extro, off in SegueDucking, and
                     ' HasAction in every other section.
                     Select Case _LastQaeItemCurrentSection
                         Case MediaPlayerState.CurrentSectionEnum.Extro

@@ -274,7 +274,7 @@ Partial Public Class Application
     If player Is Nothing OrElse player.State Is Nothing OrElse player.State.MediaItem Is Nothing OrElse Not player.State.MediaItem.HasLength Then Return
 
     With player
-      ' A player that is already eReady is not re-cued.
+      ' A player that is already Cued is not re-cued.
       If .State.MediaItem Is Nothing OrElse Not .State.MediaItem.HasLength OrElse .State.Status = MediaPlayerState.StatusEnum.NotReady OrElse .State.Status = MediaPlayerState.StatusEnum.Cued Then Return
       .ReCue(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User)
     End With

@@ -50,10 +50,10 @@ Partial Public Class SRMMixer
 
                         Case MediaPlayerState.PlayerEventArgs.ActionEnum.Cued
 
-                            'NOTE- and StopState.Completed seems to be being caught by the PlayStateChange event
+                            'NOTE- and StopState.Completed seems to be being caught by the Closed event
                             SetLEDColor(VirtualChannel, MixerInterface.ChannelState.LedColorEnum.LED_YELLOW)
 
-                        ' A player that is not playing keeps its current lamp, and a Cart section
+                        ' A player that is not playing keeps its current lamp, and a PreIntro section
                         ' leaves it untouched.
                         Case MediaPlayerState.PlayerEventArgs.ActionEnum.Started, MediaPlayerState.PlayerEventArgs.ActionEnum.Paused
 

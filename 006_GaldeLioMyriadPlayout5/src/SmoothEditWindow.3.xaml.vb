@@ -138,7 +138,7 @@ Partial Public Class SmoothEditWindow
                     ' With the player closed, all three times keep their default of TimeSpan.Zero,
                     ' clamped below to the overall start where one is known.
                     If .State.Status <> MediaPlayerState.StatusEnum.Idle Then
-                        ' Here start and end come from the waveform highlight; for status 4096,
+                        ' Here start and end come from the waveform highlight (no status is 4096); outside Translatable,
                         ' start, end and current all take the actual played time instead.
                         If _OpenEditorMode = EditMediaTypeEnum.Translatable And Not CInt(.State.Status) = 4096 Then
                             With WaveFormDisplay

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 18: the hardware manager as the playout uses it, against a Hardware Service on loopback
+''' The hardware manager as the playout uses it, against a Hardware Service on loopback
 ''' with a Virtual Network Device (device 1) whose lines a TCP peer sets and reads.
 ''' </summary>
 Public Class HardwareManagerTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 18: an X-keys keypad (the PIEHid32Net stand-in's) as an other device of the manager.
+''' An X-keys keypad (the PIEHid32Net stand-in's) as an other device of the manager.
 ''' </summary>
 Public Class XKeysTests
 

@@ -472,7 +472,7 @@ Partial Public Class Processor
                     'wait for Extro or start of next Item, (loop fixes "unable to exit for loop"
                     Do Until player.MediaId <> requiredMediaId _
                     Or player.State.Status = MediaPlayerState.StatusEnum.Idle
-                        ' Relies on the SectionsEnum order: every section at or after ExtroStart
+                        ' Relies on the CurrentSectionEnum order: every section at or after Extro
                         ' compares greater than or equal to it.
                         If commandVerb = PlayersCommandTypeEnum.PlayToExtro AndAlso player.State.CurrentSection >= MediaPlayerState.CurrentSectionEnum.Extro Then Exit Do
 

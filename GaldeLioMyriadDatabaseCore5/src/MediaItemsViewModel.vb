@@ -27,12 +27,12 @@ Public Class MediaItemsViewModel
     End Class
 
     ''' <summary>
-    ''' A media item is being dropped on the list (OnDragDropPreview), before it is added.
+    ''' A media item is being dropped on the list, before it is added.
     ''' </summary>
     Public Event DragDropPreviewEvent(sender As MediaItemsViewModel, e As DragDropEventArgs)
 
     ''' <summary>
-    ''' A media item is being dragged over the list (OnDragOverPreview).
+    ''' A media item is being dragged over the list.
     ''' </summary>
     Public Event DragOverPreviewEvent(sender As MediaItemsViewModel, e As DragDropEventArgs)
 
@@ -52,27 +52,5 @@ Public Class MediaItemsViewModel
             RaiseEvent SelectedMediaItemChangedEvent(Me, If(value >= 0 AndAlso value < Count, Item(value), Nothing))
         End Set
     End Property
-
-    ''' <summary>
-    ''' Asks the handlers of DragOverPreviewEvent about an item dragged over the list; True when
-    ''' it may be dropped.
-    ''' </summary>
-    Public Function OnDragOverPreview(mediaItem As MediaItem) As Boolean
-        Dim e As New DragDropEventArgs(mediaItem)
-        RaiseEvent DragOverPreviewEvent(Me, e)
-        Return Not e.Handled
-    End Function
-
-    ''' <summary>
-    ''' Asks the handlers of DragDropPreviewEvent about an item dropped on the list and, unless
-    ''' one refuses it, adds it; True when it was added.
-    ''' </summary>
-    Public Function OnDragDropPreview(mediaItem As MediaItem) As Boolean
-        Dim e As New DragDropEventArgs(mediaItem)
-        RaiseEvent DragDropPreviewEvent(Me, e)
-        If e.Handled Then Return False
-        Add(New MediaItemViewModel(mediaItem))
-        Return True
-    End Function
 
 End Class

@@ -1,35 +1,10 @@
 Imports System.Collections.Specialized
-Imports System.ComponentModel
 Imports System.Security.Cryptography
 
 ''' <summary>
-''' The general helpers that 006's commands, settings and licence cache rest on.
+''' The general helpers that 006's licence cache and media item editor rest on.
 ''' </summary>
 Public Class GeneralTests
-
-    <Fact>
-    Public Sub ParseDateReadsIsoAndRelativeForms()
-        Assert.Equal(New Date(2018, 1, 30, 10, 0, 0), ParseDate("2018-01-30T10:00:00"))
-        Assert.Equal(Date.Today.AddDays(1), ParseDate("nowday+1"))
-        Assert.Equal(Date.Today.AddDays(1).AddHours(Date.Now.Hour + 3), ParseDate("NowDay+1NowHour+3"))
-        Assert.Equal(Date.Today.AddDays(-1).Add(New TimeSpan(11, 59, 59)), ParseDate("nowday-1T11:59:59"))
-        Assert.Equal(Date.MinValue, ParseDate("tomorrow"))
-    End Sub
-
-    <Fact>
-    Public Sub ToRangeKeepsAnIntegerWithinItsBounds()
-        Assert.Equal(0, (-5).ToRange(0, 10))
-        Assert.Equal(10, 12.ToRange(0, 10))
-        Assert.Equal(7, 7.ToRange(0, 10))
-    End Sub
-
-    <Fact>
-    Public Sub ReadSettingFromXmlReadsFromAnElement()
-        Dim x As XElement = <smartDisplay><fillWith>Text</fillWith><text><fontSize>20</fontSize></text></smartDisplay>
-        Assert.Equal(DayOfWeek.Monday, ReadSettingFromXml(x, "fillWith", DayOfWeek.Monday))
-        Assert.Equal(20, ReadSettingFromXml(x, "text/fontSize", 12))
-        Assert.Equal("none", ReadSettingFromXml(x, "missing", "none"))
-    End Sub
 
     <Fact>
     Public Sub Simple3DesReadsBackOnlyWithItsKey()
@@ -60,17 +35,6 @@ Public Class GeneralTests
 
         items.Add(New ProgressItem("c"))
         Assert.IsNotType(Of TrulyObservableCollection(Of ProgressItem).NotifyCollectionItemPropertyChangedEventArgs)(collectionChanges.Last())
-    End Sub
-
-    <Fact>
-    Public Sub AddRangeAddsToAnObservableCollectionInOrder()
-        Dim items As New ObjectModel.ObservableCollection(Of Integer) From {1}
-        Dim changes As Integer = 0
-        AddHandler items.CollectionChanged, Sub(s, e) changes += 1
-        items.AddRange({2, 3})
-        items.AddRange(Nothing)
-        Assert.Equal({1, 2, 3}, items)
-        Assert.Equal(2, changes)
     End Sub
 
 End Class

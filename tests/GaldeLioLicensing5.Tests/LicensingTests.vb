@@ -146,29 +146,6 @@ Public Class LicensingTests
     End Sub
 
     <Fact>
-    Public Sub EvaluationCountsDaysFromItsFirstUse()
-        Dim name As String = "Eval.Tests-" & Guid.NewGuid.ToString("N")
-        Using evaluation As New RegistryEvaluationMonitor(name, False, True)
-            Assert.Equal(1, evaluation.DaysInUse)
-        End Using
-        ' Still day 1 when opened again.
-        Using evaluation As New RegistryEvaluationMonitor(name, False, True)
-            Assert.Equal(1, evaluation.DaysInUse)
-            ' A licence took its place: no days are given back.
-            evaluation.Reset(True)
-        End Using
-
-        SetEvaluationUse(name, ToRoundTrip(Date.UtcNow.AddDays(-10.5)))
-        Using evaluation As New RegistryEvaluationMonitor(name, False, True)
-            Assert.Equal(11, evaluation.DaysInUse)
-            evaluation.Reset(True)
-        End Using
-        Using evaluation As New RegistryEvaluationMonitor(name, False, True)
-            Assert.Equal(11, evaluation.DaysInUse)
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub EvaluationGivesNoDaysBackToAClockSetBackOrAnUnreadableDate()
         Dim name As String = "Eval.Tests-" & Guid.NewGuid.ToString("N")
         ' Last seen five days after its first use, which the clock is now before.

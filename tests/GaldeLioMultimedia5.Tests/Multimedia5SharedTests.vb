@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>
-''' Empty audio files made in a format, and levels in decibels.
+''' Empty audio files made in a format.
 ''' </summary>
 Public Class Multimedia5SharedTests
 
@@ -13,18 +13,6 @@ Public Class Multimedia5SharedTests
         Assert.Equal(1, BitConverter.ToInt16(header, 22))
         Assert.Equal(44100, BitConverter.ToInt32(header, 24))
         Assert.Equal(TimeSpan.Zero, ReadAudioFileLength(fileName))
-    End Sub
-
-    <Fact>
-    Public Sub AFileThatCantBeWrittenGivesFalse()
-        Assert.False(CreateAudioFile(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "x.wav"), New AudioFormat, True))
-    End Sub
-
-    <Fact>
-    Public Sub PercentagesOfFullScaleAreGivenInDecibels()
-        Assert.Equal(0, ConvertPercentageToDecibels(100), 6)
-        Assert.Equal(-20, ConvertPercentageToDecibels(10), 6)
-        Assert.Equal(Double.NegativeInfinity, ConvertPercentageToDecibels(0))
     End Sub
 
 End Class

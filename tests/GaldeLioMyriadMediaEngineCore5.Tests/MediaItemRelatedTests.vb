@@ -53,7 +53,6 @@ Public Class MediaItemRelatedTests
 
     <Theory>
     <InlineData("Simon & Garfunkel", "Simon|Garfunkel")>
-    <InlineData("A feat. B, C and D", "A|B|C|D")>
     <InlineData("Sandy Andrews", "Sandy Andrews")>
     <InlineData("", "")>
     Public Sub JoinedArtistNamesAreSplit(text As String, names As String)

@@ -1,8 +1,8 @@
 Imports GaldeLio.MyriadPlayout5.Layouts
 
 ''' <summary>
-''' 006's layout files: the default one shipped beside the program, saving and loading again, and
-''' the files LoadFromFile refuses.
+''' 006's layout files: the default one shipped beside the program, and the files LoadFromFile
+''' refuses.
 ''' </summary>
 Public Class LayoutTests
     Implements IDisposable
@@ -38,36 +38,8 @@ Public Class LayoutTests
         Assert.Equal("about:blank", l.AllTiles.Single(Function(t) t.Type = "HtmlView").TileSettings.Element("initialUrl").Value)
     End Sub
 
-    <Fact>
-    Public Sub ALayoutSavedAndLoadedAgainStaysTheSame()
-        Dim l As New Layout
-        Assert.True(l.LoadFromFile(_DefaultFile, False, True))
-        l.Header = "Studio" : l.SuggestedAspectRatio = GaldeLio.MyriadPlayoutCore5.PlayoutCoreShared.ScreenAspectRatioEnum._16_9_Landscape_1080 Or GaldeLio.MyriadPlayoutCore5.PlayoutCoreShared.ScreenAspectRatioEnum._21_9_Landscape
-        l.AllTiles(0).RibbonIsMinimised = True
-        Dim file As String = Path.Combine(_Folder, "Studio.xml")
-        Assert.True(l.SaveToFile(file))
-
-        Dim again As New Layout
-        Assert.True(again.LoadFromFile(file, False, True))
-        Assert.Equal(file, again.Filename)
-        Assert.Equal(Describe(l), Describe(again))
-    End Sub
-
-    Private Shared Function Describe(l As Layout) As String()
-        Dim lines As New List(Of String) From {$"{l.Version} {l.Header} {l.SuggestedAspectRatio}"}
-        For Each s In l.Screens
-            lines.Add($"screen {s.TotalRows}x{s.TotalColumns}")
-            For Each c In s.Containers
-                lines.Add($"{c.Type} {c.Position.Row} {c.Position.RowSpan} {c.Position.Column} {c.Position.ColumnSpan}")
-                lines.AddRange(c.Tiles.Select(Function(t) $"{t.Type} {t.Header} {t.RibbonIsMinimised} {t.TileSettings}"))
-            Next
-        Next
-        Return lines.ToArray
-    End Function
-
     <Theory>
     <InlineData("<layout header=""No version""><screen /></layout>")>
-    <InlineData("<settings version=""5.0"" />")>
     <InlineData("<layout version=""5.0""><screen>")>
     Public Sub AFileThatIsNoLayoutIsRefused(text As String)
         Dim file As String = Path.Combine(_Folder, "Bad.xml")

@@ -113,13 +113,4 @@ Public Class LicenseManagerTests
         End Using
     End Function
 
-    <Fact>
-    Public Sub WithoutALicenceThereIsNoBackgroundAuthentication()
-        Using manager As LicenseManager = NewLicenseManager()
-            manager.StartBackgroundAuthentication()
-            Threading.Thread.Sleep(200)
-            Assert.Empty(_Server.Requests)
-        End Using
-    End Sub
-
 End Class

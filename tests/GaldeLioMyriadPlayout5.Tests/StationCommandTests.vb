@@ -171,7 +171,11 @@ Public Class StationCommandTests
         Dim favourites As FavouritesModel = _App.Favourites
         Dim studio As New FavouritesSet(DbCoreShared.FavouritesTypeEnum.SharedType, _Database, 1) With {.Title = "Studio"}
         studio.FavouritesList.Add(New FavouriteItemViewModel With {.Index = 1, .MediaId = 2002, .Caption = "Song"})
-        Assert.True(studio.SaveToFile(Path.Combine(_Folder, "Favourites", "studio.xml")))
+        ' Written as the sets are kept in the shared "Favourites" folder.
+        Directory.CreateDirectory(Path.Combine(_Folder, "Favourites"))
+        Using stream = File.Create(Path.Combine(_Folder, "Favourites", "studio.xml"))
+            Call New System.Runtime.Serialization.DataContractSerializer(GetType(FavouritesSet)).WriteObject(stream, studio)
+        End Using
         favourites.LoadAllSets()
         OnStation(Sub(station)
                       Assert.Equal(PerformResult.ResultEnum.Success, Run("Favourite.PlayItem(-1,1)").Result)

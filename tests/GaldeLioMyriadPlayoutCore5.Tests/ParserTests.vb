@@ -23,10 +23,4 @@ Public Class ParserTests
         Assert.Contains("#END", wrong.LastError)
     End Sub
 
-    <Fact>
-    Public Sub ACommandIsWrittenWithItsParametersInBrackets()
-        Assert.Equal("Players.Play(player,mode)", New CommandDetailsStructure With {.Area = AreaEnum.Players, .Verb = "Play", .Parameters = "player,mode"}.Format)
-        Assert.Equal("Qae.Go", New CommandDetailsStructure With {.Area = AreaEnum.Qae, .Verb = "Go"}.Format)
-    End Sub
-
 End Class

@@ -105,33 +105,6 @@ Namespace Layouts
 			End Try
 		End Function
 
-		''' <summary>
-		''' Writes the layout in the form LoadFromFile reads; the settings of a tile with a view are its view's.
-		''' </summary>
-		Public Function SaveToFile(file As String) As Boolean
-			Try
-				Dim root As New XElement("layout", New XAttribute("version", Version.ToString(CultureInfo.InvariantCulture)), New XAttribute("header", Header), New XAttribute("suggestedAspectRatio", SuggestedAspectRatio))
-				For Each s In Screens
-					Dim sx As New XElement("screen", New XAttribute("rows", s.TotalRows), New XAttribute("columns", s.TotalColumns))
-					For Each c In s.Containers
-						Dim cx As New XElement("container", New XAttribute("type", c.Type), New XAttribute("row", c.Position.Row), New XAttribute("rowSpan", c.Position.RowSpan), New XAttribute("column", c.Position.Column), New XAttribute("columnSpan", c.Position.ColumnSpan))
-						For Each t In c.Tiles
-							If t.View IsNot Nothing Then t.TileSettings = t.View.GetXml
-							cx.Add(New XElement("tile", New XAttribute("type", t.Type), New XAttribute("header", t.Header), New XAttribute("ribbonIsMinimised", If(t.RibbonIsMinimised, "true", "false")), t.TileSettings))
-						Next
-						sx.Add(cx)
-					Next
-					root.Add(sx)
-				Next
-				root.Save(file)
-				Filename = file
-				Return True
-			Catch ex As Exception
-				ReportError(String.Format("saving the Layout file '{0}'", file), ex, False)
-				Return False
-			End Try
-		End Function
-
 		Private Shared Function ReadInt(x As XElement, name As String, defaultValue As Integer) As Integer
 			Dim a = x.Attribute(name)
 			Return If(a Is Nothing, defaultValue, Integer.Parse(a.Value, CultureInfo.InvariantCulture))

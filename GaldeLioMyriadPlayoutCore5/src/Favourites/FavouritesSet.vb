@@ -105,7 +105,7 @@ Public Class FavouritesSet
 
 #End Region
 
-#Region "Load and Save"
+#Region "Load"
 
     ''' <summary>
     ''' Reads the set's title and favourites from the file; False when it can't be read.
@@ -126,26 +126,6 @@ Public Class FavouritesSet
             Return False
         End Try
         ExitMethod2(DebugMode.Normal, $"{FavouritesList.Count} favourites")
-        Return True
-    End Function
-
-    ''' <summary>
-    ''' Writes the set to the file; False when it can't be written.
-    ''' </summary>
-    Public Function SaveToFile(filename As String) As Boolean
-        EnterMethod2(DebugMode.Normal, filename)
-        Try
-            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.GetFullPath(filename)))
-            Using stream As New IO.FileStream(filename, IO.FileMode.Create, IO.FileAccess.Write)
-                Call New DataContractSerializer(GetType(FavouritesSet)).WriteObject(stream, Me)
-            End Using
-            Me.Filename = filename
-        Catch ex As Exception
-            ReportError($"saving the favourites set '{filename}'", ex, True)
-            ExitMethod2(DebugMode.Normal, "failed")
-            Return False
-        End Try
-        ExitMethod2(DebugMode.Normal, "")
         Return True
     End Function
 

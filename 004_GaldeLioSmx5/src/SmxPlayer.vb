@@ -687,7 +687,7 @@ Public NotInheritable Class SmxPlayer
         Dim doAudioEndReached As Boolean
         Dim eventRaised As Boolean
         _lastBufferRenderTime = Now
-        Try : Thread.CurrentThread.DisableComObjectEagerCleanup() : Catch : End Try
+        Try : Thread.CurrentThread.DisableComObjectEagerCleanup() : Catch ex As PlatformNotSupportedException : End Try
 
         If mmcssEnabled Then
             ' MMCSS registration belongs to the OS thread, so the managed thread stays bound

@@ -89,7 +89,7 @@ Friend Class SmxSourceReaderWrapper
         Dim mediaType As IMFMediaType = Nothing
 
         ' Eager COM cleanup is off for this thread; references here are released explicitly.
-        Try : Threading.Thread.CurrentThread.DisableComObjectEagerCleanup() : Catch : End Try
+        Try : Threading.Thread.CurrentThread.DisableComObjectEagerCleanup() : Catch ex As PlatformNotSupportedException : End Try
 
         Try
 
@@ -221,7 +221,7 @@ Friend Class SmxSourceReaderWrapper
         Dim readerEvent As New ManualResetEvent(False)
         Dim sample As IMFSample = Nothing
 
-        Try : Thread.CurrentThread.DisableComObjectEagerCleanup() : Catch : End Try
+        Try : Thread.CurrentThread.DisableComObjectEagerCleanup() : Catch ex As PlatformNotSupportedException : End Try
 
         Try
             Dim streamIndex As UInteger

@@ -181,16 +181,26 @@ Public Class StationCommandTests
 
     <Fact>
     Public Sub AFavouriteOfTheSharedSetPlays()
-        Dim favourites As FavouritesModel = _App.Favourites
-        Dim studio As New FavouritesSet(DbCoreShared.FavouritesTypeEnum.SharedType, _Database, 1) With {.Title = "Studio"}
-        studio.FavouritesList.Add(New FavouriteItemViewModel With {.Index = 1, .MediaId = 2002, .Caption = "Song"})
-        Assert.True(studio.SaveToFile(Path.Combine(_Folder, "Favourites", "studio.xml")))
-        favourites.LoadAllSets()
+        WriteStudioSet(2002, "Song")
         OnStation(Sub(station)
                       Assert.Equal(PerformResult.ResultEnum.Success, Run("Favourite.PlayItem(-1,1)").Result)
                       Assert.Equal(MediaPlayerState.StatusEnum.Playing, Player(2002)?.State.Status)
                       Assert.Equal(PerformResult.ResultEnum.specified_playerIndex_not_in_range, Run("Favourite.PlayItem(-1,2)").Result)
                   End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Writes a shared favourites set whose favourite 1 plays the item, as the sets are kept in
+    ''' the shared "Favourites" folder, and has the favourites load it.
+    ''' </summary>
+    Private Sub WriteStudioSet(mediaId As Integer, caption As String)
+        Dim studio As New FavouritesSet(DbCoreShared.FavouritesTypeEnum.SharedType, _Database, 1) With {.Title = "Studio"}
+        studio.FavouritesList.Add(New FavouriteItemViewModel With {.Index = 1, .MediaId = mediaId, .Caption = caption})
+        Directory.CreateDirectory(Path.Combine(_Folder, "Favourites"))
+        Using stream = File.Create(Path.Combine(_Folder, "Favourites", "studio.xml"))
+            Call New System.Runtime.Serialization.DataContractSerializer(GetType(FavouritesSet)).WriteObject(stream, studio)
+        End Using
+        CType(_App.Favourites, FavouritesModel).LoadAllSets()
     End Sub
 
     ''' <summary>
@@ -211,10 +221,7 @@ Public Class StationCommandTests
                     End Sub
         Dim sources As New Concurrent.ConcurrentQueue(Of String)
         AddHandler CType(Member("HardwareManager"), Hardware.HardwareManager).OtherDeviceLineEvent, Sub(s, e) sources.Enqueue(e.SourceReference)
-        Dim studio As New FavouritesSet(DbCoreShared.FavouritesTypeEnum.SharedType, _Database, 1) With {.Title = "Studio"}
-        studio.FavouritesList.Add(New FavouriteItemViewModel With {.Index = 1, .MediaId = 2001, .Caption = "Jingle"})
-        Assert.True(studio.SaveToFile(Path.Combine(_Folder, "Favourites", "studio.xml")))
-        CType(_App.Favourites, FavouritesModel).LoadAllSets()
+        WriteStudioSet(2001, "Jingle")
         WriteLogHour(_NextHour, 2002, 2002, 2002)
         Try
             OnStation(Sub(station)

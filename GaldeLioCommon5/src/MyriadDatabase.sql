@@ -131,7 +131,8 @@ GO
 CREATE TABLE [Media] (
     [MediaId] INT NOT NULL PRIMARY KEY,
     [ItemTitle] NVARCHAR(200) NOT NULL,
-    [LastModifiedDateUtc] DATETIME NOT NULL
+    [LastModifiedDateUtc] DATETIME NOT NULL,
+    [CreatedDateUtc] DATETIME NOT NULL DEFAULT GETUTCDATE()
 )
 GO
 -- The database's settings by name (DatabaseSettings.Setting).

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The media items of a Myriad database: each is a row of [Media] (its title, when it last
+''' The media items of a Myriad database: each is a row of [Media] (its title, when it was added and last
 ''' changed, and the rest of the MediaItem that WriteItem wrote) and its audio, a WAV file in the
 ''' profile's media folder (FileLocations.Media) named after its id. Ids can be reserved
 ''' ([ReservedMedia]) for items being made. A transport file is a zip of one item: its data in
@@ -441,7 +441,7 @@ Public Class MyriadMedia
         Dim item As MediaItem
         Try
             Using connection As SqlConnection = _Database.GetNewDbConnection(),
-                  command As New SqlCommand("SELECT [ItemTitle], [ItemData] FROM [Media] WHERE [MediaId] = @MediaId", connection)
+                  command As New SqlCommand("SELECT [ItemTitle], [ItemData], [CreatedDateUtc], [LastModifiedDateUtc] FROM [Media] WHERE [MediaId] = @MediaId", connection)
                 command.Parameters.AddWithValue("@MediaId", mediaId)
                 Using reader As SqlDataReader = command.ExecuteReader()
                     If Not reader.Read() Then
@@ -458,6 +458,8 @@ Public Class MyriadMedia
                     End If
                     item.MediaId = mediaId
                     item.ItemTitle = reader.GetString(0)
+                    item.CreatedDateTime = Date.SpecifyKind(reader.GetDateTime(2), DateTimeKind.Utc).ToLocalTime()
+                    item.LastModifiedDateTime = Date.SpecifyKind(reader.GetDateTime(3), DateTimeKind.Utc).ToLocalTime()
                 End Using
             End Using
             If item.MediaLocation = "" AndAlso Not String.IsNullOrWhiteSpace(_Database.FileLocations?.Media) Then item.MediaLocation = GetItemFilename(mediaId)

@@ -42,4 +42,23 @@ Public Class MediaItemTests
         Assert.Equal(SecurityLogging.MediaWallEventIdsEnum.CreateNewAudio, CType(history.Single().EventSubType, SecurityLogging.MediaWallEventIdsEnum))
     End Sub
 
+    <Fact>
+    Public Sub AnItemKeepsWhenItWasAddedAndWhenItWasLastWritten()
+        Assert.True(Databases.CreateDatabase(_Server.ConnectionString(), "MediaDates", DatabaseDescription.DatabaseTypeEnum.Myriad, True))
+        Dim database As New MyriadDatabase(Nothing, New SharedSettings.FileLocationsClass With {.Media = Path.Combine(_Server.DataFolder, "MediaDates")})
+        Assert.True(database.OpenDatabase("MediaDates", _Server.ConnectionString(), False, True))
+        Dim added As Date = Date.Now
+        Assert.True(database.Media.WriteItem(New MediaItem(7, "News Intro", TimeSpan.FromSeconds(5)), MediaItem.AdditionalInfoEnum.All, MyriadMedia.WriteMediaItemFlags.None))
+        Dim item As MediaItem = database.Media.ReadItem(7)
+        Assert.InRange(item.CreatedDateTime.Value, added.AddSeconds(-1), Date.Now.AddSeconds(1))
+        Assert.Equal(item.CreatedDateTime.Value, item.LastModifiedDateTime.Value, TimeSpan.FromSeconds(1))
+
+        Threading.Thread.Sleep(1500)
+        item.ItemTitle = "News Intro (new)"
+        Assert.True(database.Media.WriteItem(item, MediaItem.AdditionalInfoEnum.None, MyriadMedia.WriteMediaItemFlags.None))
+        Dim written As MediaItem = database.Media.ReadItem(7)
+        Assert.Equal(item.CreatedDateTime, written.CreatedDateTime)
+        Assert.True(written.LastModifiedDateTime.Value > item.CreatedDateTime.Value.AddSeconds(1))
+    End Sub
+
 End Class

@@ -43,7 +43,7 @@ Public Class MediaItemTests
     End Sub
 
     <Fact>
-    Public Sub AnImportedItemIsOfTheAudioContentTypeTheMediaReportExports()
+    Public Sub AnImportedItemIsOfTheAudioContentTypeAndKeepsWhenItWasAddedAndLastWritten()
         Assert.True(Databases.CreateDatabase(_Server.ConnectionString(), "Import", DatabaseDescription.DatabaseTypeEnum.Myriad, True))
         Dim database As New MyriadDatabase(Nothing, New SharedSettings.FileLocationsClass With {.Media = Path.Combine(_Server.DataFolder, "ImportMedia")})
         Assert.True(database.OpenDatabase("Import", _Server.ConnectionString(), False, True))
@@ -55,11 +55,18 @@ Public Class MediaItemTests
         End Using
         Assert.True(database.Media.ImportMediaFileAsync(50, wav, New MyriadMedia.ImportMediaFileParams, True).Result.Success)
 
-        ' As imported, and again once written whole (as the media editor writes it).
+        ' As imported, and again once written whole (as the media editor writes it): the media
+        ' report exports it as audio, with when it was added and last written.
         Dim imported As MediaItem = database.Media.ReadItem(50, MediaItem.AdditionalInfoEnum.All, False, True)
         Assert.Equal(MediaItem.ContentTypesEnum.MusicTrak, imported.ContentType)
+        Assert.InRange(imported.CreatedDateTime.Value, Date.Now.AddMinutes(-1), Date.Now)
+        Assert.Equal(imported.CreatedDateTime.Value, imported.LastModifiedDateTime.Value, TimeSpan.FromSeconds(1))
+        Threading.Thread.Sleep(1500)
         Assert.True(database.Media.WriteItem(imported, MediaItem.AdditionalInfoEnum.All, MyriadMedia.WriteMediaItemFlags.None))
-        Assert.Equal(MediaItem.ContentTypesEnum.MusicTrak, database.Media.ReadItem(50, MediaItem.AdditionalInfoEnum.All, False, True).ContentType)
+        Dim written As MediaItem = database.Media.ReadItem(50, MediaItem.AdditionalInfoEnum.All, False, True)
+        Assert.Equal(MediaItem.ContentTypesEnum.MusicTrak, written.ContentType)
+        Assert.Equal(imported.CreatedDateTime, written.CreatedDateTime)
+        Assert.True(written.LastModifiedDateTime.Value > imported.CreatedDateTime.Value.AddSeconds(1))
     End Sub
 
 End Class

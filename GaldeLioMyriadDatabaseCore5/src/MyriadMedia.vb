@@ -452,9 +452,7 @@ Public Class MyriadMedia
                     If additionalInfo = MediaItem.AdditionalInfoEnum.None OrElse data = "" Then
                         item = New MediaItem(mediaId)
                     Else
-                        Using stream As New IO.StringReader(data), xml As System.Xml.XmlReader = System.Xml.XmlReader.Create(stream)
-                            item = DirectCast(New DataContractSerializer(GetType(MediaItem)).ReadObject(xml), MediaItem)
-                        End Using
+                        item = ReadItemData(data)
                     End If
                     item.MediaId = mediaId
                     item.ItemTitle = reader.GetString(0)
@@ -470,6 +468,15 @@ Public Class MyriadMedia
         End Try
         ExitMethod2(DbCoreShared.DebugMode, item.ToString())
         Return item
+    End Function
+
+    ''' <summary>
+    ''' The item as WriteItem keeps it in [ItemData].
+    ''' </summary>
+    Friend Shared Function ReadItemData(data As String) As MediaItem
+        Using stream As New IO.StringReader(data), xml As System.Xml.XmlReader = System.Xml.XmlReader.Create(stream)
+            Return DirectCast(New DataContractSerializer(GetType(MediaItem)).ReadObject(xml), MediaItem)
+        End Using
     End Function
 
     ''' <summary>
@@ -677,12 +684,9 @@ Public Class MyriadMedia
                   command As New SqlCommand("SELECT [ItemData] FROM [Media] WHERE [ItemData] <> @Empty", connection)
                 command.Parameters.AddWithValue("@Empty", "")
                 Using reader As SqlDataReader = command.ExecuteReader()
-                    Dim serializer As New DataContractSerializer(GetType(MediaItem))
                     While reader.Read()
-                        Using stream As New IO.StringReader(reader.GetString(0)), xml As System.Xml.XmlReader = System.Xml.XmlReader.Create(stream)
-                            Dim value As String = valueOf(DirectCast(serializer.ReadObject(xml), MediaItem))
-                            If value > "" Then values.Add(value)
-                        End Using
+                        Dim value As String = valueOf(ReadItemData(reader.GetString(0)))
+                        If value > "" Then values.Add(value)
                     End While
                 End Using
             End Using

@@ -110,16 +110,11 @@ Friend Class MyriadPlayLog
                             .AddWithValue("@ItemType", CInt(p.ItemType))
                         End With
                         Using reader As SqlDataReader = command.ExecuteReader()
-                            Dim serializer As New DataContractSerializer(GetType(MediaItem))
                             While reader.Read()
                                 ' The item as it is kept now (its copyright, artists and length for the
                                 ' reports), with the title and content type it was played with.
                                 Dim item As New MediaItem(reader.GetInt32(0))
-                                If Not reader.IsDBNull(18) AndAlso reader.GetString(18) > "" Then
-                                    Using stream As New IO.StringReader(reader.GetString(18)), xml As System.Xml.XmlReader = System.Xml.XmlReader.Create(stream)
-                                        item = DirectCast(serializer.ReadObject(xml), MediaItem)
-                                    End Using
-                                End If
+                                If Not reader.IsDBNull(18) AndAlso reader.GetString(18) > "" Then item = MyriadMedia.ReadItemData(reader.GetString(18))
                                 item.ItemTitle = reader.GetString(1)
                                 item.ContentType = CType(reader.GetInt32(2), MediaItem.ContentTypesEnum)
                                 Dim log As New PlayLogItem With {

@@ -297,13 +297,20 @@ Public Class StationCommandTests
                   End Sub)
     End Sub
 
+    ''' <summary>
+    ''' Enables station 1's link of those settings ("Split." or "Ocp.") to the listening server.
+    ''' </summary>
+    Private Sub PointLinkAt(prefix As String, server As TcpListener)
+        For Each setting In {"IsEnabled=True", "ComputerAddress=127.0.0.1", $"ComputerPort={CType(server.LocalEndpoint, IPEndPoint).Port}"}.Select(Function(s) s.Split("="c))
+            _Radio.Execute("INSERT INTO [StationSettings] ([StationId], [Name], [Value]) VALUES (1, @p0, @p1)", prefix & setting(0), setting(1))
+        Next
+    End Sub
+
     <Fact>
     Public Sub AnAdvertBreakPlaysOnTheMyriadNetwork()
         Dim server As New TcpListener(IPAddress.Loopback, 0)
         server.Start()
-        For Each setting In {"IsEnabled=True", "ComputerAddress=127.0.0.1", $"ComputerPort={CType(server.LocalEndpoint, IPEndPoint).Port}"}.Select(Function(s) s.Split("="c))
-            _Radio.Execute("INSERT INTO [StationSettings] ([StationId], [Name], [Value]) VALUES (1, @p0, @p1)", "Split." & setting(0), setting(1))
-        Next
+        PointLinkAt("Split.", server)
         Try
             OnStation(Sub(station)
                           Assert.Contains("does not have control", Run("Splits.PlaySplitGroup(1,3)").Message)
@@ -357,9 +364,7 @@ Public Class StationCommandTests
         Dim servers = {New TcpListener(IPAddress.Loopback, 0), New TcpListener(IPAddress.Loopback, 0)}
         For i = 0 To 1
             servers(i).Start()
-            For Each setting In {"IsEnabled=True", "ComputerAddress=127.0.0.1", $"ComputerPort={CType(servers(i).LocalEndpoint, IPEndPoint).Port}"}.Select(Function(s) s.Split("="c))
-                _Radio.Execute("INSERT INTO [StationSettings] ([StationId], [Name], [Value]) VALUES (1, @p0, @p1)", {"Split.", "Ocp."}(i) & setting(0), setting(1))
-            Next
+            PointLinkAt({"Split.", "Ocp."}(i), servers(i))
         Next
         WriteLogHour(_NextHour, 2002, 2001, 2002)
         Try

@@ -637,8 +637,11 @@ Public Class MyriadMedia
                 Return False
             End If
             If move Then
+                ' The moved item keeps when it was added.
                 Using connection As SqlConnection = _Database.GetNewDbConnection(),
-                      command As New SqlCommand("DELETE FROM [Media] WHERE [MediaId] = @MediaId", connection)
+                      command As New SqlCommand("UPDATE [Media] SET [CreatedDateUtc] = @CreatedDateUtc WHERE [MediaId] = @ToMediaId; DELETE FROM [Media] WHERE [MediaId] = @MediaId", connection)
+                    command.Parameters.AddWithValue("@ToMediaId", toMediaId)
+                    command.Parameters.AddWithValue("@CreatedDateUtc", item.CreatedDateTime.Value.ToUniversalTime())
                     command.Parameters.AddWithValue("@MediaId", fromMediaId)
                     command.ExecuteNonQuery()
                 End Using

@@ -43,7 +43,7 @@ Public Class MediaItemTests
     End Sub
 
     <Fact>
-    Public Sub AnImportedItemIsOfTheAudioContentTypeAndKeepsWhenItWasAddedAndLastWritten()
+    Public Sub AnImportedItemIsOfTheAudioContentTypeAndKeepsWhenItWasAddedAndLastWrittenAlsoWhenMoved()
         Assert.True(Databases.CreateDatabase(_Server.ConnectionString(), "Import", DatabaseDescription.DatabaseTypeEnum.Myriad, True))
         Dim database As New MyriadDatabase(Nothing, New SharedSettings.FileLocationsClass With {.Media = Path.Combine(_Server.DataFolder, "ImportMedia")})
         Assert.True(database.OpenDatabase("Import", _Server.ConnectionString(), False, True))
@@ -67,6 +67,9 @@ Public Class MediaItemTests
         Assert.Equal(MediaItem.ContentTypesEnum.MusicTrak, written.ContentType)
         Assert.Equal(imported.CreatedDateTime, written.CreatedDateTime)
         Assert.True(written.LastModifiedDateTime.Value > imported.CreatedDateTime.Value.AddSeconds(1))
+        ' Moved to another id, as the media report moves it, it keeps when it was added.
+        Assert.True(database.Media.MoveItemAsync(50, 51, Nothing, True).Result)
+        Assert.Equal(imported.CreatedDateTime, database.Media.ReadItem(51, MediaItem.AdditionalInfoEnum.All, False, True).CreatedDateTime)
     End Sub
 
 End Class

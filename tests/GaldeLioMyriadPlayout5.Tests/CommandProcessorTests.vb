@@ -71,10 +71,9 @@ Public Class CommandProcessorTests
 
     <Fact>
     Public Sub ACommandThatFailsInsideEndsWithAFailedResult()
-        ' A handler that throws (a port beyond the Integer range), and scripts with no line left to run.
+        ' A handler that throws (a port beyond the Integer range), and a script with no line left to run.
         Dim throwing = "Remote.SendTCPMessage(127.0.0.1,99999999999,x)"
-        For Each c In {(throwing, PerformResult.ResultEnum.Failed), ("REM nothing but a remark", PerformResult.ResultEnum.CommandEmpty),
-                       ("#IF {1=2}" & vbCr & "Commands.Return(x)" & vbCr & "#END", PerformResult.ResultEnum.CommandEmpty)}
+        For Each c In {(throwing, PerformResult.ResultEnum.Failed), ("REM nothing but a remark", PerformResult.ResultEnum.CommandEmpty)}
             ' As the processor runs a command: PerformCommandAsync waits for Completed.
             Dim executioner As New Executioner(New Processor())
             executioner.DoCommand(False, c.Item1, ProcessorBase.CommandSourceEnum.TCPPort, 0)

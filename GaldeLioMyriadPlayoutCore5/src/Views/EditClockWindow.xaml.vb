@@ -1,5 +1,6 @@
 ''' <summary>
-''' The window that edits a clock, as the playout knows it: one of the windows it closes at logout.
+''' An empty window: the playout knows its type only to close any that is open at logout, with its
+''' editors and reports.
 ''' </summary>
 Partial Public Class EditClockWindow
 

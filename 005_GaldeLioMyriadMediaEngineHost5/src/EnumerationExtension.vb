@@ -39,8 +39,11 @@ Public Class EnumerationExtension
     End Property
 
 
+    ''' <summary>
+    ''' Each value once, though the enum may give it more than one name.
+    ''' </summary>
     Public Overrides Function ProvideValue(ByVal serviceProvider As IServiceProvider) As Object
-        Return (From enumValue As Object In [Enum].GetValues(EnumType) Select New EnumerationMember With {.Value = enumValue, .Description = GetDescription(enumValue)}).ToArray()
+        Return (From enumValue As Object In [Enum].GetValues(EnumType).Cast(Of Object)().Distinct() Select New EnumerationMember With {.Value = enumValue, .Description = GetDescription(enumValue)}).ToArray()
     End Function
 
 

@@ -664,23 +664,25 @@ Public Class ImportInfoFromPlayout4Window : Implements INotifyPropertyChanged
 
                                                     ' Days 1 to 7 map to the columns HourRestrictions1
                                                     ' to HourRestrictions7 and to the same keys in
-                                                    ' DayHourRestrictions.
+                                                    ' DayHourRestrictions, but for 7, Sunday, which is
+                                                    ' DayOfWeek 0.
                                                     For day As Integer = 1 To 7
                                                         Dim DaysTimeSlots As String = reader.SafeItem("HourRestrictions" & day.ToInvariantString, "")
+                                                        Dim dayKey As Integer = day Mod 7
 
                                                         Dim currentValue As Integer
                                                         For timeSlot As Integer = 0 To 23
                                                             ' Convert A - X to 0 or 1
                                                             currentValue = If(DaysTimeSlots.IndexOf(Chr(65 + timeSlot).ToString, StringComparison.CurrentCultureIgnoreCase) >= 0, 0, 1)
 
-                                                            If Not itemScheduling.DayHourRestrictions.ContainsKey(day) Then
-                                                                itemScheduling.DayHourRestrictions.Add(day, New DayHourRestriction)
+                                                            If Not itemScheduling.DayHourRestrictions.ContainsKey(dayKey) Then
+                                                                itemScheduling.DayHourRestrictions.Add(dayKey, New DayHourRestriction)
                                                             End If
-                                                            If itemScheduling.DayHourRestrictions(day).HourRestrictions.Count >= 23 Then
-                                                                If itemScheduling.DayHourRestrictions(day).HourRestrictions(timeSlot) <> currentValue Then
+                                                            If itemScheduling.DayHourRestrictions(dayKey).HourRestrictions.Count >= 23 Then
+                                                                If itemScheduling.DayHourRestrictions(dayKey).HourRestrictions(timeSlot) <> currentValue Then
                                                                     ' Slots are only overwritten here; no entries are
                                                                     ' added to HourRestrictions.
-                                                                    itemScheduling.DayHourRestrictions(day).HourRestrictions(timeSlot) = currentValue
+                                                                    itemScheduling.DayHourRestrictions(dayKey).HourRestrictions(timeSlot) = currentValue
                                                                     isEdited = True
                                                                 End If
                                                             End If

@@ -457,6 +457,18 @@ Partial Friend Class MainWindow
 		End Try
 	End Sub
 
+	Private Sub RestCommandsMenuItem_Click(sender As Object, e As RoutedEventArgs) Handles RestCommandsMenuItem.Click
+		' The HTTP playout service's help page, which lists its calls, as the playout settings' link opens it.
+		Try
+			Process.Start(My.Application.PlayoutSettings.Connections.HttpServiceHelpUrl)
+		Catch ex As Exception
+		End Try
+	End Sub
+
+	Private Sub AboutMenu_Click(sender As Object, e As RoutedEventArgs) Handles AboutMenu.Click
+		Call New AboutWindow With {.Owner = Me}.ShowDialog()
+	End Sub
+
 #End Region
 
 #End Region

@@ -502,12 +502,11 @@ Partial Class PlayoutSettingsWindow
     End Sub
 
     ''' <summary>
-    ''' The help page of the HTTP playout service on this computer, at the port and path of these
-    ''' settings (as PlayoutSvcHost listens): it lists the service's calls.
+    ''' The help page of the HTTP playout service at the port and path of these settings.
     ''' </summary>
     ReadOnly Property HttpServiceHelpUrl As String
         Get
-            Return $"http://localhost:{_PlayoutSettings?.Connections.ServiceHostHttpPort}{_PlayoutSettings?.Connections.ServiceBasePath}/help"
+            Return _PlayoutSettings?.Connections.HttpServiceHelpUrl
         End Get
     End Property
 

@@ -565,8 +565,10 @@ Partial Public Class SmoothEditWindow
             Try
                 ' A malformed preset throws here, before any day is changed, and the Catch
                 ' ignores it without a message. A JSON "null" gives Nothing and leaves
-                ' IsEdited alone.
-                Dim hrp As List(Of DayHourRestriction) = JsonConvert.DeserializeObject(Of List(Of DayHourRestriction))(SelectedHourRestrictionPreset.PresetSettings)
+                ' IsEdited alone. Each day's hours replace the 24 a new DayHourRestriction holds
+                ' (by default they would be added after them).
+                Dim hrp As List(Of DayHourRestriction) = JsonConvert.DeserializeObject(Of List(Of DayHourRestriction))(SelectedHourRestrictionPreset.PresetSettings,
+                                                                                                                      New JsonSerializerSettings With {.ObjectCreationHandling = ObjectCreationHandling.Replace})
                 If hrp IsNot Nothing Then
                     For Each dhr In hrp
                         ' Days in the preset that the item's schedule lacks are skipped.

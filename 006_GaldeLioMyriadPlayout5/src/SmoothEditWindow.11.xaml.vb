@@ -56,14 +56,11 @@ Partial Public Class SmoothEditWindow
     Public Sub ProcessButton(ByVal buttonKey As String)
     End Sub
     ''' <summary>
-    ''' Lists the window's key bindings, each with the name of the command property it runs.
+    ''' Lists the shortcut the window takes (SmoothEditWindow_PreviewKeyDown).
     ''' </summary>
     Private Sub ShowKeyboardShortcuts()
         Dim DebugStr As New StringBuilder("The following keyboard shortcuts are available:")
-        For Each binding In InputBindings.OfType(Of KeyBinding)()
-            Dim command = GetType(SmoothEditWindow).GetProperties().FirstOrDefault(Function(p) p.PropertyType.IsSubclassOf(GetType(Prism.Commands.DelegateCommandBase)) AndAlso p.GetValue(Me) Is binding.Command)
-            DebugStr.AppendLine().Append($"{CType(binding.Gesture, KeyGesture).GetDisplayStringForCulture(Globalization.CultureInfo.CurrentCulture)}: {command?.Name.Replace("Command", "")}")
-        Next
+        DebugStr.AppendLine().Append("Ctrl+Insert: open the audio in the external editor")
 
         MessageBox.Show(DebugStr.ToString, GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
     End Sub

@@ -31,9 +31,11 @@ Public Class MediaItemScheduling
     End Property
 
     ''' <summary>
-    ''' The restrictions of each day, keyed by DayOfWeek (0 Sunday to 6 Saturday).
+    ''' The restrictions of each day, keyed by DayOfWeek (0 Sunday to 6 Saturday): all seven, none
+    ''' restricted, in a new scheduling.
     ''' </summary>
-    <DataMember> Public Property DayHourRestrictions As New Dictionary(Of Integer, DayHourRestriction)
+    <DataMember> Public Property DayHourRestrictions As Dictionary(Of Integer, DayHourRestriction) =
+        Enumerable.Range(0, 7).ToDictionary(Function(day) day, Function(day) New DayHourRestriction With {.DayOfWeek = day})
 
 End Class
 

@@ -23,6 +23,15 @@ Partial Public Class PlayoutSettingsCore
         Public Property ServiceHostHttpPort As Integer = 9700
         Public Property ServiceBasePath As String = "/MyriadPlayoutServiceHttpControl"
         ''' <summary>
+        ''' The help page of the HTTP playout service on this computer, at this port and path (as
+        ''' the playout's service host listens): it lists the service's calls.
+        ''' </summary>
+        Public ReadOnly Property HttpServiceHelpUrl As String
+            Get
+                Return $"http://localhost:{ServiceHostHttpPort}{ServiceBasePath}/help"
+            End Get
+        End Property
+        ''' <summary>
         ''' How long the services wait to send a message or to close.
         ''' </summary>
         Public Property ServerMessageTimeout As TimeSpan = TimeSpan.FromSeconds(10)

@@ -24,6 +24,7 @@ Public Class MediaItemTests
         item.CustomFields(1) = "Composer: Ann"
         item.CustomFields(3) = "Mood: bright"
         item.ItemScheduling(0) = New MediaItemScheduling(0) With {.SchedulingInhibited = True}
+        item.ItemScheduling(0).DayHourRestrictions(DayOfWeek.Sunday).HourRestrictions(23) = 1
         item.Notes.Add(New MediaNote("Fade early", NoteType.NotesTypeEnum.Presenter))
         Assert.True(database.Media.WriteItem(item, MediaItem.AdditionalInfoEnum.All, MyriadMedia.WriteMediaItemFlags.None))
 
@@ -36,6 +37,8 @@ Public Class MediaItemTests
         Assert.Equal(3, found.GetFirstAttribute(0, AttributeTypeInfo.AttributesTypeEnum.Category))
         Assert.Equal({"Composer: Ann", "Mood: bright"}, found.CustomFields.OrderBy(Function(f) f.Key).Select(Function(f) f.Value))
         Assert.True(found.ItemScheduling(0).SchedulingInhibited)
+        Assert.Equal({0, 1, 2, 3, 4, 5, 6}, found.ItemScheduling(0).DayHourRestrictions.Values.Select(Function(d) d.DayOfWeek))
+        Assert.Equal(1 << 23, found.ItemScheduling(0).DayHourRestrictions(DayOfWeek.Sunday).GetDayHourRestrictionValue())
         Assert.Equal(NoteType.NotesTypeEnum.Presenter, found.Notes.Single().NoteType)
         Assert.Equal("Fade early", found.Notes.Single().Text)
         Assert.Equal(database.Media.GetItemFilename(40), found.MediaLocation)

@@ -171,8 +171,9 @@ Public Class MediaRecorderAudio
                 ___BRDebug.ExitMethod2(MediaEngCoreShared.DebugMode, "not recording")
                 Return False
             End If
-            Dim recorded = _Recorder.RecordedTime
             _Recorder.StopRecording(save)
+            ' Read once the capture has ended, so that the length is all the file holds.
+            Dim recorded = _Recorder.RecordedTime
             _Recorder = Nothing
             item = _MediaItem
             _MediaItem = Nothing

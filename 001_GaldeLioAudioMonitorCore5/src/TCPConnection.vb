@@ -268,6 +268,9 @@ Public Class TCPConnection
                                     testpos = spacePos
                                 End If
 
+                                ' The start tag has not fully arrived yet; wait for more data.
+                                If testpos = 0 Then Exit While
+
                                 ' The element name runs from the second character up to the first
                                 ' space, or up to the first ">" if no space comes before it. For
                                 ' "<Track id=1>": spacePos 7, arrowPos 12, testpos 7, element
@@ -305,7 +308,7 @@ Public Class TCPConnection
 
             Else
                 'go through the network buffer, looking for the message terminator
-                Dim positionOfMessageEnd = _NetworkBuffer.IndexOf(_messageTerm, StringComparison.InvariantCultureIgnoreCase)
+                Dim positionOfMessageEnd = _NetworkBuffer.IndexOf(_messageTerm, StringComparison.OrdinalIgnoreCase)
 
                 If positionOfMessageEnd >= 0 Then
                     'found a result
@@ -453,13 +456,13 @@ Public Class TCPConnection
                 Catch ex As Exception
                     'do nothing
                 End Try
-                Try
-                    cpy.Dispose()
-                Catch ex As Exception
-
-                End Try
 
             End If
+            Try
+                cpy.Dispose()
+            Catch ex As Exception
+
+            End Try
             ' The field is cleared only if it still holds the client closed here, so a client
             ' created meanwhile is kept.
             If cpy Is _TcpClient Then
@@ -579,6 +582,9 @@ Public Class TCPConnection
                 End If
                 'else fall through and recreate the connection
                 StopConnection()
+            Else
+                ' A different endpoint: the old connection is stopped first.
+                StopConnection()
             End If
         End If
 
@@ -587,20 +593,22 @@ Public Class TCPConnection
 
         Dim connectionEstablished = False
 
-        _CancelationTokenSource = New CancellationTokenSource()
+        If _CancelationTokenSource IsNot Nothing Then _CancelationTokenSource.Cancel(False)
+        Dim cts = New CancellationTokenSource()
+        _CancelationTokenSource = cts
         Do
             ' Each pass connects, then reads until the link drops, and then goes round again to
             ' reconnect unless StopConnection cancelled the token. A failed connect ends the whole
             ' method without retrying.
-            Dim result = Await DoConnectAsync(_CancelationTokenSource.Token, silentMode)
+            Dim result = Await DoConnectAsync(cts.Token, silentMode)
             If result = False Then
                 ___BRDebug.ExitMethod2(DebugMode, "Failed to connect, Result:False")
                 Return
             Else
                 connectionEstablished = True
-                Await DoNetworkLoopAsync(_CancelationTokenSource.Token)
+                Await DoNetworkLoopAsync(cts.Token)
             End If
-        Loop Until _CancelationTokenSource.IsCancellationRequested
+        Loop Until cts.IsCancellationRequested
         ' Covers a loop that ends while still connected. If DoNetworkLoopAsync already closed the
         ' connection, nothing is left to do.
         If _Status >= StatusEnum.Connected Then CloseNetConnection()
@@ -643,6 +651,10 @@ Public Class TCPConnection
 
                 RaiseEvent Connected(Me, Nothing)
 
+            Catch ex As Exception When ct.IsCancellationRequested
+                ' StopConnection disposed the client while it was still connecting.
+                ___BRDebug.ExitMethod2(DebugMode, "Stopped while connecting")
+                Return False
             Catch sockEx As SocketException
 
                 Select Case sockEx.NativeErrorCode

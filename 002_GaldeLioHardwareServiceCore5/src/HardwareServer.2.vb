@@ -312,6 +312,7 @@ Partial Public NotInheritable Class HardwareServer
                 If isSet <> mTheLine.IsOn Or newState <> mTheLine.State Or mTheLine.PulseEnd > previousPulseEnd Then
 
                     mMutex.WaitOne()
+                    Try
 
                     '' Set the update time
                     mTheDevice.ChangeLineState(mTheLine, isSet, newState)
@@ -321,7 +322,9 @@ Partial Public NotInheritable Class HardwareServer
                         UpdatePatchedPulseEnds(Tuple.Create(mTheDevice, mTheLine))
                     End If
 
-                    mMutex.ReleaseMutex()
+                    Finally
+                        mMutex.ReleaseMutex()
+                    End Try
 
                     '' publish to metrics
                     Dim metricProperties As New Dictionary(Of String, Double)
@@ -434,8 +437,6 @@ Partial Public NotInheritable Class HardwareServer
                 End If
             Next
 
-            d.HasSubscribers = True
-
             '' Update the client objects appropriately
             Dim mFound As Boolean = False
             Dim mClient As ClientConnectionInfo = Nothing
@@ -462,6 +463,8 @@ Partial Public NotInheritable Class HardwareServer
                 Return HardwareReturnCodeEnum.NotRegistered
 
             End If
+
+            d.HasSubscribers = True
 
             '' Add to log
             Dim mDevice = mConfig.Devices.Where(Function(dev) dev.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
@@ -591,7 +594,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
 
             '' Device not subscribed by anybody - set flag
-            If mClients.Where(Function(d) d.SubscribesToLine(ServiceDeviceNumber, LineNumber)).FirstOrDefault() Is Nothing Then
+            If mClients.Where(Function(d) d.SubscribesToDevice(ServiceDeviceNumber)).FirstOrDefault() Is Nothing Then
                 If mDevice IsNot Nothing Then
                     mDevice.HasSubscribers = False
                 End If
@@ -602,7 +605,7 @@ Partial Public NotInheritable Class HardwareServer
 
 
             Dim msg As String = "Unsubscribe request from " & mClientProperties.Address
-            ___BRDebug.ExitMethod(msg)
+            ___BRDebug.Append(msg)
 
             '' Add to log
             If mDevice IsNot Nothing Then

@@ -280,7 +280,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
         End If
 
-        Dim MaxClientsReached As Boolean = Me.mClients.Count >= 256
+        Dim MaxClientsReached As Boolean = Me.mClients.Count >= 256 AndAlso Not Me.mClients.Any(Function(c) c.ClientHandle = ClientHandle)
         If MaxClientsReached Then
             ReturnValue = HardwareReturnCodeEnum.TooManyClients
             ___BRDebug.ExitMethod(ReturnValue.ToString)
@@ -359,7 +359,7 @@ Partial Public NotInheritable Class HardwareServer
             AddServerLogEntry(ClientInfo, HardwareServerLogEntry.LogEntryTypeEnum.UnsubscribeToMonitoring, -1, -1, HardwareLineStateEnum.Invalid, TimeSpan.Zero)
 
             Dim sourceEndpoint As RemoteEndpointMessageProperty = OperationContext.Current.IncomingMessageProperties(RemoteEndpointMessageProperty.Name)
-            ___BRDebug.ExitMethod("Unsubscribe request from " & sourceEndpoint.Address)
+            ___BRDebug.Append("Unsubscribe request from " & sourceEndpoint.Address)
             ReturnValue = HardwareReturnCodeEnum.OK
 
         Catch ex As Exception

@@ -58,7 +58,7 @@ Public Class JoystickDevice
         Dim JoystickInfo As JOYINFOEX
 
         JoystickInfo.dwSize = 64
-        JoystickInfo.dwFlags = &H4C0
+        JoystickInfo.dwFlags = &H4DB
 
         ' A nonzero result is an error; every line then keeps its last state.
         If NativeMethods.joyGetPosEx(DeviceHandle, JoystickInfo) <> 0 Then
@@ -72,7 +72,7 @@ Public Class JoystickDevice
 
         ' For Each IO lines
         For i As Integer = 1 To InputLineCount
-            If i >= 32 Then
+            If i > 32 Then
                 Exit For
             End If
             ' Lines must hold at least InputLineCount plus ExtraInputLineCount entries, or

@@ -310,10 +310,13 @@ Public Class KMTronicDevice
                         _SerialPort.Write(TxBuffer, 0, TxBuffer.Length)
 
                         Dim RxBuffer As Byte() = New Byte(7) {}
-                        ' The reply is one byte per relay, and a nonzero byte means on. If
-                        ' fewer than 8 bytes arrive, no line is updated, but the flag below is
-                        ' still set, so the query is not repeated.
+                        ' The reply is one byte per relay, and a nonzero byte means on. The
+                        ' bytes may arrive over several reads. If a read times out it throws,
+                        ' the flag below is not set, and the query is repeated.
                         Dim bytesRead As Integer = _SerialPort.Read(RxBuffer, 0, 8)
+                        Do While bytesRead < 8
+                            bytesRead += _SerialPort.Read(RxBuffer, bytesRead, 8 - bytesRead)
+                        Loop
 
                         If bytesRead = 8 Then
                             ' outputs
@@ -359,8 +362,12 @@ Public Class KMTronicDevice
                         _UdpClient.BeginReceive(Sub(ar As IAsyncResult)
                                                     ' This callback runs on another thread. It sets the
                                                     ' locals that the wait loop below polls.
-                                                    udpReceiveBuffer = _UdpClient.EndReceive(ar, mLanRemoteEndPoint)
-                                                    responseReceived = True
+                                                    Try
+                                                        udpReceiveBuffer = _UdpClient.EndReceive(ar, mLanRemoteEndPoint)
+                                                        responseReceived = True
+                                                    Catch ex As Exception
+                                                        ' ignore
+                                                    End Try
                                                 End Sub, Nothing)
 
                         ' wait here until we have a response
@@ -493,6 +500,8 @@ Public Class KMTronicDevice
                     Try
                         _SerialPort.Write(usbTxBuffer, 0, usbTxBuffer.Length)
                     Catch ex As Exception
+                        ___BRDebug.Append("Error writing to KMTronic USB device: " & ex.Message)
+                        Exit Sub
                     End Try
 
                 Case DeviceTypeEnum.LAN
@@ -510,8 +519,8 @@ Public Class KMTronicDevice
             End Select
         End If
 
-        ' This updates even if the write failed. A failed write is then not repeated until the
-        ' mask changes again.
+        ' This updates even if the LAN send failed. A failed LAN send is then not repeated until
+        ' the mask changes again.
         mLastState = BitsToSet
 
     End Sub

@@ -110,6 +110,8 @@ Public Class ReceiveAEQVirtualGPO
 		Catch ex As Exception
 			___BRDebug.AppendException2(ex)
 		Finally
+			Me._mutex.ReleaseMutex()
+			Me._mutex.Dispose()
 			Me._threadEvent.Set()
 		End Try
 

@@ -198,18 +198,18 @@ Public Class MixcloudPublisher
             Dim code As String = e.Url.Substring(e.Url.IndexOf("code=") + "code=".Length)
 
             ' pass the OAuth code to Mixcloud and exchange it for an access token.
+            Try
             Dim authRequest As Net.HttpWebRequest = Net.WebRequest.Create(
                 $"{_Settings.WebUrl}/oauth/access_token?client_id={MIXCLOUD_BRAPP_OAUTH_KEY}&redirect_uri={AUTH_REDIRECT_URL}&client_secret={MIXCLOUD_BRAPP_OAUTH_SECRET}&code={code}")
 
             Using authResponse As Net.HttpWebResponse = Await authRequest.GetResponseAsync
                 Using respStream As IO.Stream = authResponse.GetResponseStream()
 
-                    Dim Buffer(1024) As Byte
-                    respStream.Read(Buffer, 0, Buffer.Length)
+                    Dim Buffer As New IO.MemoryStream()
+                    Await respStream.CopyToAsync(Buffer)
 
-                    ' Bytes after the end of the response are left as zero, so NUL characters are
-                    ' stripped before the JSON is parsed.
-                    Dim json As Object = Newtonsoft.Json.JsonConvert.DeserializeObject(System.Text.Encoding.Default.GetString(Buffer, 0, Buffer.Length).Replace(Chr(0), "").Trim)
+                    ' NUL characters are stripped before the JSON is parsed.
+                    Dim json As Object = Newtonsoft.Json.JsonConvert.DeserializeObject(System.Text.Encoding.Default.GetString(Buffer.ToArray()).Replace(Chr(0), "").Trim)
                     ' Both the upload and the /me requests read this token from the settings.
                     _Settings.AccessToken = json.Item("access_token")
 
@@ -218,6 +218,12 @@ Public Class MixcloudPublisher
 
                 End Using
             End Using
+            Catch ex As Exception
+                Common5.___BRDebug.AppendException(Common5.___BRDebug.DebugMode, ex)
+                mAuthWindow.Dispatcher.Invoke(Sub()
+                                                  If mAuthWindow.IsVisible Then mAuthWindow.DialogResult = False
+                                              End Sub)
+            End Try
 
         End If
 

@@ -264,11 +264,12 @@ Public NotInheritable Class SmxDeviceEnumerator
             ' Unicode string pointer.
             Dim deviceId As New PropertyKey(PropertyKeys.PKEY_Device_FriendlyName, 14)
             pPropertyStore.GetValue(deviceId, pv)
+            Dim strDeviceName As String = Marshal.PtrToStringUni(pv.pointerValue)
+            Marshal.FreeCoTaskMem(pv.pointerValue)
 
             'Get the device ID
             pDevice.GetId(pPtrPropertyName)
             Dim strDevId As String = Marshal.PtrToStringUni(pPtrPropertyName)
-            Dim strDeviceName As String = Marshal.PtrToStringUni(pv.pointerValue)
 
             ' The default-device lookups pass Nothing here, so they always carry wave id -1.
             If WaveDeviceIdsEnabled AndAlso pKsPropertySet IsNot Nothing Then
@@ -279,7 +280,9 @@ Public NotInheritable Class SmxDeviceEnumerator
                     Dim dsDesc As New SmxTypes.DSPROPERTY_DIRECTSOUNDDEVICE_DESCRIPTION_DATA
 
                     pPropertyStore.GetValue(DSPROPERTY_DIRECTSOUNDDEVICE_DESCRIPTION_GUID, pv)
-                    dsDesc.DeviceId = Guid.Parse(Marshal.PtrToStringAuto(pv.pointerValue))
+                    Dim strEndpointGuid As String = Marshal.PtrToStringAuto(pv.pointerValue)
+                    Marshal.FreeCoTaskMem(pv.pointerValue)
+                    dsDesc.DeviceId = Guid.Parse(strEndpointGuid)
 
                     Dim ptrInstanceData As IntPtr
                     Dim ptrOutputBuffer As IntPtr

@@ -165,7 +165,7 @@ Partial Public Class Application
         ' Listeners are shut down before the engine is terminated.
         If _MediaEngineServer IsNot Nothing Then
             With _MediaEngineServer
-                MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.ApplicationError, "", "Shutting down MediaEngineServer")
+                MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.ApplicationAction, "", "Shutting down MediaEngineServer")
                 .ShutdownListeners()
                 .TerminateMediaEngine()
             End With

@@ -87,7 +87,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub FileExitMenu_Click(sender As Object, e As RoutedEventArgs) Handles FileExitMenu.Click
-        Application.Current.Shutdown()
+        Me.Close()
     End Sub
 
     Private Sub VersionHistoryMenuItem_Click(sender As Object, e As RoutedEventArgs) Handles VersionHistoryMenuItem.Click
@@ -106,10 +106,15 @@ Partial Public Class MainWindow
             ' and one written at 10:00:03 is.
             If forceDisplay Or fileWriteTimeUtc > lastDateUtc.AddSeconds(2.0) Then
                 Try
-                    ' A failure to open the page is ignored, and the file time is still saved
-                    ' below, so the page is not offered again until the file changes.
+                    ' A failure to open the page is reported only when display was requested,
+                    ' and the file time is still saved below, so the page is not offered again
+                    ' until the file changes.
                     Process.Start(docPath)
                 Catch ex As Exception
+                    If forceDisplay Then
+                        MessageBox.Show("The version history could not be opened." & vbNewLine & vbNewLine & ex.Message,
+                                        GeneralMethods.GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
+                    End If
                 End Try
                 My.Settings.LastVersionInformationDateUtc = fileWriteTimeUtc
                 My.Settings.Save()

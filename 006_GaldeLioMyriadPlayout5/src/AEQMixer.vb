@@ -313,7 +313,7 @@ Public Class AEQMixer
                         _TcpBuffer.RemoveRange(0, checksumIndex + 1)
 
                     Case &H53
-                        Dim indexOfZero = _TcpBuffer.FindIndex(Function(b) b = 0)
+                        Dim indexOfZero = _TcpBuffer.FindIndex(2, Function(b) b = 0)
 
                         If indexOfZero < 0 Then 'The string of bytes is not terminated yet; stop
                             Return
@@ -363,6 +363,9 @@ Public Class AEQMixer
                             End If
                         End If
                         _TcpBuffer.RemoveRange(0, checksumIndex + 1)
+
+                    Case &HAF 'Trailer byte following the checksum
+                        _TcpBuffer.RemoveRange(0, 1)
 
                     Case Else
                         _TcpBuffer.Clear()

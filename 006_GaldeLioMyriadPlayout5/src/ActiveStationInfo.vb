@@ -733,7 +733,7 @@ Public Class ActiveStationInfo
                                 Case Hardware.QaeControl.ActionEnum.Replay
                                     .ToggleItemChainTypeCommand.Execute(firstItem)
                                 Case Hardware.QaeControl.ActionEnum.PauseToggle
-                                    If firstItem.IsPausable Then
+                                    If firstItem IsNot Nothing AndAlso firstItem.IsPausable Then
                                         firstItem.TogglePlayPause()
                                     End If
 

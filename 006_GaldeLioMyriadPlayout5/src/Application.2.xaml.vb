@@ -56,6 +56,7 @@ Partial Public Class Application
       End If
 
       If Not .CreateRecorders(SuppressApplicationMessageBoxes) Then
+        .TerminatePlayers()
         ___BRDebug.ExitMethod2(DebugMode.Normal, "mediaEngine failed to create it's recorders")
         Return False
       End If
@@ -105,6 +106,7 @@ Partial Public Class Application
       End If
 
       If Not .CreateRecorders(SuppressApplicationMessageBoxes) Then
+        .TerminatePlayers()
         ___BRDebug.ExitMethod2(DebugMode.Normal, "mediaEngine failed to create it's recorders")
         Return Nothing
       End If
@@ -245,7 +247,7 @@ Partial Public Class Application
       RemoveHandler .NewPlayLogsAvailableEvent, AddressOf Me.NewPlayLogsAvailableEvent
       DesktopAppShared.WritePlayLogsToDatabaseAsync(engine)
     End With
-    MediaEngine = Nothing
+    If engine Is MediaEngine Then MediaEngine = Nothing
     ___BRDebug.ExitMethod2(DebugMode.Normal, "")
   End Sub
 

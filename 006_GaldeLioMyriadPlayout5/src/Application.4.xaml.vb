@@ -51,8 +51,8 @@ Partial Public Class Application
 
     ''' <summary>
     ''' _Skin is stored before the dictionaries are reloaded. Only Dark overrides brushes and
-    ''' colours below, so any other skin keeps what the reloaded dictionaries and the current
-    ''' MediaItem defaults give.
+    ''' colours below; any other skin removes those brushes and clears the MediaItem defaults, as
+    ''' before Dark was first applied.
     ''' </summary>
     Public Sub ChangeSkin(ByVal newSkin As SkinEnum)
         _Skin = newSkin
@@ -94,12 +94,20 @@ Partial Public Class Application
                 ' main window & tab text color 
                 MediaItem.DefaultTextColor = Color.FromArgb(255, 224, 224, 224)
 
+            Case Else
+                For Each key As String In {"MainWindowBackgroundDarkBrush", "MainWindowTabBackgroundBrush",
+                                           "TabStripHeaderSelectedBrush", "TabStripHeaderFocusBrush", "TabStripTextBrush"}
+                    Current.Resources.Remove(key)
+                Next
+                MediaItem.DefaultBackColor = Nothing
+                MediaItem.DefaultTextColor = Nothing
+
         End Select
 
-        ' This copy runs after the Select for every skin, so log items always follow MediaItem
-        ' even when the skin sets no colours.
-        LogItemViewModel.DefaultBackColor = MediaItem.DefaultBackColor
-        LogItemViewModel.DefaultTextColor = MediaItem.DefaultTextColor
+        ' This copy runs after the Select for every skin, so log items always follow MediaItem,
+        ' or keep their own White and Black when it holds no colours.
+        LogItemViewModel.DefaultBackColor = If(MediaItem.DefaultBackColor, Colors.White)
+        LogItemViewModel.DefaultTextColor = If(MediaItem.DefaultTextColor, Colors.Black)
     End Sub
 #End Region
 

@@ -4,6 +4,7 @@ Imports System.ServiceModel
 Imports System.ServiceModel.Description
 Imports System.ServiceModel.Dispatcher
 Imports System.Threading
+Imports System.Threading.Tasks
 Imports System.Windows.Threading
 Imports GaldeLio.Common5
 Imports GaldeLio.Directory5
@@ -142,14 +143,17 @@ Partial Public Class Application
 
 #End Region
 
-    Private Async Sub Application_Exit(sender As Object, e As ExitEventArgs) Handles Me.Exit
+    Private Sub Application_Exit(sender As Object, e As ExitEventArgs) Handles Me.Exit
 
         ___BRDebug.EnterMethod($"Exit Code: {e.ApplicationExitCode}")
 
         ' ShutdownApplicationAsync repeats this check, so calling it from here after an earlier
         ' shutdown does nothing.
         If _IsShutdown = False Then
-            Await ShutdownApplicationAsync()
+            Dim shutdownTask As Task = ShutdownApplicationAsync()
+            Dim shutdownFrame As New DispatcherFrame()
+            shutdownTask.ContinueWith(Sub(t) shutdownFrame.Continue = False, TaskScheduler.Default)
+            System.Windows.Threading.Dispatcher.PushFrame(shutdownFrame)
         End If
 
         ___BRDebug.ExitMethod()

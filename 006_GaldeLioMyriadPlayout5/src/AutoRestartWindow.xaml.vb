@@ -46,8 +46,9 @@ Public Class AutoRestartWindow
 	Private Sub okButton_Click(sender As Object, e As RoutedEventArgs) Handles okButton.Click
 		' The timer is stopped before DialogResult is set so a late tick cannot set it a second
 		' time.
-		_TickTimer.Stop()
+		Dim timer As Timers.Timer = _TickTimer
 		_TickTimer = Nothing
+		If timer IsNot Nothing Then timer.Stop()
 		_WindowWatcher.UserClickedOk()
 		Me.DialogResult = New Nullable(Of Boolean)(True)
 	End Sub

@@ -189,7 +189,7 @@ Friend Class Executioner
                 Dim verb As String = ""
                 ' With no dot the area is the whole line and the verb stays empty.
                 If commandLine.Length > area.Length Then
-                    If iParameters > 0 Then
+                    If iParameters > area.Length Then
                         ' Verb is the text between the first dot and the first "(". For
                         ' "channel.listnames(x)" the area is "channel", "(" is at 17, and
                         ' Substring(8, 9) gives "listnames".

@@ -148,7 +148,7 @@ Namespace Commands
      Case RecorderCommandTypeEnum.GetStatus
       ' Replies with a JSON array holding one entry per recorder.
       Dim statusQuery = From r As MediaRecorderAudio In .MediaRecorders.Devices.Values Select
-                      New RecorderStatusResult() With {.RecorderIndex = r.Reference, .StationId = 0, .Status = r.Status, .MediaId = r.MediaId, .ItemTitle = If(r.MediaItem Is Nothing, "", r.MediaItem.ItemTitle)}
+                      New RecorderStatusResult() With {.RecorderIndex = r.Reference, .StationId = stationId, .Status = r.Status, .MediaId = r.MediaId, .ItemTitle = If(r.MediaItem Is Nothing, "", r.MediaItem.ItemTitle)}
 
       Return New PerformResult(PerformResult.ResultEnum.Success, "", Newtonsoft.Json.JsonConvert.SerializeObject(statusQuery))
     End Select

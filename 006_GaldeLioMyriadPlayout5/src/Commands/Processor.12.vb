@@ -305,7 +305,7 @@ Partial Public Class Processor
   '------------------------------------------------------------------------------
   Public ReadOnly Property HasVisibleRunningCommands As Boolean
     Get
-      Return _RunningCommands.Count > 0
+      Return _VisibleRunningCommands.Count > 0
     End Get
   End Property
 

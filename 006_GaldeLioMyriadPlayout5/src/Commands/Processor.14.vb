@@ -39,7 +39,9 @@ Namespace Commands
                     Dim lineState As HardwareLineStateEnum = HardwareLineStateEnum.UNKNOWN
                     ' The state name is matched ignoring case; on failure, the reply lists the
                     ' accepted states.
-                    If [Enum].TryParse(Of HardwareLineStateEnum)(parametersArray(2), True, lineState) = False Then
+                    If [Enum].TryParse(Of HardwareLineStateEnum)(parametersArray(2), True, lineState) = False OrElse
+                       Not [Enum].IsDefined(GetType(HardwareLineStateEnum), lineState) OrElse
+                       lineState = HardwareLineStateEnum.UNKNOWN Then
                         ___BRDebug.ExitMethod($"failed, invalid state: {parametersArray(2)}")
                         Return New PerformResult(PerformResult.ResultEnum.FailNoParameters,
                                                  $"Invalid lineState,valid values are : {GetValidHWLineStatesString()}")

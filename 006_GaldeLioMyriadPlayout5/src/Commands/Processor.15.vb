@@ -102,7 +102,7 @@ Partial Public Class Processor
                 End If
                 ' itemIndex is 1-based for callers. With 3 active items, "3" gives idx 2, the last
                 ' entry in QaeItems.
-                Dim idx As Integer = Val(parametersArray(1) - 1)
+                Dim idx As Integer = Val(parametersArray(1)) - 1
                 ' Valid idx runs 0 to ItemsCount-1, which is reported to callers as 1 to
                 ' ItemsCount.
                 If Not IsInRange(idx, 0, qae.ActiveItems.ItemsCount - 1) Then
@@ -133,7 +133,7 @@ Partial Public Class Processor
                     ___BRDebug.ExitMethod("failed, nothing currently in qae")
                     Return New PerformResult(PerformResult.ResultEnum.Failed, "QAE is currently empty")
                 End If
-                Dim idx1 As Integer = Val(parametersArray(1) - 1)
+                Dim idx1 As Integer = Val(parametersArray(1)) - 1
                 If Not IsInRange(idx1, 0, qae.ActiveItems.ItemsCount - 1) Then
                     ___BRDebug.ExitMethod("failed, not a valid itemIndex")
                     Return New PerformResult(PerformResult.ResultEnum.Failed, String.Format("itemIndex not valid, current valid values:1 to {0}", qae.ActiveItems.ItemsCount))
@@ -157,7 +157,7 @@ Partial Public Class Processor
                     ___BRDebug.ExitMethod("failed, nothing currently in qae")
                     Return New PerformResult(PerformResult.ResultEnum.Failed, "QAE is currently empty")
                 End If
-                Dim idx2 As Integer = Val(parametersArray(1) - 1)
+                Dim idx2 As Integer = Val(parametersArray(1)) - 1
                 If Not IsInRange(idx2, 0, qae.ActiveItems.ItemsCount - 1) Then
                     ___BRDebug.ExitMethod("failed, not a valid itemIndex")
                     Return New PerformResult(PerformResult.ResultEnum.Failed, String.Format("itemIndex not valid, current valid values:1 to {0}", qae.ActiveItems.ItemsCount))

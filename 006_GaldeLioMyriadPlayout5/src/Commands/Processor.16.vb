@@ -214,7 +214,15 @@ Partial Public Class Processor
                             ' Exit Select leaves the validation Select that starts at the verb
                             ' check, not just this If, so execution goes straight to the command
                             ' handling with mediaItem still Nothing.
-                            If playerIndex > 0 Then Exit Select
+                            If playerIndex > 0 Then
+                                If Not IsInRange(playerIndex, 1, .MediaPlayers.NumberPlayers) Then
+                                    '>>>*LogWrite>>>
+                                    WBDebug.ExitMethod("failed, invalid playerIndex:" & playerIndex.ToString)
+                                    '<<<*LogWrite<<<
+                                    Return New PerformResult(PerformResult.ResultEnum.InvalidStationId, "invalid playerIndex:" & playerIndex.ToString)
+                                End If
+                                Exit Select
+                            End If
                             '>>>*LogWrite>>>
                             WBDebug.ExitMethod("success, already closed")
                             '<<<*LogWrite<<<
@@ -339,6 +347,13 @@ Partial Public Class Processor
                         Return New PerformResult(PerformResult.ResultEnum.Failed, "no player specified")
                     End If
 
+                    If playerIndex > .MediaPlayers.NumberPlayers Then
+                        '>>>*LogWrite>>>
+                        WBDebug.ExitMethod("failed, invalid playerIndex:" & playerIndex.ToString)
+                        '<<<*LogWrite<<<
+                        Return New PerformResult(PerformResult.ResultEnum.InvalidParameters, "invalid playerIndex:" & playerIndex.ToString)
+                    End If
+
                     Dim volumePlayer As MediaPlayerBase = .MediaPlayers.Players.Item(playerIndex)
 
                     Dim volumePercentage As Single = 100.0F
@@ -384,6 +399,13 @@ Partial Public Class Processor
                         WBDebug.ExitMethod("failed, no player specified")
                         '<<<*LogWrite<<<
                         Return New PerformResult(PerformResult.ResultEnum.Failed, "no player specified")
+                    End If
+
+                    If playerIndex > .MediaPlayers.NumberPlayers Then
+                        '>>>*LogWrite>>>
+                        WBDebug.ExitMethod("failed, invalid playerIndex:" & playerIndex.ToString)
+                        '<<<*LogWrite<<<
+                        Return New PerformResult(PerformResult.ResultEnum.InvalidParameters, "invalid playerIndex:" & playerIndex.ToString)
                     End If
 
                     Dim previewPlayer As MediaPlayerBase = .MediaPlayers.Players.Item(playerIndex)

@@ -63,9 +63,8 @@ Namespace Commands
                     Dim RemotePort As Integer = CInt(Val(parametersArray(1)))
                     Dim RemoteMessageToSend As String = parametersArray(2)
 
-                    ' A port outside 1 to 65535 also exits here, with the address-not-specified
-                    ' message.
-                    If String.IsNullOrWhiteSpace(RemoteIPAddress) Or Not IsInRange(Val(RemotePort), 1, MAX_UDP_PORT) Then
+                    ' A blank address exits here, before the port is checked.
+                    If String.IsNullOrWhiteSpace(RemoteIPAddress) Then
                         ___BRDebug.ExitMethod2(DebugMode.Normal, $"failed, no address", "HandleRemoteCommand", "D:\Developer\Repos\MyriadPlayout5\MyriadPlayout5\ExternalConnections\Commands\RemoteCommands.vb", 60)
                         Return New GaldeLio.MyriadPlayoutCore5.Commands.PerformResult(
                             GaldeLio.MyriadPlayoutCore5.Commands.PerformResult.ResultEnum.SubsystemNotSpecified,
@@ -136,7 +135,7 @@ Namespace Commands
                     Dim RemotePort As Integer = CInt(Val(parametersArray(1)))
                     Dim RemoteMessageToSend As String = parametersArray(2)
 
-                    If String.IsNullOrWhiteSpace(RemoteIPAddress) Or Not IsInRange(Val(RemotePort), 1, MAX_UDP_PORT) Then
+                    If String.IsNullOrWhiteSpace(RemoteIPAddress) Then
                         ___BRDebug.ExitMethod2(DebugMode.Normal, $"failed, no address", "HandleRemoteCommand", "D:\Developer\Repos\MyriadPlayout5\MyriadPlayout5\ExternalConnections\Commands\RemoteCommands.vb", 114)
                         Return New GaldeLio.MyriadPlayoutCore5.Commands.PerformResult(
                             GaldeLio.MyriadPlayoutCore5.Commands.PerformResult.ResultEnum.SubsystemNotSpecified,

@@ -87,9 +87,11 @@ Namespace Commands
                             Dim nowPlayingItems As New List(Of SimpleNowPlayingItem)
                             ' ToList copies the items first, so the loop does not enumerate the
                             ' shared list directly while it may be replaced.
-                            For Each item In stationCurrentInfo.CurrentOcpLogItems.ToList
-                                nowPlayingItems.Add(New SimpleNowPlayingItem(item))
-                            Next
+                            SyncLock stationCurrentInfo.CurrentOcpLogItems
+                                For Each item In stationCurrentInfo.CurrentOcpLogItems.ToList
+                                    nowPlayingItems.Add(New SimpleNowPlayingItem(item))
+                                Next
+                            End SyncLock
                             Dim resultJsonString = JsonConvert.SerializeObject(nowPlayingItems)
                             Debug.WriteLine($"OUT: {THIS_METHOD} result: {resultJsonString}")
                             Return New PerformResult(PerformResult.ResultEnum.Success, "", resultJsonString)
@@ -189,7 +191,10 @@ Namespace Commands
                         Try
                             ' The full log items are serialized as they are, so the JSON shape
                             ' follows LogItem's public members.
-                            Dim resultJsonString = JsonConvert.SerializeObject(stationCurrentInfo.CurrentOcpLogItems.ToList)
+                            Dim resultJsonString As String
+                            SyncLock stationCurrentInfo.CurrentOcpLogItems
+                                resultJsonString = JsonConvert.SerializeObject(stationCurrentInfo.CurrentOcpLogItems.ToList)
+                            End SyncLock
                             Debug.WriteLine($"OUT: {THIS_METHOD} result: {resultJsonString}")
                             Return New PerformResult(PerformResult.ResultEnum.Success, "", resultJsonString)
                         Catch ex As Exception

@@ -22,7 +22,7 @@ Namespace Commands
             ' up.
             If String.IsNullOrWhiteSpace(commandLine) Then
                 ___BRDebug.ExitMethod2(DebugMode.Normal, "failed, no commandLine", "HandleLegacyCommand", "D:\Developer\Repos\MyriadPlayout5\MyriadPlayout5\ExternalConnections\Commands\LegacyCommands.vb", 41)
-                Return New PerformResult((PerformResult.ResultEnum.CommandAlreadyRunning), "No Command")
+                Return New PerformResult((PerformResult.ResultEnum.UnknownCommand), "No Command")
             End If
 
             ' Only the first active station is used; FirstOrDefault gives Nothing when there are

@@ -161,10 +161,9 @@ Partial Public Class Processor
         ' less), so timings already present on the item are never overwritten by the client's
         ' values.
         If .MediaItem IsNot Nothing AndAlso .MediaItem.MediaLength.End <= TimeSpan.Zero Then
-          ' Media length is applied only for a positive MediaStart, while intro and hook are
-          ' applied for a positive end. Zero means "not sent", since zero values are left out of
-          ' the JSON.
-          If Me.MediaStart > TimeSpan.Zero Then
+          ' Media length, intro and hook are each applied for a positive end. Zero means "not
+          ' sent", since zero values are left out of the JSON.
+          If Me.MediaEnd > TimeSpan.Zero Then
             .MediaItem.MediaLength.SetStartAndEnd(Me.MediaStart, Me.MediaEnd)
           End If
           If Me.IntroEnd > TimeSpan.Zero Then

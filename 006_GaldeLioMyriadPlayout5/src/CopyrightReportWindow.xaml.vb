@@ -123,10 +123,10 @@ Public Class CopyrightReportWindow
                             ' The separator comes from the template's csvExportSeparator setting.
                             .Delimiter = RestoreTypographics2(Me.CopyrightReport.CsvExportSeparator)
                             If .Delimiter = "," Then
-                                ' With a comma separator, only fields that contain a comma are
-                                ' quoted, and blank fields never are. Other separators keep
-                                ' CsvHelper's own quoting rules.
-                                .ShouldQuote = Function(str, context) Not String.IsNullOrWhiteSpace(str) AndAlso str.Contains(",")
+                                ' With a comma separator, only fields that contain a comma, a
+                                ' double quote or a line break are quoted, and blank fields never
+                                ' are. Other separators keep CsvHelper's own quoting rules.
+                                .ShouldQuote = Function(str, context) Not String.IsNullOrWhiteSpace(str) AndAlso (str.Contains(",") OrElse str.Contains("""") OrElse str.Contains(vbCr) OrElse str.Contains(vbLf))
                             End If
                             .CultureInfo = CultureInfo.CurrentCulture
 
@@ -823,7 +823,12 @@ Public Class CopyrightReportWindow
             Dim reportDirectory = Path.Combine(MyriadDatabase.FileLocations.Reports, "Copyright", "Templates")
             For Each cprtReportTemplateFile In My.Computer.FileSystem.GetFiles(reportDirectory, FileIO.SearchOption.SearchAllSubDirectories, "*.xml")
 
-                Dim reportXDoc = Xml.Linq.XDocument.Load(cprtReportTemplateFile)
+                Dim reportXDoc As Xml.Linq.XDocument = Nothing
+                Try
+                    reportXDoc = Xml.Linq.XDocument.Load(cprtReportTemplateFile)
+                Catch exL As Exception
+                    AppendException2(exL)
+                End Try
                 If reportXDoc Is Nothing Then
                     Append($"The report file {cprtReportTemplateFile} could not be loaded.", DebugMode.Normal, DebugIndent.None)
                 Else
@@ -924,7 +929,7 @@ Public Class CopyrightReportWindow
             Next
 
         Catch ex As Exception
-            ' An error outside a column, such as XML that cannot be loaded, ends the scan. Reports
+            ' An error outside a column and outside loading a file's XML ends the scan. Reports
             ' read before it are still returned.
             AppendException2(ex)
             'NOOP reports may be empty

@@ -102,11 +102,15 @@ Partial Public Class DebugStatusWindow
             win = New DebugStatusWindow With {.Owner = owner}
         End If
         win.Show() 'If a window is already open then this does nothing
-        win.WindowState = WindowState.Normal
+        If win.WindowState = WindowState.Minimized Then win.WindowState = WindowState.Normal
         win.BringIntoView()
+        win.Activate()
     End Sub
 
     Private Sub DebugStatusWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        For Each StationInfo In AllStations
+            StationInfo.StopWatching()
+        Next
         AllStations.Clear()
     End Sub
 
@@ -136,6 +140,10 @@ Partial Public Class DebugStatusWindow
             ' are mirrored. If the station or its queue is Nothing, there is nothing to watch.
             QaeItems.AddRange(station?.Qae?.ActiveItems.GetAllItems)
             _StationQaeItems = station?.Qae?.ActiveItems
+        End Sub
+
+        Friend Sub StopWatching()
+            _StationQaeItems = Nothing
         End Sub
 
         Private Sub _StationQaeItems_ListChanged(sender As QaeItems, e As Specialized.NotifyCollectionChangedEventArgs) Handles _StationQaeItems.ListChanged

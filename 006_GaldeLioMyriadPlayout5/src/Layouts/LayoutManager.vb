@@ -353,8 +353,9 @@ Namespace Layouts
 				Next
 
 				' This repeats until at least one local layout loads. When a pass loads none, the
-				' application layouts are copied in and the folder is read again through Continue
-				' Do.
+				' application layouts are copied in once and the folder is read again through
+				' Continue Do.
+				Dim appLayoutsCopied As Boolean = False
 				Do While AllLocalLayoutInfos.Count <= 0
 					Dim localFilesr As ReadAllLayoutsResults = ReadAllLayouts(_LocalLayoutsPath)
 					If Not localFilesr Is Nothing Then
@@ -383,6 +384,8 @@ Namespace Layouts
 						Next
 
 						If localFilesr.Layouts.Count = 0 Then
+							If appLayoutsCopied Then Exit Do
+							appLayoutsCopied = True
 							If localFilesr.RejectedFiles.Count > 0 Then
 								MessageBox.Show(String.Format("The following Layouts were not compatible with this version of Myriad and have been moved to '{0}'", localLayoutsArchivePath) & vbLf & vbLf & String.Join(vbCrLf, localFilesr.RejectedFiles.ToArray) & vbLf & vbLf & "The default Myriad Layouts will now be re-installed", GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
 							End If
@@ -407,6 +410,8 @@ Namespace Layouts
 						End If
 
 						AllLocalLayoutInfos.AddRange(localFilesr.Layouts)
+					Else
+						Exit Do
 					End If
 				Loop
 

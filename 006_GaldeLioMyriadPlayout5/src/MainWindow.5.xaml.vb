@@ -54,7 +54,8 @@ Partial Class MainWindow
         ' throws.
         Dim _ContactWindow As New ContactWindow(My.Application.DirectoryDatabase) With {.Owner = HelperWpf.FindParent(Of Window)(CType(sender, DependencyObject))}
         Dim _Contact As Contact = Await My.Application.DirectoryDatabase.ReadContactAsync(e.Contact.Reference, False)
-        _ContactWindow.InitialiseAsync(_Contact, AddressOf EditContactsPermissionHandler)
+        If _Contact Is Nothing Then Return
+        Await _ContactWindow.InitialiseAsync(_Contact, AddressOf EditContactsPermissionHandler)
         _ContactWindow.Show()  'NOTE: Use of a modal here will cause the database to go out-of-scope whilst it is passed back to the calling window
     End Sub
 

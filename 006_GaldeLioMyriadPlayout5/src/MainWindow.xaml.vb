@@ -152,10 +152,9 @@ Partial Class MainWindow
     End Sub
 
     Sub ProcessStationClosing(closingStation As ActiveStationInfo)
-        ' The key bindings are only disabled when the closing station is the last entry in
-        ' ActiveStations. When the list is empty, LastOrDefault gives Nothing, so a Nothing
-        ' station also matches here.
-        If closingStation Is ActiveStations.LastOrDefault?.ActiveStationInfo Then
+        ' The key bindings are only disabled when no station other than the closing one remains
+        ' in ActiveStations. When the list is empty, nothing else remains, so they are disabled.
+        If Not ActiveStations.Any(Function(s) s.ActiveStationInfo IsNot closingStation) Then
             DisableQaeKeyBindings()
         End If
     End Sub

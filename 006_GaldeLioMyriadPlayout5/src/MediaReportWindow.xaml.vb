@@ -197,6 +197,7 @@ Public Class MediaReportWindow
             ' in the grid while the export runs then do not affect the loop.
             Dim selectedContent = New MediaItemViewModel(MediaLibraryControl.SearchResultsGrid.SelectedItems.Count - 1) {}
             MediaLibraryControl.SearchResultsGrid.SelectedItems.CopyTo(selectedContent, 0)
+            selectedContent = selectedContent.Where(Function(c) c.ContentType = MediaItem.ContentTypesEnum.MusicTrak).ToArray()
             Dim lastIndex = selectedContent.Count - 1
             Dim exportedCount As Integer
             For index = 0 To lastIndex

@@ -79,8 +79,9 @@ Class PlayoutStatusWindow
 
         win.Show()
         ' Restores the window if it was minimised.
-        win.WindowState = WindowState.Normal
+        If win.WindowState = WindowState.Minimized Then win.WindowState = WindowState.Normal
         win.BringIntoView()
+        win.Activate()
     End Sub
 
 End Class

@@ -85,7 +85,7 @@ Partial Public Class PlayoutSvcHost
         If vEx.InnerException IsNot Nothing AndAlso (TypeOf vEx.InnerException Is HttpListenerException) Then
           ReportError("opening the Service Host for the Myriad Playout Service Host (HTTP) (HTTP Listener Exception, usually NETSH issue)", vEx, True)
           'Present helpful dialog to the user as this is a very common problem...
-          If MessageBox.Show("Myriad could not open the 'Service Host' to allow for HTTP Control." & ControlChars.Lf & ControlChars.Lf & "Would you like to see more information about how to fix this issue?", GetApplicationTitle(), MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No) = MessageBoxResult.Yes Then
+          If Not silentMode AndAlso MessageBox.Show("Myriad could not open the 'Service Host' to allow for HTTP Control." & ControlChars.Lf & ControlChars.Lf & "Would you like to see more information about how to fix this issue?", GetApplicationTitle(), MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No) = MessageBoxResult.Yes Then
             GaldeLio.MyriadPlayoutCore5.PlayoutCoreShared.DisplayHttpServiceInformation(p)
           End If
         Else

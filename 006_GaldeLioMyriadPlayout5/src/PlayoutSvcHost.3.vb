@@ -187,6 +187,10 @@ Partial Public Class PlayoutSvcHost
         Const MethodName As String = "FavouritesGetCurrentSet"
         ___BRDebug.EnterMethod2(DebugMode.Normal, "", MethodName)
         MetricsWatcher.TrackEvent(MethodName)
+        If My.Application.Favourites Is Nothing Then
+            ___BRDebug.ExitMethod2(DebugMode.Normal, "no Favourites model", MethodName)
+            Return Nothing
+        End If
         ___BRDebug.ExitMethod2(DebugMode.Normal, "", MethodName)
         Return My.Application.Favourites.CurrentSet
     End Function

@@ -274,7 +274,7 @@ Partial Public Class PlayoutSvcHost
         Const THIS_METHOD As String = "QaeGetCurrentItems"
         ___BRDebug.EnterMethod2(DebugMode.Normal, "", THIS_METHOD)
 
-        MetricsWatcher.TrackEvent("QaeGetCurrentItem")
+        MetricsWatcher.TrackEvent(THIS_METHOD)
 
         If _MyriadDatabase Is Nothing Then
             Dim err As New ErrorData("no database open")

@@ -165,8 +165,7 @@ Private _StationId As Int32 = 0
         ___BRDebug.ExitMethod2(DebugMode.Normal, "item not found")
         Throw New WebFaultException(Of ErrorData)(New ErrorData("item not found"), HttpStatusCode.Conflict)
       End If
-      .SetItemChainTypeAsync(ItemSequence, chainType, True)
-      Dim ActualResult As Boolean = True
+      Dim ActualResult As Boolean = .SetItemChainTypeAsync(ItemSequence, chainType, True).GetAwaiter.GetResult()
       ___BRDebug.ExitMethod2(DebugMode.Normal, $"result: {ActualResult.ToString}")
       Return ActualResult
     End With

@@ -14,13 +14,11 @@ Partial Public Class PlayoutSvcHost
     ''' </summary>
     Private Sub _Qae_ModeChangedEvent(sender As MyriadPlayoutCore5.QnxtAudioEngine, e As MyriadPlayoutCore5.QnxtAudioEngine.ModeChangedEventArgs) Handles _Qae.ModeChangedEvent
         ' Only one mode-change send runs at a time; a change raised while the previous send is
-        ' still running is dropped, not queued, and _QaeCurrentItemParams is not refreshed for it.
-        If Not _SendQaeEventToSubscribersTask Is Nothing AndAlso Not _SendQaeEventToSubscribersTask.IsCompleted Then
-            Return
-        End If
+        ' still running is queued to run after it.
+        Dim previousTask As Task = _SendQaeEventToSubscribersTask
         ' The lambda reads sender.CurrentItem and the state when the task runs, not when the event
         ' was raised, so a quick second change can be reported in place of the first.
-        _SendQaeEventToSubscribersTask = Task.Run(
+        Dim sendChange As Action =
                 Sub()
                     Dim currentItem As MyriadPlayoutCore5.QaeBaseItem = sender.CurrentItem
                     Dim params As New MyriadPlayoutCore5.RemoteMyriadPlayoutService.IPlayoutSvcCallback.QaeCallbackParams()
@@ -42,7 +40,13 @@ Partial Public Class PlayoutSvcHost
 
                     SendEventCallbackToSubscribersInternal(params)
 
-                End Sub)
+                End Sub
+
+        If previousTask Is Nothing OrElse previousTask.IsCompleted Then
+            _SendQaeEventToSubscribersTask = Task.Run(sendChange)
+        Else
+            _SendQaeEventToSubscribersTask = previousTask.ContinueWith(Sub(t) sendChange())
+        End If
 
     End Sub
 

@@ -276,7 +276,7 @@ Public Class QuickRecorderView
             Return
         End If
 
-        If dropInfo.Data Is Nothing Then
+        If TypeOf dropInfo.Data Is DataObject AndAlso CType(dropInfo.Data, DataObject).ContainsFileDropList() Then
             'Check for file on disk
             Try
                 dropInfo.Effects = If((CType(dropInfo.Data, DataObject).GetFileDropList.Cast(Of String)) _
@@ -305,7 +305,7 @@ Public Class QuickRecorderView
             Return
         End If
 
-        If dropInfo.Data Is Nothing Then
+        If TypeOf dropInfo.Data Is DataObject AndAlso CType(dropInfo.Data, DataObject).ContainsFileDropList() Then
             'Check for file on disk
             Try
                 Dim sFilename = (CType(dropInfo.Data, DataObject).GetFileDropList.Cast(Of String)).FirstOrDefault(Function(item) (GetMediaTypeFromFileExtension(item) = MediaTypeEnum.Audio))
@@ -1269,6 +1269,7 @@ Public Class QuickRecorderView
             ' The id is read before saving because a successful SaveMediaItem ends with
             ' ClearDetails, which sets MediaId back to Nothing. EditItem is raised only when
             ' nothing is unsaved or the save succeeds.
+            If _IsEdited AndAlso (MyriadDatabase IsNot Nothing) AndAlso (Not MyriadDatabase.Media.IsMediaIdValid(MediaId.Value)) AndAlso (Not FindNextEmptyMediaId()) Then Return
             iTemp = MediaId.Value
             'save current work
             If Not _IsEdited OrElse SaveMediaItem() Then RaiseEvent EditItem(Me, New IViewTileEditable.EditMediaIdEventArgs(iTemp))
@@ -1388,9 +1389,8 @@ Public Class QuickRecorderView
 
     Private Sub PlayPauseToggle()
         With _AxEditor.Editor.Position
-            ' Does nothing, not even pause or continue, while the cursor is within the last 10
-            ' seconds of the audio. For a 44100 Hz file that is the final 441000 samples.
-            If .CurrentPosition >= (.TotalSamples - .SecToSamples(10)) Then Return
+            ' Does nothing, not even pause or continue, when there is no audio.
+            If .TotalSamples <= 0 Then Return
 
             Select Case _AxEditor.Status
                 Case PSQAudioEditorAx.PSQAudioEditorStatus.Playing

@@ -31,7 +31,7 @@ Partial Public Class SRMMixer
             ' channel 7; Reference 6 gives 9 and is dropped by the range check below.
             Dim VirtualChannel As Integer = FirstMyriadChannel + Channel.Reference - 1
 
-            If ModGeneral.IsInRange(VirtualChannel, 0, NumberChannels - 1) Then
+            If ModGeneral.IsInRange(VirtualChannel, FirstMyriadChannel, FirstMyriadChannel + NumberMyriadChannels - 1) Then
 
                 ' A player starting while it is still closing turns its lamp off instead of
                 ' lighting it.
@@ -222,7 +222,9 @@ Partial Public Class SRMMixer
 
             If _SerialPort Is Nothing Then Exit Sub
 
-            _SendMessageQueue.Enqueue(sendString)
+            SyncLock _SendMessageQueue
+                _SendMessageQueue.Enqueue(sendString)
+            End SyncLock
 
             ' The timer is one-shot (AutoReset False, 100 ms), so at most one message is written
             ' per 100 ms. The four startup requests take about 400 ms to go out.
@@ -234,7 +236,10 @@ Partial Public Class SRMMixer
 
             Try
 
-                Dim MessageToSend = _SendMessageQueue.Dequeue  'If nothing in the queue then go to the catch that catches InvalidOperationException
+                Dim MessageToSend As String
+                SyncLock _SendMessageQueue
+                    MessageToSend = _SendMessageQueue.Dequeue  'If nothing in the queue then go to the catch that catches InvalidOperationException
+                End SyncLock
 
                 Try
 
@@ -248,7 +253,9 @@ Partial Public Class SRMMixer
                 End Try
 
                 ' Restart only while messages remain, so the timer idles when the queue is empty.
-                If _SendMessageQueue.HasItems Then _SendTimer.Start()
+                SyncLock _SendMessageQueue
+                    If _SendMessageQueue.HasItems Then _SendTimer.Start()
+                End SyncLock
 
             Catch ex As InvalidOperationException
 
@@ -349,7 +356,7 @@ Partial Public Class SRMMixer
                 LineBody = recieveString.Substring(2)
             End If
 
-            Select Case recieveString.Substring(0, 2).ToUpper()
+            Select Case Left(recieveString, 2).ToUpper()
 
                 Case "!B"  'External pin input used for mic on triggers
 

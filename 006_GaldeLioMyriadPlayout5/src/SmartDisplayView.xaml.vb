@@ -132,7 +132,7 @@ Public Class SmartDisplayView
 
         ' Only the elements below the view model's root are copied; that root's name and
         ' attributes are not kept.
-        settingsXElement.Add(_ViewModel.GetXml.Descendants)
+        settingsXElement.Add(_ViewModel.GetXml.Elements)
 
         Return settingsXElement
     End Function

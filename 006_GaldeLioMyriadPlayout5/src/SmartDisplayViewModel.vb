@@ -417,8 +417,8 @@ Public Class SmartDisplayViewModel : Implements INotifyPropertyChanged
                 ' This VB string comparison is true for any non-empty string, and Nothing
                 ' counts as empty. An empty or missing location clears Image.
                 If _ImageLocation > "" Then
-                    ' If the conversion throws, the exception is swallowed. Image then keeps
-                    ' its previous bitmap while ImageLocation still changes and notifies.
+                    ' If the conversion throws, the error is logged and Image is cleared,
+                    ' while ImageLocation still changes and notifies.
                     Try
                         Dim iconConvert As New UriToCachedBitmapImageConverter
                         Dim bmpImage As Object = iconConvert.Convert(FullImageLocation, Nothing, Nothing, System.Globalization.CultureInfo.CurrentCulture)
@@ -429,7 +429,8 @@ Public Class SmartDisplayViewModel : Implements INotifyPropertyChanged
                         End If
 
                     Catch ex As Exception
-
+                        Image = Nothing
+                        ReportError("loading the image for the SmartDisplayView ", ex, True)
                     End Try
                 Else
                     Image = Nothing

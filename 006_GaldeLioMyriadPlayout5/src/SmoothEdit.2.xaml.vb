@@ -332,15 +332,21 @@ RunProcess:
 
                 Try
                     _ExternalEditorProcess.Start()
-                    ' PriorityClass can only be set once the process is running, so it must follow
-                    ' Start; if either step throws, the catch below resets the editor state.
-                    _ExternalEditorProcess.PriorityClass = .PriorityClass
                 Catch ex As Exception
+                    ReportError("starting the external audio editor", ex, False)
                     _ExternalEditorProcess = Nothing
                     ExternalEditorActive = False
                     ' The exit handler is reused here with Nothing for both sender and args, so
                     ' that handler must accept Nothing for both.
                     _ExternalEditorProcess_Exited(Nothing, Nothing)
+                    Exit Sub
+                End Try
+
+                ' PriorityClass can only be set once the process is running, so it must follow
+                ' Start; a failure here leaves the running editor and its state in place.
+                Try
+                    _ExternalEditorProcess.PriorityClass = .PriorityClass
+                Catch ex As Exception
                 End Try
             End If
         End With

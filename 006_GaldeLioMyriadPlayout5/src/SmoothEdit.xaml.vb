@@ -184,14 +184,23 @@ Partial Public Class SmoothEditWindow
                     ' Disables the editor commands for the duration of the mix.
                     SetEditorDoingAction()
 
-                    With _AxEditor.Editor
-                        'Call the ocx to copy the contents of the audio file into the editor
-                        'clipboard and perform mixing/overlapping before pasting from the clipboard
-                        .MixFromFile(intOrigPercent, filename, intNewPercent)
-                    End With
-
-                    ClearEditorDoingAction()
+                    Try
+                        With _AxEditor.Editor
+                            'Call the ocx to copy the contents of the audio file into the editor
+                            'clipboard and perform mixing/overlapping before pasting from the clipboard
+                            .MixFromFile(intOrigPercent, filename, intNewPercent)
+                        End With
+                    Catch
+                        HideProgressBar()
+                        Throw
+                    Finally
+                        ClearEditorDoingAction()
+                    End Try
                 End Using
+            Else
+                'cancel was pressed
+                HideProgressBar()
+                Return
             End If
 
         Else
@@ -202,14 +211,19 @@ Partial Public Class SmoothEditWindow
 
                 SetEditorDoingAction()
 
-                With _AxEditor.Editor
-                    .BeginOperations()
-                    'Paste the contents of the audio file into the editor
-                    .PasteFromFile(filename)
-                    .EndOperations()
-                End With
-
-                ClearEditorDoingAction()
+                Try
+                    With _AxEditor.Editor
+                        .BeginOperations()
+                        'Paste the contents of the audio file into the editor
+                        .PasteFromFile(filename)
+                        .EndOperations()
+                    End With
+                Catch
+                    HideProgressBar()
+                    Throw
+                Finally
+                    ClearEditorDoingAction()
+                End Try
             End Using
         End If
 

@@ -41,12 +41,12 @@ Partial Public Class SmoothEditWindow
                     ' nothing is saved.
                     If MessageBox.Show(String.Format("There is already a Preset called '{0}', do you want to replace it?", NewPresetName), GetApplicationTitle,
                                        MessageBoxButton.YesNo, MessageBoxImage.Question, MessageBoxResult.No) = MessageBoxResult.No Then Exit Sub
-                    ' Just remove the old one
-                    HourRestrictionsPresets.Remove(ExistingPreset)
                 End If
                 ' The collection and the current selection change only when the save reports
                 ' success.
                 If Presets.SavePreset(MyriadDatabase, Presets.PresetTypeEnum.HourRestrictionsPreset, NewPresetItem) Then
+                    ' Just remove the old one
+                    If ExistingPreset IsNot Nothing Then HourRestrictionsPresets.Remove(ExistingPreset)
                     HourRestrictionsPresets.Add(NewPresetItem)
                     Me.SelectedHourRestrictionPreset = NewPresetItem
                 End If

@@ -249,6 +249,7 @@ Partial Public Class SmoothEditWindow
                 ' double-clicks add commands one after another.
                 Me.CommandTextBox.SelectedText = $"{command.Format}" + vbCrLf
                 Me.CommandTextBox.SelectionStart = Me.CommandTextBox.SelectionStart + Me.CommandTextBox.SelectionLength
+                Me.CommandTextBox.SelectionLength = 0
                 command = Nothing
                 Return
             End If

@@ -493,9 +493,9 @@ Partial Public Class SmoothEditWindow
                         defaultPreservePitch = .CustomPreference("TimeStretchPreservePitch", False)
                     End With
                 End If
-                ' The dialog's starting length is the selection length times the stored ratio,
-                ' e.g. a 10 second selection with ratio 1.2 starts at 12 seconds.
-                Dim defaultLength As TimeSpan = TimeSpan.FromSeconds(Me.SelectedLength.TotalSeconds * defaultRatio)
+                ' The dialog's starting length is the selection length divided by the stored ratio,
+                ' e.g. a 10 second selection with ratio 0.8 starts at 12.5 seconds.
+                Dim defaultLength As TimeSpan = TimeSpan.FromSeconds(Me.SelectedLength.TotalSeconds / defaultRatio)
                 If dialogTransform.Stretch(Me.SelectedLength, defaultLength, defaultPreservePitch) Then
 
                     ' The ratio is worked out again from the chosen length as selected length /
@@ -627,6 +627,7 @@ Partial Public Class SmoothEditWindow
                                 Try
                                     My.Computer.FileSystem.RenameFile(destFile, Path.GetFileName(Me._MediaItem.MediaLocation))
                                 Catch ex As Exception
+                                    ReportError($"renaming {destFile} to {Me._MediaItem.MediaLocation}", ex, False)
                                 End Try
                             Catch ex As Exception
                                 ReportError($"deleting the old file {Me._MediaItem.MediaLocation}", ex, False)

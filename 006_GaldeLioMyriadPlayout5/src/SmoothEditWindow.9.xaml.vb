@@ -69,10 +69,9 @@ Partial Public Class SmoothEditWindow
 
         If _OpenEditorMode = EditMediaTypeEnum.Psq Then
             With _AxEditor.Editor.Position
-                ' VB gives AndAlso higher precedence than OrElse. So this tests the selection
-                ' length when there is a selection, and otherwise the visible view span.
-                If _HasMediaSelection AndAlso (.EndSelect - .StartSelect < .SecToSamples(10)) OrElse
-                    (Not _HasMediaSelection) AndAlso (.EndView - .StartView < .SecToSamples(10)) Then
+                ' Only a start without a selection tests the visible view span; a selection plays
+                ' at any length.
+                If (Not _HasMediaSelection) AndAlso (.EndView - .StartView < .SecToSamples(10)) Then
 
                     ' Don't play something that's less than ten seconds long.
                     Return
@@ -254,6 +253,9 @@ Partial Public Class SmoothEditWindow
                 .CurrentPosition = _AxEditor.GetSamplesFromTime(_MediaItem.MediaLength.End)
                 If .StartView > .CurrentPosition Then
                     .StartView = .CurrentPosition
+                ElseIf .EndView < .CurrentPosition Then
+                    .StartView = .StartView + (.CurrentPosition - .EndView)
+                    .EndView = .CurrentPosition
                 End If
             End With
 

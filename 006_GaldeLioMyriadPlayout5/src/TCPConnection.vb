@@ -262,7 +262,7 @@ Public Class TCPConnection
             Else
                 'Find the next terminator - this can be one or two characters long
                 'determine how long the terminator string is
-                endPosition = _NetworkBuffer.IndexOf(ActualTerminator, StringComparison.InvariantCultureIgnoreCase)
+                endPosition = _NetworkBuffer.IndexOf(ActualTerminator, StringComparison.OrdinalIgnoreCase)
 
                 If endPosition >= 0 Then
                     If SpecialHandlingTriggered Then
@@ -294,7 +294,7 @@ Public Class TCPConnection
 
                     Dim receivedMessageType As String = completeMessage.Substring(0, messageLength).ToUpper()
                     If (receivedMessageType = "+CONNECTED") Then
-                        ServerInformation = completeMessage.Substring(messageLength + 1)
+                        ServerInformation = If(messageLength < completeMessage.Length, completeMessage.Substring(messageLength + 1), "")
                         RaiseEvent ServerInformationRecieved(Me, Nothing)
                     End If
                     RaiseEvent MessageReceived(Me, New MessageEventArgs(completeMessage))
@@ -403,13 +403,13 @@ Public Class TCPConnection
                 Catch ex As Exception
                     'do nothing
                 End Try
-
-                Try
-                    LocalTCPClient.Dispose()
-                Catch ex As Exception
-                    'do nothing
-                End Try
             End If
+
+            Try
+                LocalTCPClient.Dispose()
+            Catch ex As Exception
+                'do nothing
+            End Try
 
             'Only clear our instance of the TCP object if the version we want to close is the current one.
             If LocalTCPClient Is _TcpClient Then
@@ -524,6 +524,8 @@ Public Class TCPConnection
                 Else
                     StopConnection()
                 End If
+            Else
+                StopConnection()
             End If
         End If
 
@@ -531,19 +533,23 @@ Public Class TCPConnection
         _RemoteComputerAddress = computerAddress
         _RemoteComputerPort = computerPort
 
-        _CancelationTokenSource = New CancellationTokenSource()
+        If _CancelationTokenSource IsNot Nothing Then
+            _CancelationTokenSource.Cancel(False)
+        End If
+        Dim LocalCancelationTokenSource As New CancellationTokenSource()
+        _CancelationTokenSource = LocalCancelationTokenSource
 
         Do
-            If Await DoConnectAsync(_CancelationTokenSource.Token, silentMode) Then
+            If Await DoConnectAsync(LocalCancelationTokenSource.Token, silentMode) Then
                 WasConnected = True
                 ' The result is ignored. A read loop that ended on an error or a server close
                 ' leads straight back to a new connect attempt.
-                Await DoNetworkLoopAsync(_CancelationTokenSource.Token)
+                Await DoNetworkLoopAsync(LocalCancelationTokenSource.Token)
             Else
                 ___BRDebug.ExitMethod2(DebugMode, "Failed to connect, Result:False")
                 Return
             End If
-        Loop Until _CancelationTokenSource.IsCancellationRequested
+        Loop Until LocalCancelationTokenSource.IsCancellationRequested
         ' StopConnection has normally closed the link already. This only covers a cancel that
         ' left the status at Connected.
         If _Status >= StatusEnum.Connected Then
@@ -586,6 +592,10 @@ Public Class TCPConnection
                 ' SendMessage, which checks _Status.
                 Status = StatusEnum.Connected
                 RaiseEvent Connected(Me, Nothing)
+            Catch exc As Exception When ct.IsCancellationRequested
+                ' StopConnection disposed the client while it was still connecting.
+                ___BRDebug.ExitMethod2(DebugMode, "Stopped while connecting")
+                Return False
             Catch exc As SocketException
                 Select Case exc.NativeErrorCode
                     Case 10061 ' Connection Refused
@@ -602,7 +612,7 @@ Public Class TCPConnection
             Catch exc As Exception
                 ___BRDebug.Append("Failed to connect (generalException) " & exc.ToString(), DebugMode.Normal, DebugIndent.None)
                 CloseNetConnection()
-                RaiseEvent ConnectionException(Me, exc)
+                RaiseEvent ConnectionException(Me, TryCast(exc, SocketException))
                 ___BRDebug.ReportError($"(general exception) connecting to '{_RemoteComputerAddress}:{_RemoteComputerPort}'", exc, silentMode)
                 ___BRDebug.ExitMethod2(DebugMode, "Failed with General Exception")
                 Return False

@@ -613,10 +613,12 @@ Module Program
                 For Each nMediaId In tag
                   ' The ".zip" extension is what makes ExportMediaFile take the transport-file
                   ' branch for every item in the batch.
-                  Dim tag2 = ExportMediaFile($"{System.IO.Path.Combine(sPath, $"{MyriadMedia.GetMediaItemFileTitle(nMediaId)}.zip")}", nMediaId)
-                  ' The first non-zero result stops the batch and skips the close, save and stamp
-                  ' below.
+                  Dim exported As Boolean
+                  Dim tag2 = ExportMediaFile($"{System.IO.Path.Combine(sPath, $"{MyriadMedia.GetMediaItemFileTitle(nMediaId)}.zip")}", nMediaId, exported)
+                  ' The first non-zero result, or an item that is not exported, stops the batch and
+                  ' skips the close, save and stamp below.
                   If tag2 <> 0 Then Return tag2
+                  If Not exported Then Return -1
                 Next
               End If
             End If
@@ -750,6 +752,7 @@ Module Program
         Dim additionalProperites = New Dictionary(Of String, String) From {{"fileType", System.IO.Path.GetExtension(filename)}}
         AppMetrics.TrackEvent("LogExported", additionalProperites, properties)
         logFile = Nothing
+        If Not success Then Return -1
 
       End If
 
@@ -761,9 +764,9 @@ Module Program
 
   ''' <summary>
   ''' Returns -1 only when an existing destination file cannot be removed. The export outcome is
-  ''' reported on the console and in metrics, and 0 is returned either way.
+  ''' reported on the console, in metrics and in exported, and 0 is returned either way.
   ''' </summary>
-  Private Function ExportMediaFile(destFileName As String, mediaId As Integer) As Integer
+  Private Function ExportMediaFile(destFileName As String, mediaId As Integer, Optional ByRef exported As Boolean = False) As Integer
 
     'delete the existing media file
     With _MyriadDatabase
@@ -827,6 +830,7 @@ Module Program
       Dim properties = New Dictionary(Of String, Double) From {{"result", CInt(doSuccess)}}
       Dim additionalPropeties = New Dictionary(Of String, String) From {{"fileType", System.IO.Path.GetExtension(destFileName)}}
       AppMetrics.TrackEvent("MediaFileExported", additionalPropeties, properties)
+      exported = doSuccess
 
       Return 0
 
@@ -1222,7 +1226,7 @@ Module Program
       Console.WriteLine("Result: " & If(tag, "Success", "Failed!"))
       Console.ResetColor()
       Dim properties = New Dictionary(Of String, Double) From {{"result", CInt(tag)}}
-      AppMetrics.TrackEvent("MediaFileImported", , properties)
+      AppMetrics.TrackEvent("MediaItemDeleted", , properties)
       Return tag
 
     End With

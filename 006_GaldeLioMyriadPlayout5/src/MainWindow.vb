@@ -428,6 +428,7 @@ Partial Friend Class MainWindow
 #If DEBUG Then
 					Debug.Print(ex.ToString)
 #End If
+					If forceDisplay Then ReportError(String.Format("opening the version history '{0}'", filePath), ex, False)
 				End Try
 				' The date is saved even if opening the page failed, so an automatic display is
 				' attempted only once per new history file.

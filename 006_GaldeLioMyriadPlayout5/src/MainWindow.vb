@@ -36,25 +36,24 @@ Partial Friend Class MainWindow
 #Region " Region: USER COMPONENT CODE"
 
 
-	Private Sub OnOpenNewContact(sender As Object, e As DirectoryEventArgs)
+	Private Async Sub OnOpenNewContact(sender As Object, e As DirectoryEventArgs)
 		Dim NewContactWindow As New ContactWindow(My.Application.DirectoryDatabase)
 		NewContactWindow.Owner = HelperWpf.FindParent(Of Window)(sender)
 		HelperWpf.CenterOverElement(NewContactWindow, sender)
 		Dim ThisContact As Contact = e.Contact
 		' A missing contact opens the window on a blank new contact.
 		If ThisContact Is Nothing Then ThisContact = New Contact
-		' Initialisation is not awaited, so the window is shown while it may still be loading.
-		NewContactWindow.InitialiseAsync(ThisContact, AddressOf EditContactsPermissionHandler)
+		Await NewContactWindow.InitialiseAsync(ThisContact, AddressOf EditContactsPermissionHandler)
 		NewContactWindow.Show()
 	End Sub
 
-	Private Sub OnCreateNewContact(sender As Object, e As DirectoryEventArgs)
+	Private Async Sub OnCreateNewContact(sender As Object, e As DirectoryEventArgs)
 		Dim NewContactWindow As New ContactWindow(My.Application.DirectoryDatabase)
 		NewContactWindow.Owner = HelperWpf.FindParent(Of Window)(sender)
 		HelperWpf.CenterOverElement(NewContactWindow, sender)
 		Dim ThisContact As Contact = e.Contact
 		If ThisContact Is Nothing Then ThisContact = New Contact
-		NewContactWindow.InitialiseAsync(ThisContact, AddressOf EditContactsPermissionHandler)
+		Await NewContactWindow.InitialiseAsync(ThisContact, AddressOf EditContactsPermissionHandler)
 		NewContactWindow.Show()
 	End Sub
 

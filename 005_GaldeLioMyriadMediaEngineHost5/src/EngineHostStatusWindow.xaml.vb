@@ -28,8 +28,9 @@ Public Class EngineHostStatusWindow
         End If
         w.Show()
         ' Restores the window if it was minimized, since Show alone leaves that state unchanged.
-        w.WindowState = WindowState.Normal
+        If w.WindowState = WindowState.Minimized Then w.WindowState = WindowState.Normal
         w.BringIntoView()
+        w.Activate()
     End Sub
 
     ''' <summary>

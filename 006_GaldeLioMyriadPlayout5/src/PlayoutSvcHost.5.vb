@@ -129,7 +129,7 @@ Partial Public Class PlayoutSvcHost
     EnterMethod2(wDbgLvl)
 
     ' Collect Metrics for this event
-    MetricsWatcher.TrackEvent("PlayersGetPlayerState")
+    MetricsWatcher.TrackEvent("PlayersGetPlayersState")
 
     If _MediaEngine Is Nothing Then
       ExitMethod2(DebugMode.Normal, $"No media engine")

@@ -344,7 +344,7 @@ Public Class TCPConnection
 
 
             ' The search ignores case, so a closing tag matches whatever case the server uses.
-            Dim messageTerminatorPosition As Integer = _NetworkBuffer.IndexOf(terminator, StringComparison.InvariantCultureIgnoreCase)
+            Dim messageTerminatorPosition As Integer = _NetworkBuffer.IndexOf(terminator, StringComparison.OrdinalIgnoreCase)
             ' No complete message has arrived yet. The partial text stays in _NetworkBuffer
             ' until more data comes in.
             If messageTerminatorPosition < 0 Then
@@ -381,7 +381,7 @@ Public Class TCPConnection
                 Dim commandName As String = newCommand.Substring(0, firstSpace).ToUpper()
                 If commandName = "+CONNECTED"
                     ' Everything after the first space is kept as the server information.
-                    ServerInformation = newCommand.Substring(firstSpace + 1)
+                    ServerInformation = If(firstSpace < newCommand.Length, newCommand.Substring(firstSpace + 1), "")
                     RaiseEvent ServerInformationRecieved(Me, Nothing)
                 End If
                 ' Empty messages, from two terminators in a row, are raised too. Only messages

@@ -69,7 +69,10 @@ Public Class KMTronicTests
 
                     Dim answering = Task.Run(Sub()
                                                  Assert.Equal(New Byte() {&HFF, &H9, &H0}, ReadBytes(board, 3))
-                                                 board.Write({0, 0, 1, 0, 0, 0, 0, 0}, 0, 8)
+                                                 ' At 9600 baud the reply arrives in more than one read.
+                                                 board.Write({0, 0, 1, 0}, 0, 4)
+                                                 Thread.Sleep(20)
+                                                 board.Write({0, 0, 0, 0}, 0, 4)
                                              End Sub)
                     Thread.Sleep(200)
                     device.ReadInputs()

@@ -56,6 +56,8 @@ Public Class CommandProcessorTests
     <Fact>
     Public Sub UnknownCommandsAreRefusedAndAFailureStopsTheScript()
         Assert.Equal(PerformResult.ResultEnum.UnknownCommand, Run("Frob.Nicate(1)").Result)
+        ' A "(" before the first dot makes a legacy one-liner, not an area's verb.
+        Assert.Equal(PerformResult.ResultEnum.UnknownCommand, Run("Frob(1.5)").Result)
         Assert.Equal(PerformResult.ResultEnum.invalid_verb_string_for_command_area_1, Run("Number.Frobnicate(1,2)").Result)
         Assert.Equal(PerformResult.ResultEnum.ReturnedVerbFail, Run("Commands.Frobnicate(1)").Result)
         ' The second line fails and stops the script, so the third is never reached.

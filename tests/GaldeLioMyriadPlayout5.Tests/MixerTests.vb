@@ -83,12 +83,24 @@ Public Class MixerTests
     End Sub
 
     <Fact>
+    Public Sub AeqTrailerBytesAndTheFirstChannelAreRead()
+        Dim mixer As New AEQMixer(Nothing, Nothing, Nothing)
+        mixer.Initialise()
+        Dim seen = Watch(mixer)
+        Dim state As Byte() = New Byte() {&H53, 0}.Concat(Encoding.ASCII.GetBytes("Mic 1")).Concat(New Byte() {0, 1}).ToArray()
+        Dim fader As Byte() = {&H46, 2, 1}
+        mixer.ProcessBytes(state.Concat({mixer.GetChecksum(state), CByte(&HAF)}).Concat(fader).Concat({mixer.GetChecksum(fader)}).ToArray())
+        Assert.Equal({"0 OPEN", "mic True", "2 OPEN"}, seen.ToArray())
+        Assert.Equal(0, mixer.BufferCount)
+    End Sub
+
+    <Fact>
     Public Sub SrmMessagesReachTheEvents()
         ' Mono's SerialPort can't be opened here, so the desk's lines go to the parser the port feeds.
         Dim mixer As New SRMMixer(Nothing, Nothing)
         mixer.Initialise()
         Dim seen = Watch(mixer)
-        For Each line In {"SER:1234", "#25", "#62", "#35", "#61", "#2X", "!B800000000"}
+        For Each line In {"SER:1234", "#", "#25", "#62", "#35", "#61", "#2X", "!B800000000"}
             mixer.MessageFromMixer(line)
         Next
         Assert.Equal("1234", mixer.MixerSerialNumber)

@@ -425,4 +425,11 @@ Public Class StationCommandTests
         Assert.Equal(0, Count("SELECT COUNT(*) FROM [OnAirControl] WHERE [ControllerLocationId] = @p0", _Database.LocationId))
     End Sub
 
+    <Fact>
+    Public Sub TerminatingAStationsOwnEngineKeepsTheSharedEngine()
+        Dim sharedEngine As MediaEngine = _App.MediaEngine
+        _App.TerminateMediaEngine(New MediaEngine)
+        Assert.Same(sharedEngine, _App.MediaEngine)
+    End Sub
+
 End Class

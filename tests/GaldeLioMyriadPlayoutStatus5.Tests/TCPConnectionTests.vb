@@ -54,6 +54,10 @@ Public Class TCPConnectionTests
             Assert.True(received.TryTake(message, Wait))
             Assert.Equal("X,<status id=1><a>1</a>" & vbNullChar & "<b/></status>", message)
             Assert.Equal("Stand-in server 1", connection.ServerInformation)
+            ' A greeting with no server information keeps the link.
+            stream.Write(Encoding.ASCII.GetBytes("+CONNECTED" & vbNullChar), 0, 11)
+            Assert.True(received.TryTake(message, Wait))
+            Assert.Equal("", connection.ServerInformation)
             Assert.Equal(TCPConnection.StatusEnum.Connected, connection.Status)
 
             Assert.True(connection.SendMessage("PING", True))

@@ -74,6 +74,10 @@ Public Class LogActionTests
         Assert.Equal($"2030-01-02T09:00:00Z{vbTab}Advert{vbTab}NoMedia{vbTab}0{vbTab}Break{vbTab}2030-01-02T09:30:00Z", lines(2))
         Assert.Equal($"2030-01-02T10:00:00Z{vbTab}Music{vbTab}Ok{vbTab}2000{vbTab}Tune{vbTab}2030-01-02T10:45:00Z", lines(6))
         Assert.Equal(7, lines.Length)
+
+        run = RunOn("Radio", "/action=ExportLog", "/start=2030-01-02T09:00:00Z", "/end=2030-01-02T10:00:00Z", $"/filename={Path.Combine(NewFolder(), "missing", "log.txt")}")
+        Assert.Equal(255, run.ExitCode)
+        Assert.Contains("Result: Failed!", run.Output)
     End Sub
 
     <Fact>

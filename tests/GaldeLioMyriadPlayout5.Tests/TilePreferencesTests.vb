@@ -1,7 +1,7 @@
 Imports GaldeLio.MyriadPlayoutCore5
 
 ''' <summary>
-''' A user's tile preferences, as 006 keeps them per layout (DesktopAppShared.2.vb).
+''' A user's tile preferences, as 006 keeps them per layout (DesktopAppShared.TilePreferences.vb).
 ''' </summary>
 Public Class TilePreferencesTests
 

@@ -280,7 +280,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
         End If
 
-        Dim MaxClientsReached As Boolean = Me.mClients.Count >= 256 AndAlso Not Me.mClients.Any(Function(c) c.ClientHandle = ClientHandle)
+        Dim MaxClientsReached As Boolean = Me.mClients.Count >= Hardware.MaxClients AndAlso Not Me.mClients.Any(Function(c) c.ClientHandle = ClientHandle)
         If MaxClientsReached Then
             ReturnValue = HardwareReturnCodeEnum.TooManyClients
             ___BRDebug.ExitMethod(ReturnValue.ToString)

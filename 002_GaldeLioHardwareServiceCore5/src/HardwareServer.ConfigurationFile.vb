@@ -150,7 +150,7 @@ Partial Public NotInheritable Class HardwareServer
 
         End Try
 
-        Path &= "HardwareService5.xml"
+        Path &= Hardware.ConfigFilename
 
         Dim DefaultConf As New HardwareConfiguration
         ' The detected hardware serves both as the default file contents and as the reference
@@ -163,7 +163,7 @@ Partial Public NotInheritable Class HardwareServer
 
             ' The port is set before writing so the default file holds 12542. Latency is
             ' written from its current value.
-            mTCPPort = 12542
+            mTCPPort = Hardware.DefaultPort
 
             If Not WriteConfiguration(profileName, AllHW, Path) Then
 
@@ -450,7 +450,7 @@ Partial Public NotInheritable Class HardwareServer
                 DevCount += 1
 
                 'LoadConfig max limit
-                If DevCount = 1000 Then Exit For
+                If DevCount = Hardware.MaxDevices Then Exit For
 
             Next
 

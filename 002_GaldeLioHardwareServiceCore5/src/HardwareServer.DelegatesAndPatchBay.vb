@@ -56,7 +56,7 @@ Partial Public NotInheritable Class HardwareServer
 
         ' The full path is the profile's local files folder plus "Hardware Service
         ' v5\HardwareService5.xml".
-        sFolder = sFolder & "HardwareService5.xml"
+        sFolder = sFolder & Hardware.ConfigFilename
         WriteConfiguration(mProfileName, mConfig, sFolder)
         Return HardwareReturnCodeEnum.OK
     End Function

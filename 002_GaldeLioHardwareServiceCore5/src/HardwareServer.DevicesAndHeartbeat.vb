@@ -114,7 +114,7 @@ Partial Public NotInheritable Class HardwareServer
 
     ' The configuration is written to disk before any device is touched, so the saved file holds
     ' the new settings even if reopening the devices fails.
-    tConfigdir = tConfigdir & "HardwareService5.xml"
+    tConfigdir = tConfigdir & Hardware.ConfigFilename
 
     ' save the new config 
     WriteConfiguration(mProfileName, newConfig, tConfigdir)

@@ -358,7 +358,7 @@ Partial Public NotInheritable Class HardwareServer
         mBadClients.AddRange( _
         (From c As ClientConnectionInfo In mClients
          Where
-         Not c Is Nothing AndAlso c.LastCommunicationTime.AddMinutes(2.5) < Now))
+         Not c Is Nothing AndAlso c.LastCommunicationTime.AddMinutes(ClientExpiryTimeoutMins) < Now))
         If mBadClients.Count <> 0 Then
             For Each client In mBadClients
                 Dim msg As String = "Client timeout: " & client.IPEndpoint.Address.ToString

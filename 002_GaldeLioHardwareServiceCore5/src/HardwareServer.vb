@@ -147,7 +147,7 @@ Partial Public NotInheritable Class HardwareServer
         End If
         ' This limit matches the 256 handles the search below can hand out. The count is taken
         ' before any earlier registration of the same client is dropped.
-        If mClients.Count >= 256 Then
+        If mClients.Count >= Hardware.MaxClients Then
             ExitMethod(HardwareReturnCodeEnum.TooManyClients.ToString)
             Return HardwareReturnCodeEnum.TooManyClients
         End If
@@ -155,7 +155,7 @@ Partial Public NotInheritable Class HardwareServer
         Try
             ' 666666 lies outside the 1 to 256 handle range, so it marks "no free handle found" at
             ' the check below.
-            Dim NewClientHandle As UInteger = 666666UI
+            Dim NewClientHandle As UInteger = Hardware.InvalidClientHandle
             Dim ClientIsRegistered As Boolean = False
             Dim remoteEndpoint As System.ServiceModel.Channels.RemoteEndpointMessageProperty = CType(OperationContext.Current.IncomingMessageProperties.Item(System.ServiceModel.Channels.RemoteEndpointMessageProperty.Name), System.ServiceModel.Channels.RemoteEndpointMessageProperty)
             ' IPAddress.Parse throws if the remote address text is not a valid address. The Catch
@@ -175,7 +175,7 @@ Partial Public NotInheritable Class HardwareServer
             Dim HandleList As IOrderedEnumerable(Of UInteger) = From c In mClients Select c.ClientHandle Order By ClientHandle
             ' Handles run from 1 to 256 and the lowest free one is reused, so handle 0 is never
             ' given out. For example, with handles 1, 2 and 4 in use the new client gets 3.
-            For i As Integer = 1 To 256
+            For i As Integer = 1 To Hardware.MaxClients
                 ClientIsRegistered = False
                 If HandleList.Contains(CUInt(i)) Then
                     ClientIsRegistered = True
@@ -185,7 +185,7 @@ Partial Public NotInheritable Class HardwareServer
                     Exit For
                 End If
             Next
-            If NewClientHandle = 666666UI Then
+            If NewClientHandle = Hardware.InvalidClientHandle Then
                 Result = HardwareReturnCodeEnum.TooManyClients
                 ExitMethod("Too many clients")
                 Return Result

@@ -67,14 +67,14 @@ Public NotInheritable Class ClientConnectionInfo
     ''' </summary>
     Public Sub New()
         MyBase.New()
-        ClientHandle = 666666
+        ClientHandle = Hardware.InvalidClientHandle
         TheirConnectionReference = ""
         mLogEvents = New List(Of HardwareServerLogEntry)
     End Sub
 
     Public Sub New(ByRef iClientHandle As UInt32, ByRef callback As IHardwareCallback, ByRef sClientIDKey As String)
         MyBase.New()
-        ClientHandle = 666666
+        ClientHandle = Hardware.InvalidClientHandle
         TheirConnectionReference = ""
         mLogEvents = New List(Of HardwareServerLogEntry)
         ' Overwrites the default handle set just above. The ByRef arguments are only read.

@@ -154,7 +154,7 @@ Public Class ReceiveAEQVirtualGPO
 			_udpClient.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True) ' allow multiple subscribers
 			Dim ipEndPoint2 As IPEndPoint
 
-			ipEndPoint2 = New IPEndPoint(IPAddress.Any, 2001)
+			ipEndPoint2 = New IPEndPoint(IPAddress.Any, Hardware.DefaultAeqPort)
 			_udpClient.Client.Bind(ipEndPoint2)
 
 			_threadEvent = New ManualResetEvent(False)

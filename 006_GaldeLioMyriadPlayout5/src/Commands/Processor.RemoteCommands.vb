@@ -70,7 +70,7 @@ Namespace Commands
                             GaldeLio.MyriadPlayoutCore5.Commands.PerformResult.ResultEnum.SubsystemNotSpecified,
                                 "the ipAddress was not specified")
                     End If
-                    If Not IsInRange(RemotePort, 1, 65535) Then
+                    If Not IsInRange(RemotePort, 1, MAX_UDP_PORT) Then
                         ___BRDebug.ExitMethod2(DebugMode.Normal, $"failed, invalid port", "HandleRemoteCommand", "D:\Developer\Repos\MyriadPlayout5\MyriadPlayout5\ExternalConnections\Commands\RemoteCommands.vb", 64)
                         Return New GaldeLio.MyriadPlayoutCore5.Commands.PerformResult(
                             GaldeLio.MyriadPlayoutCore5.Commands.PerformResult.ResultEnum.SubsystemNotSpecified,
@@ -141,7 +141,7 @@ Namespace Commands
                             GaldeLio.MyriadPlayoutCore5.Commands.PerformResult.ResultEnum.SubsystemNotSpecified,
                                 "the ipAddress was not specified")
                     End If
-                    If Not IsInRange(RemotePort, 1, 65535) Then
+                    If Not IsInRange(RemotePort, 1, MAX_UDP_PORT) Then
                         ___BRDebug.ExitMethod2(DebugMode.Normal, $"failed, invalid port", "HandleRemoteCommand", "D:\Developer\Repos\MyriadPlayout5\MyriadPlayout5\ExternalConnections\Commands\RemoteCommands.vb", 118)
                         Return New GaldeLio.MyriadPlayoutCore5.Commands.PerformResult(
                             GaldeLio.MyriadPlayoutCore5.Commands.PerformResult.ResultEnum.SubsystemNotSpecified,

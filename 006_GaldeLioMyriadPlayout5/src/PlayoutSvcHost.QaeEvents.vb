@@ -12,7 +12,7 @@ Partial Public Class PlayoutSvcHost
     ''' <summary>
     ''' The played time of the QAE's current item on its player; zero when none is on a player.
     ''' </summary>
-    Private Function GetCurrentQagePosition() As TimeSpan
+    Private Function GetCurrentQaePosition() As TimeSpan
         Dim player As MediaPlayerBase = TryCast(_Qae?.CurrentItem, QaeMediaItem)?.Player
         Return If(player Is Nothing, TimeSpan.Zero, player.State.PlayedTimeActual)
     End Function
@@ -29,7 +29,7 @@ Partial Public Class PlayoutSvcHost
             .ItemReference = If(currentItem?.LogItem Is Nothing, "NoItemsLoaded", CStr(currentItem.LogItem.Reference)),
             .QaeIndex = If(currentItem Is Nothing, 0, currentItem.GetIndex(qae)),
             .QaeMode = CInt(qae.GetState()),
-            .QaePosition = GetCurrentQagePosition()}
+            .QaePosition = GetCurrentQaePosition()}
         _QaeCurrentItemParams = params
         TriggerHistoryItemEvent($"Sending QAE event {changeType}", MediaEngCoreShared.LoggingLevelEnum.Verbose)
         SendEventCallbackToSubscribersInternal(params)

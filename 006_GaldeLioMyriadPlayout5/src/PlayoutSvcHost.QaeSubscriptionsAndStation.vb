@@ -33,7 +33,7 @@ Partial Public Class PlayoutSvcHost
                     End If
                     ' The engine state is sent as its integer value.
                     params.QaeMode = CInt(sender.GetState())
-                    params.QaePosition = GetCurrentQagePosition()
+                    params.QaePosition = GetCurrentQaePosition()
 
                     '''' Record the last item we found so we don't need to parse the entire playlist
                     _QaeCurrentItemParams = params

@@ -58,7 +58,6 @@ Partial Public Class Processor
     If parametersArray Is Nothing OrElse parametersArray.Count < 1 Then
       Return New PerformResult(PerformResult.ResultEnum.ReturnedParameterFail, "No parameters")
     End If
-    Dim newPosition As Double = Val(parametersArray(0))
 
     Select Case commandCommandType
       Case CommandsCommandTypeEnum.Wait

@@ -568,7 +568,7 @@ Public Class TCPConnection
         End If
 
         If Not _TcpClient Is Nothing Then
-            ' Same address and port with a live connection returns early. With a dead one, the old
+            ' Same address and port with a live connection returns early. Otherwise the old
             ' connection is stopped before reconnecting.
             If computerAddress = _RemoteComputerAddress And computerPort = _RemoteComputerPort Then
                 'if we have the same connection params, do not create a new connection
@@ -581,11 +581,8 @@ Public Class TCPConnection
                     Return
                 End If
                 'else fall through and recreate the connection
-                StopConnection()
-            Else
-                ' A different endpoint: the old connection is stopped first.
-                StopConnection()
             End If
+            StopConnection()
         End If
 
         _RemoteComputerAddress = computerAddress

@@ -521,12 +521,9 @@ Public Class TCPConnection
                 If CheckSocketConnected() AndAlso _Status = StatusEnum.Connected Then
                     ___BRDebug.ExitMethod2(DebugMode, "Already connecting/connected")
                     Return
-                Else
-                    StopConnection()
                 End If
-            Else
-                StopConnection()
             End If
+            StopConnection()
         End If
 
         Dim WasConnected = False

@@ -171,19 +171,20 @@ Public Class MediaActionTests
 
         ' A group's first run exports nothing; each later one what changed since the one before.
         Dim group As String = Path.Combine(_Folder, "group")
-        run = RunOn("/action=ExportTransportFiles", $"/exportPath={group}", "/startMediaId=50", "/endMediaId=53", "/lastModifiedAfterGroup=Night Shift")
+        Dim nightShift As String() = {"/action=ExportTransportFiles", $"/exportPath={group}", "/startMediaId=50", "/endMediaId=53", "/lastModifiedAfterGroup=Night Shift"}
+        run = RunOn(nightShift)
         Assert.Equal(0, run.ExitCode)
         Assert.Contains("First time this group has been used", run.Output)
         Assert.Empty(exported(group))
         _Server.Execute("Library", "UPDATE [Media] SET [LastModifiedDateUtc] = @p0 WHERE [MediaId] = 51", Date.UtcNow)
-        Assert.Equal(0, RunOn("/action=ExportTransportFiles", $"/exportPath={group}", "/startMediaId=50", "/endMediaId=53", "/lastModifiedAfterGroup=Night Shift").ExitCode)
+        Assert.Equal(0, RunOn(nightShift).ExitCode)
         Assert.Equal({"00051.zip"}, exported(group))
         ' An item that is not exported ends the run before the stamp, so the next run exports it.
         _Server.Execute("Library", "UPDATE [Media] SET [LastModifiedDateUtc] = @p0 WHERE [MediaId] = 53", Date.UtcNow)
         IO.File.Move(Audio(53), Audio(53) & ".away")
-        Assert.Equal(255, RunOn("/action=ExportTransportFiles", $"/exportPath={group}", "/startMediaId=50", "/endMediaId=53", "/lastModifiedAfterGroup=Night Shift").ExitCode)
+        Assert.Equal(255, RunOn(nightShift).ExitCode)
         IO.File.Move(Audio(53) & ".away", Audio(53))
-        Assert.Equal(0, RunOn("/action=ExportTransportFiles", $"/exportPath={group}", "/startMediaId=50", "/endMediaId=53", "/lastModifiedAfterGroup=Night Shift").ExitCode)
+        Assert.Equal(0, RunOn(nightShift).ExitCode)
         Assert.Equal({"00051.zip", "00053.zip"}, exported(group))
     End Sub
 

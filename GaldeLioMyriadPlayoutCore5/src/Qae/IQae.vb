@@ -2,8 +2,8 @@ Namespace Global.GaldeLio.MyriadDatabaseCore5
 
     ''' <summary>
     ''' What the database side knows of a station's audio engine (QAE): why its mode changes and
-    ''' how a change is asked for. A class, as 006 imports it (Application.RestartAndShutdown.xaml.vb) and the
-    ''' database's windows take the engine as one; the engine is <see cref="MyriadPlayoutCore5.QnxtAudioEngine"/>.
+    ''' how a change is asked for. A class, as 006 imports it (Application.RestartAndShutdown.xaml.vb)
+    ''' and the database's windows take the engine as one; the engine is <see cref="MyriadPlayoutCore5.QnxtAudioEngine"/>.
     ''' </summary>
     Public MustInherit Class IQae
 

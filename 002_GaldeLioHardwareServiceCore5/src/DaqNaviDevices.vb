@@ -30,16 +30,16 @@ Public Class DaqNaviDevices
 
 	Public Shared Function GetOutputDevicePresent(ByRef DeviceNumber As Integer) As Boolean
 		GetOutputDevicePresent = True
-		If DeviceNumber < 0 OrElse DeviceNumber > mInputDevices.GetUpperBound(0) Then
-			GetOutputDevicePresent = True
+		If DeviceNumber < 0 OrElse DeviceNumber > mOutputDevices.GetUpperBound(0) Then
+			GetOutputDevicePresent = False
 			Exit Function
 		End If
-		If mInputDevices(DeviceNumber) Is Nothing Then
-			GetOutputDevicePresent = True
+		If mOutputDevices(DeviceNumber) Is Nothing Then
+			GetOutputDevicePresent = False
 			Exit Function
 		End If
-		If Not mInputDevices(DeviceNumber).Initialized Then
-			GetOutputDevicePresent = True
+		If Not mOutputDevices(DeviceNumber).Initialized Then
+			GetOutputDevicePresent = False
 			Exit Function
 		End If
 	End Function

@@ -128,44 +128,46 @@ Partial Public NotInheritable Class HardwareServer
     ' The mutex is held from closing the old devices until the new ones are open. Virtual
     ' network devices get the same mutex below, so they wait on this changeover.
     mMutex.WaitOne()
+    Try
 
 
-    ' Close all devices and dispose of
-    For Each device In mConfig.Devices
-      Try
-        device.Close()
-      Catch ex As Exception
-        Debug.Append("Error closing device " & device.Description & " : " & ex.Message)
-      End Try
-      device = Nothing
-    Next device
+      ' Close all devices and dispose of
+      For Each device In mConfig.Devices.Where(Function(d) d IsNot Nothing)
+        Try
+          device.Close()
+        Catch ex As Exception
+          Debug.Append("Error closing device " & device.Description & " : " & ex.Message)
+        End Try
+        device = Nothing
+      Next device
 
-    ' Close the daq subsystem
-    TerminateDAQDevices()
+      ' Close the daq subsystem
+      TerminateDAQDevices()
 
-    mConfig = newConfig
+      mConfig = newConfig
 
-    ' Bring back up with new config
-    InitialiseDAQDevices()
+      ' Bring back up with new config
+      InitialiseDAQDevices()
 
-    ' Only enabled, non-null devices are opened. A device whose Open throws stays in the
-    ' configuration, and its Modified flag is still reset.
-    For Each device In (From d In mConfig.Devices Where d IsNot Nothing AndAlso d.Availability = AvailabilityEnum.Enabled)
-      device.ServerInfo = mServerInfo
-      If device.Type = HardwareDeviceTypeEnum.VirtualNetwork Then CType(device, VirtualNetworkDevice).Mutex = mMutex
-      Try
-        device.Open()
-      Catch ex As Exception
-        Debug.Append("Error opening device " & device.Description & " : " & ex.Message)
-      End Try
-      device.Modified = False
-    Next
+      ' Only enabled, non-null devices are opened. A device whose Open throws stays in the
+      ' configuration, and its Modified flag is still reset.
+      For Each device In (From d In mConfig.Devices Where d IsNot Nothing AndAlso d.Availability = AvailabilityEnum.Enabled)
+        device.ServerInfo = mServerInfo
+        If device.Type = HardwareDeviceTypeEnum.VirtualNetwork Then CType(device, VirtualNetworkDevice).Mutex = mMutex
+        Try
+          device.Open()
+        Catch ex As Exception
+          Debug.Append("Error opening device " & device.Description & " : " & ex.Message)
+        End Try
+        device.Modified = False
+      Next
 
-    AddServerLogEntry(Nothing, HardwareServerLogEntry.LogEntryTypeEnum.SetConfig, -1, -1, HardwareLineStateEnum.Invalid, TimeSpan.Zero)
+      AddServerLogEntry(Nothing, HardwareServerLogEntry.LogEntryTypeEnum.SetConfig, -1, -1, HardwareLineStateEnum.Invalid, TimeSpan.Zero)
 
-    Debug.ExitMethod()
-
-    mMutex.ReleaseMutex()
+      Debug.ExitMethod()
+    Finally
+      mMutex.ReleaseMutex()
+    End Try
 
     Return HardwareReturnCodeEnum.OK
 
@@ -458,7 +460,7 @@ Partial Public NotInheritable Class HardwareServer
       End If
 
       ' Devices are looked up by DeviceReference, which the caller passes as DeviceIndex.
-      Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = DeviceIndex).FirstOrDefault
+      Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d IsNot Nothing AndAlso d.DeviceReference = DeviceIndex).FirstOrDefault
 
       If device Is Nothing Then
         Debug.ExitMethod("Device " & DeviceIndex & " is not available")
@@ -522,7 +524,7 @@ Partial Public NotInheritable Class HardwareServer
 
       ' Device checks come before the client check, so an unknown client on a missing or
       ' disabled device gets DeviceNotAvailable instead of NotRegistered.
-      Dim tDevice As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = DeviceIndex).FirstOrDefault
+      Dim tDevice As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d IsNot Nothing AndAlso d.DeviceReference = DeviceIndex).FirstOrDefault
 
       If tDevice Is Nothing Then
         Debug.ExitMethod("Device " & DeviceIndex & " is not available")
@@ -603,7 +605,7 @@ Partial Public NotInheritable Class HardwareServer
       Dim rClient As ClientConnectionInfo = mClients.Where(Function(client) client.ClientHandle <> ClientHandle AndAlso client.HeartbeatLine IsNot Nothing AndAlso client.HeartbeatLine.ServerDeviceIndex = ServiceDeviceIndex AndAlso client.HeartbeatLine.DeviceLineIndex = LineIndex).FirstOrDefault
       If rClient Is Nothing Then
 
-        Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
+        Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d IsNot Nothing AndAlso d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
         If device IsNot Nothing Then
 
           Dim tLine As Line = (From l In device.Lines Where l.LineIndex = LineIndex).FirstOrDefault
@@ -653,7 +655,7 @@ Partial Public NotInheritable Class HardwareServer
 
       ' Availability is not checked here, so lines on disabled devices still report their stored
       ' state.
-      Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
+      Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d IsNot Nothing AndAlso d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
       If device Is Nothing Then
         Debug.ExitMethod("Device " & ServiceDeviceIndex & " is not available")
         Return HardwareLineStateEnum.Clear

@@ -180,6 +180,13 @@ Public Class VirtualNetworkDevice
                                               Try
                                                   mTcpConnectClient.BeginConnect(IPAddress.Parse(Me.TcpConnectAddress), Me.TcpConnectPort,
                                                                                  Sub(ar)
+                                                                                     ' A refused or unreachable host ends the connect here, unconnected.
+                                                                                     Try
+                                                                                         mTcpConnectClient.EndConnect(ar)
+                                                                                     Catch ex As Exception
+                                                                                         ___BRDebug.AppendException(DebugMode.Normal, ex)
+                                                                                         Return
+                                                                                     End Try
                                                                                      connected = True
                                                                                      ' The reader starts when the connect completes, however late.
                                                                                      If mTcpConnectClient.Connected Then Task.Run(AddressOf ReadConnectClientThread)
@@ -390,7 +397,7 @@ Public Class VirtualNetworkDevice
                         Dim startConn As New Thread(AddressOf ReadSocket)
                         startConn.Start(srvSocket)
                     Else
-                        Stop
+                        CloseSocket(srvSocket)
                     End If
                 Loop While mbRunning
             Catch ex As Exception

@@ -46,6 +46,30 @@ Public Class PatchBayTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A configuration that a client sets may hold an empty entry: input changes are still
+    ''' patched, and the configuration can be set again.
+    ''' </summary>
+    <Fact>
+    Public Sub AnEmptyEntryInASetConfigurationIsPassedOver()
+        Dim port1 As Integer = TestService.FreePort()
+        Dim port2 As Integer = TestService.FreePort()
+        Using service = New TestService().WithConfig({TestService.Vnd(1), TestService.Vnd(2)}, New XElement("patchBay", TestService.Link(1, 8, 2, 9))).Start()
+            Dim config As HardwareConfiguration = service.Connect().Channel.QueryHardware()
+            For Each device As VirtualNetworkDevice In config.Devices.OfType(Of VirtualNetworkDevice)
+                device.TcpListenEnabled = True
+                device.TcpListenPort = If(device.DeviceReference = 1, port1, port2)
+            Next
+            config.Devices.Insert(0, Nothing)
+            Assert.Equal(HardwareReturnCodeEnum.OK, service.Server.SetHardwareConfig(config))
+            Using peer1 = TextPeer.ConnectTo(port1), peer2 = TextPeer.ConnectTo(port2)
+                peer1.Send("HWLINE {8} ON" & vbCr)
+                Assert.True(peer2.WaitFor("HWLINE {9} ON"))
+            End Using
+            Assert.Equal(HardwareReturnCodeEnum.OK, service.Server.SetHardwareConfig(config))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ThePatchBayIsReadSetAndKept()
         Dim links As New XElement("patchBay", TestService.Link(1, 1, 2, 2), TestService.Link(1, 3, 9, 1), TestService.Link(1, 101, 2, 1))

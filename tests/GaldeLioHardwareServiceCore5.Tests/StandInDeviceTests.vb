@@ -23,6 +23,11 @@ Public Class StandInDeviceTests
             Assert.Equal(HardwareReturnCodeEnum.OK, client.SetLine(reference, 10, HardwareLineStateEnum.Set))
             Assert.NotNull(client.NextEvent(reference, 2, isOn:=True))
             Assert.Equal(HardwareLineStateEnum.Clear, client.LineState(reference, 1))
+            If type = HardwareDeviceTypeEnum.AdvantechDAQNavi Then
+                ' The card's outputs are on handle 0; no card has handle 1.
+                Assert.True(DaqNaviDevices.GetOutputDevicePresent(0))
+                Assert.False(DaqNaviDevices.GetOutputDevicePresent(1))
+            End If
         End Using
     End Sub
 

@@ -18,6 +18,27 @@ Public Class VirtualNetworkDeviceTests
 
             peer.Send("HWLINE {13} OFF" & vbCr)
             Assert.True(TestService.WaitUntil(Function() client.LineState(1, 13) = HardwareLineStateEnum.Clear))
+
+            ' 256 clients are served; one more is closed at once.
+            Dim others As New List(Of Socket)
+            Try
+                For i As Integer = 1 To 256
+                    others.Add(New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp))
+                    others.Last().Connect(IPAddress.Loopback, vndPort)
+                Next
+                Assert.True(TestService.WaitUntil(Function()
+                                                      Using extra As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp) With {.ReceiveTimeout = 200}
+                                                          extra.Connect(IPAddress.Loopback, vndPort)
+                                                          Try
+                                                              Return extra.Receive(New Byte(0) {}) = 0
+                                                          Catch ex As SocketException
+                                                              Return False
+                                                          End Try
+                                                      End Using
+                                                  End Function))
+            Finally
+                others.ForEach(Sub(o) o.Close())
+            End Try
         End Using
     End Sub
 

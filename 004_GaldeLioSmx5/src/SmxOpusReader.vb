@@ -311,6 +311,7 @@ Done:
             Return smxStream
 
         Catch ex As TaskCanceledException
+            smxStream?.Dispose()
             smxStream = Nothing
             ' Turns a cancellation into a TimeoutException for the caller.
             Throw New TimeoutException($"A timeout occurred ({openTimeout}) attempting to open the Media 'url'")
@@ -319,6 +320,7 @@ Done:
             '
             ' CreateFromUrlAsync failed.
             '
+            smxStream?.Dispose()
             smxStream = Nothing
             Throw
 
@@ -341,10 +343,12 @@ Done:
         End If
 
         Try
-            ' The token only keeps the task from starting. It does not interrupt OpenFile once it
-            ' is running.
+            ' The token keeps the task from starting late; an OpenFile still running when the
+            ' timeout ends is no longer awaited.
             Using cts As New Threading.CancellationTokenSource(openTimeout)
-                Await Task.Run(AddressOf asyncCallback.OpenFile, cts.Token)
+                Dim openTask As Task = Task.Run(AddressOf asyncCallback.OpenFile, cts.Token)
+                If Await Task.WhenAny(openTask, Task.Delay(openTimeout)) IsNot openTask Then Throw New TaskCanceledException(openTask)
+                Await openTask
             End Using
         Catch ex As TaskCanceledException
             Throw New TimeoutException($"A timeout occurred ({openTimeout}) attempting to open the Media 'url'")

@@ -1615,12 +1615,15 @@ Public NotInheritable Class SmxPlayer
         ' Removes queued buffers of this loop whose pass differs from the pass now playing.
         ' The reader then resumes right after the last buffer kept, or at the loop end if none
         ' is left.
-        For i As Integer = _AudioBuffers.Count - 1 To 0 Step -1
-            Dim buffer As AudioBuffer = _AudioBuffers(i)
-            If buffer.LoopIndex = loopIndex AndAlso buffer.LoopIteration <> currentIteration Then
-                _AudioBuffers.RemoveAt(i)
-            End If
-        Next
+        SyncLock _AudioBuffers
+            For i As Integer = _AudioBuffers.Count - 1 To 0 Step -1
+                Dim buffer As AudioBuffer = _AudioBuffers(i)
+                If buffer.LoopIndex = loopIndex AndAlso buffer.LoopIteration <> currentIteration Then
+                    _QueuedDuration -= buffer.Duration
+                    _AudioBuffers.RemoveAt(i)
+                End If
+            Next
+        End SyncLock
         Dim lastBuffer As AudioBuffer = Nothing
         Dim newPosition As TimeSpan
         buffers_GetBack(lastBuffer)

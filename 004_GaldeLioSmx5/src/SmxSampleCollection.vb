@@ -99,11 +99,13 @@ Friend Class SmxSampleCollection
 
 
     ''' <summary>
-    ''' Only drops the list entries; COM release happens in Dispose and only for entries still held
-    ''' then.
+    ''' Releases the queued samples' COM references and drops the entries.
     ''' </summary>
     Friend Sub Clear()
         SyncLock _samples
+            For Each s In _samples
+                FinalReleaseComObject(s.MFSample, "MFSample")
+            Next
             _samples.Clear()
             _TotalDuration = TimeSpan.Zero
         End SyncLock

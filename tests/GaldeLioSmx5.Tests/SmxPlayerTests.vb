@@ -121,6 +121,17 @@ Public Class SmxPlayerTests
         Dim frames = Played(stereo)
         Dim sounding = Enumerable.Range(0, frames.Length).Where(Function(i) frames(i)(0) <> 0).ToList()
         Assert.InRange(sounding.Last() - sounding.First() + 1, 47900, 48000)
+
+        ' An open that does not end (a pipe that nothing writes yet) times out.
+        Dim pipe As String = TempPath(".opus")
+        Process.Start(New ProcessStartInfo("mkfifo", $"""{pipe}""") With {.UseShellExecute = False}).WaitForExit()
+        Using player As New SmxPlayer(1, "test")
+            Dim opening As Task = player.OpenAsync(pipe, SmxTypes.AudioSourceTypeEnum.AudioFile, stereo, SmxTypes.SmxChannelsEnum.Channels01x02, TimeSpan.FromSeconds(0.5))
+            Dim ended As Boolean = Task.WhenAny(opening, Task.Delay(OpenTimeout)).Result Is opening
+            File.OpenWrite(pipe).Close()
+            Assert.True(ended)
+            Assert.Contains("A timeout occurred", opening.Exception.InnerException.Message)
+        End Using
     End Sub
 
     <Fact>

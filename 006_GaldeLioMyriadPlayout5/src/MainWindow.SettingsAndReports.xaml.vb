@@ -98,7 +98,7 @@ Partial Class MainWindow
         End If
         ' Find out if there is an open ClockAssignmentSetWindow window that is already for this station, and if so use it
         Dim clockAssignmentSetWindow As Schedule.ClockAssignmentSetWindow =
-            (From w As Object In Application.Current.Windows Where TypeOf w Is Schedule.ClockAssignmentSetWindow Select DirectCast(w, Schedule.ClockAssignmentSetWindow)).FirstOrDefault()
+            (From w As Object In Application.Current.Windows Where TypeOf w Is Schedule.ClockAssignmentSetWindow Select DirectCast(w, Schedule.ClockAssignmentSetWindow)).FirstOrDefault(Function(w) w.Station.StationId = activeStation.StationInfo.StationId)
         If clockAssignmentSetWindow IsNot Nothing Then
             ' A window found by the query may close before it is focused. The failure is ignored
             ' so the command still completes.

@@ -102,6 +102,7 @@ Namespace Schedule
 
         Public Sub New(database As MyriadDatabaseBase, station As StationInfo)
             InitializeComponent()
+            Me.Station = station
             Title = $"Clock Assignments: {station.StationName}"
             AssignmentViewModel = New ClockAssignmentSetViewModel(database, station.FamilyStationId)
             AssignmentViewModel.Read(False)
@@ -109,6 +110,11 @@ Namespace Schedule
         End Sub
 
         Public ReadOnly Property AssignmentViewModel As ClockAssignmentSetViewModel
+
+        ''' <summary>
+        ''' The station whose schedule this window edits.
+        ''' </summary>
+        Public ReadOnly Property Station As StationInfo
 
         ''' <summary>
         ''' Asks whether to save the edits, when there are any: True when the user cancels (or the

@@ -257,6 +257,7 @@ Namespace Commands
        Dim params As New DesktopAppShared.RecordMediaItemParams()
        ' The parsed start mode is forced, overriding whatever the item would otherwise use.
        params.ForceStartMode = recorderStartMode
+       params.RecorderDevice = recorder
 
        If DesktopAppShared.RecordMediaItem(mediaId, params) Then
         Return New PerformResult(PerformResult.ResultEnum.Success)

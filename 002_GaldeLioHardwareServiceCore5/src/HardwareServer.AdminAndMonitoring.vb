@@ -24,7 +24,7 @@ Partial Public NotInheritable Class HardwareServer
             Dim ErrorList As New List(Of HardwareEvent)
 
             'Get the device
-            Dim DeviceFound As DeviceBase = Me.mConfig.Devices.Where(Function(d) d IsNot Nothing AndAlso d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
+            Dim DeviceFound As DeviceBase = Me.mConfig.Devices.Where(Function(d) d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
             If DeviceFound Is Nothing Then
                 ___BRDebug.ExitMethod("Device " & ServiceDeviceIndex & " is not available")
                 Return False

@@ -132,7 +132,7 @@ Partial Public NotInheritable Class HardwareServer
 
 
       ' Close all devices and dispose of
-      For Each device In mConfig.Devices.Where(Function(d) d IsNot Nothing)
+      For Each device In mConfig.Devices
         Try
           device.Close()
         Catch ex As Exception
@@ -145,6 +145,8 @@ Partial Public NotInheritable Class HardwareServer
       TerminateDAQDevices()
 
       mConfig = newConfig
+      ' An empty entry in a client's list is dropped, so that the lookups by reference never meet one.
+      mConfig.Devices.RemoveAll(Function(d) d Is Nothing)
 
       ' Bring back up with new config
       InitialiseDAQDevices()
@@ -460,7 +462,7 @@ Partial Public NotInheritable Class HardwareServer
       End If
 
       ' Devices are looked up by DeviceReference, which the caller passes as DeviceIndex.
-      Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d IsNot Nothing AndAlso d.DeviceReference = DeviceIndex).FirstOrDefault
+      Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = DeviceIndex).FirstOrDefault
 
       If device Is Nothing Then
         Debug.ExitMethod("Device " & DeviceIndex & " is not available")
@@ -524,7 +526,7 @@ Partial Public NotInheritable Class HardwareServer
 
       ' Device checks come before the client check, so an unknown client on a missing or
       ' disabled device gets DeviceNotAvailable instead of NotRegistered.
-      Dim tDevice As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d IsNot Nothing AndAlso d.DeviceReference = DeviceIndex).FirstOrDefault
+      Dim tDevice As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = DeviceIndex).FirstOrDefault
 
       If tDevice Is Nothing Then
         Debug.ExitMethod("Device " & DeviceIndex & " is not available")
@@ -605,7 +607,7 @@ Partial Public NotInheritable Class HardwareServer
       Dim rClient As ClientConnectionInfo = mClients.Where(Function(client) client.ClientHandle <> ClientHandle AndAlso client.HeartbeatLine IsNot Nothing AndAlso client.HeartbeatLine.ServerDeviceIndex = ServiceDeviceIndex AndAlso client.HeartbeatLine.DeviceLineIndex = LineIndex).FirstOrDefault
       If rClient Is Nothing Then
 
-        Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d IsNot Nothing AndAlso d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
+        Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
         If device IsNot Nothing Then
 
           Dim tLine As Line = (From l In device.Lines Where l.LineIndex = LineIndex).FirstOrDefault
@@ -655,7 +657,7 @@ Partial Public NotInheritable Class HardwareServer
 
       ' Availability is not checked here, so lines on disabled devices still report their stored
       ' state.
-      Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d IsNot Nothing AndAlso d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
+      Dim device As DeviceBase = (From d As DeviceBase In mConfig.Devices Where d.DeviceReference = ServiceDeviceIndex).FirstOrDefault
       If device Is Nothing Then
         Debug.ExitMethod("Device " & ServiceDeviceIndex & " is not available")
         Return HardwareLineStateEnum.Clear

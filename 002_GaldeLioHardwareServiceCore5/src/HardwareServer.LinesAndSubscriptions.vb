@@ -216,7 +216,7 @@ Partial Public NotInheritable Class HardwareServer
 
             If fr = HardwareReturnCodeEnum.OK Then
                 '' Add to log
-                Dim d = mConfig.Devices.Where(Function(dev) dev IsNot Nothing AndAlso dev.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
+                Dim d = mConfig.Devices.Where(Function(dev) dev.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
                 If d IsNot Nothing Then
                     Dim l = d.Lines.Where(Function(li) li.LineIndex = LineNumber).FirstOrDefault()
                     If l IsNot Nothing Then
@@ -250,7 +250,7 @@ Partial Public NotInheritable Class HardwareServer
         ___BRDebug.EnterMethod()
 
         'get the device
-        Dim mTheDevice As DeviceBase = mConfig.Devices.Where(Function(d) d IsNot Nothing AndAlso d.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
+        Dim mTheDevice As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
 
         If mTheDevice Is Nothing Then
 
@@ -371,19 +371,19 @@ Partial Public NotInheritable Class HardwareServer
             Dim patcheddevice As DeviceBase = Nothing
             If link.Direction = PatchBayLink.DirectionEnum.OneWay Then
                 If link.Device1Reference = device.DeviceReference AndAlso link.Line1Reference = line.LineIndex Then
-                    patcheddevice = mConfig.Devices.Where(Function(d) d IsNot Nothing AndAlso d.DeviceReference = link.Device2Reference).FirstOrDefault()
+                    patcheddevice = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device2Reference).FirstOrDefault()
                     If patcheddevice IsNot Nothing Then
                         patchedline = patcheddevice.Lines.Where(Function(l) l.LineIndex = link.Line2Reference).FirstOrDefault()
                     End If
                 End If
             ElseIf link.Direction = PatchBayLink.DirectionEnum.TwoWay Then
                 If link.Device1Reference = device.DeviceReference AndAlso link.Line1Reference = line.LineIndex Then
-                    patcheddevice = mConfig.Devices.Where(Function(d) d IsNot Nothing AndAlso d.DeviceReference = link.Device2Reference).FirstOrDefault()
+                    patcheddevice = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device2Reference).FirstOrDefault()
                     If patcheddevice IsNot Nothing Then
                         patchedline = patcheddevice.Lines.Where(Function(l) l.LineIndex = link.Line2Reference).FirstOrDefault()
                     End If
                 ElseIf link.Device2Reference = device.DeviceReference AndAlso link.Line2Reference = line.LineIndex Then
-                    patcheddevice = mConfig.Devices.Where(Function(d) d IsNot Nothing AndAlso d.DeviceReference = link.Device1Reference).FirstOrDefault()
+                    patcheddevice = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device1Reference).FirstOrDefault()
                     If patcheddevice IsNot Nothing Then
                         patchedline = patcheddevice.Lines.Where(Function(l) l.LineIndex = link.Line1Reference).FirstOrDefault()
                     End If
@@ -402,7 +402,7 @@ Partial Public NotInheritable Class HardwareServer
 
         Try
             '' Get the device we are subscribing to
-            Dim d As DeviceBase = mConfig.Devices.Where(Function(dev) dev IsNot Nothing AndAlso dev.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
+            Dim d As DeviceBase = mConfig.Devices.Where(Function(dev) dev.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
 
             If d Is Nothing Then
                 Dim computedHandle As HardwareReturnCodeEnum = HardwareReturnCodeEnum.DeviceNotAvailable
@@ -467,7 +467,7 @@ Partial Public NotInheritable Class HardwareServer
             d.HasSubscribers = True
 
             '' Add to log
-            Dim mDevice = mConfig.Devices.Where(Function(dev) dev IsNot Nothing AndAlso dev.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
+            Dim mDevice = mConfig.Devices.Where(Function(dev) dev.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
             If mDevice IsNot Nothing Then
                 Dim mLine = mDevice.Lines.Where(Function(l) l.LineIndex = LineNumber).FirstOrDefault()
                 If mLine IsNot Nothing Then
@@ -553,7 +553,7 @@ Partial Public NotInheritable Class HardwareServer
 
 
             '' Get the device
-            Dim mDevice As DeviceBase = mConfig.Devices.Where(Function(d) d IsNot Nothing AndAlso d.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
+            Dim mDevice As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
 
             If mDevice Is Nothing Then
 

@@ -142,8 +142,8 @@ Partial Public NotInheritable Class HardwareServer
                 For Each evn As HardwareEvent In newEvents
                     If link.Direction = PatchBayLink.DirectionEnum.OneWay Then
                         If link.Device1Reference = evn.ServiceDeviceIndex AndAlso link.Line1Reference = evn.DeviceLineIndex Then
-                            Dim outDev As DeviceBase = mConfig.Devices.Where(Function(d) d IsNot Nothing AndAlso d.DeviceReference = link.Device2Reference).FirstOrDefault
-                            Dim inDev As DeviceBase = mConfig.Devices.Where(Function(d) d IsNot Nothing AndAlso d.DeviceReference = link.Device1Reference).FirstOrDefault
+                            Dim outDev As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device2Reference).FirstOrDefault
+                            Dim inDev As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device1Reference).FirstOrDefault
                             If outDev IsNot Nothing AndAlso inDev IsNot Nothing Then
                                 Dim lineOutput As Line = outDev.Lines.Where(Function(l) l.LineIndex = link.Line2Reference).FirstOrDefault
                                 Dim lineInput As Line = inDev.Lines.Where(Function(l) l.LineIndex = link.Line1Reference).FirstOrDefault
@@ -160,8 +160,8 @@ Partial Public NotInheritable Class HardwareServer
                         End If
                     ElseIf link.Direction = PatchBayLink.DirectionEnum.TwoWay Then
                         If link.Device1Reference = evn.ServiceDeviceIndex AndAlso link.Line1Reference = evn.DeviceLineIndex Then
-                            Dim dev1 As DeviceBase = mConfig.Devices.Where(Function(d) d IsNot Nothing AndAlso d.DeviceReference = link.Device2Reference).FirstOrDefault
-                            Dim dev2 As DeviceBase = mConfig.Devices.Where(Function(d) d IsNot Nothing AndAlso d.DeviceReference = link.Device1Reference).FirstOrDefault
+                            Dim dev1 As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device2Reference).FirstOrDefault
+                            Dim dev2 As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device1Reference).FirstOrDefault
                             If dev1 IsNot Nothing AndAlso dev2 IsNot Nothing Then
                                 Dim line1 As Line = dev1.Lines.Where(Function(l) l.LineIndex = link.Line2Reference).FirstOrDefault
                                 Dim line2 As Line = dev2.Lines.Where(Function(l) l.LineIndex = link.Line1Reference).FirstOrDefault
@@ -176,8 +176,8 @@ Partial Public NotInheritable Class HardwareServer
                                 End If
                             End If
                         ElseIf link.Device2Reference = evn.ServiceDeviceIndex AndAlso link.Line2Reference = evn.DeviceLineIndex Then
-                            Dim dev1 As DeviceBase = mConfig.Devices.Where(Function(d) d IsNot Nothing AndAlso d.DeviceReference = link.Device1Reference).FirstOrDefault
-                            Dim dev2 As DeviceBase = mConfig.Devices.Where(Function(d) d IsNot Nothing AndAlso d.DeviceReference = link.Device2Reference).FirstOrDefault
+                            Dim dev1 As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device1Reference).FirstOrDefault
+                            Dim dev2 As DeviceBase = mConfig.Devices.Where(Function(d) d.DeviceReference = link.Device2Reference).FirstOrDefault
                             If dev1 IsNot Nothing AndAlso dev2 IsNot Nothing Then
                                 Dim line1 As Line = dev1.Lines.Where(Function(l) l.LineIndex = link.Line1Reference).FirstOrDefault
                                 Dim line2 As Line = dev2.Lines.Where(Function(l) l.LineIndex = link.Line2Reference).FirstOrDefault

@@ -143,9 +143,7 @@ Friend Class SmxSampleCollection
             If disposing Then
                 ' Only samples still queued are released here; ones already taken by GetNext are
                 ' not.
-                For Each s In _samples
-                    FinalReleaseComObject(s.MFSample, "MFSample")
-                Next
+                Clear()
             End If
         End If
         disposedValue = True

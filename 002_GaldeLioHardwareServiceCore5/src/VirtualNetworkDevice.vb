@@ -457,7 +457,7 @@ Public Class VirtualNetworkDevice
         incoming = Replace(incoming, vbCrLf, vbLf)
         incoming = Replace(incoming, vbLf, vbCr)
         Dim myThread As New Thread(AddressOf ProcessIncoming)
-        myThread.Start(New ClientRequestInfo(incoming, Nothing))
+        myThread.Start(New ClientRequestInfo(incoming, Nothing) With {.UdpSender = params.Sender})
     End Sub
     Private Sub ClearStateBuffer(ByRef state As StateObject)
         If state Is Nothing Then Exit Sub
@@ -477,14 +477,15 @@ Public Class VirtualNetworkDevice
                 Do
                     Dim bytesReceived As Integer = 0
                     Dim receivedBytes(BufferSize - 1) As Byte ' Data buffer for incoming data.  
+                    Dim sender As EndPoint = New IPEndPoint(IPAddress.Any, 0)
                     Try
-                        bytesReceived = mUdpSocket.Receive(receivedBytes)
+                        bytesReceived = mUdpSocket.ReceiveFrom(receivedBytes, sender)
                     Catch ex As Exception
                         Continue Do
                     End Try
 
                     Dim myThread As New Thread(AddressOf ReadUdpBuffer)
-                    myThread.Start(New ThreadBuffer(receivedBytes, bytesReceived))
+                    myThread.Start(New ThreadBuffer(receivedBytes, bytesReceived) With {.Sender = sender})
 
                 Loop While mbRunning
             Catch ex As Exception
@@ -555,6 +556,7 @@ Public Class VirtualNetworkDevice
     Public Class ClientRequestInfo
         Public Property Data As String
         Public Property Socket As Socket
+        Public Property UdpSender As EndPoint
         Public Sub New(ByRef theData As String, ByRef theSocket As Socket)
             Me.Data = theData
             Me.Socket = theSocket
@@ -564,6 +566,7 @@ Public Class VirtualNetworkDevice
     Private Class ThreadBuffer
         Public Buffer() As Byte
         Public Size As Integer
+        Public Sender As EndPoint
         Public Sub New(buf() As Byte, length As Integer)
             Buffer = buf
             Size = length
@@ -641,7 +644,11 @@ Public Class VirtualNetworkDevice
         uDPReply &= vbCr
         Try
             Dim toByte() As Byte = Encoding.Default.GetBytes(uDPReply)
-            param.Socket.Send(toByte, toByte.Length, SocketFlags.None)
+            If param.Socket Is Nothing Then
+                mUdpSocket.SendTo(toByte, param.UdpSender)
+            Else
+                param.Socket.Send(toByte, toByte.Length, SocketFlags.None)
+            End If
         Catch ex As Exception
             ___BRDebug.AppendException(DebugMode.Normal, ex)
         End Try

@@ -264,6 +264,15 @@ Friend NotInheritable Class TextPeer
         Return New TextPeer(socket)
     End Function
 
+    ''' <summary>
+    ''' Sends datagrams to a loopback port and receives those that come back from it.
+    ''' </summary>
+    Public Shared Function ConnectUdp(port As Integer) As TextPeer
+        Dim socket As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+        socket.Connect(IPAddress.Loopback, port)
+        Return New TextPeer(socket)
+    End Function
+
     Public ReadOnly Property Received As String
         Get
             SyncLock _Received

@@ -43,7 +43,7 @@ Public Class VirtualNetworkDeviceTests
     End Sub
 
     <Fact>
-    Public Sub UdpListenSetsLines()
+    Public Sub UdpListenSetsLinesAndAnswersTheQuery()
         Dim vndPort As Integer = TestService.FreePort(SocketType.Dgram)
         Using service = New TestService().WithConfig({TestService.Vnd(1, udpListenPort:=vndPort)}).Start()
             Dim client = service.Connect()
@@ -51,6 +51,11 @@ Public Class VirtualNetworkDeviceTests
                                                   TextPeer.SendUdp(vndPort, Encoding.ASCII.GetBytes("HWLINE {21} ON"))
                                                   Return client.LineState(1, 21) = HardwareLineStateEnum.Set
                                               End Function))
+            ' The query is answered to the sender, from the listening port.
+            Using peer = TextPeer.ConnectUdp(vndPort)
+                peer.Send("hw?" & vbCr)
+                Assert.True(peer.WaitFor("HWLINE {20} OFF" & vbCr & "HWLINE {21} ON" & vbCr))
+            End Using
         End Using
     End Sub
 

@@ -100,8 +100,9 @@ Public Class CommandProcessorTests
     End Sub
 
     <Fact>
-    Public Sub CommandsAndNumbersWorkOutAndHandOnTheirValues()
+    Public Sub CommandsNumbersAndSystemWorkOutAndHandOnTheirValues()
         Assert.Equal("7", Run("Commands.Return([Number.Subtract(10,1,2)])").ReturnValue)
+        Assert.Equal(Environment.MachineName, Run("Commands.Return([System.GetComputerName()])").ReturnValue)
         Dim waited = Run("Commands.Wait(0.2)")
         Assert.Equal(PerformResult.ResultEnum.Ok, waited.Result)
         Assert.Equal(PerformResult.ResultEnum.UnknownFail, Run("Commands.Wait(abc)").Result)

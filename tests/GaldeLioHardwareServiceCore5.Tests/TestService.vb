@@ -159,9 +159,17 @@ Friend NotInheritable Class TestClient
 
     Public Sub New(port As Integer, Optional address As IPAddress = Nothing)
         Dim binding As New NetTcpBinding(SecurityMode.None) With {.MaxReceivedMessageSize = Integer.MaxValue, .SendTimeout = TimeSpan.FromSeconds(10)}
-        _Factory = New DuplexChannelFactory(Of IHardwareServer)(New InstanceContext(Me), binding,
-            New EndpointAddress($"net.tcp://{If(address, IPAddress.Loopback)}:{port}{Hardware.ServerAddressSuffix}"))
-        Channel = _Factory.CreateChannel()
+        ' Mono's net.tcp listener can miss a connection that comes as it starts to wait for one, and the
+        ' channel then waits for the server's answer for ever: a new connection wakes the listener.
+        For attempt As Integer = 1 To 3
+            _Factory = New DuplexChannelFactory(Of IHardwareServer)(New InstanceContext(Me), binding,
+                New EndpointAddress($"net.tcp://{If(address, IPAddress.Loopback)}:{port}{Hardware.ServerAddressSuffix}"))
+            Channel = _Factory.CreateChannel()
+            Dim opening As Task = Task.Run(AddressOf DirectCast(Channel, ICommunicationObject).Open)
+            If opening.Wait(TestService.Wait) Then Return
+            _Factory.Abort()
+        Next
+        Throw New TimeoutException("The service did not answer the connection.")
     End Sub
 
     Public Function Register(reference As String, Optional key As String = "REGISTRATION_KEY_PLACEHOLDER") As HardwareReturnCodeEnum
@@ -231,7 +239,8 @@ Friend NotInheritable Class TextPeer
     End Sub
 
     ''' <summary>
-    ''' Connects to a device's TCP listener, trying until it is up.
+    ''' Connects to a Virtual Network Device's TCP listener, trying until it is up, and waits for the
+    ''' answer to a line-state query: the device then sends its line changes to this peer too.
     ''' </summary>
     Public Shared Function ConnectTo(port As Integer) As TextPeer
         Dim socket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
@@ -243,7 +252,10 @@ Friend NotInheritable Class TextPeer
                                                   Return False
                                               End Try
                                           End Function))
-        Return New TextPeer(socket)
+        Dim peer As New TextPeer(socket)
+        peer.Send("hw?" & vbCr)
+        Assert.True(peer.WaitFor(vbCr & vbCr))
+        Return peer
     End Function
 
     ''' <summary>
